@@ -1,9 +1,9 @@
 Imports System.Text
 Imports Ninject
-Imports Calrevel.Web
-Imports Calrevel.Connect
-Imports Calrevel.Connect.Configuration
-Imports Calrevel.Connect.Services
+Imports Vista.Web
+Imports Vista.Connect
+Imports Vista.Connect.Configuration
+Imports Vista.Connect.Services
 Imports InternetTicketing.Infrastructure
 Imports InternetTicketing.Infrastructure.Localisation
 

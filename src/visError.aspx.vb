@@ -108,7 +108,7 @@ Public Class visError
 
                 ' Logging happens after the message is chosen, so the log holds the exact text the
                 ' visitor sees.
-                Dim objLogger = DependencyResolver.Current.GetService(Of ILogger)()
+                Dim objLogger = DependencyResolver.Current.GetService(Of Vista.Web.ILogger)()
                 objLogger.LogMessage("Customer Error Message: " & lblError.InnerText)
 
             End If

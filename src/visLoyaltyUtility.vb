@@ -2,10 +2,10 @@ Imports System.Configuration
 Imports System.Web
 Imports System.Web.Caching
 Imports Ninject
-Imports Calrevel.Connect.Configuration
-Imports Calrevel.Connect.WebClient
-Imports Calrevel.Loyalty.Interpreter
-Imports Calrevel.Web
+Imports Vista.Connect.Configuration
+Imports Vista.Connect.WebClient
+Imports Vista.Loyalty.Interpreter
+Imports Vista.Web
 
 Module visLoyaltyUtility
 

@@ -830,7 +830,7 @@ Public Class visUtilities
 
         Dim Msg As String
 
-        Dim logger As ILogger
+        Dim logger As Vista.Web.ILogger
 
         Try
             Msg = Format(Now, "ddd dd MMM yyyy, HH:mm:ss")
@@ -838,7 +838,7 @@ Public Class visUtilities
             ErrDescription = ErrDescription & "Error Encountered in: " & ErrSource & _
                               ". ErrorNo:" & ErrNumber & ": " & ErrMsg
 
-            logger = System.Web.Mvc.DependencyResolver.Current.GetService(Of ILogger)()
+            logger = System.Web.Mvc.DependencyResolver.Current.GetService(Of Vista.Web.ILogger)()
             logger.LogMessage(ErrDescription)
 
         Catch ex As Exception
@@ -1165,8 +1165,8 @@ Public Class visUtilities
 
                 ' Now split out the range limits for unicode character format checking
                 Try
-                    RangeStart = Integer.Parse(FormatRange.Substring(0, Index).Replace("0x", ""), Globalization.NumberStyles.HexNumber)
-                    RangeEnd = Integer.Parse(FormatRange.Substring(Index + 1).Replace("0x", ""), Globalization.NumberStyles.HexNumber)
+                    RangeStart = Integer.Parse(FormatRange.Substring(0, Index).Replace("0x", ""), System.Globalization.NumberStyles.HexNumber)
+                    RangeEnd = Integer.Parse(FormatRange.Substring(Index + 1).Replace("0x", ""), System.Globalization.NumberStyles.HexNumber)
                 Catch
                     ' The range couldn't be parsed
                     Continue For

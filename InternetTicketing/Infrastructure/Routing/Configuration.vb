@@ -1,0 +1,96 @@
+Namespace Infrastructure.Routing.Configuration
+
+    ''' <summary>
+    ''' A web.config section naming page URLs, one attribute per page, e.g.
+    ''' &lt;browsingPaths Home="http://cinema.example/" /&gt;.
+    ''' </summary>
+    Public Class PagesConfigurationSection
+        Inherits ConfigurationSection
+
+        Private ReadOnly _pages As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
+
+        Protected Overrides Function OnDeserializeUnrecognizedAttribute(name As String, value As String) As Boolean
+            _pages(name) = value
+            Return True
+        End Function
+
+        ''' <summary>
+        ''' The configured URL of the page, or defaultUrl when the section does not name it.
+        ''' </summary>
+        Public Function GetPageUrl(pageName As String, defaultUrl As String) As String
+            Dim url As String = Nothing
+            Return If(_pages.TryGetValue(pageName, url), url, defaultUrl)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Gives every page its default URL, for a site whose web.config names none.
+    ''' </summary>
+    Public Class DefaultPageBuilder
+        Public Function GetPageUrl(pageName As String, defaultUrl As String) As String
+            Return defaultUrl
+        End Function
+    End Class
+
+    Public Interface IBrowsingPagesPathConfiguration
+        ReadOnly Property HomeUrl As String
+    End Interface
+
+    Public Interface ITicketingPagesPathConfiguration
+        ReadOnly Property OnlineShopUrl As String
+        ReadOnly Property OrderCartUrl As String
+    End Interface
+
+    ''' <summary>
+    ''' The pages of the browsing site (home, cinemas, loyalty), which lives outside this site.
+    ''' </summary>
+    Public Class BrowsingPagesConfiguration
+        Implements IBrowsingPagesPathConfiguration
+
+        Private ReadOnly _pageUrl As Func(Of String, String, String)
+
+        Public Sub New(section As PagesConfigurationSection)
+            _pageUrl = AddressOf section.GetPageUrl
+        End Sub
+
+        Public Sub New(builder As DefaultPageBuilder)
+            _pageUrl = AddressOf builder.GetPageUrl
+        End Sub
+
+        Public ReadOnly Property HomeUrl As String Implements IBrowsingPagesPathConfiguration.HomeUrl
+            Get
+                Return _pageUrl("Home", "/")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' The pages of this ticketing site.
+    ''' </summary>
+    Public Class TicketingPagesConfiguration
+        Implements ITicketingPagesPathConfiguration
+
+        Private ReadOnly _pageUrl As Func(Of String, String, String)
+
+        Public Sub New(section As PagesConfigurationSection)
+            _pageUrl = AddressOf section.GetPageUrl
+        End Sub
+
+        Public Sub New(builder As DefaultPageBuilder)
+            _pageUrl = AddressOf builder.GetPageUrl
+        End Sub
+
+        Public ReadOnly Property OnlineShopUrl As String Implements ITicketingPagesPathConfiguration.OnlineShopUrl
+            Get
+                Return _pageUrl("OnlineShop", "visShop.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property OrderCartUrl As String Implements ITicketingPagesPathConfiguration.OrderCartUrl
+            Get
+                Return _pageUrl("OrderCart", "OrderCart.aspx")
+            End Get
+        End Property
+    End Class
+
+End Namespace

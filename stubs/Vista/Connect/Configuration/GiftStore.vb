@@ -1,0 +1,8 @@
+' Stand-in for the maker's Vista.Connect.Configuration.GiftStore library (not available here): only the types and members this site uses.
+
+Namespace Connect.Configuration.GiftStore
+
+    Public Interface IGiftStoreSettings
+    End Interface
+
+End Namespace

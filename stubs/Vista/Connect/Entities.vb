@@ -1,0 +1,115 @@
+' Stand-in for the maker's Vista.Connect library (not available here): only the types and members this site uses.
+
+Namespace Connect
+
+    Public Class Attribute
+    End Class
+
+    Public Class Cinema
+    End Class
+
+    Public Class Order
+    End Class
+
+    Public Class Concession
+    End Class
+
+    Public Class ConcessionItem
+    End Class
+
+    Public Class Ticket
+    End Class
+
+    Public Class Session
+    End Class
+
+    Public Class SessionTicketType
+    End Class
+
+    Public Class ChildTicket
+    End Class
+
+    Public Class ChildConcessionItem
+    End Class
+
+    Public Class Setting
+    End Class
+
+    Public Class Client
+    End Class
+
+    Public Class Film
+    End Class
+
+    Public Class FilmGenre
+    End Class
+
+    Public Class FilmPersonLink
+    End Class
+
+    Public Class Person
+    End Class
+
+    Public Class ScheduledFilm
+    End Class
+
+    Public Class ScheduledFilmSalesProfileLink
+    End Class
+
+    Public Class SalesProfile
+    End Class
+
+    Public Class AdvanceBooking
+    End Class
+
+    Public Class SiteGroup
+    End Class
+
+    Public Class SiteGroupCinemaLink
+    End Class
+
+    Public Class CinemaEvent
+    End Class
+
+    Public Class SessionAttributeLink
+    End Class
+
+    Public Class SessionAreaCategory
+    End Class
+
+    Public Class Language
+    End Class
+
+    ''' <summary>
+    ''' A text in the primary and the alternate data language.
+    ''' </summary>
+    Public Class Translation
+        Public Property Primary As String
+        Public Property Alternate As String
+
+        ''' <summary>
+        ''' The alternate text falls back to the primary one when it is blank.
+        ''' </summary>
+        Public Function GetTranslation(isPrimaryLanguage As Boolean) As String
+            Return If(isPrimaryLanguage OrElse String.IsNullOrEmpty(Alternate), Primary, Alternate)
+        End Function
+    End Class
+
+    Public Class Seat
+        Public Property RowId As String
+        Public Property SeatNumber As String
+    End Class
+
+    ''' <summary>
+    ''' Tickets of one type and price in an order, counted together.
+    ''' </summary>
+    Public Class GroupedTicket
+        Public Property Description As Translation
+        Public Property VoucherBarcode As String
+
+        Public Function GetDisplayDescription() As Translation
+            Return Description
+        End Function
+    End Class
+
+End Namespace

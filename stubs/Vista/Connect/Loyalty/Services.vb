@@ -1,0 +1,50 @@
+' Stand-in for the maker's Vista.Connect.Loyalty.Services library (not available here): only the types and members this site uses.
+Imports Vista.Connect.Services
+
+Namespace Connect.Loyalty.Services
+
+    Public Class AuthenticationService
+        Implements IAuthenticationService
+    End Class
+
+    Public Class LoyaltyAccountService
+        Implements ILoyaltyAccountService
+    End Class
+
+    Public Class LoyaltyClubDataService
+        Implements ILoyaltyClubDataService
+    End Class
+
+    Public Class LoyaltyEmailService
+        Implements ILoyaltyEmailService
+    End Class
+
+    Public Class LoyaltyMemberActivationService
+        Implements ILoyaltyMemberActivationService
+    End Class
+
+    Public Class LoyaltyMemberRecognitionService
+        Implements ILoyaltyMemberRecognitionService
+    End Class
+
+    Public Class LoyaltyMemberService
+        Implements ILoyaltyMemberService
+    End Class
+
+    Public Class LoyaltyPreferenceService
+        Implements ILoyaltyPreferenceService
+    End Class
+
+    Public Class LoyaltyRewardService
+        Implements ILoyaltyRewardService
+    End Class
+
+    Public Class MembershipProgramService
+        Implements IMembershipProgramService
+    End Class
+
+    Public Class OrderLoyaltyService
+        Implements IOrderLoyaltyService
+    End Class
+
+End Namespace

@@ -1,0 +1,69 @@
+' Stand-in for the maker's Vista.Web library (not available here): only the types and members this site uses.
+Imports Ninject
+
+Namespace Web
+
+    ''' <summary>
+    ''' Holds the application's one Ninject kernel, set at start-up and read by every page.
+    ''' </summary>
+    Public Class DependencyModule
+        Public Shared Property Kernel As IKernel
+    End Class
+
+    Public Interface ILogger
+        Sub LogMessage(message As String)
+        Sub LogException(ex As Exception)
+    End Interface
+
+    ''' <summary>
+    ''' Appends time-stamped lines to the log file. Every logger of one file shares one lock, so
+    ''' lines from concurrent requests do not interleave.
+    ''' </summary>
+    Public Class Logger
+        Implements ILogger
+
+        Private Shared ReadOnly _fileLock As New Object
+        Private ReadOnly _logFilePath As String
+        Private ReadOnly _traceLog As Boolean
+
+        Public Sub New(logFilePath As String, traceLog As Boolean)
+            _logFilePath = logFilePath
+            _traceLog = traceLog
+        End Sub
+
+        Public Sub LogMessage(message As String) Implements ILogger.LogMessage
+            Write(message)
+        End Sub
+
+        ''' <summary>
+        ''' Writes the exception and its inner exceptions; the stack trace only when tracing is on.
+        ''' </summary>
+        Public Sub LogException(ex As Exception) Implements ILogger.LogException
+            While ex IsNot Nothing
+                Write(ex.GetType().FullName & ": " & ex.Message & If(_traceLog, Environment.NewLine & ex.StackTrace, ""))
+                ex = ex.InnerException
+            End While
+        End Sub
+
+        Private Sub Write(text As String)
+            SyncLock _fileLock
+                Directory.CreateDirectory(Path.GetDirectoryName(_logFilePath))
+                File.AppendAllText(_logFilePath, Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & text & Environment.NewLine)
+            End SyncLock
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' The outcome of a validation: valid, or the errors found.
+    ''' </summary>
+    Public Class ValidationResult(Of T)
+        Public Sub New(isValid As Boolean, validationError As T)
+            Me.IsValid = isValid
+            Me.ValidationError = validationError
+        End Sub
+
+        Public ReadOnly Property IsValid As Boolean
+        Public ReadOnly Property ValidationError As T
+    End Class
+
+End Namespace
