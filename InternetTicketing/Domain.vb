@@ -91,4 +91,24 @@ Namespace Domain
         End Sub
     End Class
 
+    ''' <summary>
+    ''' How long an order has left: TimeLimit seconds from StartTime, its last update.
+    ''' </summary>
+    Public Class OrderTimeTracker
+        Public Property StartTime As Date
+        Public Property TimeLimit As Integer
+
+        Public ReadOnly Property SecondsLeft As Integer
+            Get
+                Return Math.Max(0, CInt(Math.Floor((StartTime.AddSeconds(TimeLimit) - Date.Now).TotalSeconds)))
+            End Get
+        End Property
+
+        Public ReadOnly Property HasTimeLeft As Boolean
+            Get
+                Return SecondsLeft > 0
+            End Get
+        End Property
+    End Class
+
 End Namespace

@@ -5,10 +5,10 @@ Imports Vista.Web
 
 Public Class OrderDomainService
 
-    Private ReadOnly _logger As ILogger
+    Private ReadOnly _logger As Vista.Web.ILogger
     Private ReadOnly _appConfigurationService As IInternetTicketingConfigurationService
 
-    Public Sub New(logger As ILogger, clientApplicationConfigurationService As IInternetTicketingConfigurationService)
+    Public Sub New(logger As Vista.Web.ILogger, clientApplicationConfigurationService As IInternetTicketingConfigurationService)
         _logger = logger
         _appConfigurationService = clientApplicationConfigurationService
     End Sub

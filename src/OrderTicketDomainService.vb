@@ -211,6 +211,64 @@ Public Class OrderTicketDomainService
     End Sub
 
     ''' <summary>
+    ''' Adds the ticket a gift voucher redeems to the session and books it at the cinema. The barcode
+    ''' is cased as the voucher text format says; a voucher with a PIN needs the right PIN. On
+    ''' success the order is reloaded in place and the response carries the added ticket.
+    ''' </summary>
+    Public Function AddVoucherTicketFromBarcode(voucherBarcode As String, order As Vista.Connect.Order, cinema As Cinema, session As Vista.Connect.Session, loyaltyMemberContext As Loyalty.ILoyaltyMemberContext, voucherPIN As String) As AddVoucherTicketToOrderResponse
+        EnsureWebClientOrderIsLoaded()
+        Dim response As New AddVoucherTicketToOrderResponse()
+        If String.IsNullOrWhiteSpace(voucherBarcode) Then
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {.VoucherBarcodeIsEmpty = True}
+            Return response
+        End If
+
+        Dim barcode As String = GetFormattedVoucherBarcode(voucherBarcode.Trim())
+        Dim voucherResult = _voucherService.ValidateVoucherBarcode(barcode, session, order)
+        If Not voucherResult.IsValid Then
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {.VoucherValidationResult = voucherResult}
+            Return response
+        End If
+        If _voucherService.RequiresPIN(barcode) AndAlso String.IsNullOrEmpty(voucherPIN) Then
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {.VoucherTicketRequriesPIN = True}
+            Return response
+        End If
+        If _voucherService.RequiresPIN(barcode) AndAlso Not _voucherService.IsCorrectPIN(barcode, voucherPIN) Then
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {.VoucherTicketRequriesPIN = True, .IncorrectVoucherPIN = True}
+            Return response
+        End If
+
+        Dim voucherTicket As TicketData = MapTicketTypeToTicketData(_voucherService.GetVoucherTicketType(barcode, session))
+        voucherTicket.Qty = 1
+        voucherTicket.IsSeatAllocationOn = session.IsAllocatedSeating
+        voucherTicket.VoucherBarcode = barcode
+        voucherTicket.VoucherPIN = voucherPIN
+        Dim ticketsForSession As New List(Of TicketData)(MapTicketListToTicketDataList(order.GetTicketsForSession(session)))
+        ticketsForSession.Add(voucherTicket)
+        Dim addTicketsResult = _orderTicketsValidationService.ValidateAddTicketsToOrder(ticketsForSession, session, WebClientOrder, cinema, loyaltyMemberContext)
+        If Not addTicketsResult.IsValid Then
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {.AddTicketsToOrderValidationResult = addTicketsResult}
+            Return response
+        End If
+
+        _orderUtilities.SetupOrderForVss(WebClientOrder, cinema.ID)
+        AddTicketsToOrder(New List(Of TicketData) From {voucherTicket}, session.SessionId, session.CinemaId, WebClientOrder, False)
+        Dim bookingResult = OrderTicketsAtCinema(cinema, session, False, False)
+        If Not bookingResult.IsValid Then
+            RemoveNewTicketsFromOrder(session.SessionId)
+            response.ValidationError = New AddVoucherTicketToOrderValidationResult With {
+                .VoucherValidationResult = New ValidationResult(Of VoucherBarcodeValidationResult) With {
+                    .ValidationError = New VoucherBarcodeValidationResult With {.UserFriendlyErrorMessage = "The cinema could not book the voucher ticket."}}}
+            Return response
+        End If
+
+        _orderRepository.ReloadOrder(order)
+        _orderTicketRepository.LoadTicketsForOrder(order)
+        response.VoucherTicketAddedToOrder = order.VoucherTickets.Last(Function(t) t.VoucherBarcode = barcode)
+        Return response
+    End Function
+
+    ''' <summary>
     ''' Both loyalty flags are True exactly when a recognition id is present. A missing points cost
     ''' maps to 0.
     ''' </summary>
@@ -426,7 +484,7 @@ Public Class OrderTicketDomainService
 
         ' Concessions is cast item by item, and every concession with the loyalty card item id is
         ' matched.
-        Dim loyaltyItems = WebClientOrder.Concessions.Cast(Of Concession).Where(Function(c) c.Item_strItemId = loyaltyCardItemID).ToList
+        Dim loyaltyItems = WebClientOrder.Concessions.Cast(Of Vista.Connect.WebClient.Concession).Where(Function(c) c.Item_strItemId = loyaltyCardItemID).ToList
 
         If loyaltyItems.Any Then
             WebClientOrder.Concessions.RemoveByItemID(loyaltyCardItemID)

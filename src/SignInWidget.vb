@@ -113,7 +113,7 @@ Public Class SignInRequiredWidget
 
             ' Reloading the same URL makes the page render again in the signed-in state, which
             ' then hides this widget.
-            Response.Redirect(Request.RawUrl)
+            Me.Response.Redirect(Me.Request.RawUrl)
         End If
     End Sub
 
@@ -230,7 +230,7 @@ Public Class SignInWidget
                 RecalculateOrderForDiscounts()
             End If
 
-            Response.Redirect(GetAfterSignInRedirectUrl)
+            Me.Response.Redirect(GetAfterSignInRedirectUrl)
         End If
     End Sub
 #End Region

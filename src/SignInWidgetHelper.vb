@@ -1,5 +1,5 @@
-Imports Calrevel.Connect.Services
-Imports Calrevel.Web.Metadata
+Imports Vista.Connect.Services
+Imports Vista.Web.Metadata
 
 Public Class SignInWidgetHelper
     Private ReadOnly _configurationService As IConfigurationService

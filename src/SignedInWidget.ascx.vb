@@ -1,13 +1,13 @@
 Imports InternetTicketing.Domain.Services
 Imports InternetTicketing.Domain.Services.Requests.Authentication
-Imports Calrevel.Connect.Loyalty.Services
-Imports Calrevel.Connect.Services
-Imports Calrevel.Web
-Imports Calrevel.Web.Language
+Imports Vista.Connect.Loyalty.Services
+Imports Vista.Connect.Services
+Imports Vista.Web
+Imports Vista.Web.Language
 Imports InternetTicketing.Infrastructure.Security
 Imports System.Web
-Imports Calrevel.Connect
-Imports Calrevel.Connect.Repositories
+Imports Vista.Connect
+Imports Vista.Connect.Repositories
 Imports Ninject
 
 Public Class SignedInWidget
@@ -20,7 +20,7 @@ Public Class SignedInWidget
     Private ReadOnly _loyaltyClubDataService As ILoyaltyClubDataService
     Private ReadOnly _formsAuthentication As IFormsAuthentication
     Private ReadOnly _currentLoyaltyMemberCacheService As InternetTicketing.Domain.Services.ILoyaltyMemberCacheService
-    Private ReadOnly _configurationService As Calrevel.Connect.Services.IConfigurationService
+    Private ReadOnly _configurationService As Vista.Connect.Services.IConfigurationService
     Private ReadOnly _userLangService As IUserLanguageService
 
     Private ReadOnly _orderRepository As IOrderRepository
@@ -33,18 +33,18 @@ Public Class SignedInWidget
     ''' instead of being passed in.
     ''' </summary>
     Protected Sub New()
-        _authenticationService = Calrevel.Web.DependencyModule.Kernel.Get(Of IAuthenticationService)()
-        _formsAuthentication = Calrevel.Web.DependencyModule.Kernel.Get(Of IFormsAuthentication)()
-        _loyaltyClubDataService = Calrevel.Web.DependencyModule.Kernel.Get(Of ILoyaltyClubDataService)()
-        _currentLoyaltyMemberCacheService = Calrevel.Web.DependencyModule.Kernel.Get(Of InternetTicketing.Domain.Services.ILoyaltyMemberCacheService)()
-        _configurationService = Calrevel.Web.DependencyModule.Kernel.Get(Of Calrevel.Connect.Services.IConfigurationService)()
-        _userLangService = Calrevel.Web.DependencyModule.Kernel.Get(Of IUserLanguageService)()
-        _userSessionService = Calrevel.Web.DependencyModule.Kernel.Get(Of IUserSessionService)()
+        _authenticationService = Vista.Web.DependencyModule.Kernel.Get(Of IAuthenticationService)()
+        _formsAuthentication = Vista.Web.DependencyModule.Kernel.Get(Of IFormsAuthentication)()
+        _loyaltyClubDataService = Vista.Web.DependencyModule.Kernel.Get(Of ILoyaltyClubDataService)()
+        _currentLoyaltyMemberCacheService = Vista.Web.DependencyModule.Kernel.Get(Of InternetTicketing.Domain.Services.ILoyaltyMemberCacheService)()
+        _configurationService = Vista.Web.DependencyModule.Kernel.Get(Of Vista.Connect.Services.IConfigurationService)()
+        _userLangService = Vista.Web.DependencyModule.Kernel.Get(Of IUserLanguageService)()
+        _userSessionService = Vista.Web.DependencyModule.Kernel.Get(Of IUserSessionService)()
 
-        _orderRepository = Calrevel.Web.DependencyModule.Kernel.Get(Of IOrderRepository)()
-        _orderConcessionRepository = Calrevel.Web.DependencyModule.Kernel.Get(Of IOrderConcessionRepository)()
-        _orderTicketRepository = Calrevel.Web.DependencyModule.Kernel.Get(Of IOrderTicketRepository)()
-        _internetTicketingConfigurationService = Calrevel.Web.DependencyModule.Kernel.Get(Of IInternetTicketingConfigurationService)()
+        _orderRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderRepository)()
+        _orderConcessionRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderConcessionRepository)()
+        _orderTicketRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderTicketRepository)()
+        _internetTicketingConfigurationService = Vista.Web.DependencyModule.Kernel.Get(Of IInternetTicketingConfigurationService)()
     End Sub
 
 #End Region

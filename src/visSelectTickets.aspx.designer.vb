@@ -52,7 +52,7 @@ Partial Public Class visSelectTickets
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignInRequriedWidget As Global.SignInRequiredWidget
+    Protected WithEvents SignInRequriedWidget As Global.norraNix.SignInRequiredWidget
 
     '''<summary>
     '''SelectTicketsPanel control.
@@ -79,7 +79,7 @@ Partial Public Class visSelectTickets
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignInWidget As Global.SignInWidget
+    Protected WithEvents SignInWidget As Global.norraNix.SignInWidget
 
     '''<summary>
     '''SignedInWidget control.
@@ -88,7 +88,7 @@ Partial Public Class visSelectTickets
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignedInWidget As Global.SignedInWidget
+    Protected WithEvents SignedInWidget As Global.norraNix.SignedInWidget
 
     '''<summary>
     '''ibtnOrderTickets control.

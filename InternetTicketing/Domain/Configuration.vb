@@ -7,14 +7,24 @@ Namespace Domain.Configuration
     End Interface
 
     Public Interface IErrorMessageDisplaySettings
+        ReadOnly Property DisplayUserFriendlyErrors As Boolean
     End Interface
 
     Public Class CartDisplaySettings
         Implements ICartDisplaySettings
     End Class
 
+    ''' <summary>
+    ''' Whether visitors see the reason a server gave for an error: appSetting DisplayUserFriendlyErrors = "Y".
+    ''' </summary>
     Public Class ErrorMessageDisplaySettings
         Implements IErrorMessageDisplaySettings
+
+        Public ReadOnly Property DisplayUserFriendlyErrors As Boolean Implements IErrorMessageDisplaySettings.DisplayUserFriendlyErrors
+            Get
+                Return ConfigurationManager.AppSettings("DisplayUserFriendlyErrors") = "Y"
+            End Get
+        End Property
     End Class
 
     Public Class ThirdPartyMemberTicketsSettings

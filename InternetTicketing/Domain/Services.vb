@@ -1,12 +1,25 @@
+Imports Vista.Connect
+Imports Vista.Connect.Repositories
+Imports Vista.Loyalty.Interpreter
 Imports Vista.Connect.Services
 
 Namespace Domain.Services
 
     Public Interface IInternetTicketingConfigurationService
         ReadOnly Property OrderTimeLimitInSeconds As Integer
+        ReadOnly Property LoyaltyTimeoutInSeconds As Integer
         ReadOnly Property EnableManualSeatSelection As Boolean
         ReadOnly Property ForceSeatSelection As Boolean
+        ReadOnly Property EnableSeatFirstOrdering As Boolean
         ReadOnly Property AllowMultiSessionOrders As Boolean
+        ReadOnly Property MaxTicketsPerOrder As Integer
+        ReadOnly Property AllowOnlineVoucherRedemption As Boolean
+        ReadOnly Property AllowPromotionCodes As Boolean
+        ReadOnly Property RequireLoginForTicketPurchase As Boolean
+        ReadOnly Property ClientClass As String
+        ReadOnly Property SalesChannel As String
+        ReadOnly Property ThirdPartySignInUri As String
+        ReadOnly Property ThirdPartySignOutUri As String
     End Interface
 
     Public Interface ISalesAvailabilitySecurityOverrideService
@@ -14,6 +27,7 @@ Namespace Domain.Services
     End Interface
 
     Public Interface ILoyaltyMemberCacheService
+        Function GetCurrentLoyaltyMember() As LoyaltyMember
     End Interface
 
     Public Interface ILoyaltyMemberUserSessionCacheService
@@ -25,11 +39,29 @@ Namespace Domain.Services
     ''' <summary>
     ''' The ticketing site's own settings, from the appSettings of the same names ("Y" for on).
     ''' </summary>
+    ''' <summary>
+    ''' The ticketing site's own settings, from the appSettings of the same names ("Y" for on).
+    ''' </summary>
     Public Class InternetTicketingConfigurationService
         Implements IClientApplicationConfigurationService, IInternetTicketingConfigurationService, IClientApplicationIdentifiers
 
+        Private ReadOnly _configurationRepository As IConfigurationRepository
+
+        Public Sub New(configurationRepository As IConfigurationRepository)
+            _configurationRepository = configurationRepository
+        End Sub
+
+        Private Shared Function Setting(name As String) As String
+            Return If(ConfigurationManager.AppSettings(name), "")
+        End Function
+
         Private Shared Function IsOn(name As String) As Boolean
-            Return ConfigurationManager.AppSettings(name) = "Y"
+            Return Setting(name) = "Y"
+        End Function
+
+        Private Shared Function Number(name As String, defaultValue As Integer) As Integer
+            Dim value As Integer
+            Return If(Integer.TryParse(Setting(name), value), value, defaultValue)
         End Function
 
         ''' <summary>
@@ -37,8 +69,16 @@ Namespace Domain.Services
         ''' </summary>
         Public ReadOnly Property OrderTimeLimitInSeconds As Integer Implements IInternetTicketingConfigurationService.OrderTimeLimitInSeconds
             Get
-                Dim seconds As Integer
-                Return If(Integer.TryParse(ConfigurationManager.AppSettings("OrderTimeLimitInSeconds"), seconds), seconds, 900)
+                Return Number("OrderTimeLimitInSeconds", 900)
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' How long a member stays signed in: the order database's LoyaltySessionTimeout.
+        ''' </summary>
+        Public ReadOnly Property LoyaltyTimeoutInSeconds As Integer Implements IInternetTicketingConfigurationService.LoyaltyTimeoutInSeconds
+            Get
+                Return _configurationRepository.GetSystemSetting(Of Integer)("LoyaltySessionTimeout")
             End Get
         End Property
 
@@ -54,17 +94,111 @@ Namespace Domain.Services
             End Get
         End Property
 
+        Public ReadOnly Property EnableSeatFirstOrdering As Boolean Implements IInternetTicketingConfigurationService.EnableSeatFirstOrdering, IClientApplicationConfigurationService.EnableSeatFirstOrdering
+            Get
+                Return IsOn("EnableSeatFirstOrdering")
+            End Get
+        End Property
+
         Public ReadOnly Property AllowMultiSessionOrders As Boolean Implements IInternetTicketingConfigurationService.AllowMultiSessionOrders
             Get
                 Return IsOn("AllowMultiSessionOrders")
             End Get
         End Property
 
-        Public ReadOnly Property EnableSeatFirstOrdering As Boolean Implements IClientApplicationConfigurationService.EnableSeatFirstOrdering
+        ''' <summary>
+        ''' The most tickets one order may hold: appSetting MaxTicketsPerOrder, 10 when it is missing.
+        ''' </summary>
+        Public ReadOnly Property MaxTicketsPerOrder As Integer Implements IInternetTicketingConfigurationService.MaxTicketsPerOrder
             Get
-                Return IsOn("EnableSeatFirstOrdering")
+                Return Number("MaxTicketsPerOrder", 10)
             End Get
         End Property
+
+        Public ReadOnly Property AllowOnlineVoucherRedemption As Boolean Implements IInternetTicketingConfigurationService.AllowOnlineVoucherRedemption
+            Get
+                Return IsOn("AllowOnlineVoucherRedemption")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowPromotionCodes As Boolean Implements IInternetTicketingConfigurationService.AllowPromotionCodes
+            Get
+                Return IsOn("AllowPromotionCodes")
+            End Get
+        End Property
+
+        Public ReadOnly Property RequireLoginForTicketPurchase As Boolean Implements IInternetTicketingConfigurationService.RequireLoginForTicketPurchase
+            Get
+                Return IsOn("RequireLoginForTicketPurchase")
+            End Get
+        End Property
+
+        Public ReadOnly Property ClientId As String Implements IClientApplicationConfigurationService.ClientId
+            Get
+                Return Setting("ClientID")
+            End Get
+        End Property
+
+        Public ReadOnly Property WorkstationName As String Implements IClientApplicationConfigurationService.WorkstationName
+            Get
+                Return Setting("WorkstationName")
+            End Get
+        End Property
+
+        Public ReadOnly Property ClientClass As String Implements IInternetTicketingConfigurationService.ClientClass, IClientApplicationConfigurationService.ClientClass
+            Get
+                Return Setting("ClientClass")
+            End Get
+        End Property
+
+        ''' <summary>The sales channel is the client class the site sells as.</summary>
+        Public ReadOnly Property SalesChannel As String Implements IInternetTicketingConfigurationService.SalesChannel
+            Get
+                Return ClientClass
+            End Get
+        End Property
+
+        Public ReadOnly Property ThirdPartySignInUri As String Implements IInternetTicketingConfigurationService.ThirdPartySignInUri
+            Get
+                Return Setting("ThirdPartySignInUri")
+            End Get
+        End Property
+
+        Public ReadOnly Property ThirdPartySignOutUri As String Implements IInternetTicketingConfigurationService.ThirdPartySignOutUri
+            Get
+                Return Setting("ThirdPartySignOutUri")
+            End Get
+        End Property
+    End Class
+
+    Public Interface ISalesAvailabilityService
+        Function GetSalesAvailablityStatus(cinema As Cinema) As SalesAvailabilityStatus
+    End Interface
+
+    Public Enum SalesAvailabilityStatus
+        Open
+        ClosedBackendSystem
+        ClosedWebSite
+    End Enum
+
+    ''' <summary>
+    ''' Whether a cinema sells online now: the site may be closed (appSetting OnlineSalesClosed = "Y")
+    ''' or the cinema's sales server may be; an admin visit is let through either way.
+    ''' </summary>
+    Public Class SalesAvailabilityService
+        Implements ISalesAvailabilityService
+
+        Private ReadOnly _securityOverrideService As ISalesAvailabilitySecurityOverrideService
+
+        Public Sub New(securityOverrideService As ISalesAvailabilitySecurityOverrideService)
+            _securityOverrideService = securityOverrideService
+        End Sub
+
+        Public Function GetSalesAvailablityStatus(cinema As Cinema) As SalesAvailabilityStatus Implements ISalesAvailabilityService.GetSalesAvailablityStatus
+            If _securityOverrideService.IsAdminAccess() Then Return SalesAvailabilityStatus.Open
+            If ConfigurationManager.AppSettings("OnlineSalesClosed") = "Y" Then Return SalesAvailabilityStatus.ClosedWebSite
+            Return DirectCast([Enum].Parse(GetType(SalesAvailabilityStatus), StandIn.CinemaServer.Current.FindCinema(cinema.ID).Status), SalesAvailabilityStatus)
+        End Function
     End Class
 
     Public Class LoyaltyMemberUserSessionCacheService
@@ -77,10 +211,36 @@ Namespace Domain.Services
 
     Public Class SessionLoyaltyMemberCache
         Implements ILoyaltyMemberCacheService
+
+        Public Function GetCurrentLoyaltyMember() As LoyaltyMember Implements ILoyaltyMemberCacheService.GetCurrentLoyaltyMember
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
     End Class
 
     Public Class UserSessionStateService
         Implements IUserSessionStateService
+    End Class
+
+    Public Interface IAuthenticationService
+        Function ValidateCredentials(request As Requests.Authentication.ValidateCredentialsRequest) As Responses.Authentication.ValidateCredentialsResponse
+        Sub SignIn(request As Requests.Authentication.SignInRequest)
+        Sub SignOut(request As Requests.Authentication.SignOutRequest)
+    End Interface
+
+    Public Class AuthenticationService
+        Implements IAuthenticationService
+
+        Public Function ValidateCredentials(request As Requests.Authentication.ValidateCredentialsRequest) As Responses.Authentication.ValidateCredentialsResponse Implements IAuthenticationService.ValidateCredentials
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
+
+        Public Sub SignIn(request As Requests.Authentication.SignInRequest) Implements IAuthenticationService.SignIn
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
+
+        Public Sub SignOut(request As Requests.Authentication.SignOutRequest) Implements IAuthenticationService.SignOut
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
     End Class
 
 End Namespace

@@ -122,4 +122,226 @@ Namespace Infrastructure.Localisation
         End Property
     End Class
 
+    ''' <summary>
+    ''' Texts of section [SelectTickets] in the language files.
+    ''' </summary>
+    Public Class SelectTickets
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("SelectTickets", key)
+        End Function
+
+        Public Shared ReadOnly Property TicketCategoryStandard As String
+            Get
+                Return Text("TicketCategoryStandard")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property TicketCategoryLoyalty As String
+            Get
+                Return Text("TicketCategoryLoyalty")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MaxTicketQtyPerOrderExceeded As String
+            Get
+                Return Text("MaxTicketQtyPerOrderExceeded")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property InsufficientLoyaltyPoints As String
+            Get
+                Return Text("InsufficientLoyaltyPoints")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MaxMemberCardTicketQtyExceeded As String
+            Get
+                Return Text("MaxMemberCardTicketQtyExceeded")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MaxMemberCardTicketTypesExceeded As String
+            Get
+                Return Text("MaxMemberCardTicketTypesExceeded")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MaxDynamicallyPricedTicketQtyPerOrderExceeded As String
+            Get
+                Return Text("MaxDynamicallyPricedTicketQtyPerOrderExceeded")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MemberTicketsMustBeOrderedSeperately As String
+            Get
+                Return Text("MemberTicketsMustBeOrderedSeperately")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property TicketPromotionsNotValid As String
+            Get
+                Return Text("TicketPromotionsNotValid")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ThirdPartyMemberTicketCardNumberRequired As String
+            Get
+                Return Text("ThirdPartyMemberTicketCardNumberRequired")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property InsufficientTicketsRemainingForSession As String
+            Get
+                Return Text("InsufficientTicketsRemainingForSession")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MustLoginToUseLoyaltyTickets As String
+            Get
+                Return Text("MustLoginToUseLoyaltyTickets")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property UnableToAllocateAllSeatsInASingleRow As String
+            Get
+                Return Text("UnableToAllocateAllSeatsInASingleRow")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property DynamicTicketUnavailableForSale As String
+            Get
+                Return Text("DynamicTicketUnavailableForSale")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property UnableToValidateBarcode As String
+            Get
+                Return Text("UnableToValidateBarcode")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property VoucherBarcodeAlreadyExistsInOrder As String
+            Get
+                Return Text("VoucherBarcodeAlreadyExistsInOrder")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property InvalidVoucherBarcode As String
+            Get
+                Return Text("InvalidVoucherBarcode")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property VoucherBarcodeIsNotAvailableForSalesChannel As String
+            Get
+                Return Text("VoucherBarcodeIsNotAvailableForSalesChannel")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property CannotUseVoucherBarcodeCompTicket As String
+            Get
+                Return Text("CannotUseVoucherBarcodeCompTicket")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property MustLoginToUseVoucherTicket As String
+            Get
+                Return Text("MustLoginToUseVoucherTicket")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property NoVoucherEntered As String
+            Get
+                Return Text("NoVoucherEntered")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property InvalidVoucherPIN As String
+            Get
+                Return Text("InvalidVoucherPIN")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Texts of section [LoyaltySignIn] in the language files.
+    ''' </summary>
+    Public Class LoyaltySignIn
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("LoyaltySignIn", key)
+        End Function
+
+        Public Shared ReadOnly Property TitleText1 As String
+            Get
+                Return Text("TitleText1")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property TitleText2 As String
+            Get
+                Return Text("TitleText2")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Login As String
+            Get
+                Return Text("Login")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property SignInRequiredBlurb As String
+            Get
+                Return Text("SignInRequiredBlurb")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property SignInOptionalBlurb As String
+            Get
+                Return Text("SignInOptionalBlurb")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ForgotPassword As String
+            Get
+                Return Text("ForgotPassword")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property SignUp As String
+            Get
+                Return Text("SignUp")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Logout As String
+            Get
+                Return Text("Logout")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property SignedInMessage As String
+            Get
+                Return Text("SignedInMessage")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Email As String
+            Get
+                Return Text("Email")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Username As String
+            Get
+                Return Text("Username")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Password As String
+            Get
+                Return Text("Password")
+            End Get
+        End Property
+    End Class
+
 End Namespace

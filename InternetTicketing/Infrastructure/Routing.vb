@@ -18,6 +18,20 @@ Namespace Infrastructure.Routing
     End Enum
 
     ''' <summary>
+    ''' The page a countdown ran out on.
+    ''' </summary>
+    Public Enum TimeoutPageModes
+        Standard
+        Normal
+        ShowMessage
+        CartPage
+        SessionCompleted
+        Book
+        Timed
+        PaymentCountdownTimer
+    End Enum
+
+    ''' <summary>
     ''' Adds visLang=2 to a URL for the alternate language.
     ''' </summary>
     Friend Module LanguageQuery
@@ -35,6 +49,18 @@ Namespace Infrastructure.Routing
         Public Shared Function GetHomeUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.HomeUrl, isPrimaryLanguage)
         End Function
+
+        Public Shared Function GetLoyaltyForgotPasswordPageUrl() As String
+            Return Pages.LoyaltyForgotPasswordUrl
+        End Function
+
+        ''' <summary>
+        ''' The browsing site's sign-out page, which comes back to returnUrl when one is given.
+        ''' </summary>
+        Public Shared Function GetLoyaltySignOutPageUrl(returnUrl As String) As String
+            If String.IsNullOrEmpty(returnUrl) Then Return Pages.LoyaltySignOutUrl
+            Return Pages.LoyaltySignOutUrl & If(Pages.LoyaltySignOutUrl.Contains("?"), "&", "?") & "returnUrl=" & HttpUtility.UrlEncode(returnUrl)
+        End Function
     End Class
 
     ''' <summary>
@@ -42,6 +68,24 @@ Namespace Infrastructure.Routing
     ''' </summary>
     Public Class TicketingUrls
         Public Shared Property Pages As ITicketingPagesPathConfiguration
+
+        Public Shared Function GetSelectSeatsUrl(cinemaId As String, sessionId As String, isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.SelectSeatsUrl & "?cinemacode=" & HttpUtility.UrlEncode(cinemaId) & "&txtSessionId=" & HttpUtility.UrlEncode(sessionId), isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetConfirmUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.ConfirmUrl, isPrimaryLanguage)
+        End Function
+
+        ''' <summary>
+        ''' The time-out page; orderLastUpdatedTime (round-trip format) lets it check that the order
+        ''' it times out has not changed since.
+        ''' </summary>
+        Public Shared Function GetTimeoutUrl(mode As TimeoutPageModes, isPrimaryLanguage As Boolean, Optional orderLastUpdatedTime As String = "") As String
+            Dim url = Pages.TimeoutUrl
+            If Not String.IsNullOrEmpty(orderLastUpdatedTime) Then url &= "?orderLastUpdatedTime=" & HttpUtility.UrlEncode(orderLastUpdatedTime)
+            Return WithLanguage(url, isPrimaryLanguage)
+        End Function
 
         Public Shared Function GetOnlineShopUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.OnlineShopUrl, isPrimaryLanguage)

@@ -1,15 +1,34 @@
 Imports System.Security.Principal
 Imports System.Web.Security
+Imports Vista.Connect.Loyalty
 
 Namespace Infrastructure.Security
 
     Public Interface IInternetTicketingPrincipal
         Inherits IPrincipal
+        ReadOnly Property IsAuthenticated As Boolean
     End Interface
 
     Public Interface IFormsAuthentication
         Function CreatePrincipal() As IInternetTicketingPrincipal
+        ReadOnly Property CurrentUser As IInternetTicketingPrincipal
+        ReadOnly Property IsAuthenticated As Boolean
+        Function GetLoyaltyMemberContext(userSessionId As String) As ILoyaltyMemberContext
+        Sub ResetAuthenticationTicketExpiry(expiry As Date)
     End Interface
+
+    ''' <summary>
+    ''' The visitor as the loyalty server sees them: a signed-in member or not.
+    ''' </summary>
+    Public Class LoyaltyMemberContext
+        Implements ILoyaltyMemberContext
+
+        Public Sub New(isAuthenticated As Boolean)
+            Me.IsAuthenticated = isAuthenticated
+        End Sub
+
+        Public ReadOnly Property IsAuthenticated As Boolean Implements ILoyaltyMemberContext.IsAuthenticated
+    End Class
 
     Public Class InternetTicketingPrincipal
         Implements IInternetTicketingPrincipal
@@ -19,6 +38,12 @@ Namespace Infrastructure.Security
         End Sub
 
         Public ReadOnly Property Identity As IIdentity Implements IPrincipal.Identity
+
+        Public ReadOnly Property IsAuthenticated As Boolean Implements IInternetTicketingPrincipal.IsAuthenticated
+            Get
+                Return Identity.IsAuthenticated
+            End Get
+        End Property
 
         Public Function IsInRole(role As String) As Boolean Implements IPrincipal.IsInRole
             Return False
@@ -45,6 +70,29 @@ Namespace Infrastructure.Security
             If ticket Is Nothing Then Return New InternetTicketingPrincipal(New GenericIdentity(""))
             Return New InternetTicketingPrincipal(New FormsIdentity(ticket))
         End Function
+
+        ''' <summary>
+        ''' The principal of the request, as Application_PostAuthenticateRequest set it.
+        ''' </summary>
+        Public ReadOnly Property CurrentUser As IInternetTicketingPrincipal Implements IFormsAuthentication.CurrentUser
+            Get
+                Return If(TryCast(_httpContext.User, IInternetTicketingPrincipal), CreatePrincipal())
+            End Get
+        End Property
+
+        Public ReadOnly Property IsAuthenticated As Boolean Implements IFormsAuthentication.IsAuthenticated
+            Get
+                Return CurrentUser.IsAuthenticated
+            End Get
+        End Property
+
+        Public Function GetLoyaltyMemberContext(userSessionId As String) As ILoyaltyMemberContext Implements IFormsAuthentication.GetLoyaltyMemberContext
+            Return New LoyaltyMemberContext(IsAuthenticated)
+        End Function
+
+        Public Sub ResetAuthenticationTicketExpiry(expiry As Date) Implements IFormsAuthentication.ResetAuthenticationTicketExpiry
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
 
         Private Function ReadTicket() As FormsAuthenticationTicket
             Dim cookie = _httpContext.Request.Cookies(FormsAuthentication.FormsCookieName)

@@ -3,9 +3,9 @@ Option Strict On
 
 Imports System
 Imports System.Web
-Imports Calrevel.Connect
-Imports Calrevel.Connect.Extensions
-Imports Calrevel.Connect.Services
+Imports Vista.Connect
+Imports Vista.Connect.Extensions
+Imports Vista.Connect.Services
 
 Namespace Controls
 Partial Public Class SessionOverview

@@ -3,7 +3,9 @@
  * A VB Declare passes every ByVal String by reference (VBByRefStr), which Mono marshals as an 8-bit
  * UTF-8 buffer: so the section, key, default and file name arrive as UTF-8, and the value is written
  * into the return buffer as UTF-8 with a terminating NUL; Mono copies it back into the caller's
- * String. Sections and keys match without regard to case, as on Windows. */
+ * String. The rest of the buffer is filled with spaces, as the caller's Space(n) buffer is on
+ * Windows, so that trimming the copied-back String leaves the value and its NUL. Sections and keys
+ * match without regard to case, as on Windows. */
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
@@ -61,6 +63,7 @@ int GetPrivateProfileStringW(const char *app, const char *key, const char *def,
         if (len > size - 1) len = size - 1;
         memcpy(ret, src, len);
         ret[len] = 0;
+        if (size > len + 1) memset(ret + len + 1, ' ', size - (len + 1));
     }
     free(value);
     return len;

@@ -25,12 +25,12 @@ Public Class RuleTests
     <Fact>
     Public Sub OrderValidationErrorsLeadToTheirCartMessages()
         TicketingUrls.Pages = New TicketingPagesConfiguration(New DefaultPageBuilder())
-        Assert.Null(OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(New ValidationResult(Of OrderErrors)(True, Nothing), True))
-        Dim paymentStarted = New ValidationResult(Of OrderErrors)(False, New OrderErrors With {.PaymentStarted = True, .OrderModifiedElsewhere = True})
+        Assert.Null(OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(New ValidationResult(Of OrderErrors)(), True))
+        Dim paymentStarted = New ValidationResult(Of OrderErrors) With {.ValidationError = New OrderErrors With {.PaymentStarted = True, .OrderModifiedElsewhere = True}}
         Assert.Equal("OrderCart.aspx?cartMessage=2", OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(paymentStarted, True))
-        Dim otherCinema = New ValidationResult(Of OrderErrors)(False, New OrderErrors With {.CanOnlyOrderItemsForSingleCinema = True})
+        Dim otherCinema = New ValidationResult(Of OrderErrors) With {.ValidationError = New OrderErrors With {.CanOnlyOrderItemsForSingleCinema = True}}
         Assert.Equal("OrderCart.aspx?cartMessage=3&visLang=2", OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(otherCinema, False))
-        Dim modified = New ValidationResult(Of OrderErrors)(False, New OrderErrors With {.OrderModifiedElsewhere = True})
+        Dim modified = New ValidationResult(Of OrderErrors) With {.ValidationError = New OrderErrors With {.OrderModifiedElsewhere = True}}
         Assert.Equal("OrderCart.aspx?cartMessage=5", OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(modified, True))
     End Sub
 

@@ -1,3 +1,5 @@
+Imports System.Text.RegularExpressions
+
 ''' <summary>
 ''' The running site that ./test starts: its URL (SITE_URL) and its files.
 ''' </summary>
@@ -29,19 +31,27 @@ Public Module Site
     End Function
 
     ''' <summary>
-    ''' The value of a hidden form field of the page, e.g. __VIEWSTATE.
+    ''' Posts the page back as a click on the given control, with the page's hidden and text fields
+    ''' and the given "name=value" ones.
     ''' </summary>
-    Public Function FormField(html As String, name As String) As String
-        Dim match = Text.RegularExpressions.Regex.Match(html, "name=""" & name & """[^>]*value=""([^""]*)""")
-        Return match.Groups(1).Value
+    Public Function PostBack(client As HttpClient, url As String, html As String, eventTarget As String, ParamArray fields As String()) As HttpResponseMessage
+        Dim form As New Dictionary(Of String, String)
+        For Each input As Match In Regex.Matches(html, "<input[^>]*>")
+            Dim name = Regex.Match(input.Value, "name=""([^""]*)""")
+            Dim type = Regex.Match(input.Value, "type=""([^""]*)""").Groups(1).Value
+            If name.Success AndAlso (type = "hidden" OrElse type = "text") Then
+                form(name.Groups(1).Value) = Net.WebUtility.HtmlDecode(Regex.Match(input.Value, "value=""([^""]*)""").Groups(1).Value)
+            End If
+        Next
+        form("__EVENTTARGET") = eventTarget
+        form("__EVENTARGUMENT") = ""
+        For Each field In fields
+            form(field.Substring(0, field.IndexOf("="c))) = field.Substring(field.IndexOf("="c) + 1)
+        Next
+        Return client.PostAsync(url, New FormUrlEncodedContent(form)).Result
     End Function
 
-    ''' <summary>
-    ''' Posts the page back as a click on the given control.
-    ''' </summary>
-    Public Function PostBack(client As HttpClient, url As String, html As String, eventTarget As String) As HttpResponseMessage
-        Dim fields As New Dictionary(Of String, String) From {
-            {"__VIEWSTATE", FormField(html, "__VIEWSTATE")}, {"__EVENTTARGET", eventTarget}, {"__EVENTARGUMENT", ""}}
-        Return client.PostAsync(url, New FormUrlEncodedContent(fields)).Result
+    Public Function PostJson(client As HttpClient, url As String, json As String) As String
+        Return client.PostAsync(url, New StringContent(json, Text.Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
     End Function
 End Module

@@ -34,11 +34,17 @@ Namespace Infrastructure.Routing.Configuration
 
     Public Interface IBrowsingPagesPathConfiguration
         ReadOnly Property HomeUrl As String
+        ReadOnly Property LoyaltyForgotPasswordUrl As String
+        ReadOnly Property LoyaltySignUpUrl As String
+        ReadOnly Property LoyaltySignOutUrl As String
     End Interface
 
     Public Interface ITicketingPagesPathConfiguration
         ReadOnly Property OnlineShopUrl As String
         ReadOnly Property OrderCartUrl As String
+        ReadOnly Property SelectSeatsUrl As String
+        ReadOnly Property ConfirmUrl As String
+        ReadOnly Property TimeoutUrl As String
     End Interface
 
     ''' <summary>
@@ -60,6 +66,24 @@ Namespace Infrastructure.Routing.Configuration
         Public ReadOnly Property HomeUrl As String Implements IBrowsingPagesPathConfiguration.HomeUrl
             Get
                 Return _pageUrl("Home", "/")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyForgotPasswordUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltyForgotPasswordUrl
+            Get
+                Return _pageUrl("LoyaltyForgotPassword", "")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltySignUpUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltySignUpUrl
+            Get
+                Return _pageUrl("LoyaltySignUp", "")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltySignOutUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltySignOutUrl
+            Get
+                Return _pageUrl("LoyaltySignOut", HomeUrl)
             End Get
         End Property
     End Class
@@ -89,6 +113,24 @@ Namespace Infrastructure.Routing.Configuration
         Public ReadOnly Property OrderCartUrl As String Implements ITicketingPagesPathConfiguration.OrderCartUrl
             Get
                 Return _pageUrl("OrderCart", "OrderCart.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectSeatsUrl As String Implements ITicketingPagesPathConfiguration.SelectSeatsUrl
+            Get
+                Return _pageUrl("SelectSeats", "visSelectSeats.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property ConfirmUrl As String Implements ITicketingPagesPathConfiguration.ConfirmUrl
+            Get
+                Return _pageUrl("Confirm", "Confirm.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property TimeoutUrl As String Implements ITicketingPagesPathConfiguration.TimeoutUrl
+            Get
+                Return _pageUrl("Timeout", "visTimeOut.aspx")
             End Get
         End Property
     End Class

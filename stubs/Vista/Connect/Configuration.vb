@@ -138,4 +138,38 @@ Namespace Connect.Configuration
         Implements IThirdPartyMemberTicketsSettings
     End Class
 
+    Public Interface IConnectSeatingSettings
+        ReadOnly Property DisplaySofaSeats As Boolean
+        ReadOnly Property AutomateSeatSelectionForSofaSeating As Boolean
+    End Interface
+
+    ''' <summary>
+    ''' How the seat plan treats sofas: the appSettings DisplaySofaSeats and
+    ''' AutomateSeatSelectionForSofaSeating ("Y" for on).
+    ''' </summary>
+    Public Class ConnectSeatingSettings
+        Implements IConnectSeatingSettings
+
+        Public ReadOnly Property DisplaySofaSeats As Boolean Implements IConnectSeatingSettings.DisplaySofaSeats
+            Get
+                Return ConfigurationManager.AppSettings("DisplaySofaSeats") = "Y"
+            End Get
+        End Property
+
+        Public ReadOnly Property AutomateSeatSelectionForSofaSeating As Boolean Implements IConnectSeatingSettings.AutomateSeatSelectionForSofaSeating
+            Get
+                Return ConfigurationManager.AppSettings("AutomateSeatSelectionForSofaSeating") = "Y"
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' How a typed voucher barcode is cased before it is looked up.
+    ''' </summary>
+    Public Enum VoucherTextFormat
+        BarcodeTextTypeAsEntered
+        BarcodeTextTypeUpper
+        BarcodeTextTypeLower
+    End Enum
+
 End Namespace

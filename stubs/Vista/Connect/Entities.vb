@@ -5,25 +5,10 @@ Namespace Connect
     Public Class Attribute
     End Class
 
-    Public Class Cinema
-    End Class
-
-    Public Class Order
-    End Class
-
     Public Class Concession
     End Class
 
     Public Class ConcessionItem
-    End Class
-
-    Public Class Ticket
-    End Class
-
-    Public Class Session
-    End Class
-
-    Public Class SessionTicketType
     End Class
 
     Public Class ChildTicket
@@ -48,9 +33,6 @@ Namespace Connect
     End Class
 
     Public Class Person
-    End Class
-
-    Public Class ScheduledFilm
     End Class
 
     Public Class ScheduledFilmSalesProfileLink
@@ -92,23 +74,6 @@ Namespace Connect
         ''' </summary>
         Public Function GetTranslation(isPrimaryLanguage As Boolean) As String
             Return If(isPrimaryLanguage OrElse String.IsNullOrEmpty(Alternate), Primary, Alternate)
-        End Function
-    End Class
-
-    Public Class Seat
-        Public Property RowId As String
-        Public Property SeatNumber As String
-    End Class
-
-    ''' <summary>
-    ''' Tickets of one type and price in an order, counted together.
-    ''' </summary>
-    Public Class GroupedTicket
-        Public Property Description As Translation
-        Public Property VoucherBarcode As String
-
-        Public Function GetDisplayDescription() As Translation
-            Return Description
         End Function
     End Class
 

@@ -1,4 +1,6 @@
 ' Stand-in for the maker's Vista.Connect.Repositories library (not available here): only the types and members this site uses.
+Imports Vista.Connect.Loyalty
+Imports Vista.Loyalty.Interpreter
 
 Namespace Connect.Repositories
 
@@ -76,12 +78,18 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface ILoyaltyMemberSessionRepository
+        Sub LoadLoyaltyMemberForOrder(order As Order, loyaltyMemberContext As ILoyaltyMemberContext)
+        Function GetLoyaltyMemberFromUserSessionId(loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember
+        Function GetLoyaltyMemberFromUserSessionId(userSessionId As String, loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember
+        Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date?
     End Interface
 
     Public Interface IOrderConcessionRepository
+        Sub LoadConcessionsForOrder(order As Order)
     End Interface
 
     Public Interface IOrderDeliveryRepository
+        Sub LoadDeliveriesForOrder(order As Order)
     End Interface
 
     Public Interface IOrderPaymentRepository
@@ -91,9 +99,13 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IOrderRepository
+        Function GetInProgressOrder(userSessionId As String) As Order
+        Function GetByUserSessionId(userSessionId As String) As Order
+        Sub ReloadOrder(order As Order)
     End Interface
 
     Public Interface IOrderTicketRepository
+        Sub LoadTicketsForOrder(order As Order)
     End Interface
 
     Public Interface IOrderWebPaymentDataRepository
@@ -106,6 +118,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IScheduledFilmRepository
+        Function GetSingleScheduledFilm(cinemaId As String, scheduledFilmId As String) As ScheduledFilm
     End Interface
 
     Public Interface IScheduledFilmSalesProfileLinkRepository
@@ -121,6 +134,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface ISessionRepository
+        Function GetSessionForCinema(sessionId As String, cinemaId As String) As Session
     End Interface
 
     Public Interface ITicketPriceFeeRepository
@@ -136,9 +150,6 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IWebPaymentConfigRepository
-    End Interface
-
-    Public Interface IWebRequestParameterRepository
     End Interface
 
 End Namespace

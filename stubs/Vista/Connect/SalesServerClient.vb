@@ -6,6 +6,7 @@ Namespace Connect.SalesServerClient
     End Interface
 
     Public Interface IVSSClientFactory
+        Function Create(cinema As Cinema) As visVSSProxy.IVSSClient
     End Interface
 
     Public Interface IVSSProxyFactory
@@ -17,6 +18,10 @@ Namespace Connect.SalesServerClient
 
     Public Class VSSClientFactory
         Implements IVSSClientFactory
+
+        Public Function Create(cinema As Cinema) As visVSSProxy.IVSSClient Implements IVSSClientFactory.Create
+            Throw New NotImplementedException("Choosing seats: visSelectSeats.aspx, SelectSeatsDialog.aspx, and the seat-map control")
+        End Function
     End Class
 
     Public Class VSSProxyFactory

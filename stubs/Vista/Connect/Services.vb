@@ -1,13 +1,14 @@
 ' Stand-in for the maker's Vista.Connect.Services library (not available here): only the types and members this site uses.
+Imports Vista.Connect.Configuration
+Imports Vista.Connect.Configuration.Ticketing
+Imports Vista.Connect.Loyalty
+Imports Vista.Web
 Imports System.Globalization
 Imports Vista.Connect.Repositories
 
 Namespace Connect.Services
 
     Public Interface IAttributeService
-    End Interface
-
-    Public Interface IAuthenticationService
     End Interface
 
     Public Interface IBusinessDayService
@@ -20,6 +21,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ICinemaService
+        Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean
     End Interface
 
     Public Interface ICinemaTimeQueryService
@@ -28,6 +30,9 @@ Namespace Connect.Services
     Public Interface IClientApplicationConfigurationService
         ReadOnly Property EnableManualSeatSelection As Boolean
         ReadOnly Property EnableSeatFirstOrdering As Boolean
+        ReadOnly Property ClientId As String
+        ReadOnly Property WorkstationName As String
+        ReadOnly Property ClientClass As String
     End Interface
 
     Public Interface IClientApplicationIdentifiers
@@ -43,6 +48,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IConcessionPromotionService
+        Sub ApplyPromotionsToOrderConcessions(order As Order)
     End Interface
 
     Public Interface IConfigurationService
@@ -51,6 +57,9 @@ Namespace Connect.Services
         ReadOnly Property SmtpServer As String
         ReadOnly Property HasLoyaltyIntegration As Boolean
         ReadOnly Property DisplayGiftStores As Boolean
+        ReadOnly Property LoyaltySignInUsingEmail As Boolean
+        ReadOnly Property TicketFeeDisplayMode As ETicketFeeDisplayMode
+        ReadOnly Property VoucherTextFormat As VoucherTextFormat
     End Interface
 
     Public Interface IConfirmOrderFieldConfigurationService
@@ -60,6 +69,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IDynamicTicketAvailabilityService
+        Sub RefreshTicketAvailabilityForSession(cinema As Cinema, session As Session)
     End Interface
 
     Public Interface IFilmPersonService
@@ -78,6 +88,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ILoyaltyClubDataService
+        Function GetAllClubs() As IEnumerable(Of Club)
     End Interface
 
     Public Interface ILoyaltyEmailService
@@ -123,6 +134,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderConcessionService
+        Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order)
     End Interface
 
     Public Interface IOrderConfirmService
@@ -132,6 +144,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderLoyaltyService
+        Sub RefreshLoyaltyMemberData(order As Order)
     End Interface
 
     Public Interface IOrderPaymentService
@@ -141,27 +154,61 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderSessionService
+        Function IsSeatSelectionRequriedForOrderSession(orderSession As SessionOrder, cinema As Cinema) As Boolean
     End Interface
 
     Public Interface IOrderTicketService
+        Function GetGroupedTicketList(tickets As IEnumerable(Of Ticket)) As IEnumerable(Of GroupedTicket)
     End Interface
 
     Public Interface IOrderTicketsValidationService
+        Function ValidateAddTicketsToOrder(tickets As List(Of WebClient.TicketData), session As Session, webOrder As WebClient.Order, cinema As Cinema, loyaltyMemberContext As ILoyaltyMemberContext) As ValidationResult(Of AddTicketsToOrderValidationResult)
+        Function ValidateOrderTicketsAtCinemaResult(returnCode As Integer, session As WebClient.Session, outcome As String) As ValidationResult(Of OrderTicketsAtCinemaResult)
+        Function ValidateReserveSeatsAtCinemaResult(returnCode As Integer) As ValidationResult(Of ReserveSeatsAtCinemaResult)
     End Interface
+
+    Public Class AddTicketsToOrderValidationResult
+        Public Property MaxTicketQtyPerOrderExceeded As Boolean
+        Public Property MaximumNumberOfTicketsAllowed As Integer
+        Public Property TicketsSpanMultipleAreas As Boolean
+        Public Property InsufficientLoyaltyPoints As Boolean
+        Public Property MaxMemberCardTicketQtyExceeded As Boolean
+        Public Property MaximumNumberOfMemberTicketsAllowed As Integer
+        Public Property MaxMemberCardTicketTypesExceeded As Boolean
+        Public Property ThirdPartyMemberTicketValidation As ValidateThirdPartyMemberTicketsResult
+        Public Property MaxDynamicallyPricedTicketQtyPerOrderExceeded As Boolean
+        Public Property MaximumNumberOfDynamicallyPricedTicketsAllowed As Integer
+        Public Property MemberTicketsMustBeOrderedSeperately As Boolean
+        Public Property TicketPromotionsNotValid As Boolean
+    End Class
+
+    Public Class ValidateThirdPartyMemberTicketsResult
+        Public Property CardNumberRequired As Boolean
+        Public Property ApprovalDenied As Boolean
+        Public Property ApprovalDeniedReason As String
+    End Class
+
+    Public Class OrderTicketsAtCinemaResult
+        Public Property DynamicTicketUnavailableForSale As Boolean
+        Public Property InsufficientTicketsRemainingForSession As Boolean
+        Public Property LoyaltyTicketRequiresMemberLogin As Boolean
+        Public Property UnableToAllocateAllSeatsInASingleRow As Boolean
+    End Class
+
+    Public Class ReserveSeatsAtCinemaResult
+    End Class
 
     Public Interface IOrderTimeoutService
     End Interface
 
     Public Interface IOrderValidationService
+        Function ValidateForAddSessionToOrder(order As Order, session As Session, orderVersionTracker As IClientOrderVersionTracker) As ValidationResult(Of OrderErrors)
     End Interface
 
     Public Interface IPaymentFieldConfigurationService
     End Interface
 
     Public Interface IRestLoyaltyService
-    End Interface
-
-    Public Interface ISalesAvailabilityService
     End Interface
 
     Public Interface ISalesProfileService
@@ -183,13 +230,39 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ISimilarSessionTicketPriceGroupingService
+        Function GetTodaysSimilarSessions(session As Session, salesChannel As String) As SimilarTicketPriceGroupedSessions
     End Interface
+
+    Public Class SimilarTicketPriceGroupedSessions
+        Public Property Sessions As IEnumerable(Of Session)
+        Public Property CheapestTicketPriceSessionGrouping As IGrouping(Of SessionTicketType, Session)
+
+        Public ReadOnly Property HasAny As Boolean
+            Get
+                Return Sessions.Any()
+            End Get
+        End Property
+
+        Public ReadOnly Property IsCheapestTicketAvailableForAllSimilarSessions As Boolean
+            Get
+                Return CheapestTicketPriceSessionGrouping IsNot Nothing AndAlso CheapestTicketPriceSessionGrouping.Count() = Sessions.Count()
+            End Get
+        End Property
+    End Class
 
     Public Interface ISiteGroupService
     End Interface
 
     Public Interface ITicketDataService
+        Function GetTicketsForSession(session As Session, options As GetTicketsForSessionOptions) As IEnumerable(Of SessionTicketType)
+        Sub LoadChildTickets(cinemaId As String, priceGroupCode As String, ticketTypes As IEnumerable(Of SessionTicketType))
     End Interface
+
+    Public Class GetTicketsForSessionOptions
+        Public Property SalesChannelFilter As String
+        Public Property LoyaltyMemberContext As ILoyaltyMemberContext
+        Public Property IncludeTicketPriceFees As Boolean
+    End Class
 
     Public Interface ITicketingProcessConcessionItemService
         Function CinemaHasConcessionItemsForSaleForTicketingProcess(cinema As Cinema) As Boolean
@@ -205,7 +278,20 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IVoucherService
+        Function ValidateVoucherBarcode(voucherBarcode As String, session As Session, order As Order) As ValidationResult(Of VoucherBarcodeValidationResult)
+        Function RequiresPIN(voucherBarcode As String) As Boolean
+        Function IsCorrectPIN(voucherBarcode As String, voucherPIN As String) As Boolean
+        Function GetVoucherTicketType(voucherBarcode As String, session As Session) As SessionTicketType
     End Interface
+
+    Public Class VoucherBarcodeValidationResult
+        Public Property UserFriendlyErrorMessage As String
+        Public Property BarcodeAlreadyExistsInOrder As Boolean
+        Public Property IsInvalidBarcode As Boolean
+        Public Property IsNotAvailableForSalesChannel As Boolean
+        Public Property ComplimentaryTicketIsInvalidForSession As Boolean
+        Public Property LoyaltyTicketRequiresMemberLogin As Boolean
+    End Class
 
     Public Class AttributeService
         Implements IAttributeService
@@ -221,6 +307,13 @@ Namespace Connect.Services
 
     Public Class CinemaService
         Implements ICinemaService
+
+        ''' <summary>
+        ''' The sales server seats a group side by side itself wherever a row has room.
+        ''' </summary>
+        Public Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean Implements ICinemaService.CinemaAllowsAutomaticSeatAllocation
+            Return True
+        End Function
     End Class
 
     Public Class CinemaTimeQueryService
@@ -241,6 +334,10 @@ Namespace Connect.Services
 
     Public Class ConcessionPromotionService
         Implements IConcessionPromotionService
+
+        Public Sub ApplyPromotionsToOrderConcessions(order As Order) Implements IConcessionPromotionService.ApplyPromotionsToOrderConcessions
+            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+        End Sub
     End Class
 
     ''' <summary>
@@ -288,6 +385,24 @@ Namespace Connect.Services
                 Return Setting("DisplayGiftStores") = "Y"
             End Get
         End Property
+
+        Public ReadOnly Property LoyaltySignInUsingEmail As Boolean Implements IConfigurationService.LoyaltySignInUsingEmail
+            Get
+                Return Setting("LoyaltySignInUsingEmail") = "Y"
+            End Get
+        End Property
+
+        Public ReadOnly Property TicketFeeDisplayMode As ETicketFeeDisplayMode Implements IConfigurationService.TicketFeeDisplayMode
+            Get
+                Return DirectCast([Enum].Parse(GetType(ETicketFeeDisplayMode), Setting("TicketFeeDisplayMode")), ETicketFeeDisplayMode)
+            End Get
+        End Property
+
+        Public ReadOnly Property VoucherTextFormat As VoucherTextFormat Implements IConfigurationService.VoucherTextFormat
+            Get
+                Return DirectCast([Enum].Parse(GetType(VoucherTextFormat), Setting("VoucherTextFormat")), VoucherTextFormat)
+            End Get
+        End Property
     End Class
 
     Public Class ConfirmOrderFieldConfigurationService
@@ -300,6 +415,12 @@ Namespace Connect.Services
 
     Public Class DynamicTicketAvailabilityService
         Implements IDynamicTicketAvailabilityService
+
+        ''' <summary>
+        ''' The stand-in sales server works availability out on every request, so there is nothing to refresh.
+        ''' </summary>
+        Public Sub RefreshTicketAvailabilityForSession(cinema As Cinema, session As Session) Implements IDynamicTicketAvailabilityService.RefreshTicketAvailabilityForSession
+        End Sub
     End Class
 
     Public Class FilmPersonService
@@ -374,6 +495,10 @@ Namespace Connect.Services
 
     Public Class OrderConcessionService
         Implements IOrderConcessionService
+
+        Public Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order) Implements IOrderConcessionService.SaveAllConcessionsAddedToOrder
+            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+        End Sub
     End Class
 
     Public Class OrderConfirmService
@@ -390,14 +515,88 @@ Namespace Connect.Services
 
     Public Class OrderSessionService
         Implements IOrderSessionService
+
+        ''' <summary>
+        ''' The visitor must choose seats when the session allocates them and some of its tickets have none yet.
+        ''' </summary>
+        Public Function IsSeatSelectionRequriedForOrderSession(orderSession As SessionOrder, cinema As Cinema) As Boolean Implements IOrderSessionService.IsSeatSelectionRequriedForOrderSession
+            Return orderSession IsNot Nothing AndAlso orderSession.IsSeatSelectionAvailable AndAlso Not orderSession.HasSelectedAllSeats
+        End Function
     End Class
 
     Public Class OrderTicketService
         Implements IOrderTicketService
+
+        ''' <summary>
+        ''' Tickets of the same type, price, voucher and member card counted as one line.
+        ''' </summary>
+        Public Function GetGroupedTicketList(tickets As IEnumerable(Of Ticket)) As IEnumerable(Of GroupedTicket) Implements IOrderTicketService.GetGroupedTicketList
+            Return tickets.GroupBy(Function(t) String.Join("|", t.TicketTypeCode, t.PriceEachInCents, t.VoucherBarcode, t.ThirdPartyMemberCardNumber, t.LoyaltyRecognitionId)).
+                Select(Function(g) New GroupedTicket With {
+                    .TicketTypeCode = g.First().TicketTypeCode, .Description = g.First().Description, .DescriptionAlt = g.First().DescriptionAlt,
+                    .Quantity = g.Count(), .TotalPriceInCents = g.Sum(Function(t) CLng(t.PriceEachInCents)),
+                    .TotalTicketFeeAmountInCentsPerTicket = g.First().TotalTicketFeeAmountInCents, .IsAllocatedSeat = g.First().IsAllocatedSeat,
+                    .VoucherBarcode = g.First().VoucherBarcode, .VoucherPIN = g.First().VoucherPIN,
+                    .ThirdPartyMembershipName = g.First().ThirdPartyMembershipName, .ThirdPartyMemberCardNumber = g.First().ThirdPartyMemberCardNumber,
+                    .ThirdPartyMemberCardHash = g.First().ThirdPartyMemberCardHash}).ToList()
+        End Function
     End Class
 
+    ''' <summary>
+    ''' The order rules for tickets, and the sales server's answers read as validation results.
+    ''' </summary>
+    ''' <summary>
+    ''' The order rules for tickets, and the sales server's answers read as validation results.
+    ''' </summary>
     Public Class OrderTicketsValidationService
         Implements IOrderTicketsValidationService
+
+        Private ReadOnly _orderLimitSettings As ITicketOrderLimitClientSettings
+
+        Public Sub New(orderLimitSettings As ITicketOrderLimitClientSettings)
+            _orderLimitSettings = orderLimitSettings
+        End Sub
+
+        ''' <summary>
+        ''' The tickets replace the order's tickets of the session: there must be some, with the
+        ''' order's other sessions they may not exceed the maximum per order, and for allocated
+        ''' seating they must all sit in one area.
+        ''' </summary>
+        Public Function ValidateAddTicketsToOrder(tickets As List(Of WebClient.TicketData), session As Session, webOrder As WebClient.Order, cinema As Cinema, loyaltyMemberContext As ILoyaltyMemberContext) As ValidationResult(Of AddTicketsToOrderValidationResult) Implements IOrderTicketsValidationService.ValidateAddTicketsToOrder
+            If tickets.Sum(Function(t) t.Qty) = 0 Then Return Invalid(New AddTicketsToOrderValidationResult)
+            Dim otherSessionsQuantity = webOrder.AllTickets.Where(Function(t) CStr(t.SessionId) <> session.SessionId).Count()
+            Dim maximum = _orderLimitSettings.MaxTicketsPerOrder
+            If otherSessionsQuantity + tickets.Sum(Function(t) t.Qty) > maximum Then
+                Return Invalid(New AddTicketsToOrderValidationResult With {.MaxTicketQtyPerOrderExceeded = True, .MaximumNumberOfTicketsAllowed = maximum})
+            End If
+            Dim server = StandIn.CinemaServer.Current
+            Dim sessionData = server.FindSession(CInt(session.SessionId))
+            Dim areas = tickets.Select(Function(t) server.GetTicketTypes(sessionData).FirstOrDefault(Function(tt) tt.Code = t.TicketType)).
+                Where(Function(tt) tt IsNot Nothing).Select(Function(tt) tt.AreaCategoryCode).Distinct().Count()
+            If session.IsAllocatedSeating AndAlso areas > 1 Then
+                Return Invalid(New AddTicketsToOrderValidationResult With {.TicketsSpanMultipleAreas = True})
+            End If
+            Return New ValidationResult(Of AddTicketsToOrderValidationResult)()
+        End Function
+
+        Public Function ValidateOrderTicketsAtCinemaResult(returnCode As Integer, session As WebClient.Session, outcome As String) As ValidationResult(Of OrderTicketsAtCinemaResult) Implements IOrderTicketsValidationService.ValidateOrderTicketsAtCinemaResult
+            Select Case returnCode
+                Case StandIn.CinemaServer.BookingOk
+                    Return New ValidationResult(Of OrderTicketsAtCinemaResult)()
+                Case StandIn.CinemaServer.BookingMemberRequired
+                    Return Invalid(New OrderTicketsAtCinemaResult With {.LoyaltyTicketRequiresMemberLogin = True})
+                Case Else
+                    Return Invalid(New OrderTicketsAtCinemaResult With {.InsufficientTicketsRemainingForSession = True})
+            End Select
+        End Function
+
+        Public Function ValidateReserveSeatsAtCinemaResult(returnCode As Integer) As ValidationResult(Of ReserveSeatsAtCinemaResult) Implements IOrderTicketsValidationService.ValidateReserveSeatsAtCinemaResult
+            Throw New NotImplementedException("Choosing seats: visSelectSeats.aspx, SelectSeatsDialog.aspx, and the seat-map control")
+        End Function
+
+        Private Shared Function Invalid(Of T)(validationError As T) As ValidationResult(Of T)
+            Return New ValidationResult(Of T) With {.ValidationError = validationError}
+        End Function
     End Class
 
     Public Class OrderTimeoutService
@@ -406,14 +605,26 @@ Namespace Connect.Services
 
     Public Class OrderValidationService
         Implements IOrderValidationService
+
+        ''' <summary>
+        ''' An order may not change once payment has started, may hold only one cinema's sessions, and
+        ''' may not be changed from a page built from an older version of it.
+        ''' </summary>
+        Public Function ValidateForAddSessionToOrder(order As Order, session As Session, orderVersionTracker As IClientOrderVersionTracker) As ValidationResult(Of OrderErrors) Implements IOrderValidationService.ValidateForAddSessionToOrder
+            Dim pageVersion = orderVersionTracker.GetClientOrderLastUpdatedTime()
+            Dim errors As New OrderErrors With {
+                .PaymentStarted = order.PaymentStarted,
+                .CanOnlyOrderItemsForSingleCinema = order.AllTickets.Any() AndAlso order.CinemaId <> "" AndAlso order.CinemaId <> session.CinemaId,
+                .OrderModifiedElsewhere = pageVersion.HasValue AndAlso order.LastUpdatedTime.HasValue AndAlso pageVersion.Value <> order.LastUpdatedTime.Value}
+            If errors.PaymentStarted OrElse errors.CanOnlyOrderItemsForSingleCinema OrElse errors.OrderModifiedElsewhere Then
+                Return New ValidationResult(Of OrderErrors) With {.ValidationError = errors}
+            End If
+            Return New ValidationResult(Of OrderErrors)()
+        End Function
     End Class
 
     Public Class PaymentFieldConfigurationService
         Implements IPaymentFieldConfigurationService
-    End Class
-
-    Public Class SalesAvailabilityService
-        Implements ISalesAvailabilityService
     End Class
 
     Public Class SalesProfileService
@@ -442,26 +653,112 @@ Namespace Connect.Services
 
     Public Class SimilarSessionTicketPriceGroupingService
         Implements ISimilarSessionTicketPriceGroupingService
+
+        ''' <summary>
+        ''' The film's other sessions at the cinema later today, grouped under the cheapest
+        ''' standard ticket type they sell.
+        ''' </summary>
+        Public Function GetTodaysSimilarSessions(session As Session, salesChannel As String) As SimilarTicketPriceGroupedSessions Implements ISimilarSessionTicketPriceGroupingService.GetTodaysSimilarSessions
+            Dim server = StandIn.CinemaServer.Current
+            Dim similar = server.Sessions.Where(Function(s) s.CinemaId = session.CinemaId AndAlso s.FilmId = session.ScheduledFilmId AndAlso
+                s.Id <> CInt(session.SessionId) AndAlso s.Showtime.Date = Date.Today AndAlso s.Showtime > Date.Now).ToList()
+            Dim byCheapest = similar.Where(Function(s) server.GetTicketTypes(s).Any(Function(t) t.Category = "Standard")).
+                GroupBy(Function(s) server.GetTicketTypes(s).Where(Function(t) t.Category = "Standard").OrderBy(Function(t) t.PriceInCents).First()).
+                OrderBy(Function(g) g.Key.PriceInCents).
+                Select(Function(g) g.Select(Function(s) New With {.TicketType = StandIn.ToSessionTicketType(g.Key, s), .Session = StandIn.ToSession(server, s)})).FirstOrDefault()
+            Return New SimilarTicketPriceGroupedSessions With {
+                .Sessions = similar.Select(Function(s) StandIn.ToSession(server, s)).ToList(),
+                .CheapestTicketPriceSessionGrouping = If(byCheapest Is Nothing, Nothing, byCheapest.GroupBy(Function(x) x.TicketType, Function(x) x.Session).First())}
+        End Function
     End Class
 
     Public Class SiteGroupService
         Implements ISiteGroupService
     End Class
 
+    ''' <summary>
+    ''' The ticket types of a session's price group, from the sales server.
+    ''' </summary>
     Public Class TicketDataService
         Implements ITicketDataService
+
+        ''' <summary>
+        ''' None once the session has started; loyalty tickets only for a signed-in member.
+        ''' </summary>
+        Public Function GetTicketsForSession(session As Session, options As GetTicketsForSessionOptions) As IEnumerable(Of SessionTicketType) Implements ITicketDataService.GetTicketsForSession
+            Dim server = StandIn.CinemaServer.Current
+            Dim sessionData = server.FindSession(CInt(session.SessionId))
+            If sessionData.Showtime < Date.Now Then Return New List(Of SessionTicketType)
+            Dim isMember = options.LoyaltyMemberContext IsNot Nothing AndAlso options.LoyaltyMemberContext.IsAuthenticated
+            Return server.GetTicketTypes(sessionData).Where(Function(t) isMember OrElse t.Category <> "Loyalty").
+                Select(Function(t) StandIn.ToSessionTicketType(t, sessionData)).ToList()
+        End Function
+
+        ''' <summary>
+        ''' Gives each package its child ticket types.
+        ''' </summary>
+        Public Sub LoadChildTickets(cinemaId As String, priceGroupCode As String, ticketTypes As IEnumerable(Of SessionTicketType)) Implements ITicketDataService.LoadChildTickets
+            Dim server = StandIn.CinemaServer.Current
+            Dim groupTypes = server.PriceGroups(priceGroupCode)
+            For Each ticketType In ticketTypes
+                Dim data = groupTypes.First(Function(t) t.Code = ticketType.TicketTypeCode)
+                ticketType.ChildTickets = data.Children.SelectMany(Function(c) Enumerable.Repeat(groupTypes.First(Function(t) t.Code = c.Key), c.Value)).
+                    Select(Function(t) New SessionTicketType With {.TicketTypeCode = t.Code, .Description = t.Description, .DescriptionAlt = t.DescriptionAlt,
+                        .AreaCategoryCode = t.AreaCategoryCode, .TicketCategory = ticketType.TicketCategory}).ToList()
+            Next
+        End Sub
     End Class
 
     Public Class TicketingProcessConcessionItemService
         Implements ITicketingProcessConcessionItemService
 
+        ''' <summary>
+        ''' Whether the cinema sells concessions alongside tickets.
+        ''' </summary>
         Public Function CinemaHasConcessionItemsForSaleForTicketingProcess(cinema As Cinema) As Boolean Implements ITicketingProcessConcessionItemService.CinemaHasConcessionItemsForSaleForTicketingProcess
-            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+            Return StandIn.CinemaServer.Current.FindCinema(cinema.ID).HasConcessions
         End Function
     End Class
 
+    ''' <summary>
+    ''' Gift vouchers as the voucher server knows them.
+    ''' </summary>
     Public Class VoucherService
         Implements IVoucherService
+
+        ''' <summary>
+        ''' Unknown barcodes and vouchers another order holds are invalid; the order may hold a
+        ''' voucher once; the voucher's ticket type must be on sale for the session.
+        ''' </summary>
+        Public Function ValidateVoucherBarcode(voucherBarcode As String, session As Session, order As Order) As ValidationResult(Of VoucherBarcodeValidationResult) Implements IVoucherService.ValidateVoucherBarcode
+            Dim server = StandIn.CinemaServer.Current
+            Dim result As New VoucherBarcodeValidationResult
+            If server.FindVoucher(voucherBarcode) Is Nothing OrElse server.IsVoucherHeldElsewhere(voucherBarcode, order.UserSessionId) Then
+                result.IsInvalidBarcode = True
+            ElseIf order.VoucherTickets.Any(Function(t) String.Equals(t.VoucherBarcode, voucherBarcode, StringComparison.OrdinalIgnoreCase)) Then
+                result.BarcodeAlreadyExistsInOrder = True
+            ElseIf GetVoucherTicketType(voucherBarcode, session) Is Nothing Then
+                result.ComplimentaryTicketIsInvalidForSession = True
+            Else
+                Return New ValidationResult(Of VoucherBarcodeValidationResult)()
+            End If
+            Return New ValidationResult(Of VoucherBarcodeValidationResult) With {.ValidationError = result}
+        End Function
+
+        Public Function RequiresPIN(voucherBarcode As String) As Boolean Implements IVoucherService.RequiresPIN
+            Return Not String.IsNullOrEmpty(StandIn.CinemaServer.Current.FindVoucher(voucherBarcode).Pin)
+        End Function
+
+        Public Function IsCorrectPIN(voucherBarcode As String, voucherPIN As String) As Boolean Implements IVoucherService.IsCorrectPIN
+            Return StandIn.CinemaServer.Current.FindVoucher(voucherBarcode).Pin = voucherPIN
+        End Function
+
+        Public Function GetVoucherTicketType(voucherBarcode As String, session As Session) As SessionTicketType Implements IVoucherService.GetVoucherTicketType
+            Dim server = StandIn.CinemaServer.Current
+            Dim sessionData = server.FindSession(CInt(session.SessionId))
+            Dim ticketType = server.GetTicketTypes(sessionData).FirstOrDefault(Function(t) t.Code = server.FindVoucher(voucherBarcode).TicketTypeCode)
+            Return If(ticketType Is Nothing, Nothing, StandIn.ToSessionTicketType(ticketType, sessionData))
+        End Function
     End Class
 
     ''' <summary>

@@ -20,6 +20,16 @@ Namespace Connect.WebClient
         End Sub
     End Class
 
+    Public Class Utility
+        ''' <summary>
+        ''' The default for Nothing, DBNull and "".
+        ''' </summary>
+        Public Shared Function Nz(value As Object, defaultValue As Object) As Object
+            If value Is Nothing OrElse IsDBNull(value) OrElse value.Equals("") Then Return defaultValue
+            Return value
+        End Function
+    End Class
+
     ''' <summary>
     ''' Data calls against the order database; each returns a DataSet with the columns the callers read.
     ''' </summary>
@@ -36,12 +46,47 @@ Namespace Connect.WebClient
             Me.New(appId)
         End Sub
 
+        Private Shared Function Table(columns As String(), ParamArray rows As Object()()) As DataSet
+            Dim data As New DataSet
+            Dim result = data.Tables.Add("Table")
+            For Each column In columns
+                result.Columns.Add(column)
+            Next
+            For Each row In rows
+                result.Rows.Add(row)
+            Next
+            Return data
+        End Function
+
+        Public Shared Function HasRows(data As DataSet) As Boolean
+            Return data IsNot Nothing AndAlso data.Tables.Count > 0 AndAlso data.Tables(0).Rows.Count > 0
+        End Function
+
         ''' <summary>
         ''' Writes a row to the error-log table.
         ''' </summary>
         Public Shared Sub ClientErrorMgr(errorNumber As Integer, message As String, source As String, appId As String)
             CinemaServer.Current.LogError(errorNumber, message, source, appId)
         End Sub
+
+        ''' <summary>
+        ''' Column Cinema_strIsSofaEnabled (Y/N) of the cinema; isFound "Y" when the cinema exists.
+        ''' </summary>
+        Public Function GetCinemaSofaSetting(cinemaId As String, ByRef isFound As String) As DataSet
+            Dim cinema = CinemaServer.Current.FindCinema(cinemaId)
+            isFound = If(cinema Is Nothing, "N", "Y")
+            If cinema Is Nothing Then Return Table({"Cinema_strIsSofaEnabled"})
+            Return Table({"Cinema_strIsSofaEnabled"}, New Object() {If(cinema.SofaEnabled, "Y", "N")})
+        End Function
+
+        ''' <summary>
+        ''' Column Item_strID of the loyalty membership card item the client sells; the stand-in's
+        ''' clients sell none.
+        ''' </summary>
+        Public Function GetLoyaltyCardItem(clientId As String, ByRef outcome As String) As DataSet
+            outcome = "OK"
+            Return Table({"Item_strID"})
+        End Function
 
         Public Function GetCinemaNameBySession(sessionId As Integer, cinemaId As String, includeCinemaOperator As Boolean, ByRef outcome As String) As DataSet
             Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
@@ -80,22 +125,80 @@ Namespace Connect.WebClient
     End Class
 
     ''' <summary>
-    ''' The visitor's order as the web-client library sees it, kept by the stand-in server under the
-    ''' user session id.
+    ''' The visitor's order as the web-client library works on it: a copy of the stored order
+    ''' that PersistOrder saves back. Bookings go to the sales server.
     ''' </summary>
     Public Class Order
         Private ReadOnly _record As OrderRecord
 
         ''' <summary>
-        ''' Loads the user session's order, starting an empty one when it has none; outcome "OK".
+        ''' Loads the user session's order, or starts a new one (stored on the first PersistOrder);
+        ''' outcome "OK".
         ''' </summary>
         Public Sub New(sessionId As String, appId As String, ByRef outcome As String, connectString As String, debugFlag As String, keepOrderLocked As Boolean)
-            _record = CinemaServer.Current.GetOrCreateOrder(sessionId)
+            _record = If(CinemaServer.Current.GetOrder(sessionId), New OrderRecord With {.UserSessionId = sessionId, .LastUpdated = Date.Now})
             outcome = "OK"
         End Sub
 
+        Public ReadOnly Property UserId As String
+            Get
+                Return _record.UserSessionId
+            End Get
+        End Property
+
         Public Property CinemaID As String
+            Get
+                Return _record.CinemaId
+            End Get
+            Set(value As String)
+                _record.CinemaId = value
+            End Set
+        End Property
+
+        Public Property CurrentSessionID As String
+            Get
+                Return _record.CurrentSessionId
+            End Get
+            Set(value As String)
+                _record.CurrentSessionId = If(value, "")
+            End Set
+        End Property
+
         Public Property ClientID As String
+            Get
+                Return _record.ClientId
+            End Get
+            Set(value As String)
+                _record.ClientId = value
+            End Set
+        End Property
+
+        Public Property WorkstationName As String
+            Get
+                Return _record.WorkstationName
+            End Get
+            Set(value As String)
+                _record.WorkstationName = value
+            End Set
+        End Property
+
+        Public Property ClientClass As String
+            Get
+                Return _record.ClientClass
+            End Get
+            Set(value As String)
+                _record.ClientClass = value
+            End Set
+        End Property
+
+        ''' <summary>The visitor chooses seats; the sales server leaves allocation to them.</summary>
+        Public Property UserSelectedSeating As Boolean
+
+        Public ReadOnly Property LastUpdated As Date
+            Get
+                Return _record.LastUpdated
+            End Get
+        End Property
 
         Public ReadOnly Property PaymentStarted As Boolean
             Get
@@ -103,11 +206,37 @@ Namespace Connect.WebClient
             End Get
         End Property
 
+        Public ReadOnly Property Sessions As New Sessions(Me)
+
+        Public ReadOnly Property Concessions As New Concessions
+
+        Public ReadOnly Property AllTickets As IEnumerable(Of Ticket)
+            Get
+                Return _record.Sessions.SelectMany(Function(s) s.Tickets).Select(Function(t) New Ticket(t)).ToList()
+            End Get
+        End Property
+
+        Friend ReadOnly Property Record As OrderRecord
+            Get
+                Return _record
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' Saves the order, with the seats it holds, to the order database.
+        ''' </summary>
+        Public Function PersistOrder(ByRef outcome As String) As Boolean
+            CinemaServer.Current.SaveOrder(_record)
+            outcome = "OK"
+            Return True
+        End Function
+
         ''' <summary>
         ''' Cancels the order at the server; False, with the reason in outcome, when it cannot be.
         ''' </summary>
         Public Function Cancel(ByRef outcome As String) As Boolean
             If CinemaServer.Current.CancelOrder(_record.UserSessionId) Then
+                _record.Sessions.Clear()
                 outcome = "OK"
                 Return True
             End If
@@ -119,8 +248,268 @@ Namespace Connect.WebClient
             Return Cancel(outcome)
         End Function
 
+        ''' <summary>
+        ''' Takes the session, with its tickets and the seats they hold, out of the order; 0 for success.
+        ''' </summary>
+        Public Function CancelSession(sessionId As Integer, releaseOnly As Boolean, ByRef outcome As String) As Integer
+            _record.Sessions.RemoveAll(Function(s) s.SessionId = sessionId)
+            outcome = "OK"
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' Takes the session's tickets (only those not yet booked, when onlyNew) out of the order; 0 for success.
+        ''' </summary>
+        Public Function RemoveTickets(sessionId As Integer, onlyNew As Boolean, ByRef outcome As String) As Integer
+            For Each session In _record.Sessions.Where(Function(s) s.SessionId = sessionId)
+                session.Tickets.RemoveAll(Function(t) Not onlyNew OrElse Not t.IsOrdered)
+            Next
+            outcome = "OK"
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' Takes the given tickets out of the order, saving it when persist is set; 0 for success.
+        ''' </summary>
+        Public Function RemoveTickets(tickets As List(Of Ticket), ByRef outcome As String, persist As Boolean) As Integer
+            Dim ids = New HashSet(Of Integer)(tickets.Select(Function(t) t.Record.Id))
+            For Each session In _record.Sessions
+                session.Tickets.RemoveAll(Function(t) ids.Contains(t.Id))
+            Next
+            outcome = "OK"
+            If persist Then PersistOrder(outcome)
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' Books the session's new tickets at the cinema's sales server; 0 for success, else the
+        ''' server's reason (see StandIn.CinemaServer).
+        ''' </summary>
+        Public Function OrderTickets(sessionId As Integer, skipAutoAllocateSeats As Boolean, replaceOrderedTickets As Boolean, hasSeatReservations As Boolean, ByRef outcome As String) As Integer
+            Dim returnCode = CinemaServer.Current.BookTickets(_record, sessionId, Not (skipAutoAllocateSeats OrElse hasSeatReservations), LoyaltyMember IsNot Nothing)
+            outcome = If(returnCode = CinemaServer.BookingOk, "OK", "The cinema could not book the tickets (code " & returnCode & ").")
+            Return returnCode
+        End Function
+
+        Public Function SetSelectedSeats(sessionId As Integer, seatData As String, scratchFile As String) As Integer
+            Throw New NotImplementedException("Choosing seats: visSelectSeats.aspx, SelectSeatsDialog.aspx, and the seat-map control")
+        End Function
+
+        ''' <summary>The signed-in loyalty member the order is for, if any.</summary>
+        Public Property LoyaltyMember As LoyaltyMember
+
         Public Function LoadLoyaltyMemberReferenceData(ByRef errorCode As Integer, fallbackToSite As Boolean, localMode As String, ByRef errorMessage As String, member As Object) As LoyaltyReferenceData
             Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' The sessions of a web-client order.
+    ''' </summary>
+    Public Class Sessions
+        Private ReadOnly _order As Order
+
+        Friend Sub New(order As Order)
+            _order = order
+        End Sub
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _order.Record.Sessions.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(index As Integer) As Session
+            Get
+                Return New Session(_order.Record.Sessions(index))
+            End Get
+        End Property
+
+        ''' <summary>The order's session with this id, or Nothing.</summary>
+        Public Function Session(sessionId As Integer) As Session
+            Dim record = _order.Record.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
+            Return If(record Is Nothing, Nothing, New Session(record))
+        End Function
+
+        ''' <summary>Adds the session to the order (once) and returns it; Nothing for an unknown session.</summary>
+        Public Function Add(sessionId As Integer) As Session
+            If CinemaServer.Current.FindSession(sessionId) Is Nothing Then Return Nothing
+            If Session(sessionId) Is Nothing Then _order.Record.Sessions.Add(New OrderSessionRecord With {.SessionId = sessionId})
+            Return Session(sessionId)
+        End Function
+    End Class
+
+    Public Class Session
+        Private ReadOnly _record As OrderSessionRecord
+
+        Friend Sub New(record As OrderSessionRecord)
+            _record = record
+        End Sub
+
+        Public ReadOnly Property SessionId As Integer
+            Get
+                Return _record.SessionId
+            End Get
+        End Property
+
+        Public ReadOnly Property SessionTime As Date
+            Get
+                Return CinemaServer.Current.FindSession(_record.SessionId).Showtime
+            End Get
+        End Property
+
+        ''' <summary>Minutes between the cinema's clock and the web server's; both run here.</summary>
+        Public ReadOnly Property ServerOffsetInMins As Integer
+            Get
+                Return 0
+            End Get
+        End Property
+
+        Public ReadOnly Property Tickets As Tickets
+            Get
+                Return New Tickets(_record)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' The tickets of one session of a web-client order.
+    ''' </summary>
+    Public Class Tickets
+        Private ReadOnly _session As OrderSessionRecord
+
+        Public Enum AddReturn
+            Success
+            NoSeat
+            SeatTaken
+            Warning
+            InsufficientPoints
+        End Enum
+
+        Friend Sub New(session As OrderSessionRecord)
+            _session = session
+        End Sub
+
+        ''' <summary>
+        ''' Adds Qty tickets of the type, not yet booked; NoSeat when the session does not sell the type.
+        ''' </summary>
+        Public Function AddTicket(ticket As TicketData) As AddReturn
+            Dim server = CinemaServer.Current
+            Dim ticketType = server.GetTicketTypes(server.FindSession(_session.SessionId)).FirstOrDefault(Function(t) t.Code = ticket.TicketType)
+            If ticketType Is Nothing Then Return AddReturn.NoSeat
+            For i = 1 To ticket.Qty
+                _session.Tickets.Add(New TicketRecord With {.SessionId = _session.SessionId, .TicketTypeCode = ticket.TicketType,
+                    .Description = ticket.TicketDescription, .DescriptionAlt = ticket.TicketDescriptionAlt, .Category = ticketType.Category,
+                    .PriceInCents = CInt(ticket.TicketPriceCents), .FeeInCents = ticket.TotalTicketFeeInCents.GetValueOrDefault(),
+                    .BookingFeeInCents = ticketType.BookingFeeInCents, .SeatCount = ticketType.SeatCount, .AreaCategoryCode = ticketType.AreaCategoryCode,
+                    .IsAllocatable = ticket.IsSeatAllocationOn, .VoucherBarcode = ticket.VoucherBarcode, .VoucherPIN = ticket.VoucherPIN,
+                    .LoyaltyRecognitionId = ticket.LoyaltyRecognitionId, .MembershipName = ticket.MMCProviderName,
+                    .MemberCard = ticket.MemberTicketCardNumber, .MemberCardHash = ticket.MemberTicketCardNumberHash})
+            Next
+            Return AddReturn.Success
+        End Function
+    End Class
+
+    Public Class Ticket
+        Friend ReadOnly Record As TicketRecord
+
+        Friend Sub New(record As TicketRecord)
+            Me.Record = record
+        End Sub
+
+        Public ReadOnly Property TicketType As String
+            Get
+                Return Record.TicketTypeCode
+            End Get
+        End Property
+
+        Public ReadOnly Property SessionId As Integer
+            Get
+                Return Record.SessionId
+            End Get
+        End Property
+
+        Public ReadOnly Property CurrentBarcode As String
+            Get
+                Return Record.VoucherBarcode
+            End Get
+        End Property
+
+        Public ReadOnly Property MemberCard As String
+            Get
+                Return Record.MemberCard
+            End Get
+        End Property
+
+        Public ReadOnly Property MemberCardHash As String
+            Get
+                Return Record.MemberCardHash
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' What the site asks to add to an order: Qty tickets of one type.
+    ''' </summary>
+    Public Class TicketData
+        Public Property TicketType As String
+        Public Property Qty As Integer
+        Public Property TicketDescription As String
+        Public Property TicketDescriptionAlt As String
+        Public Property TicketPriceCents As Long
+        Public Property TotalTicketFeeInCents As Integer?
+        Public Property AreaCategorySequenceNumber As Integer
+        Public Property IsSeatAllocationOn As Boolean
+        Public Property IsDynamicallyPriced As Boolean
+        Public Property LoyaltyRecognitionId As String
+        Public Property LoyaltyRecognitionSequence As Integer
+        Public Property LoyaltyBalanceTypeId As Integer?
+        Public Property LoyaltyPointsCost As Decimal
+        Public Property IsLoyaltyReward As Boolean
+        Public Property IsLoyaltyAdjustedPrice As Boolean
+        Public Property VoucherBarcode As String
+        Public Property VoucherPIN As String
+        Public Property MMCProviderName As String
+        Public Property MemberTicketCardNumber As String
+        Public Property MemberTicketCardNumberHash As String
+        Public Property MemberTicketBirthday As Date
+    End Class
+
+    Public Class Concession
+        Public Property SessionID As String
+        Public Property Item_strItemId As String
+    End Class
+
+    ''' <summary>
+    ''' The concessions of a web-client order.
+    ''' </summary>
+    Public Class Concessions
+        Implements IEnumerable
+
+        Private ReadOnly _items As New List(Of Concession)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return _items.Count
+            End Get
+        End Property
+
+        Default Public ReadOnly Property Item(index As Integer) As Concession
+            Get
+                Return _items(index)
+            End Get
+        End Property
+
+        Public Sub RemoveAt(index As Integer)
+            _items.RemoveAt(index)
+        End Sub
+
+        Public Sub RemoveByItemID(itemId As String)
+            _items.RemoveAll(Function(c) c.Item_strItemId = itemId)
+        End Sub
+
+        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return _items.GetEnumerator()
         End Function
     End Class
 

@@ -5,4 +5,14 @@ Namespace Loyalty.Interpreter
     Public Class LoyaltyReferenceData
     End Class
 
+    ''' <summary>
+    ''' A loyalty member as the loyalty server describes them.
+    ''' </summary>
+    Public Class LoyaltyMember
+        Public Property MemberId As String
+        Public Property CardNumber As String
+        Public Property Username As String
+        Public Property CurrentClubId As Integer
+    End Class
+
 End Namespace

@@ -1,7 +1,9 @@
 ' The in-process stand-in server (see the README): it plays the cinema's sales server, the order
 ' database, the loyalty server and the payment gateway that the maker's libraries talk to. One
 ' instance per application, created from the XML files in the folder that the appSetting
-' StandInDataFolder names (relative to the site's folder). State lives in memory.
+' StandInDataFolder names (relative to the site's folder). Orders and everything they hold live in
+' memory; which seats are taken is worked out from the orders.
+Imports System.Globalization
 Imports System.Xml.Linq
 
 Namespace Global.StandIn
@@ -10,22 +12,24 @@ Namespace Global.StandIn
         Private Shared ReadOnly _createLock As New Object
         Private Shared _current As CinemaServer
 
+        ''' <summary>Sales-server answers to a booking request.</summary>
+        Public Const BookingOk As Integer = 0
+        Public Const BookingInsufficientSeats As Integer = 1
+        Public Const BookingMemberRequired As Integer = 2
+
         Private ReadOnly _dataFolder As String
+        Private ReadOnly _orders As New Dictionary(Of String, OrderRecord)
+        Private _nextTicketId As Integer
 
-        ''' <summary>
-        ''' System settings of the order database, by name.
-        ''' </summary>
+        ''' <summary>System settings of the order database, by name.</summary>
         Public ReadOnly Property Settings As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
-
-        ''' <summary>
-        ''' The error-log table that DataServices.ClientErrorMgr writes to.
-        ''' </summary>
+        ''' <summary>The error-log table that DataServices.ClientErrorMgr writes to.</summary>
         Public ReadOnly Property ErrorLog As New List(Of ErrorLogEntry)
-
-        ''' <summary>
-        ''' Web-client orders, by user session id.
-        ''' </summary>
-        Public ReadOnly Property Orders As New Dictionary(Of String, OrderRecord)
+        Public ReadOnly Property Cinemas As New List(Of CinemaData)
+        Public ReadOnly Property Films As New List(Of FilmData)
+        Public ReadOnly Property Sessions As New List(Of SessionData)
+        Public ReadOnly Property PriceGroups As New Dictionary(Of String, List(Of TicketTypeData))
+        Public ReadOnly Property Vouchers As New List(Of VoucherData)
 
         Public Shared ReadOnly Property Current As CinemaServer
             Get
@@ -44,17 +48,124 @@ Namespace Global.StandIn
             For Each setting In Load("settings.xml").Elements("setting")
                 Settings(setting.@name) = setting.@value
             Next
+            Dim data = Load("cinema.xml")
+            For Each cinema In data.<cinemas>.<cinema>
+                Cinemas.Add(ReadCinema(cinema))
+            Next
+            For Each film In data.<films>.<film>
+                Films.Add(New FilmData With {.Id = film.@id, .HOPK = film.@hopk, .Code = film.@code, .Title = film.@title, .TitleAlt = film.@titleAlt, .Rating = film.@rating, .RatingAlt = film.@ratingAlt})
+            Next
+            For Each group In data.<priceGroups>.<priceGroup>
+                PriceGroups(group.@code) = group.<ticket>.Select(AddressOf ReadTicketType).ToList()
+            Next
+            For Each session In data.<sessions>.<session>
+                Sessions.Add(New SessionData With {
+                    .Id = CInt(session.@id), .CinemaId = session.@cinema, .FilmId = session.@film, .ScreenNumber = CInt(session.@screen),
+                    .Showtime = Date.Today.AddDays(CInt(session.@day)).Add(TimeSpan.Parse(session.@time, CultureInfo.InvariantCulture)),
+                    .PriceGroupCode = session.@priceGroup, .IsAllocatedSeating = session.@allocated = "Y", .SoldOut = session.@soldOut = "Y"})
+            Next
+            For Each voucher In data.<vouchers>.<voucher>
+                Vouchers.Add(New VoucherData With {.Barcode = voucher.@barcode, .Pin = voucher.@pin, .TicketTypeCode = voucher.@ticket})
+            Next
         End Sub
 
         Private Function Load(fileName As String) As XElement
             Return XDocument.Load(Path.Combine(_dataFolder, fileName)).Root
         End Function
 
+        Private Shared Function ReadCinema(element As XElement) As CinemaData
+            Dim cinema As New CinemaData With {.Id = element.@id, .Name = element.@name, .NameAlt = element.@nameAlt,
+                .HasConcessions = element.@concessions = "Y", .SofaEnabled = element.@sofaEnabled = "Y", .Status = element.@status}
+            For Each screenElement In element.<screen>
+                Dim screen As New ScreenData With {.Number = CInt(screenElement.@number), .Name = screenElement.@name, .NameAlt = screenElement.@nameAlt,
+                    .Capacity = CInt(If(screenElement.@capacity, "0"))}
+                For Each areaElement In screenElement.<area>
+                    Dim area As New AreaData With {.Number = CInt(areaElement.@number), .CategoryCode = areaElement.@category, .Name = areaElement.@name, .NameAlt = areaElement.@nameAlt}
+                    For Each rowElement In areaElement.<row>
+                        area.Rows.Add(ReadRow(rowElement, area.Rows.Count + 1))
+                    Next
+                    screen.Areas.Add(area)
+                Next
+                cinema.Screens.Add(screen)
+            Next
+            Return cinema
+        End Function
+
+        Private Shared Function ReadRow(element As XElement, index As Integer) As RowData
+            Dim row As New RowData With {.Id = element.@id, .Index = index}
+            Dim unavailable = Split(element.@unavailable)
+            Dim column = 0
+            For Each token In Split(element.@seats)
+                column += 1
+                If token <> "_" Then row.Seats.Add(New SeatPlace With {.Number = token, .Column = column, .Unavailable = unavailable.Contains(token)})
+            Next
+            For Each sofa In Split(element.@sofas)
+                Dim pair = sofa.Split("+"c)
+                row.Seats.Single(Function(s) s.Number = pair(0)).SofaPartner = pair(1)
+                row.Seats.Single(Function(s) s.Number = pair(1)).SofaPartner = pair(0)
+            Next
+            Return row
+        End Function
+
+        Private Shared Function Split(value As String) As String()
+            Return If(value, "").Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+        End Function
+
+        Private Shared Function ReadTicketType(element As XElement) As TicketTypeData
+            Dim ticketType As New TicketTypeData With {.Code = element.@code, .Description = element.@description, .DescriptionAlt = element.@descriptionAlt,
+                .PriceInCents = CInt(element.@price), .FeeInCents = CInt(element.@fee), .BookingFeeInCents = CInt(element.@bookingFee),
+                .Category = element.@category, .AreaCategoryCode = element.@areaCategory, .MembershipName = element.@membership}
+            For Each child In element.<child>
+                ticketType.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
+            Next
+            Return ticketType
+        End Function
+
+#Region "Look-ups"
+
         Public Function GetSetting(name As String) As String
             Dim value As String = Nothing
             Settings.TryGetValue(name, value)
             Return value
         End Function
+
+        Public Function FindCinema(cinemaId As String) As CinemaData
+            Return Cinemas.FirstOrDefault(Function(c) c.Id = cinemaId)
+        End Function
+
+        Public Function FindSession(sessionId As Integer) As SessionData
+            Return Sessions.FirstOrDefault(Function(s) s.Id = sessionId)
+        End Function
+
+        Public Function FindFilm(filmId As String) As FilmData
+            Return Films.FirstOrDefault(Function(f) f.Id = filmId)
+        End Function
+
+        Public Function GetScreen(session As SessionData) As ScreenData
+            Return FindCinema(session.CinemaId).Screens.Single(Function(s) s.Number = session.ScreenNumber)
+        End Function
+
+        ''' <summary>The session's ticket types; none when its price group has none.</summary>
+        Public Function GetTicketTypes(session As SessionData) As List(Of TicketTypeData)
+            Dim ticketTypes As List(Of TicketTypeData) = Nothing
+            Return If(PriceGroups.TryGetValue(session.PriceGroupCode, ticketTypes), ticketTypes, New List(Of TicketTypeData))
+        End Function
+
+        Public Function FindVoucher(barcode As String) As VoucherData
+            Return Vouchers.FirstOrDefault(Function(v) String.Equals(v.Barcode, barcode, StringComparison.OrdinalIgnoreCase))
+        End Function
+
+        ''' <summary>Whether another visitor's order holds the voucher.</summary>
+        Public Function IsVoucherHeldElsewhere(barcode As String, userSessionId As String) As Boolean
+            SyncLock _orders
+                Return _orders.Values.Any(Function(o) o.UserSessionId <> userSessionId AndAlso
+                    o.Sessions.Any(Function(s) s.Tickets.Any(Function(t) String.Equals(t.VoucherBarcode, barcode, StringComparison.OrdinalIgnoreCase))))
+            End SyncLock
+        End Function
+
+#End Region
+
+#Region "Order database"
 
         Public Sub LogError(errorNumber As Integer, message As String, source As String, appId As String)
             SyncLock ErrorLog
@@ -63,46 +174,166 @@ Namespace Global.StandIn
         End Sub
 
         ''' <summary>
-        ''' The user session's order, created empty when it has none.
+        ''' A copy of the user session's stored order, or Nothing when it has none.
         ''' </summary>
-        Public Function GetOrCreateOrder(userSessionId As String) As OrderRecord
-            SyncLock Orders
+        Public Function GetOrder(userSessionId As String) As OrderRecord
+            SyncLock _orders
                 Dim order As OrderRecord = Nothing
-                If Not Orders.TryGetValue(userSessionId, order) Then
-                    order = New OrderRecord With {.UserSessionId = userSessionId, .LastUpdated = Date.Now}
-                    Orders(userSessionId) = order
-                End If
-                Return order
+                Return If(_orders.TryGetValue(If(userSessionId, ""), order), order.Clone(), Nothing)
             End SyncLock
         End Function
+
+        ''' <summary>
+        ''' Stores a copy of the order, numbering its new tickets, and stamps its update time.
+        ''' </summary>
+        Public Sub SaveOrder(order As OrderRecord)
+            SyncLock _orders
+                For Each ticket In order.Sessions.SelectMany(Function(s) s.Tickets).Where(Function(t) t.Id = 0)
+                    _nextTicketId += 1
+                    ticket.Id = _nextTicketId
+                Next
+                order.LastUpdated = Date.Now
+                _orders(order.UserSessionId) = order.Clone()
+            End SyncLock
+        End Sub
 
         ''' <summary>
         ''' Cancels the order: it is removed with everything it held. False when it was already paid for.
         ''' </summary>
         Public Function CancelOrder(userSessionId As String) As Boolean
-            SyncLock Orders
+            SyncLock _orders
                 Dim order As OrderRecord = Nothing
-                If Orders.TryGetValue(userSessionId, order) AndAlso order.IsCompleted Then Return False
-                Orders.Remove(userSessionId)
+                If _orders.TryGetValue(If(userSessionId, ""), order) AndAlso order.IsCompleted Then Return False
+                _orders.Remove(If(userSessionId, ""))
                 Return True
             End SyncLock
         End Function
+
+#End Region
+
+#Region "Sales server"
+
+        ''' <summary>
+        ''' Seats that other orders hold for the session, as "area|row|seat".
+        ''' </summary>
+        Public Function GetTakenSeats(sessionId As Integer, excludingUserSessionId As String) As HashSet(Of String)
+            SyncLock _orders
+                Return New HashSet(Of String)(From o In _orders.Values Where o.UserSessionId <> excludingUserSessionId
+                                              From s In o.Sessions Where s.SessionId = sessionId
+                                              From t In s.Tickets From seat In t.Seats Select seat)
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Seats of the session that can still be sold to the given order: all seats of the plan less
+        ''' the unavailable ones and those other orders hold; none when the session is sold out.
+        ''' </summary>
+        Public Function GetFreeSeats(session As SessionData, userSessionId As String) As List(Of FreeSeat)
+            Dim free As New List(Of FreeSeat)
+            If session.SoldOut Then Return free
+            Dim taken = GetTakenSeats(session.Id, userSessionId)
+            For Each area In GetScreen(session).Areas
+                For Each row In area.Rows
+                    For Each seat In row.Seats.Where(Function(s) Not s.Unavailable)
+                        Dim key = SeatKey(area.Number, row.Id, seat.Number)
+                        If Not taken.Contains(key) Then free.Add(New FreeSeat With {.Key = key, .Area = area, .Row = row, .Seat = seat})
+                    Next
+                Next
+            Next
+            Return free
+        End Function
+
+        Public Shared Function SeatKey(areaNumber As Integer, rowId As String, seatNumber As String) As String
+            Return areaNumber & "|" & rowId & "|" & seatNumber
+        End Function
+
+        ''' <summary>
+        ''' Seats a free-seating session has left for the given order.
+        ''' </summary>
+        Public Function GetRemainingCapacity(session As SessionData, userSessionId As String) As Integer
+            If session.SoldOut Then Return 0
+            SyncLock _orders
+                Dim sold = (From o In _orders.Values Where o.UserSessionId <> userSessionId
+                            From s In o.Sessions Where s.SessionId = session.Id
+                            From t In s.Tickets Where t.IsOrdered Select t.SeatCount).Sum()
+                Return GetScreen(session).SeatCount - sold
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Books the order's new tickets for the session: they must fit in the seats left and, for
+        ''' allocated seating, are given seats next to each other where a row has room (unless
+        ''' autoAllocate is off, when the visitor picks them). Loyalty tickets need a signed-in member.
+        ''' Returns BookingOk or the reason the booking failed; the order is changed only on success.
+        ''' </summary>
+        Public Function BookTickets(order As OrderRecord, sessionId As Integer, autoAllocate As Boolean, hasLoyaltyMember As Boolean) As Integer
+            Dim session = FindSession(sessionId)
+            Dim orderSession = order.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
+            If session Is Nothing OrElse orderSession Is Nothing Then Return BookingInsufficientSeats
+            Dim newTickets = orderSession.Tickets.Where(Function(t) Not t.IsOrdered).ToList()
+            If Not hasLoyaltyMember AndAlso newTickets.Any(Function(t) t.Category = "Loyalty") Then Return BookingMemberRequired
+            SyncLock _orders
+                Dim seatsNeeded = newTickets.Sum(Function(t) t.SeatCount)
+                If Not session.IsAllocatedSeating Then
+                    Dim held = orderSession.Tickets.Where(Function(t) t.IsOrdered).Sum(Function(t) t.SeatCount)
+                    If held + seatsNeeded > GetRemainingCapacity(session, order.UserSessionId) Then Return BookingInsufficientSeats
+                Else
+                    Dim free = GetFreeSeats(session, order.UserSessionId)
+                    Dim ownSeats = New HashSet(Of String)(orderSession.Tickets.SelectMany(Function(t) t.Seats))
+                    free.RemoveAll(Function(f) ownSeats.Contains(f.Key))
+                    For Each areaTickets In newTickets.GroupBy(Function(t) t.AreaCategoryCode)
+                        Dim areaFree = free.Where(Function(f) f.Area.CategoryCode = areaTickets.Key).ToList()
+                        Dim needed = areaTickets.Sum(Function(t) t.SeatCount)
+                        If needed > areaFree.Count Then Return BookingInsufficientSeats
+                        If autoAllocate Then
+                            Dim chosen = ChooseSeats(areaFree, needed)
+                            For Each ticket In areaTickets
+                                ticket.Seats.AddRange(chosen.Take(ticket.SeatCount).Select(Function(f) f.Key))
+                                chosen = chosen.Skip(ticket.SeatCount).ToList()
+                            Next
+                        End If
+                    Next
+                End If
+                For Each ticket In newTickets
+                    ticket.IsOrdered = True
+                Next
+                Return BookingOk
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' The best seats for a group: a run of seats side by side in one row (no gap between them),
+        ''' nearest the middle of the plan; when no row has room, the first free seats row by row.
+        ''' </summary>
+        Private Shared Function ChooseSeats(free As List(Of FreeSeat), needed As Integer) As List(Of FreeSeat)
+            Dim best As List(Of FreeSeat) = Nothing
+            Dim bestDistance = Double.MaxValue
+            For Each row In free.GroupBy(Function(f) f.Area.Number & "|" & f.Row.Id)
+                Dim seats = row.OrderBy(Function(f) f.Seat.Column).ToList()
+                Dim middleRow = row.First().Area.Rows.Count / 2.0
+                For start = 0 To seats.Count - needed
+                    Dim run = seats.GetRange(start, needed)
+                    If run.Last().Seat.Column - run.First().Seat.Column <> needed - 1 Then Continue For
+                    Dim columns = row.First().Row.Seats.Max(Function(s) s.Column)
+                    Dim distance = Math.Abs((run.First().Seat.Column + run.Last().Seat.Column) / 2.0 - columns / 2.0) + Math.Abs(row.First().Row.Index - middleRow) * 2
+                    If distance < bestDistance Then
+                        best = run
+                        bestDistance = distance
+                    End If
+                Next
+            Next
+            Return If(best, free.Take(needed).ToList())
+        End Function
+
+#End Region
+
     End Class
 
-    Public Class ErrorLogEntry
-        Public Property Id As Integer
-        Public Property Logged As Date
-        Public Property ErrorNumber As Integer
-        Public Property Message As String
-        Public Property Source As String
-        Public Property AppId As String
-    End Class
-
-    Public Class OrderRecord
-        Public Property UserSessionId As String
-        Public Property LastUpdated As Date
-        Public Property PaymentStarted As Boolean
-        Public Property IsCompleted As Boolean
+    Public Class FreeSeat
+        Public Property Key As String
+        Public Property Area As AreaData
+        Public Property Row As RowData
+        Public Property Seat As SeatPlace
     End Class
 
 End Namespace

@@ -1,9 +1,12 @@
 ' Stand-in for the maker's Vista.Web.Repository library (not available here): only the types and members this site uses.
-Imports Vista.Connect.Repositories
 
 Namespace Web.Repository
 
     Public Interface IReadOnlyRepository(Of T)
+        Function GetById(id As String) As T
+    End Interface
+
+    Public Interface IWebRequestParameterRepository
     End Interface
 
     Public Class WebRequestParameterRepository

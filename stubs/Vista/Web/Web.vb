@@ -13,6 +13,7 @@ Namespace Web
     Public Interface ILogger
         Sub LogMessage(message As String)
         Sub LogException(ex As Exception)
+        Sub LogTrace(category As String, method As String, message As String)
     End Interface
 
     ''' <summary>
@@ -45,6 +46,13 @@ Namespace Web
             End While
         End Sub
 
+        ''' <summary>
+        ''' Written only when tracing is on.
+        ''' </summary>
+        Public Sub LogTrace(category As String, method As String, message As String) Implements ILogger.LogTrace
+            If _traceLog Then Write(category & "." & method & ": " & message)
+        End Sub
+
         Private Sub Write(text As String)
             SyncLock _fileLock
                 Directory.CreateDirectory(Path.GetDirectoryName(_logFilePath))
@@ -54,16 +62,16 @@ Namespace Web
     End Class
 
     ''' <summary>
-    ''' The outcome of a validation: valid, or the errors found.
+    ''' The outcome of a validation: valid when it carries no validation error.
     ''' </summary>
     Public Class ValidationResult(Of T)
-        Public Sub New(isValid As Boolean, validationError As T)
-            Me.IsValid = isValid
-            Me.ValidationError = validationError
-        End Sub
+        Public Property ValidationError As T
 
         Public ReadOnly Property IsValid As Boolean
-        Public ReadOnly Property ValidationError As T
+            Get
+                Return ValidationError Is Nothing
+            End Get
+        End Property
     End Class
 
 End Namespace

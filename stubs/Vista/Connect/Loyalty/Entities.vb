@@ -6,6 +6,9 @@ Namespace Connect.Loyalty
     End Class
 
     Public Class Club
+        Public Property ID As String
+        Public Property Name As String
+        Public Property NameAlt As String
     End Class
 
     Public Class LoyaltySettings
@@ -19,5 +22,12 @@ Namespace Connect.Loyalty
 
     Public Class LoyaltyCinema
     End Class
+
+    ''' <summary>
+    ''' Who the visitor is to the loyalty server: signed in as a member, or not.
+    ''' </summary>
+    Public Interface ILoyaltyMemberContext
+        ReadOnly Property IsAuthenticated As Boolean
+    End Interface
 
 End Namespace

@@ -1,11 +1,8 @@
 ' Stand-in for the maker's Vista.Connect.Loyalty.Services library (not available here): only the types and members this site uses.
+Imports Vista.Connect.Loyalty
 Imports Vista.Connect.Services
 
 Namespace Connect.Loyalty.Services
-
-    Public Class AuthenticationService
-        Implements IAuthenticationService
-    End Class
 
     Public Class LoyaltyAccountService
         Implements ILoyaltyAccountService
@@ -13,6 +10,10 @@ Namespace Connect.Loyalty.Services
 
     Public Class LoyaltyClubDataService
         Implements ILoyaltyClubDataService
+
+        Public Function GetAllClubs() As IEnumerable(Of Club) Implements ILoyaltyClubDataService.GetAllClubs
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
     End Class
 
     Public Class LoyaltyEmailService
@@ -45,6 +46,10 @@ Namespace Connect.Loyalty.Services
 
     Public Class OrderLoyaltyService
         Implements IOrderLoyaltyService
+
+        Public Sub RefreshLoyaltyMemberData(order As Order) Implements IOrderLoyaltyService.RefreshLoyaltyMemberData
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
     End Class
 
 End Namespace

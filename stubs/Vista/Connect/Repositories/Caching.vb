@@ -50,6 +50,11 @@ Namespace Connect.Repositories.Caching
 
     Public Class CachingReadOnlyRepository(Of T)
         Implements IReadOnlyRepository(Of T)
+
+        ''' <summary>The data languages are not read by the ticketing pages.</summary>
+        Public Function GetById(id As String) As T Implements IReadOnlyRepository(Of T).GetById
+            Throw New NotSupportedException("Language entities are not served here.")
+        End Function
     End Class
 
     Public Class CachingScheduledFilmSessionTimeRangeRepository

@@ -1,4 +1,5 @@
 ' Stand-in for the maker's Vista.Connect.Repositories.DCEngine library (not available here): only the types and members this site uses.
+Imports Vista.Loyalty.Interpreter
 Imports Vista.Connect.Loyalty
 Imports Vista.Connect.Loyalty.Preferences
 Imports Vista.Connect.Repositories
@@ -25,6 +26,11 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class AttributeRepository
         Implements IGetAllRepository(Of Attribute), IAttributeRepository, IReadOnlyRepository(Of Attribute)
+
+        ''' <summary>The stand-in cinema has no session attributes.</summary>
+        Public Function GetById(id As String) As Attribute Implements IReadOnlyRepository(Of Attribute).GetById
+            Return Nothing
+        End Function
     End Class
 
     Public Class ChildConcessionItemRepository
@@ -37,6 +43,11 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class CinemaEventRepository
         Implements IReadOnlyRepository(Of CinemaEvent), ICinemaEventRepository
+
+        ''' <summary>The stand-in cinemas hold no events.</summary>
+        Public Function GetById(id As String) As CinemaEvent Implements IReadOnlyRepository(Of CinemaEvent).GetById
+            Return Nothing
+        End Function
     End Class
 
     Public Class CinemaOperatorRepository
@@ -45,6 +56,12 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class CinemaRepository
         Implements IGetAllRepository(Of Global.Vista.Connect.Cinema), IReadOnlyRepository(Of Global.Vista.Connect.Cinema)
+
+        ''' <summary>The cinema, or Nothing for an unknown id.</summary>
+        Public Function GetById(id As String) As Cinema Implements IReadOnlyRepository(Of Global.Vista.Connect.Cinema).GetById
+            Dim cinema = StandIn.CinemaServer.Current.FindCinema(id)
+            Return If(cinema Is Nothing, Nothing, StandIn.ToCinema(cinema))
+        End Function
     End Class
 
     Public Class ClientRepository
@@ -116,8 +133,30 @@ Namespace Connect.Repositories.DCEngine
         Implements ILoyaltyMemberActivationRepository
     End Class
 
+    ''' <summary>
+    ''' Which loyalty member is signed in on which user session.
+    ''' </summary>
     Public Class LoyaltyMemberSessionRepository
         Implements ILoyaltyMemberClubService, ILoyaltyMemberSessionRepository
+
+        ''' <summary>An anonymous visitor's order has no member.</summary>
+        Public Sub LoadLoyaltyMemberForOrder(order As Order, loyaltyMemberContext As ILoyaltyMemberContext) Implements ILoyaltyMemberSessionRepository.LoadLoyaltyMemberForOrder
+            If loyaltyMemberContext.IsAuthenticated Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            order.LoyaltyMember = Nothing
+        End Sub
+
+        Public Function GetLoyaltyMemberFromUserSessionId(loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember Implements ILoyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId
+            If loyaltyMemberContext.IsAuthenticated Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Return Nothing
+        End Function
+
+        Public Function GetLoyaltyMemberFromUserSessionId(userSessionId As String, loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember Implements ILoyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
+
+        Public Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date? Implements ILoyaltyMemberSessionRepository.UpdateLoyaltySessionExpiry
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
     End Class
 
     Public Class MembershipProgramRepository
@@ -126,10 +165,20 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class OrderConcessionRepository
         Implements IOrderConcessionRepository
+
+        ''' <summary>
+        ''' Concessions are sold from the concessions issue on; until then an order holds none to load.
+        ''' </summary>
+        Public Sub LoadConcessionsForOrder(order As Order) Implements IOrderConcessionRepository.LoadConcessionsForOrder
+        End Sub
     End Class
 
     Public Class OrderDeliveryRepository
         Implements IOrderDeliveryRepository
+
+        Public Sub LoadDeliveriesForOrder(order As Order) Implements IOrderDeliveryRepository.LoadDeliveriesForOrder
+            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+        End Sub
     End Class
 
     Public Class OrderPaymentRepository
@@ -140,12 +189,49 @@ Namespace Connect.Repositories.DCEngine
         Implements IOrderPrintStreamRepository
     End Class
 
+    ''' <summary>
+    ''' Orders as the order database holds them, by user session id.
+    ''' </summary>
     Public Class OrderRepository
         Implements IOrderRepository
+
+        ''' <summary>The user session's order unless it has been paid for.</summary>
+        Public Function GetInProgressOrder(userSessionId As String) As Order Implements IOrderRepository.GetInProgressOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(userSessionId)
+            If record Is Nothing OrElse record.IsCompleted Then Return Nothing
+            Dim order As New Order
+            StandIn.CopyToOrder(StandIn.CinemaServer.Current, record, order)
+            Return order
+        End Function
+
+        Public Function GetByUserSessionId(userSessionId As String) As Order Implements IOrderRepository.GetByUserSessionId
+            Dim record = StandIn.CinemaServer.Current.GetOrder(userSessionId)
+            If record Is Nothing Then Return Nothing
+            Dim order As New Order
+            StandIn.CopyToOrder(StandIn.CinemaServer.Current, record, order)
+            Return order
+        End Function
+
+        ''' <summary>
+        ''' Reads the order again into the same object; its tickets are loaded apart.
+        ''' </summary>
+        Public Sub ReloadOrder(order As Order) Implements IOrderRepository.ReloadOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            If record IsNot Nothing Then StandIn.CopyToOrder(StandIn.CinemaServer.Current, record, order)
+        End Sub
     End Class
 
     Public Class OrderTicketRepository
         Implements IOrderTicketRepository
+
+        ''' <summary>Gives each of the order's sessions its tickets.</summary>
+        Public Sub LoadTicketsForOrder(order As Order) Implements IOrderTicketRepository.LoadTicketsForOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            For Each orderSession In order.Sessions
+                Dim sessionRecord = If(record Is Nothing, Nothing, record.Sessions.FirstOrDefault(Function(s) s.SessionId = orderSession.Id))
+                orderSession.Tickets = If(sessionRecord Is Nothing, New List(Of Ticket), sessionRecord.Tickets.Select(AddressOf StandIn.ToTicket).ToList())
+            Next
+        End Sub
     End Class
 
     Public Class OrderWebPaymentDataRepository
@@ -170,6 +256,11 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class ScheduledFilmRepository
         Implements IGetAllRepository(Of ScheduledFilm), IScheduledFilmRepository
+
+        Public Function GetSingleScheduledFilm(cinemaId As String, scheduledFilmId As String) As ScheduledFilm Implements IScheduledFilmRepository.GetSingleScheduledFilm
+            Dim film = StandIn.CinemaServer.Current.FindFilm(scheduledFilmId)
+            Return If(film Is Nothing, Nothing, StandIn.ToScheduledFilm(film))
+        End Function
     End Class
 
     Public Class ScheduledFilmSalesProfileLinkRepository
@@ -190,10 +281,27 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class SessionRepository
         Implements IGetAllRepository(Of Session), ISessionRepository
+
+        ''' <summary>
+        ''' The cinema's session; NoRowFoundException when the cinema has no session with that id.
+        ''' </summary>
+        Public Function GetSessionForCinema(sessionId As String, cinemaId As String) As Session Implements ISessionRepository.GetSessionForCinema
+            Dim server = StandIn.CinemaServer.Current
+            Dim id As Integer
+            Dim session = If(Integer.TryParse(sessionId, id), server.FindSession(id), Nothing)
+            If session Is Nothing OrElse session.CinemaId <> cinemaId Then
+                Throw New Exceptions.NoRowFoundException(String.Format("No session {0} at cinema {1}.", sessionId, cinemaId))
+            End If
+            Return StandIn.ToSession(server, session)
+        End Function
     End Class
 
     Public Class SiteGroupCinemaLinkRepository
         Implements IGetAllRepository(Of SiteGroupCinemaLink), IReadOnlyRepository(Of SiteGroupCinemaLink)
+
+        Public Function GetById(id As String) As SiteGroupCinemaLink Implements IReadOnlyRepository(Of SiteGroupCinemaLink).GetById
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
     End Class
 
     Public Class SiteGroupRepository

@@ -10,6 +10,11 @@ Namespace Connect.Repositories.OData
 
     Public Class ODataRepository(Of T)
         Implements IReadOnlyRepository(Of T)
+
+        ''' <summary>The OData feed of the browsing site is not used by the ticketing pages.</summary>
+        Public Function GetById(id As String) As T Implements IReadOnlyRepository(Of T).GetById
+            Throw New NotSupportedException("The OData feed is not served here.")
+        End Function
     End Class
 
 End Namespace

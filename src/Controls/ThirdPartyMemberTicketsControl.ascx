@@ -1,0 +1,16 @@
+<%@ Control Language="C#" AutoEventWireup="false" Inherits="norraNix.Controls.ThirdPartyMemberTicketsControl" %>
+<%@ Import Namespace="Vista.Web.Language" %>
+<fieldset id="thirdparty" class="ticket-category">
+    <legend><%: LanguageManager.GetText("visSelectTickets", "MemberCardTickets") %></legend>
+    <table>
+        <% foreach (var ticketType in ThirdPartyMemberTickets) { var ordered = GetTicketInOrderForTicketType(ticketType); %>
+        <tr class="member-ticket" data-ticket-type="<%: ticketType.TicketTypeCode %>" data-provider="<%: ticketType.ThirdPartyMembershipName %>">
+            <td><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %></td>
+            <td><%: Formatter.FormatCurrency(ticketType.PriceInCents, true, null, true) %></td>
+            <td><input type="text" class="member-card" value="<%: GetDefaultCardNumberForTicketType(ticketType, ordered) %>" /></td>
+            <td><%= ordered == null ? 0 : ordered.Quantity %>
+                <% if (ordered != null) { %>(<%: Formatter.FormatCurrency(GetTicketPriceInCents(ordered), true, null, true) %>)<% } %></td>
+        </tr>
+        <% } %>
+    </table>
+</fieldset>

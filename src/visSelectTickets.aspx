@@ -1,0 +1,93 @@
+<%@ Page Language="C#" AutoEventWireup="false" Inherits="norraNix.visSelectTickets" %>
+<%@ Register TagPrefix="uc" TagName="SessionOverview" Src="~/Controls/SessionOverview.ascx" %>
+<%@ Register TagPrefix="uc" TagName="SignInRequiredWidget" Src="~/SignInRequiredWidget.ascx" %>
+<%@ Register TagPrefix="uc" TagName="SignInWidget" Src="~/SignInWidget.ascx" %>
+<%@ Register TagPrefix="uc" TagName="SignedInWidget" Src="~/SignedInWidget.ascx" %>
+<%@ Import Namespace="Vista.Web.Language" %>
+<!DOCTYPE html>
+<html>
+<head>
+    <meta charset="utf-8" />
+    <title><%: LanguageManager.GetText("visSelectTickets", "Title") %></title>
+</head>
+<body>
+    <form id="frmSelectTickets" runat="server">
+        <it:BreadcrumbControl ID="BreadcrumbControl" runat="server" />
+        <it:CountdownControl ID="countdownTimer" runat="server" Visible="false" />
+        <uc:SessionOverview ID="SessionOverviewControl" runat="server" />
+        <uc:SignInRequiredWidget ID="SignInRequriedWidget" runat="server" />
+        <uc:SignInWidget ID="SignInWidget" runat="server" />
+        <uc:SignedInWidget ID="SignedInWidget" runat="server" />
+
+        <asp:Panel ID="SelectTicketsPanel" runat="server" CssClass="select-tickets">
+            <noscript><asp:Literal ID="txtNoScriptWarning" runat="server" /></noscript>
+            <% if (OrderTicketsValidationFailed) { %><p class="error"><%: OrderTicketsValidationMessage %></p><% } %>
+            <% if (CookiesAreNotEnabled) { %><p class="error"><%: CookiesAreNotEnabledMessage %></p><% } %>
+
+            <% foreach (var tab in CategoryTabs) { %>
+            <fieldset id="<%= GetTicketCategoryHtmlId(tab.Key) %>" class="ticket-category">
+                <legend><%: GetTicketCategoryDisplayName(tab.Key) %></legend>
+                <table>
+                    <% foreach (var ticketType in tab) { %>
+                    <tr>
+                        <td class="ticket-name"><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %></td>
+                        <td class="ticket-price"><%: Formatter.FormatCurrency(GetTicketPriceInCents(ticketType), true, null, true) %> <small><%: GetTicketFeeForDisplay(ticketType) %></small></td>
+                        <td><input type="number" min="0" max="<%= MaxTicketsPerTransaction %>" value="<%= GetSelectedTicketQuantity(ticketType) %>"
+                                   name="ticket-<%: ticketType.TicketTypeCode %>;rid-<%: ticketType.LoyaltyRecognitionId %>;seq-<%= ticketType.LoyaltyRecognitionSequenceNumber %>" /></td>
+                    </tr>
+                    <% } %>
+                </table>
+            </fieldset>
+            <% } %>
+
+            <% if (HasThirdPartyMemberTickets) { %><%= RenderThirdPartyMemberTicketsControl() %><% } %>
+            <% if (HasOnlineVoucherIntegration) { %><%= RenderVoucherControl() %><% } %>
+
+            <button id="ibtnOrderTickets" runat="server" type="submit"><%: LanguageManager.GetText("visSelectTickets", "Next") %></button>
+        </asp:Panel>
+
+        <it:CartControl ID="cart" runat="server" />
+
+        <div style="display: none">
+            <asp:TextBox ID="txtCinemaId" runat="server" />
+            <asp:TextBox ID="txtSessionId" runat="server" />
+            <asp:TextBox ID="txtMovieRating" runat="server" />
+            <asp:TextBox ID="txtCinemaName" runat="server" />
+            <asp:TextBox ID="txtMovieName" runat="server" />
+            <asp:TextBox ID="txtSessionDateTime" runat="server" />
+        </div>
+        <input id="txtTechnicalDetails" type="hidden" runat="server" />
+        <input id="txtDoNotRehydrate" type="hidden" runat="server" />
+        <input id="txtAllocatedSeating" type="hidden" runat="server" />
+        <input id="txtForceSeatSelection" type="hidden" runat="server" />
+        <input id="txtEnableManualSeatSelection" type="hidden" runat="server" />
+        <input id="txtHideAllVoucherRows" type="hidden" runat="server" />
+        <input id="txtEnableConcessionSales" type="hidden" runat="server" />
+        <input id="txtVoucherSubmit" type="hidden" runat="server" />
+        <input id="txtVoucherPINSubmit" type="hidden" runat="server" />
+        <input id="txtDateOrderChanged" type="hidden" runat="server" />
+        <input id="txtCancelOrder" type="hidden" runat="server" />
+    </form>
+    <script>
+        // Vouchers go to the page's own AJAX operations; the page is then reloaded to show the order.
+        function postVoucher(url, body, onReply) {
+            var request = new XMLHttpRequest();
+            request.open('POST', url);
+            request.setRequestHeader('Content-Type', 'application/json');
+            request.onload = function () { onReply(JSON.parse(request.responseText)); };
+            request.send(JSON.stringify(body));
+        }
+        function addVoucher() {
+            var barcode = document.getElementById('voucherBarcode').value, pin = document.getElementById('voucherPIN').value;
+            postVoucher('<%= ResolveUrl(GetAjaxMethodUrl("AddVoucherTicket")) %>', { voucherBarcode: barcode, voucherPIN: pin }, function (reply) {
+                if (reply.response.isValid) { window.location.reload(); return; }
+                document.getElementById('voucherError').textContent = reply.response.errorMessage || '';
+                if (reply.response.voucherRequiresPIN) { document.getElementById('voucherPINRow').style.display = ''; }
+            });
+        }
+        function removeVoucher(barcode) {
+            postVoucher('<%= ResolveUrl(GetAjaxMethodUrl("RemoveVoucherTicket")) %>', { voucherBarcode: barcode }, function () { window.location.reload(); });
+        }
+    </script>
+</body>
+</html>

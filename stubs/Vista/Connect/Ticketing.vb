@@ -1,0 +1,288 @@
+' Stand-in for the maker's Vista.Connect library (not available here): the ticketing entities this site uses.
+Imports Vista.Loyalty.Interpreter
+
+Namespace Connect
+
+    Public Class Cinema
+        Public Property ID As String
+        Public Property Name As Translation
+        Public Property HasConcessions As Boolean
+
+        Public Function GetDisplayName() As Translation
+            Return Name
+        End Function
+    End Class
+
+    Public Class ScheduledFilm
+        Public Property ScheduledFilmId As String
+        Public Property FilmHOPK As String
+        Public Property FilmHOCode As String
+        Public Property Title As Translation
+        Public Property Rating As Translation
+        Public ReadOnly Property Sessions As ICollection(Of Session) = New List(Of Session)
+
+        Public Function GetDisplayTitle() As Translation
+            Return Title
+        End Function
+    End Class
+
+    Public Class Session
+        Public Property SessionId As String
+        Public Property CinemaId As String
+        Public Property ScheduledFilmId As String
+        Public Property FilmTitle As Translation
+        Public Property Showtime As DateTime
+        Public Property ScreenNumber As Integer
+        Public Property ScreenName As Translation
+        Public Property IsAllocatedSeating As Boolean
+        Public Property PriceGroupCode As String
+
+        Public Function GetDisplayScreenName() As Translation
+            Return ScreenName
+        End Function
+    End Class
+
+    Public Enum TicketCategories
+        Standard
+        Loyalty
+        ThirdParty
+        Voucher
+    End Enum
+
+    ''' <summary>
+    ''' Orders ticket category tabs: standard tickets first, then loyalty, third-party and vouchers.
+    ''' </summary>
+    Public Class TicketCategoriesComparer
+        Implements IComparer(Of TicketCategories)
+
+        Public Function Compare(x As TicketCategories, y As TicketCategories) As Integer Implements IComparer(Of TicketCategories).Compare
+            Return CInt(x).CompareTo(CInt(y))
+        End Function
+    End Class
+
+    Public Enum ThirdPartyMemberTicketTypes
+        Loyalty
+        TwoStepAuthorised
+    End Enum
+
+    ''' <summary>
+    ''' A ticket type on sale for a session, with its price (which includes its ticket fee).
+    ''' </summary>
+    Public Class SessionTicketType
+        Public Property TicketTypeCode As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property PriceInCents As Integer
+        Public Property TicketFeeInCents As Integer
+        Public Property BookingFeeInCents As Integer
+        Public Property TicketCategory As TicketCategories
+        Public Property AreaCategoryCode As String
+        Public Property AreaCategorySequence As Integer
+        Public Property SeatCount As Integer = 1
+        Public Property IsAllocatableSeating As Boolean
+        Public Property IsDynamicallyPriced As Boolean
+        Public Property LoyaltyRecognitionId As String = ""
+        Public Property LoyaltyRecognitionSequenceNumber As Integer
+        Public Property LoyaltyBalanceTypeId As Integer?
+        Public Property LoyaltyPointsCost As Decimal?
+        Public Property ThirdPartyMembershipName As String = ""
+        Public Property ThirdPartyMemberTicketType As ThirdPartyMemberTicketTypes
+        Public Property ChildTickets As New List(Of SessionTicketType)
+
+        Public ReadOnly Property IsThirdPartyMemberTicket As Boolean
+            Get
+                Return TicketCategory = TicketCategories.ThirdParty
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The ticket fee; every sales channel pays the same one here.
+        ''' </summary>
+        Public Function GetTotalTicketFeeAmountInCents(salesChannel As String) As Integer
+            Return TicketFeeInCents
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' One ticket in an order (a package counts as one ticket with several seats).
+    ''' </summary>
+    Public Class Ticket
+        Public Property Id As Integer
+        Public Property SessionId As Integer
+        Public Property TicketTypeCode As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property TicketCategory As TicketCategories
+        Public Property PriceEachInCents As Integer
+        Public Property TotalTicketFeeAmountInCents As Integer?
+        Public Property BookingFeeInCents As Integer
+        Public Property SeatCount As Integer
+        Public Property IsAllocatedSeat As Boolean
+        ''' <summary>The seats held for the ticket, as "row-seat".</summary>
+        Public Property Seats As New List(Of String)
+        Public Property LoyaltyRecognitionId As String = ""
+        Public Property VoucherBarcode As String
+        Public Property VoucherPIN As String
+        Public Property ThirdPartyMembershipName As String = ""
+        Public Property ThirdPartyMemberCardNumber As String
+        Public Property ThirdPartyMemberCardHash As String
+
+        Public ReadOnly Property IsVoucher As Boolean
+            Get
+                Return Not String.IsNullOrEmpty(VoucherBarcode)
+            End Get
+        End Property
+
+        Public ReadOnly Property IsThirdPartyMemberTicket As Boolean
+            Get
+                Return TicketCategory = TicketCategories.ThirdParty
+            End Get
+        End Property
+
+        Public Function GetDisplayDescription() As Translation
+            Return New Translation With {.Primary = Description, .Alternate = DescriptionAlt}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Tickets of one type, price, voucher and member card in an order, counted together.
+    ''' </summary>
+    Public Class GroupedTicket
+        Public Property TicketTypeCode As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property Quantity As Integer
+        Public Property TotalPriceInCents As Long
+        Public Property TotalTicketFeeAmountInCentsPerTicket As Integer?
+        Public Property IsAllocatedSeat As Boolean
+        Public Property VoucherBarcode As String
+        Public Property VoucherPIN As String
+        Public Property ThirdPartyMembershipName As String = ""
+        Public Property ThirdPartyMemberCardNumber As String
+        Public Property ThirdPartyMemberCardHash As String
+
+        Public Function GetDisplayDescription() As Translation
+            Return New Translation With {.Primary = Description, .Alternate = DescriptionAlt}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' A session of an order with the order's tickets for it.
+    ''' </summary>
+    Public Class SessionOrder
+        Public Property Id As Integer
+        Public Property Session As Session
+        Public Property Tickets As New List(Of Ticket)
+
+        ''' <summary>Seats can be chosen when the session allocates seats and a ticket takes them.</summary>
+        Public ReadOnly Property IsSeatSelectionAvailable As Boolean
+            Get
+                Return Session.IsAllocatedSeating AndAlso Tickets.Any(Function(t) t.IsAllocatedSeat)
+            End Get
+        End Property
+
+        Public ReadOnly Property HasOrderedAnySeats As Boolean
+            Get
+                Return Tickets.Any(Function(t) t.Seats.Any())
+            End Get
+        End Property
+
+        Public ReadOnly Property HasSelectedAllSeats As Boolean
+            Get
+                Return Tickets.Where(Function(t) t.IsAllocatedSeat).All(Function(t) t.Seats.Count = t.SeatCount)
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' The visitor's order as the order database holds it, with totals in cents.
+    ''' </summary>
+    Public Class Order
+        Public Property UserSessionId As String
+        Public Property CinemaId As String
+        Public Property CurrentSessionId As Integer?
+        Public Property LastUpdatedTime As Date?
+        Public Property PaymentStarted As Boolean
+        Public Property IsOnlineShopOrder As Boolean
+        Public Property LoyaltyMember As LoyaltyMember
+        ''' <summary>Ticket prices, fees and booking fees of the whole order.</summary>
+        Public Property TotalPrice As Integer
+        Public Property BookingFeeInCents As Integer
+        Public Property FreightValueInCents As Long
+        Public Property Sessions As New List(Of SessionOrder)
+        ''' <summary>The order's concessions, once loaded.</summary>
+        Public Property AllConcessions As New List(Of Concession)
+
+        Public ReadOnly Property CurrentSession As SessionOrder
+            Get
+                Return Sessions.FirstOrDefault(Function(s) CurrentSessionId.HasValue AndAlso s.Id = CurrentSessionId.Value)
+            End Get
+        End Property
+
+        Public ReadOnly Property HasLoggedInAsLoyaltyMember As Boolean
+            Get
+                Return LoyaltyMember IsNot Nothing
+            End Get
+        End Property
+
+        Public ReadOnly Property AllTickets As IEnumerable(Of Ticket)
+            Get
+                Return Sessions.SelectMany(Function(s) s.Tickets)
+            End Get
+        End Property
+
+        Public ReadOnly Property VoucherTickets As IEnumerable(Of Ticket)
+            Get
+                Return AllTickets.Where(Function(t) t.IsVoucher)
+            End Get
+        End Property
+
+        Public ReadOnly Property ThirdPartyMemberTickets As IEnumerable(Of Ticket)
+            Get
+                Return AllTickets.Where(Function(t) t.IsThirdPartyMemberTicket)
+            End Get
+        End Property
+
+        Public ReadOnly Property HasAnyThirdPartyMemberTickets As Boolean
+            Get
+                Return ThirdPartyMemberTickets.Any()
+            End Get
+        End Property
+
+        Public Function GetTicketsForSession(session As Session) As IEnumerable(Of Ticket)
+            Return AllTickets.Where(Function(t) CStr(t.SessionId) = session.SessionId)
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Keeps the time of the order version a visitor's page was built from.
+    ''' </summary>
+    Public Interface IClientOrderVersionTracker
+        Function GetClientOrderLastUpdatedTime() As Date?
+        Sub SetClientOrderLastUpdatedTime(value As Date?)
+    End Interface
+
+    Public Class SeatData
+        Public Property AreaCategoryCode As String
+        Public Property AreaNumber As Integer
+        Public Property RowIndex As Integer
+        Public Property ColumnIndex As Integer
+    End Class
+
+    Public Module EntityExtensions
+        ''' <summary>
+        ''' The alternate-language value when asked for and not blank, else the primary one.
+        ''' </summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function GetPropertyInCorrectLang(Of T)(entity As T, useAlternateLanguage As Boolean, primary As Func(Of T, String), alternate As Func(Of T, String)) As String
+            Dim alternateValue = If(useAlternateLanguage, alternate(entity), Nothing)
+            Return If(String.IsNullOrEmpty(alternateValue), primary(entity), alternateValue)
+        End Function
+    End Module
+
+    Public Class Seat
+        Public Property RowId As String
+        Public Property SeatNumber As String
+    End Class
+
+End Namespace

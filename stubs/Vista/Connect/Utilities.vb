@@ -1,0 +1,11 @@
+' Stand-in for the maker's Vista.Connect.Utilities library (not available here): only the types and members this site uses.
+
+Namespace Connect.Utilities
+
+    Public Class WebClientUtilities
+        Public Function GetWebClientOrderFromConnectOrder(order As Order, keepOrderLocked As Boolean) As WebClient.Order
+            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+        End Function
+    End Class
+
+End Namespace

@@ -1,0 +1,179 @@
+' The stand-in server's data (see CinemaServer.vb): what it loads from stubs/data and the orders it keeps.
+Imports System.Xml.Linq
+
+Namespace Global.StandIn
+
+    Public Class CinemaData
+        Public Property Id As String
+        Public Property Name As String
+        Public Property NameAlt As String
+        Public Property HasConcessions As Boolean
+        Public Property SofaEnabled As Boolean
+        ''' <summary>Open, ClosedBackendSystem or ClosedWebSite.</summary>
+        Public Property Status As String
+        Public ReadOnly Property Screens As New List(Of ScreenData)
+    End Class
+
+    Public Class ScreenData
+        Public Property Number As Integer
+        Public Property Name As String
+        Public Property NameAlt As String
+        ''' <summary>Seats of a free-seating screen, which has no seat plan.</summary>
+        Public Property Capacity As Integer
+        Public ReadOnly Property Areas As New List(Of AreaData)
+
+        Public ReadOnly Property SeatCount As Integer
+            Get
+                Return If(Areas.Count = 0, Capacity, Areas.Sum(Function(a) a.Rows.Sum(Function(r) r.Seats.Count)))
+            End Get
+        End Property
+    End Class
+
+    Public Class AreaData
+        Public Property Number As Integer
+        Public Property CategoryCode As String
+        Public Property Name As String
+        Public Property NameAlt As String
+        Public ReadOnly Property Rows As New List(Of RowData)
+    End Class
+
+    Public Class RowData
+        Public Property Id As String
+        ''' <summary>Index of the row in its area, from the top.</summary>
+        Public Property Index As Integer
+        Public ReadOnly Property Seats As New List(Of SeatPlace)
+    End Class
+
+    Public Class SeatPlace
+        Public Property Number As String
+        ''' <summary>Position of the seat in its row, gaps included.</summary>
+        Public Property Column As Integer
+        Public Property SofaPartner As String
+        Public Property Unavailable As Boolean
+    End Class
+
+    Public Class FilmData
+        Public Property Id As String
+        Public Property HOPK As String
+        Public Property Code As String
+        Public Property Title As String
+        Public Property TitleAlt As String
+        Public Property Rating As String
+        Public Property RatingAlt As String
+    End Class
+
+    Public Class TicketTypeData
+        Public Property Code As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        ''' <summary>Price including the ticket fee.</summary>
+        Public Property PriceInCents As Integer
+        Public Property FeeInCents As Integer
+        Public Property BookingFeeInCents As Integer
+        ''' <summary>Standard, Loyalty, Voucher or ThirdParty.</summary>
+        Public Property Category As String
+        Public Property AreaCategoryCode As String
+        Public Property MembershipName As String
+        ''' <summary>Child ticket type codes and quantities of a package.</summary>
+        Public ReadOnly Property Children As New List(Of KeyValuePair(Of String, Integer))
+
+        Public ReadOnly Property SeatCount As Integer
+            Get
+                Return If(Children.Count = 0, 1, Children.Sum(Function(c) c.Value))
+            End Get
+        End Property
+    End Class
+
+    Public Class SessionData
+        Public Property Id As Integer
+        Public Property CinemaId As String
+        Public Property FilmId As String
+        Public Property ScreenNumber As Integer
+        Public Property Showtime As Date
+        Public Property PriceGroupCode As String
+        Public Property IsAllocatedSeating As Boolean
+        Public Property SoldOut As Boolean
+    End Class
+
+    Public Class VoucherData
+        Public Property Barcode As String
+        Public Property Pin As String
+        Public Property TicketTypeCode As String
+    End Class
+
+    ''' <summary>
+    ''' An order as the order database keeps it, under the visitor's user session id.
+    ''' </summary>
+    Public Class OrderRecord
+        Public Property UserSessionId As String
+        Public Property CinemaId As String = ""
+        Public Property ClientId As String
+        Public Property WorkstationName As String
+        Public Property ClientClass As String
+        Public Property LastUpdated As Date
+        Public Property PaymentStarted As Boolean
+        Public Property IsCompleted As Boolean
+        Public Property CurrentSessionId As String = ""
+        Public Property Sessions As New List(Of OrderSessionRecord)
+
+        Public Function Clone() As OrderRecord
+            Dim copy = DirectCast(MemberwiseClone(), OrderRecord)
+            copy.Sessions = Sessions.Select(Function(s) s.Clone()).ToList()
+            Return copy
+        End Function
+    End Class
+
+    Public Class OrderSessionRecord
+        Public Property SessionId As Integer
+        Public Property Tickets As New List(Of TicketRecord)
+
+        Public Function Clone() As OrderSessionRecord
+            Dim copy = DirectCast(MemberwiseClone(), OrderSessionRecord)
+            copy.Tickets = Tickets.Select(Function(t) t.Clone()).ToList()
+            Return copy
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' One ticket of an order. New until the sales server has booked it, then Ordered.
+    ''' </summary>
+    Public Class TicketRecord
+        Public Property Id As Integer
+        Public Property SessionId As Integer
+        Public Property TicketTypeCode As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property Category As String
+        Public Property PriceInCents As Integer
+        Public Property FeeInCents As Integer
+        Public Property BookingFeeInCents As Integer
+        Public Property SeatCount As Integer = 1
+        Public Property AreaCategoryCode As String
+        Public Property IsAllocatable As Boolean
+        Public Property IsOrdered As Boolean
+        ''' <summary>Seats held for the ticket, as "area|row|seat".</summary>
+        Public Property Seats As New List(Of String)
+        Public Property VoucherBarcode As String
+        Public Property VoucherPIN As String
+        Public Property LoyaltyRecognitionId As String
+        Public Property MembershipName As String
+        Public Property MemberCard As String
+        Public Property MemberCardHash As String
+
+        Public Function Clone() As TicketRecord
+            Dim copy = DirectCast(MemberwiseClone(), TicketRecord)
+            copy.Seats = New List(Of String)(Seats)
+            Return copy
+        End Function
+    End Class
+
+    Public Class ErrorLogEntry
+        Public Property Id As Integer
+        Public Property Logged As Date
+        Public Property ErrorNumber As Integer
+        Public Property Message As String
+        Public Property Source As String
+        Public Property AppId As String
+    End Class
+
+End Namespace

@@ -1,0 +1,66 @@
+' The stand-in server's data seen as the maker's entities (see CinemaServer.vb).
+Imports Vista.Connect
+
+Namespace Global.StandIn
+
+    Friend Module EntityMaps
+
+        Private Function Text(primary As String, alternate As String) As Translation
+            Return New Translation With {.Primary = primary, .Alternate = alternate}
+        End Function
+
+        Friend Function ToCinema(cinema As CinemaData) As Cinema
+            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions}
+        End Function
+
+        Friend Function ToSession(server As CinemaServer, session As SessionData) As Session
+            Dim screen = server.GetScreen(session)
+            Dim film = server.FindFilm(session.FilmId)
+            Return New Session With {.SessionId = CStr(session.Id), .CinemaId = session.CinemaId, .ScheduledFilmId = session.FilmId,
+                .FilmTitle = Text(film.Title, film.TitleAlt), .Showtime = session.Showtime, .ScreenNumber = screen.Number,
+                .ScreenName = Text(screen.Name, screen.NameAlt), .IsAllocatedSeating = session.IsAllocatedSeating, .PriceGroupCode = session.PriceGroupCode}
+        End Function
+
+        Friend Function ToScheduledFilm(film As FilmData) As ScheduledFilm
+            Return New ScheduledFilm With {.ScheduledFilmId = film.Id, .FilmHOPK = film.HOPK, .FilmHOCode = film.Code,
+                .Title = Text(film.Title, film.TitleAlt), .Rating = Text(film.Rating, film.RatingAlt)}
+        End Function
+
+        Friend Function ToSessionTicketType(ticketType As TicketTypeData, session As SessionData) As SessionTicketType
+            Return New SessionTicketType With {.TicketTypeCode = ticketType.Code, .Description = ticketType.Description, .DescriptionAlt = ticketType.DescriptionAlt,
+                .PriceInCents = ticketType.PriceInCents, .TicketFeeInCents = ticketType.FeeInCents, .BookingFeeInCents = ticketType.BookingFeeInCents,
+                .TicketCategory = DirectCast([Enum].Parse(GetType(TicketCategories), ticketType.Category), TicketCategories),
+                .AreaCategoryCode = ticketType.AreaCategoryCode, .AreaCategorySequence = CInt(ticketType.AreaCategoryCode),
+                .SeatCount = ticketType.SeatCount, .IsAllocatableSeating = session.IsAllocatedSeating,
+                .ThirdPartyMembershipName = If(ticketType.MembershipName, "")}
+        End Function
+
+        Friend Function ToTicket(ticket As TicketRecord) As Ticket
+            Return New Ticket With {.Id = ticket.Id, .SessionId = ticket.SessionId, .TicketTypeCode = ticket.TicketTypeCode,
+                .Description = ticket.Description, .DescriptionAlt = ticket.DescriptionAlt,
+                .TicketCategory = DirectCast([Enum].Parse(GetType(TicketCategories), ticket.Category), TicketCategories),
+                .PriceEachInCents = ticket.PriceInCents, .TotalTicketFeeAmountInCents = ticket.FeeInCents, .BookingFeeInCents = ticket.BookingFeeInCents,
+                .SeatCount = ticket.SeatCount, .IsAllocatedSeat = ticket.IsAllocatable,
+                .Seats = ticket.Seats.Select(Function(s) s.Split("|"c)(1) & "-" & s.Split("|"c)(2)).ToList(),
+                .LoyaltyRecognitionId = If(ticket.LoyaltyRecognitionId, ""), .VoucherBarcode = ticket.VoucherBarcode, .VoucherPIN = ticket.VoucherPIN,
+                .ThirdPartyMembershipName = If(ticket.MembershipName, ""), .ThirdPartyMemberCardNumber = ticket.MemberCard, .ThirdPartyMemberCardHash = ticket.MemberCardHash}
+        End Function
+
+        ''' <summary>
+        ''' Fills an order entity from the stored order: its sessions (tickets are loaded apart) and totals.
+        ''' </summary>
+        Friend Sub CopyToOrder(server As CinemaServer, record As OrderRecord, order As Order)
+            Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
+            order.UserSessionId = record.UserSessionId
+            order.CinemaId = record.CinemaId
+            order.CurrentSessionId = If(record.CurrentSessionId = "", CType(Nothing, Integer?), CInt(record.CurrentSessionId))
+            order.LastUpdatedTime = record.LastUpdated
+            order.PaymentStarted = record.PaymentStarted
+            order.BookingFeeInCents = tickets.Sum(Function(t) t.BookingFeeInCents)
+            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents
+            order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
+        End Sub
+
+    End Module
+
+End Namespace
