@@ -50,12 +50,13 @@ Namespace Domain
     End Class
 
     ''' <summary>
-    ''' The domain's bindings; its services are bound by the site's own module.
+    ''' The domain's bindings that the site's own module leaves out.
     ''' </summary>
     Public Class InternetTicketingDomainDependencyModule
         Inherits NinjectModule
 
         Public Overrides Sub Load()
+            Bind(Of Configuration.IWebSeatingSettings)().To(Of Configuration.WebSeatingSettings)()
         End Sub
     End Class
 

@@ -1,2 +1,3 @@
 Partial Public Class SelectSeats
+    Inherits System.Web.UI.UserControl
 End Class

@@ -255,7 +255,7 @@ Public Class SelectSeatsDialog
         ' back to CurrentSessionId.
         Dim sessionId As String = If(String.IsNullOrEmpty(RequestSessionId), CStr(order.CurrentSessionId), RequestSessionId)
 
-        Return LoadSession(order.CinemaId, sessionId)
+        Return MyBase.LoadSession(order.CinemaId, sessionId)
     End Function
 
     Private Sub EnsureSeatsAreAvailableToSelect()

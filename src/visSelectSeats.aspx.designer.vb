@@ -52,7 +52,7 @@ Partial Public Class visSelectSeats
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignInRequriedWidget As Global.InternetTicketing.Controls.WebForms.SignInRequiredWidget
+    Protected WithEvents SignInRequriedWidget As Global.norraNix.SignInRequiredWidget
     
     '''<summary>
     '''SelectSeatsPanel control.
@@ -70,7 +70,7 @@ Partial Public Class visSelectSeats
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignInWidget As Global.InternetTicketing.Controls.WebForms.SignInWidget
+    Protected WithEvents SignInWidget As Global.norraNix.SignInWidget
     
     '''<summary>
     '''SignedInWidget control.
@@ -79,7 +79,7 @@ Partial Public Class visSelectSeats
     '''Auto-generated field.
     '''To modify move field declaration from designer file to code-behind file.
     '''</remarks>
-    Protected WithEvents SignedInWidget As Global.InternetTicketing.Controls.WebForms.SignedInWidget
+    Protected WithEvents SignedInWidget As Global.norraNix.SignedInWidget
     
     '''<summary>
     '''divSeatMap control.

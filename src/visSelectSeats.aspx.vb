@@ -244,22 +244,22 @@ Partial Public Class visSelectSeats
             Select Case intResult
                 Case -1
                     LogError("Could not connect to the cinema, check Network Ok, if Ok check SalesServer at Cinema.", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorContactingCinema
+                    ErrorMessage = Localisation.SelectSeats.ErrorContactingCinema
                 Case 1
                     LogError("'Some sort of low level system Error eg database 'down' or 'timeout'", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorContactingCinema
+                    ErrorMessage = Localisation.SelectSeats.ErrorContactingCinema
                 Case 2
                     LogError("WebClient Returned 2 - Invalid seat data, could not set seats.", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorGettingSeats
+                    ErrorMessage = Localisation.SelectSeats.ErrorGettingSeats
                 Case 3
                     LogError("The user has chosen seats that were available at time of getting seat data but have been sold by this or another sales device since then.", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorSeatsNotAvailable
+                    ErrorMessage = Localisation.SelectSeats.ErrorSeatsNotAvailable
                 Case 4
                     LogError("WebClient Returned 4 - Invalid seat data, could not set seats.", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorGettingSeats
+                    ErrorMessage = Localisation.SelectSeats.ErrorGettingSeats
                 Case Else
                     LogError("WebClient Returned " & intResult & " - Unexpected error. Check SalesSrvr and VistaDBEngine logs at cinema. Also check WebClient log at web server", "OrderSeats")
-                    ErrorMessage = SelectSeats.ErrorGettingSeats
+                    ErrorMessage = Localisation.SelectSeats.ErrorGettingSeats
             End Select
 
             ' Repopulate our order object with latest info - this refreshes the order from the db and whips it in our WebFormsOrderVersionTracker
@@ -658,10 +658,10 @@ Partial Public Class visSelectSeats
                 objSeatPlan.SeatMovementType = visWebSeatingControl.SeatingControl.SeatMovementTypeEnum.SameRowAdjacent
             End If
 
-            objSeatPlan.WheelChairSelected = SelectSeats.ValidationWheelchair
-            objSeatPlan.InvalidSeatSelectedMsg = SelectSeats.ValidationInvalidSeat
-            objSeatPlan.InvalidAreaSelectedMsg = SelectSeats.ValidationInvalidArea
-            objSeatPlan.PartiallySelectedSofaMsg = SelectSeats.ValidationFillSofa
+            objSeatPlan.WheelChairSelected = Localisation.SelectSeats.ValidationWheelchair
+            objSeatPlan.InvalidSeatSelectedMsg = Localisation.SelectSeats.ValidationInvalidSeat
+            objSeatPlan.InvalidAreaSelectedMsg = Localisation.SelectSeats.ValidationInvalidArea
+            objSeatPlan.PartiallySelectedSofaMsg = Localisation.SelectSeats.ValidationFillSofa
 
             'Needed to hack this, as I cant find config to describe which set, so that external integrators can
             'choose their preferred setting.
@@ -669,29 +669,29 @@ Partial Public Class visSelectSeats
 
             'Added to implement global client business rules with regards to partial coule and seat gaps.
             objSeatPlan.AllowSingleSeatBetweenSeats = InternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeats
-            objSeatPlan.AllowSingleSeatBetweenSeatsMsg = SelectSeats.ValidationSingleGap
+            objSeatPlan.AllowSingleSeatBetweenSeatsMsg = Localisation.SelectSeats.ValidationSingleGap
             objSeatPlan.AllowSingleSeatGapFromAisle = InternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeatsAndEndOfRow
-            objSeatPlan.AllowSingleSeatGapFromAisleMsg = SelectSeats.ValidationSingleGap
+            objSeatPlan.AllowSingleSeatGapFromAisleMsg = Localisation.SelectSeats.ValidationSingleGap
             objSeatPlan.AllowSingleSeatGapFromSoldSeats = InternetTicketingConfigurationService.AllowSeatGapBetweenSoldAndChosenSeats
-            objSeatPlan.AllowSingleSeatGapFromSoldSeatsMsg = SelectSeats.ValidationSingleGapSold
+            objSeatPlan.AllowSingleSeatGapFromSoldSeatsMsg = Localisation.SelectSeats.ValidationSingleGapSold
             objSeatPlan.SpecialSeatsFollowLogic = specialSeatsFollowLogic
             objSeatPlan.ShowWheelchairSeats = Not _webSeatingSettings.DisplayWheelchairSeatsAsSold
             objSeatPlan.AllowWheelchairSeatPurchase = _webSeatingSettings.AllowWheelchairSeatPurchase
             objSeatPlan.RequireWheelchairToPurchaseCompanionSeat = Not _webSeatingSettings.AllowPurchaseOfCompanionSeatWithoutWheelchairSeat
             objSeatPlan.WarnCompanionSeatWithoutWheelchairSeat = _webSeatingSettings.WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat
-            objSeatPlan.RequireWheelchairToPurchaseCompanionSeatMsg = SelectSeats.ValidationRequireWheelchairToBuyCompanionSeat
-            objSeatPlan.WarnCompanionSeatsRemovedWithWheelchairMsg = SelectSeats.WarnCompanionSeatsRemovedWithWheelchair
-            objSeatPlan.WarnCompanionSeatWithoutWheelchairSeatMsg = SelectSeats.WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat
+            objSeatPlan.RequireWheelchairToPurchaseCompanionSeatMsg = Localisation.SelectSeats.ValidationRequireWheelchairToBuyCompanionSeat
+            objSeatPlan.WarnCompanionSeatsRemovedWithWheelchairMsg = Localisation.SelectSeats.WarnCompanionSeatsRemovedWithWheelchair
+            objSeatPlan.WarnCompanionSeatWithoutWheelchairSeatMsg = Localisation.SelectSeats.WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat
             objSeatPlan.CreateLegacyCompanionSeats = _webSeatingSettings.CreateLegacyCompanionSeats
-            objSeatPlan.MsgIncorrectNumOfSeatsSelected = SelectSeats.ValidationNumberOfSeats
-            objSeatPlan.ValidationMultipleNumberOfSeats = SelectSeats.ValidationMultipleNumberOfSeats
-            objSeatPlan.AllSeatsAllocatedMsg = SelectSeats.ValidationAllSeatsChosen
-            objSeatPlan.UnallocatedAreaSelected = SelectSeats.ValidationUnallocatedArea
-            objSeatPlan.SinglePartiallyFilledSofa = SelectSeats.ValidationSinglePartiallyFilledSofa
+            objSeatPlan.MsgIncorrectNumOfSeatsSelected = Localisation.SelectSeats.ValidationNumberOfSeats
+            objSeatPlan.ValidationMultipleNumberOfSeats = Localisation.SelectSeats.ValidationMultipleNumberOfSeats
+            objSeatPlan.AllSeatsAllocatedMsg = Localisation.SelectSeats.ValidationAllSeatsChosen
+            objSeatPlan.UnallocatedAreaSelected = Localisation.SelectSeats.ValidationUnallocatedArea
+            objSeatPlan.SinglePartiallyFilledSofa = Localisation.SelectSeats.ValidationSinglePartiallyFilledSofa
             ' ToDictionary throws if two area categories share an ID.
             objSeatPlan.AreaCategoryNames = AreaCategories.ToDictionary(Function(a) a.ID, Function(a) a.GetDescription().GetTranslation(IsPrimaryLanguage))
-            objSeatPlan.ChangeAreaGeneric = SelectSeats.ValidationChangeAreaGeneric
-            objSeatPlan.ChangeAreaSpecific = SelectSeats.ValidationChangeAreaSpecific
+            objSeatPlan.ChangeAreaGeneric = Localisation.SelectSeats.ValidationChangeAreaGeneric
+            objSeatPlan.ChangeAreaSpecific = Localisation.SelectSeats.ValidationChangeAreaSpecific
             objSeatPlan.ShowHouseSeats = InternetTicketingConfigurationService.ShowHouseSeats
             objSeatPlan.ShowPlaceholderSeats = Me.ShowPlaceholderSeats
             objSeatPlan.IncludeSeatName = InternetTicketingConfigurationService.IncludeSeatName
@@ -714,12 +714,12 @@ Partial Public Class visSelectSeats
             ' Someone has bought the last ticket.  Show a friendly message.
             HideAllSeatViews = True
             objSeatPlan.Visible = False
-            ErrorMessage = ErrorPage.NoTickets
+            ErrorMessage = Localisation.ErrorPage.NoTickets
         Catch ex As Exception
             _logger.LogMessage(ex.Message)
             objSeatPlan.Visible = False
 
-            ErrorMessage = SelectSeats.ErrorGettingSeats
+            ErrorMessage = Localisation.SelectSeats.ErrorGettingSeats
         End Try
     End Sub
 
@@ -830,7 +830,7 @@ Partial Public Class visSelectSeats
         _orderTicketDomainService.RemoveNewTicketsFromOrder(CInt(_session.SessionId))
 
         If reservationStatus.ValidationError.UnableToAllocateSeats Then
-            ErrorMessage = SelectSeats.ErrorSeatsNotAvailableForReservation
+            ErrorMessage = Localisation.SelectSeats.ErrorSeatsNotAvailableForReservation
         End If
 
         Return False

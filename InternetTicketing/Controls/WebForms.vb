@@ -120,26 +120,40 @@ Namespace Controls.WebForms
                 writer.Write("<p class=""cart-empty"">" & Text("Empty", "Your order is empty.") & "</p></div>")
                 Return
             End If
-            For Each orderSession In Order.Sessions.Where(Function(s) s.Tickets.Any())
-                writer.Write("<div class=""cart-session""><h3>" & HttpUtility.HtmlEncode(orderSession.Session.FilmTitle.GetTranslation(isPrimary)) & "</h3>")
-                writer.Write("<p>" & HttpUtility.HtmlEncode(orderSession.Session.Showtime.ToString("yyyy-MM-dd HH:mm") & ", " & orderSession.Session.ScreenName.GetTranslation(isPrimary)) & "</p>")
+            Dim cart = DependencyModule.Kernel.Get(Of Cart.CartMapper)().MapToCartViewModel(Order, isPrimary)
+            For Each cartSession In cart.Sessions
+                writer.Write("<div class=""cart-session""><h3>" & HttpUtility.HtmlEncode(cartSession.FilmTitle) & "</h3>")
+                writer.Write("<p>" & HttpUtility.HtmlEncode(cartSession.ShowTime.ToString("yyyy-MM-dd HH:mm") & ", " & cartSession.ScreenName) & "</p>")
                 If Not HideTickets Then
                     writer.Write("<ul class=""cart-tickets"">")
-                    For Each ticketGroup In orderSession.Tickets.GroupBy(Function(t) t.TicketTypeCode & "|" & t.PriceEachInCents & "|" & t.VoucherBarcode)
-                        Dim first = ticketGroup.First()
-                        Dim seats = String.Join(", ", ticketGroup.SelectMany(Function(t) t.Seats))
+                    For Each ticket In cartSession.Tickets
                         writer.Write(String.Format("<li><span class=""cart-ticket"">{0} x {1}</span> <span class=""cart-price"">{2}</span>{3}</li>",
-                            ticketGroup.Count(), HttpUtility.HtmlEncode(first.GetDisplayDescription().GetTranslation(isPrimary)),
-                            formatter.FormatCurrency(ticketGroup.Sum(Function(t) CLng(t.PriceEachInCents)), True, Nothing, True),
-                            If(seats = "", "", " <span class=""cart-seats"">" & HttpUtility.HtmlEncode(seats) & "</span>")))
+                            ticket.Quantity, HttpUtility.HtmlEncode(ticket.Description), formatter.FormatCurrency(ticket.TotalPriceInCents, True, Nothing, True),
+                            If(ticket.Seats = "", "", " <span class=""cart-seats"">" & HttpUtility.HtmlEncode(ticket.Seats) & "</span>")))
                     Next
                     writer.Write("</ul>")
                 End If
+                If cartSession.IsDisplayingChangeSeatsLink Then
+                    writer.Write("<a class=""cart-change-seats"" href=""#"" onclick=""Vista.Cart.SelectSeatsDialog.open('" &
+                        HttpUtility.HtmlAttributeEncode(ResolveUrl("~/" & Infrastructure.Routing.TicketingUrls.GetSelectSeatsPopupUrl(CStr(cartSession.SessionId), isPrimary))) & "'); return false;"">" &
+                        Text("ChangeSeats", "Change seats") & "</a>")
+                End If
                 writer.Write("</div>")
             Next
-            writer.Write("<p class=""cart-booking-fee"">" & Text("BookingFee", "Booking fee") & " <span>" & formatter.FormatCurrency(Order.BookingFeeInCents, True, Nothing, True) & "</span></p>")
-            writer.Write("<p class=""cart-total"">" & Text("Total", "Total") & " <span>" & formatter.FormatCurrency(Order.TotalPrice, True, Nothing, True) & "</span></p></div>")
+            writer.Write("<p class=""cart-booking-fee"">" & Text("BookingFee", "Booking fee") & " <span>" & formatter.FormatCurrency(cart.BookingFeeInCents, True, Nothing, True) & "</span></p>")
+            writer.Write("<p class=""cart-total"">" & Text("Total", "Total") & " <span>" & formatter.FormatCurrency(cart.TotalInCents, True, Nothing, True) & "</span></p></div>")
+            writer.Write(DialogScript)
         End Sub
+
+        ''' <summary>
+        ''' Opens the change-seats page over the page in a frame; the page closes it when the seats are
+        ''' saved, and the cart is shown again.
+        ''' </summary>
+        Private Const DialogScript As String =
+            "<script>window.Vista = window.Vista || {}; Vista.Cart = Vista.Cart || {}; Vista.Cart.SelectSeatsDialog = {" &
+            "open: function (url) { var frame = document.createElement('iframe'); frame.id = 'select-seats-dialog'; frame.src = url; " &
+            "frame.style.cssText = 'position:fixed;top:5%;left:5%;width:90%;height:90%;background:#fff;border:1px solid #888'; document.body.appendChild(frame); }, " &
+            "close: function () { var frame = document.getElementById('select-seats-dialog'); if (frame) frame.parentNode.removeChild(frame); window.location.reload(); } };</script>"
     End Class
 
 End Namespace

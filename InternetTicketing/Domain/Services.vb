@@ -20,6 +20,20 @@ Namespace Domain.Services
         ReadOnly Property SalesChannel As String
         ReadOnly Property ThirdPartySignInUri As String
         ReadOnly Property ThirdPartySignOutUri As String
+        ReadOnly Property ClientId As String
+        ReadOnly Property ShowSessionDetailsOnSeatSelection As Boolean
+        ReadOnly Property OnlyDisplayAreasWithTickets As Boolean
+        ReadOnly Property DisplayPlaceholderSeats As Boolean
+        ReadOnly Property ShowHouseSeats As Boolean
+        ReadOnly Property IncludeSeatName As Boolean
+        ReadOnly Property IncludeRowDescription As Boolean
+        ReadOnly Property ImageSizes As String
+        ReadOnly Property AllowSeatGapBetweenChosenSeats As Boolean
+        ReadOnly Property AllowSeatGapBetweenChosenSeatsAndEndOfRow As Boolean
+        ReadOnly Property AllowSeatGapBetweenSoldAndChosenSeats As Boolean
+        ReadOnly Property AllowPartSeatSelectionForUnusedSofas As Boolean
+        ReadOnly Property AllowPartSeatSelectionForUsedSofas As Boolean
+        ReadOnly Property DisplayPayWithPointsPage As Boolean
     End Interface
 
     Public Interface ISalesAvailabilitySecurityOverrideService
@@ -133,7 +147,7 @@ Namespace Domain.Services
             End Get
         End Property
 
-        Public ReadOnly Property ClientId As String Implements IClientApplicationConfigurationService.ClientId
+        Public ReadOnly Property ClientId As String Implements IClientApplicationConfigurationService.ClientId, IInternetTicketingConfigurationService.ClientId
             Get
                 Return Setting("ClientID")
             End Get
@@ -167,6 +181,85 @@ Namespace Domain.Services
         Public ReadOnly Property ThirdPartySignOutUri As String Implements IInternetTicketingConfigurationService.ThirdPartySignOutUri
             Get
                 Return Setting("ThirdPartySignOutUri")
+            End Get
+        End Property
+
+        Public ReadOnly Property ShowSessionDetailsOnSeatSelection As Boolean Implements IInternetTicketingConfigurationService.ShowSessionDetailsOnSeatSelection
+            Get
+                Return IsOn("ShowSessionDetailsOnSeatSelection")
+            End Get
+        End Property
+
+        Public ReadOnly Property OnlyDisplayAreasWithTickets As Boolean Implements IInternetTicketingConfigurationService.OnlyDisplayAreasWithTickets
+            Get
+                Return IsOn("OnlyDisplayAreasWithTickets")
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayPlaceholderSeats As Boolean Implements IInternetTicketingConfigurationService.DisplayPlaceholderSeats
+            Get
+                Return IsOn("DisplayPlaceholderSeats")
+            End Get
+        End Property
+
+        Public ReadOnly Property ShowHouseSeats As Boolean Implements IInternetTicketingConfigurationService.ShowHouseSeats
+            Get
+                Return IsOn("ShowHouseSeats")
+            End Get
+        End Property
+
+        Public ReadOnly Property IncludeSeatName As Boolean Implements IInternetTicketingConfigurationService.IncludeSeatName
+            Get
+                Return IsOn("IncludeSeatName")
+            End Get
+        End Property
+
+        Public ReadOnly Property IncludeRowDescription As Boolean Implements IInternetTicketingConfigurationService.IncludeRowDescription
+            Get
+                Return IsOn("IncludeRowDescription")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowSeatGapBetweenChosenSeats As Boolean Implements IInternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeats
+            Get
+                Return IsOn("AllowSeatGapBetweenChosenSeats")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowSeatGapBetweenChosenSeatsAndEndOfRow As Boolean Implements IInternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeatsAndEndOfRow
+            Get
+                Return IsOn("AllowSeatGapBetweenChosenSeatsAndEndOfRow")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowSeatGapBetweenSoldAndChosenSeats As Boolean Implements IInternetTicketingConfigurationService.AllowSeatGapBetweenSoldAndChosenSeats
+            Get
+                Return IsOn("AllowSeatGapBetweenSoldAndChosenSeats")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowPartSeatSelectionForUnusedSofas As Boolean Implements IInternetTicketingConfigurationService.AllowPartSeatSelectionForUnusedSofas
+            Get
+                Return IsOn("AllowPartSeatSelectionForUnusedSofas")
+            End Get
+        End Property
+
+        Public ReadOnly Property AllowPartSeatSelectionForUsedSofas As Boolean Implements IInternetTicketingConfigurationService.AllowPartSeatSelectionForUsedSofas
+            Get
+                Return IsOn("AllowPartSeatSelectionForUsedSofas")
+            End Get
+        End Property
+
+        Public ReadOnly Property DisplayPayWithPointsPage As Boolean Implements IInternetTicketingConfigurationService.DisplayPayWithPointsPage
+            Get
+                Return IsOn("DisplayPayWithPointsPage")
+            End Get
+        End Property
+
+        ''' <summary>The seat image sizes the map offers, as "20|25|30".</summary>
+        Public ReadOnly Property ImageSizes As String Implements IInternetTicketingConfigurationService.ImageSizes
+            Get
+                Return Setting("ImageSizes")
             End Get
         End Property
     End Class

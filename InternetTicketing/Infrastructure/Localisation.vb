@@ -264,6 +264,135 @@ Namespace Infrastructure.Localisation
     End Class
 
     ''' <summary>
+    ''' Texts of section [SelectSeats] in the language files.
+    ''' </summary>
+    Public Class SelectSeats
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("SelectSeats", key)
+        End Function
+
+        Public Shared ReadOnly Property ErrorContactingCinema As String
+            Get
+                Return Text("ErrorContactingCinema")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorGettingSeats As String
+            Get
+                Return Text("ErrorGettingSeats")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorSeatsNotAvailable As String
+            Get
+                Return Text("ErrorSeatsNotAvailable")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorSeatsNotAvailableForReservation As String
+            Get
+                Return Text("ErrorSeatsNotAvailableForReservation")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationWheelchair As String
+            Get
+                Return Text("ValidationWheelchair")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationInvalidSeat As String
+            Get
+                Return Text("ValidationInvalidSeat")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationInvalidArea As String
+            Get
+                Return Text("ValidationInvalidArea")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationFillSofa As String
+            Get
+                Return Text("ValidationFillSofa")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationSingleGap As String
+            Get
+                Return Text("ValidationSingleGap")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationSingleGapSold As String
+            Get
+                Return Text("ValidationSingleGapSold")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationRequireWheelchairToBuyCompanionSeat As String
+            Get
+                Return Text("ValidationRequireWheelchairToBuyCompanionSeat")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property WarnCompanionSeatsRemovedWithWheelchair As String
+            Get
+                Return Text("WarnCompanionSeatsRemovedWithWheelchair")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat As String
+            Get
+                Return Text("WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationNumberOfSeats As String
+            Get
+                Return Text("ValidationNumberOfSeats")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationMultipleNumberOfSeats As String
+            Get
+                Return Text("ValidationMultipleNumberOfSeats")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationAllSeatsChosen As String
+            Get
+                Return Text("ValidationAllSeatsChosen")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationUnallocatedArea As String
+            Get
+                Return Text("ValidationUnallocatedArea")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationSinglePartiallyFilledSofa As String
+            Get
+                Return Text("ValidationSinglePartiallyFilledSofa")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationChangeAreaGeneric As String
+            Get
+                Return Text("ValidationChangeAreaGeneric")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ValidationChangeAreaSpecific As String
+            Get
+                Return Text("ValidationChangeAreaSpecific")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Texts of section [LoyaltySignIn] in the language files.
     ''' </summary>
     Public Class LoyaltySignIn

@@ -73,6 +73,19 @@ Namespace Infrastructure.Routing
             Return WithLanguage(Pages.SelectSeatsUrl & "?cinemacode=" & HttpUtility.UrlEncode(cinemaId) & "&txtSessionId=" & HttpUtility.UrlEncode(sessionId), isPrimaryLanguage)
         End Function
 
+        Public Shared Function GetSelectTicketsUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.SelectTicketsUrl, isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetSelectConcessionsUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.SelectConcessionsUrl, isPrimaryLanguage)
+        End Function
+
+        ''' <summary>The cart's pop-up for changing the seats of one of the order's sessions.</summary>
+        Public Shared Function GetSelectSeatsPopupUrl(sessionId As String, isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.SelectSeatsDialogUrl & "?txtSessionId=" & HttpUtility.UrlEncode(sessionId), isPrimaryLanguage)
+        End Function
+
         Public Shared Function GetConfirmUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.ConfirmUrl, isPrimaryLanguage)
         End Function

@@ -16,4 +16,15 @@ Namespace Global.visVSSProxy
         Public Property ReturnCode As Integer
     End Class
 
+    ''' <summary>
+    ''' The session has no seats left to sell.
+    ''' </summary>
+    Public Class SessionSoldOutException
+        Inherits Exception
+
+        Public Sub New(message As String)
+            MyBase.New(message)
+        End Sub
+    End Class
+
 End Namespace

@@ -1,15 +1,10 @@
 Public Class SelectTicketsTests
     Private Const Session1002 As String = "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1002"
 
-    Private Shared Function Order(client As HttpClient, url As String, ParamArray tickets As String()) As HttpResponseMessage
-        Dim page = client.GetStringAsync(url).Result
-        Return PostBack(client, url, page, "ibtnOrderTickets", tickets)
-    End Function
-
     <Fact>
     Public Sub ChosenTicketsAreBookedAndReplacedWhenChosenAgain()
         Dim client = NewClient()
-        Dim response = Order(client, Session1002, "ticket-0001;rid-;seq-0=2", "ticket-0002;rid-;seq-0=1")
+        Dim response = OrderTickets(client, Session1002, "ticket-0001;rid-;seq-0=2", "ticket-0002;rid-;seq-0=1")
         Assert.Equal("/visSelectSeats.aspx?visLang=1", response.Headers.Location.OriginalString)
         Dim page = GetPage(client, Session1002)
         Assert.Contains("2 x Adult", page)
@@ -17,7 +12,7 @@ Public Class SelectTicketsTests
         Assert.Contains("Booking fee <span>kr 30.00", page)
         Assert.Contains("Total <span>kr 395.00", page)
 
-        Order(client, Session1002, "ticket-0003;rid-;seq-0=1")
+        OrderTickets(client, Session1002, "ticket-0003;rid-;seq-0=1")
         page = GetPage(client, Session1002)
         Assert.DoesNotContain("x Adult", page)
         Assert.Contains("1 x Senior", page)
@@ -26,19 +21,19 @@ Public Class SelectTicketsTests
 
     <Fact>
     Public Sub FreeSeatingWithoutConcessionsGoesOnToConfirm()
-        Dim response = Order(NewClient(), "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=2")
+        Dim response = OrderTickets(NewClient(), "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=2")
         Assert.Equal("/Confirm.aspx", response.Headers.Location.OriginalString)
     End Sub
 
     <Fact>
     Public Sub RejectedTicketsKeepThePageWithTheReason()
-        Dim tooMany = Order(NewClient(), Session1002, "ticket-0001;rid-;seq-0=11").Content.ReadAsStringAsync().Result
+        Dim tooMany = OrderTickets(NewClient(), Session1002, "ticket-0001;rid-;seq-0=11").Content.ReadAsStringAsync().Result
         Assert.Contains("You can order at most 10 tickets in one order.", tooMany)
-        Dim twoAreas = Order(NewClient(), Session1002, "ticket-0001;rid-;seq-0=1", "ticket-0005;rid-;seq-0=1").Content.ReadAsStringAsync().Result
+        Dim twoAreas = OrderTickets(NewClient(), Session1002, "ticket-0001;rid-;seq-0=1", "ticket-0005;rid-;seq-0=1").Content.ReadAsStringAsync().Result
         Assert.Contains("All tickets for a session must be in the same seating area.", twoAreas)
-        Dim soldOut = Order(NewClient(), "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1005", "ticket-0001;rid-;seq-0=1").Content.ReadAsStringAsync().Result
+        Dim soldOut = OrderTickets(NewClient(), "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1005", "ticket-0001;rid-;seq-0=1").Content.ReadAsStringAsync().Result
         Assert.Contains("There are not enough tickets left for this session.", soldOut)
-        Dim noTickets = Order(NewClient(), Session1002)
+        Dim noTickets = OrderTickets(NewClient(), Session1002)
         Assert.Equal(Net.HttpStatusCode.OK, noTickets.StatusCode)
     End Sub
 

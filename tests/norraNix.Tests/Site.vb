@@ -6,6 +6,9 @@ Imports System.Text.RegularExpressions
 Public Module Site
     Public ReadOnly Property BaseUrl As String = If(Environment.GetEnvironmentVariable("SITE_URL"), "http://127.0.0.1:8080/").TrimEnd("/"c) & "/"
 
+    ''' <summary>The copy of the site set up for seat-first ordering.</summary>
+    Public ReadOnly Property SeatFirstBaseUrl As String = If(Environment.GetEnvironmentVariable("SEAT_FIRST_SITE_URL"), "http://127.0.0.1:8092/").TrimEnd("/"c) & "/"
+
     ''' <summary>
     ''' The src folder of this checkout.
     ''' </summary>
@@ -22,8 +25,15 @@ Public Module Site
     ''' <summary>
     ''' A client with its own cookies that does not follow redirects.
     ''' </summary>
-    Public Function NewClient() As HttpClient
-        Return New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New Net.CookieContainer()}) With {.BaseAddress = New Uri(BaseUrl)}
+    Public Function NewClient(Optional baseUrl As String = Nothing) As HttpClient
+        Return New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New Net.CookieContainer()}) With {.BaseAddress = New Uri(If(baseUrl, Site.BaseUrl))}
+    End Function
+
+    ''' <summary>
+    ''' Orders tickets ("ticket-code;rid-;seq-0=quantity") on a session's ticket page.
+    ''' </summary>
+    Public Function OrderTickets(client As HttpClient, url As String, ParamArray tickets As String()) As HttpResponseMessage
+        Return PostBack(client, url, client.GetStringAsync(url).Result, "ibtnOrderTickets", tickets)
     End Function
 
     Public Function GetPage(client As HttpClient, url As String) As String

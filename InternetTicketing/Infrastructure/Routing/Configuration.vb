@@ -42,7 +42,10 @@ Namespace Infrastructure.Routing.Configuration
     Public Interface ITicketingPagesPathConfiguration
         ReadOnly Property OnlineShopUrl As String
         ReadOnly Property OrderCartUrl As String
+        ReadOnly Property SelectTicketsUrl As String
         ReadOnly Property SelectSeatsUrl As String
+        ReadOnly Property SelectSeatsDialogUrl As String
+        ReadOnly Property SelectConcessionsUrl As String
         ReadOnly Property ConfirmUrl As String
         ReadOnly Property TimeoutUrl As String
     End Interface
@@ -116,9 +119,27 @@ Namespace Infrastructure.Routing.Configuration
             End Get
         End Property
 
+        Public ReadOnly Property SelectTicketsUrl As String Implements ITicketingPagesPathConfiguration.SelectTicketsUrl
+            Get
+                Return _pageUrl("SelectTickets", "visSelectTickets.aspx")
+            End Get
+        End Property
+
         Public ReadOnly Property SelectSeatsUrl As String Implements ITicketingPagesPathConfiguration.SelectSeatsUrl
             Get
                 Return _pageUrl("SelectSeats", "visSelectSeats.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectSeatsDialogUrl As String Implements ITicketingPagesPathConfiguration.SelectSeatsDialogUrl
+            Get
+                Return _pageUrl("SelectSeatsDialog", "SelectSeatsDialog.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property SelectConcessionsUrl As String Implements ITicketingPagesPathConfiguration.SelectConcessionsUrl
+            Get
+                Return _pageUrl("SelectConcessions", "visSelectConcessions.aspx")
             End Get
         End Property
 

@@ -14,6 +14,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IAreaCategoryRepository
+        Function GetByCinema(cinemaId As String) As IEnumerable(Of AreaCategory)
     End Interface
 
     Public Interface IAttributeRepository

@@ -60,6 +60,7 @@ Namespace Connect.Services
         ReadOnly Property LoyaltySignInUsingEmail As Boolean
         ReadOnly Property TicketFeeDisplayMode As ETicketFeeDisplayMode
         ReadOnly Property VoucherTextFormat As VoucherTextFormat
+        ReadOnly Property PrimaryLanguageCultureInfo As CultureInfo
     End Interface
 
     Public Interface IConfirmOrderFieldConfigurationService
@@ -196,6 +197,7 @@ Namespace Connect.Services
     End Class
 
     Public Class ReserveSeatsAtCinemaResult
+        Public Property UnableToAllocateSeats As Boolean
     End Class
 
     Public Interface IOrderTimeoutService
@@ -218,6 +220,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ISessionAreaCategoryService
+        Function GetIsAllocatedByCinemaSession(session As Session) As IDictionary(Of String, Boolean)
     End Interface
 
     Public Interface ISessionExpiryService
@@ -401,6 +404,12 @@ Namespace Connect.Services
         Public ReadOnly Property VoucherTextFormat As VoucherTextFormat Implements IConfigurationService.VoucherTextFormat
             Get
                 Return DirectCast([Enum].Parse(GetType(VoucherTextFormat), Setting("VoucherTextFormat")), VoucherTextFormat)
+            End Get
+        End Property
+
+        Public ReadOnly Property PrimaryLanguageCultureInfo As CultureInfo Implements IConfigurationService.PrimaryLanguageCultureInfo
+            Get
+                Return CultureInfo.GetCultureInfo(PrimaryDataLanguage)
             End Get
         End Property
     End Class
@@ -591,7 +600,8 @@ Namespace Connect.Services
         End Function
 
         Public Function ValidateReserveSeatsAtCinemaResult(returnCode As Integer) As ValidationResult(Of ReserveSeatsAtCinemaResult) Implements IOrderTicketsValidationService.ValidateReserveSeatsAtCinemaResult
-            Throw New NotImplementedException("Choosing seats: visSelectSeats.aspx, SelectSeatsDialog.aspx, and the seat-map control")
+            If returnCode = StandIn.CinemaServer.SeatsOk Then Return New ValidationResult(Of ReserveSeatsAtCinemaResult)()
+            Return Invalid(New ReserveSeatsAtCinemaResult With {.UnableToAllocateSeats = True})
         End Function
 
         Private Shared Function Invalid(Of T)(validationError As T) As ValidationResult(Of T)
@@ -637,6 +647,15 @@ Namespace Connect.Services
 
     Public Class SessionAreaCategoryService
         Implements ISessionAreaCategoryService
+
+        ''' <summary>
+        ''' For each area category of the session's screen, whether its seats are allocated.
+        ''' </summary>
+        Public Function GetIsAllocatedByCinemaSession(session As Session) As IDictionary(Of String, Boolean) Implements ISessionAreaCategoryService.GetIsAllocatedByCinemaSession
+            Dim server = StandIn.CinemaServer.Current
+            Dim sessionData = server.FindSession(CInt(session.SessionId))
+            Return server.GetScreen(sessionData).Areas.Select(Function(a) a.CategoryCode).Distinct().ToDictionary(Function(code) code, Function(code) sessionData.IsAllocatedSeating)
+        End Function
     End Class
 
     Public Class SessionExpiryService

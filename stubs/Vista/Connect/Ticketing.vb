@@ -7,6 +7,7 @@ Namespace Connect
         Public Property ID As String
         Public Property Name As Translation
         Public Property HasConcessions As Boolean
+        Public Property DisplaySofaSeats As Boolean
 
         Public Function GetDisplayName() As Translation
             Return Name
@@ -61,9 +62,22 @@ Namespace Connect
     End Class
 
     Public Enum ThirdPartyMemberTicketTypes
+        Undefined
         Loyalty
         TwoStepAuthorised
     End Enum
+
+    ''' <summary>
+    ''' A kind of seating area of a cinema (stalls, lounge...).
+    ''' </summary>
+    Public Class AreaCategory
+        Public Property ID As String
+        Public Property Description As Translation
+
+        Public Function GetDescription() As Translation
+            Return Description
+        End Function
+    End Class
 
     ''' <summary>
     ''' A ticket type on sale for a session, with its price (which includes its ticket fee).
@@ -79,6 +93,8 @@ Namespace Connect
         Public Property AreaCategoryCode As String
         Public Property AreaCategorySequence As Integer
         Public Property SeatCount As Integer = 1
+        Public Property IsPackageTicket As Boolean
+        Public Property DisplaySequence As Integer
         Public Property IsAllocatableSeating As Boolean
         Public Property IsDynamicallyPriced As Boolean
         Public Property LoyaltyRecognitionId As String = ""
@@ -173,6 +189,8 @@ Namespace Connect
         Public Property Id As Integer
         Public Property Session As Session
         Public Property Tickets As New List(Of Ticket)
+        ''' <summary>The visitor has chosen the session's seats (they may be reserved, not yet booked).</summary>
+        Public Property SeatSelectionDone As Boolean
 
         ''' <summary>Seats can be chosen when the session allocates seats and a ticket takes them.</summary>
         Public ReadOnly Property IsSeatSelectionAvailable As Boolean
@@ -189,7 +207,8 @@ Namespace Connect
 
         Public ReadOnly Property HasSelectedAllSeats As Boolean
             Get
-                Return Tickets.Where(Function(t) t.IsAllocatedSeat).All(Function(t) t.Seats.Count = t.SeatCount)
+                Dim allocated = Tickets.Where(Function(t) t.IsAllocatedSeat).ToList()
+                Return SeatSelectionDone OrElse (allocated.Any() AndAlso allocated.All(Function(t) t.Seats.Count = t.SeatCount))
             End Get
         End Property
     End Class

@@ -112,6 +112,10 @@ Namespace Connect.WebClient
             Throw New NotImplementedException("External-card confirm flow: visWebPaymentConfirm.aspx with the visOrderSummary.ascx cart summary")
         End Function
 
+        Public Function IsCinemaLoyaltyEnabled(cinemaId As String) As Boolean
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
+
         Public Function GetPrintStream(browserSessionId As String, printDocumentType As String, ByRef message As String) As DataSet
             Throw New NotImplementedException("Print-at-home tickets: visPrintAtHome.aspx, PrintAtHomePdfGenerator and the ceTe.DynamicPDF replacement")
         End Function
@@ -291,8 +295,38 @@ Namespace Connect.WebClient
             Return returnCode
         End Function
 
-        Public Function SetSelectedSeats(sessionId As Integer, seatData As String, scratchFile As String) As Integer
-            Throw New NotImplementedException("Choosing seats: visSelectSeats.aspx, SelectSeatsDialog.aspx, and the seat-map control")
+        ''' <summary>
+        ''' Gives the session's tickets the chosen seats ("|count|category|area|row|column|..."); 0 for
+        ''' success, 3 when a seat has gone, 4 when the seats do not fit the tickets.
+        ''' </summary>
+        Public Function SetSelectedSeats(sessionId As Integer, seatData As String, ByRef outcome As String) As Integer
+            Dim returnCode = CinemaServer.Current.SetSelectedSeats(_record, sessionId, seatData)
+            outcome = If(returnCode = CinemaServer.SeatsOk, "OK", "The cinema could not give the tickets these seats (code " & returnCode & ").")
+            Return returnCode
+        End Function
+
+        ''' <summary>The temporary sales-server transaction that holds reserved seats.</summary>
+        Public ReadOnly Property TransIdTemp As String
+            Get
+                Return _record.TempTransactionId
+            End Get
+        End Property
+
+        Public Sub SetTempTransId(tempTransactionId As String)
+            _record.TempTransactionId = tempTransactionId
+        End Sub
+
+        ''' <summary>
+        ''' Keeps the order's sales-server transaction going; the stand-in's transactions do not lapse,
+        ''' so no buyer confirmation is ever needed.
+        ''' </summary>
+        Public Function TransContinue(ByRef buyerConfirmationRequired As String) As Integer
+            buyerConfirmationRequired = "N"
+            Return 0
+        End Function
+
+        Public Function ItemsAvailableForLtyPointsDiscountPayment(ByRef concessionItems As ArrayList, ByRef ticketItems As ArrayList) As Boolean
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
 
         ''' <summary>The signed-in loyalty member the order is for, if any.</summary>
@@ -321,14 +355,14 @@ Namespace Connect.WebClient
 
         Default Public ReadOnly Property Item(index As Integer) As Session
             Get
-                Return New Session(_order.Record.Sessions(index))
+                Return New Session(_order.Record, _order.Record.Sessions(index))
             End Get
         End Property
 
         ''' <summary>The order's session with this id, or Nothing.</summary>
         Public Function Session(sessionId As Integer) As Session
             Dim record = _order.Record.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
-            Return If(record Is Nothing, Nothing, New Session(record))
+            Return If(record Is Nothing, Nothing, New Session(_order.Record, record))
         End Function
 
         ''' <summary>Adds the session to the order (once) and returns it; Nothing for an unknown session.</summary>
@@ -340,11 +374,104 @@ Namespace Connect.WebClient
     End Class
 
     Public Class Session
+        Private ReadOnly _order As OrderRecord
         Private ReadOnly _record As OrderSessionRecord
 
-        Friend Sub New(record As OrderSessionRecord)
+        Friend Sub New(order As OrderRecord, record As OrderSessionRecord)
+            _order = order
             _record = record
         End Sub
+
+        Public ReadOnly Property FilmTitle As String
+            Get
+                Dim server = CinemaServer.Current
+                Return server.FindFilm(server.FindSession(_record.SessionId).FilmId).Title
+            End Get
+        End Property
+
+        Public ReadOnly Property AltFilmTitle As String
+            Get
+                Dim server = CinemaServer.Current
+                Return server.FindFilm(server.FindSession(_record.SessionId).FilmId).TitleAlt
+            End Get
+        End Property
+
+        ''' <summary>"Y" once the visitor has chosen the session's seats.</summary>
+        Public Property SeatSelectionDone As String
+            Get
+                Return _record.SeatSelectionDone
+            End Get
+            Set(value As String)
+                _record.SeatSelectionDone = value
+            End Set
+        End Property
+
+        ''' <summary>
+        ''' Seats are chosen: the visitor said so, or every ticket that takes seats has them.
+        ''' </summary>
+        Public ReadOnly Property SeatsSelected As Boolean
+            Get
+                Dim allocatable = _record.Tickets.Where(Function(t) t.IsAllocatable).ToList()
+                Return _record.SeatSelectionDone = "Y" OrElse (allocatable.Any() AndAlso allocatable.All(Function(t) t.Seats.Count = t.SeatCount))
+            End Get
+        End Property
+
+        ''' <summary>Some booked ticket holds its seats.</summary>
+        Public ReadOnly Property SeatsOrdered As Boolean
+            Get
+                Return _record.Tickets.Any(Function(t) t.IsOrdered AndAlso t.Seats.Any())
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The session's seat plan as the visitor sees it: the order's own seats (booked or reserved),
+        ''' the seats others hold, and how many seats to choose per area category.
+        ''' </summary>
+        Public Function GetSeatingModel(request As Services.Requests.GetLayoutDataRequest) As visSeatingData.Theatre
+            Dim server = CinemaServer.Current
+            Dim session = server.FindSession(_record.SessionId)
+            If session.SoldOut Then Throw New visVSSProxy.SessionSoldOutException("Session " & session.Id & " is sold out.")
+            Dim free = New HashSet(Of String)(server.GetFreeSeats(session, _order.UserSessionId).Select(Function(f) f.Key))
+            Dim own = New HashSet(Of String)(_record.Tickets.SelectMany(Function(t) t.Seats))
+            own.UnionWith(server.GetReservedSeats(_order.TempTransactionId, session.Id))
+            Dim theatre As New visSeatingData.Theatre
+            For Each area In server.GetScreen(session).Areas
+                Dim category As visSeatingData.AreaCategory = Nothing
+                If Not theatre.AreaCategories.TryGetValue(area.CategoryCode, category) Then
+                    category = New visSeatingData.AreaCategory With {.AreaCategoryCode = area.CategoryCode, .Name = area.Name,
+                        .SeatsToAllocate = _record.Tickets.Where(Function(t) t.IsAllocatable AndAlso t.AreaCategoryCode = area.CategoryCode).Sum(Function(t) t.SeatCount)}
+                    theatre.AreaCategories.Add(area.CategoryCode, category)
+                End If
+                Dim seatArea As New visSeatingData.Area With {.Number = area.Number}
+                For Each row In area.Rows
+                    Dim seatRow As New visSeatingData.Row With {.Index = row.Index, .PhysicalName = row.Id}
+                    For column = 1 To row.Seats.Max(Function(p) p.Column)
+                        Dim place = row.Seats.FirstOrDefault(Function(p) p.Column = column)
+                        If place Is Nothing Then
+                            seatRow.Seats.Add(Nothing)
+                            Continue For
+                        End If
+                        Dim key = CinemaServer.SeatKey(area.Number, row.Id, place.Number)
+                        seatRow.Seats.Add(New visSeatingData.Seat With {.Name = place.Number, .ColumnIndex = place.Column,
+                            .Status = If(place.Unavailable, visSeatingData.SeatStatus.Unavailable, If(own.Contains(key), visSeatingData.SeatStatus.Own, If(free.Contains(key), visSeatingData.SeatStatus.Free, visSeatingData.SeatStatus.Taken)))})
+                    Next
+                    If request.IncludePrioritySeats Then
+                        For Each seat In seatRow.Seats.Where(Function(s) s IsNot Nothing)
+                            Dim partner = row.Seats.First(Function(p) p.Column = seat.ColumnIndex).SofaPartner
+                            If partner IsNot Nothing Then seat.SeatsInGroup = seatRow.Seats.Where(Function(s) s IsNot Nothing AndAlso (s Is seat OrElse s.Name = partner)).ToList()
+                        Next
+                    End If
+                    seatArea.Rows.Add(seatRow)
+                Next
+                category.Areas.Add(seatArea)
+            Next
+            If request.OnlyAreasWithTickets AndAlso Not request.IsSeatFirstOrder Then
+                For Each code In theatre.AreaCategories.Where(Function(c) c.Value.SeatsToAllocate = 0).Select(Function(c) c.Key).ToList()
+                    theatre.AreaCategories.Remove(code)
+                Next
+            End If
+            Return theatre
+        End Function
 
         Public ReadOnly Property SessionId As Integer
             Get
@@ -371,6 +498,35 @@ Namespace Connect.WebClient
             End Get
         End Property
     End Class
+
+    Namespace Services.Requests
+
+        ''' <summary>
+        ''' What a seat plan request asks the sales server for.
+        ''' </summary>
+        Public Class GetLayoutDataRequest
+            Public Sub New(includeHouseSeats As Boolean, includeSeatStatus As Boolean, includePrioritySeats As Boolean, onlyAreasWithTickets As Boolean, includeSeatName As Boolean, isSeatFirstOrder As Boolean, includeRowNames As Boolean)
+                Me.IncludeHouseSeats = includeHouseSeats
+                Me.IncludeSeatStatus = includeSeatStatus
+                Me.IncludePrioritySeats = includePrioritySeats
+                Me.OnlyAreasWithTickets = onlyAreasWithTickets
+                Me.IncludeSeatName = includeSeatName
+                Me.IsSeatFirstOrder = isSeatFirstOrder
+                Me.IncludeRowNames = includeRowNames
+            End Sub
+
+            Public ReadOnly Property IncludeHouseSeats As Boolean
+            Public ReadOnly Property IncludeSeatStatus As Boolean
+            ''' <summary>Sofas are returned as seat groups.</summary>
+            Public ReadOnly Property IncludePrioritySeats As Boolean
+            ''' <summary>Only the area categories the order's tickets take seats in.</summary>
+            Public ReadOnly Property OnlyAreasWithTickets As Boolean
+            Public ReadOnly Property IncludeSeatName As Boolean
+            Public ReadOnly Property IsSeatFirstOrder As Boolean
+            Public ReadOnly Property IncludeRowNames As Boolean
+        End Class
+
+    End Namespace
 
     ''' <summary>
     ''' The tickets of one session of a web-client order.

@@ -17,8 +17,15 @@ Namespace Global.StandIn
         Public Const BookingInsufficientSeats As Integer = 1
         Public Const BookingMemberRequired As Integer = 2
 
+        ''' <summary>Sales-server answers to a seat request.</summary>
+        Public Const SeatsOk As Integer = 0
+        Public Const SeatsUnavailable As Integer = 3
+        Public Const SeatsInvalid As Integer = 4
+
         Private ReadOnly _dataFolder As String
         Private ReadOnly _orders As New Dictionary(Of String, OrderRecord)
+        ''' <summary>Seats held by temporary sales-server transactions, by transaction and session.</summary>
+        Private ReadOnly _reservations As New Dictionary(Of String, Dictionary(Of Integer, List(Of String)))
         Private _nextTicketId As Integer
 
         ''' <summary>System settings of the order database, by name.</summary>
@@ -214,14 +221,125 @@ Namespace Global.StandIn
 #Region "Sales server"
 
         ''' <summary>
-        ''' Seats that other orders hold for the session, as "area|row|seat".
+        ''' Seats that other orders, and other orders' seat reservations, hold for the session, as
+        ''' "area|row|seat".
         ''' </summary>
         Public Function GetTakenSeats(sessionId As Integer, excludingUserSessionId As String) As HashSet(Of String)
             SyncLock _orders
-                Return New HashSet(Of String)(From o In _orders.Values Where o.UserSessionId <> excludingUserSessionId
-                                              From s In o.Sessions Where s.SessionId = sessionId
-                                              From t In s.Tickets From seat In t.Seats Select seat)
+                Dim ownTransaction = If(_orders.ContainsKey(If(excludingUserSessionId, "")), _orders(excludingUserSessionId).TempTransactionId, Nothing)
+                Dim taken = New HashSet(Of String)(From o In _orders.Values Where o.UserSessionId <> excludingUserSessionId
+                                                   From s In o.Sessions Where s.SessionId = sessionId
+                                                   From t In s.Tickets From seat In t.Seats Select seat)
+                For Each reservation In _reservations.Where(Function(r) r.Key <> ownTransaction AndAlso r.Value.ContainsKey(sessionId))
+                    taken.UnionWith(reservation.Value(sessionId))
+                Next
+                Return taken
             End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' The seats a seat-data string names ("|count|category|area|row|column|..."), as
+        ''' "area|row|seat"; Nothing when it is malformed or names a seat the plan does not have.
+        ''' </summary>
+        Public Function ParseSeatData(session As SessionData, seatData As String) As List(Of String)
+            Dim parts = If(seatData, "").Split(New Char() {"|"c}, StringSplitOptions.RemoveEmptyEntries)
+            Dim count As Integer
+            If parts.Length = 0 OrElse Not Integer.TryParse(parts(0), count) OrElse parts.Length <> 1 + count * 4 Then Return Nothing
+            Dim seats As New List(Of String)
+            Dim screen = GetScreen(session)
+            For i = 0 To count - 1
+                Dim areaNumber, rowIndex, column As Integer
+                If Not Integer.TryParse(parts(2 + i * 4), areaNumber) OrElse Not Integer.TryParse(parts(3 + i * 4), rowIndex) OrElse Not Integer.TryParse(parts(4 + i * 4), column) Then Return Nothing
+                Dim area = screen.Areas.FirstOrDefault(Function(a) a.Number = areaNumber AndAlso a.CategoryCode = parts(1 + i * 4))
+                Dim row = If(area Is Nothing, Nothing, area.Rows.FirstOrDefault(Function(r) r.Index = rowIndex))
+                Dim seat = If(row Is Nothing, Nothing, row.Seats.FirstOrDefault(Function(p) p.Column = column))
+                If seat Is Nothing Then Return Nothing
+                seats.Add(SeatKey(area.Number, row.Id, seat.Number))
+            Next
+            Return seats
+        End Function
+
+        ''' <summary>
+        ''' Gives the order's allocatable tickets of the session the chosen seats, in order: the seats
+        ''' must be as many as the tickets take, in their areas, and free. The order is changed only
+        ''' on success.
+        ''' </summary>
+        Public Function SetSelectedSeats(order As OrderRecord, sessionId As Integer, seatData As String) As Integer
+            Dim session = FindSession(sessionId)
+            Dim orderSession = order.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
+            If session Is Nothing OrElse orderSession Is Nothing Then Return SeatsInvalid
+            Dim seats = ParseSeatData(session, seatData)
+            If seats Is Nothing Then Return SeatsInvalid
+            Dim tickets = orderSession.Tickets.Where(Function(t) t.IsAllocatable).ToList()
+            If seats.Count <> tickets.Sum(Function(t) t.SeatCount) OrElse seats.Distinct().Count() <> seats.Count Then Return SeatsInvalid
+            SyncLock _orders
+                Dim free = New HashSet(Of String)(GetFreeSeats(session, order.UserSessionId).Select(Function(f) f.Key))
+                If Not seats.All(Function(s) free.Contains(s)) Then Return SeatsUnavailable
+                Dim areaOf = Function(seat As String) GetScreen(session).Areas.First(Function(a) CStr(a.Number) = seat.Split("|"c)(0)).CategoryCode
+                Dim bySeatArea = seats.GroupBy(areaOf).ToDictionary(Function(g) g.Key, Function(g) New Queue(Of String)(g))
+                For Each ticket In tickets
+                    Dim areaSeats As Queue(Of String) = Nothing
+                    If Not bySeatArea.TryGetValue(ticket.AreaCategoryCode, areaSeats) OrElse areaSeats.Count < ticket.SeatCount Then Return SeatsInvalid
+                Next
+                For Each ticket In tickets
+                    ticket.Seats = Enumerable.Range(1, ticket.SeatCount).Select(Function(i) bySeatArea(ticket.AreaCategoryCode).Dequeue()).ToList()
+                Next
+                Return SeatsOk
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Starts a temporary sales-server transaction that can hold seats before tickets are booked.
+        ''' </summary>
+        Public Function StartTransaction() As String
+            SyncLock _orders
+                Dim id = Guid.NewGuid().ToString("N")
+                _reservations(id) = New Dictionary(Of Integer, List(Of String))
+                Return id
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Holds the chosen seats of the session for the transaction, or releases what it holds; the
+        ''' seats must be free.
+        ''' </summary>
+        Public Function ReserveSeats(transactionId As String, sessionId As Integer, seatData As String, release As Boolean) As Integer
+            SyncLock _orders
+                Dim held As Dictionary(Of Integer, List(Of String)) = Nothing
+                If Not _reservations.TryGetValue(If(transactionId, ""), held) Then Return SeatsInvalid
+                If release Then
+                    held.Remove(sessionId)
+                    Return SeatsOk
+                End If
+                Dim session = FindSession(sessionId)
+                Dim seats = If(session Is Nothing, Nothing, ParseSeatData(session, seatData))
+                If seats Is Nothing Then Return SeatsInvalid
+                Dim holder = _orders.Values.FirstOrDefault(Function(o) o.TempTransactionId = transactionId)
+                Dim free = New HashSet(Of String)(GetFreeSeats(session, If(holder Is Nothing, "", holder.UserSessionId)).Select(Function(f) f.Key))
+                For Each other In _reservations.Where(Function(r) r.Key <> transactionId AndAlso r.Value.ContainsKey(sessionId))
+                    free.ExceptWith(other.Value(sessionId))
+                Next
+                If Not seats.All(Function(s) free.Contains(s)) Then Return SeatsUnavailable
+                held(sessionId) = seats
+                Return SeatsOk
+            End SyncLock
+        End Function
+
+        ''' <summary>The seats the transaction holds for the session.</summary>
+        Public Function GetReservedSeats(transactionId As String, sessionId As Integer) As List(Of String)
+            SyncLock _orders
+                Dim held As Dictionary(Of Integer, List(Of String)) = Nothing
+                If transactionId Is Nothing OrElse Not _reservations.TryGetValue(transactionId, held) OrElse Not held.ContainsKey(sessionId) Then Return New List(Of String)
+                Return New List(Of String)(held(sessionId))
+            End SyncLock
+        End Function
+
+        Private Function TakeReservedSeats(order As OrderRecord, sessionId As Integer) As List(Of String)
+            Dim held As Dictionary(Of Integer, List(Of String)) = Nothing
+            If order.TempTransactionId Is Nothing OrElse Not _reservations.TryGetValue(order.TempTransactionId, held) OrElse Not held.ContainsKey(sessionId) Then Return New List(Of String)
+            Dim seats = held(sessionId)
+            held.Remove(sessionId)
+            Return seats
         End Function
 
         ''' <summary>
@@ -262,8 +380,9 @@ Namespace Global.StandIn
 
         ''' <summary>
         ''' Books the order's new tickets for the session: they must fit in the seats left and, for
-        ''' allocated seating, are given seats next to each other where a row has room (unless
-        ''' autoAllocate is off, when the visitor picks them). Loyalty tickets need a signed-in member.
+        ''' allocated seating, take the seats the order's transaction reserved, else are given seats
+        ''' next to each other where a row has room (unless autoAllocate is off, when the visitor picks
+        ''' them). Loyalty tickets need a signed-in member.
         ''' Returns BookingOk or the reason the booking failed; the order is changed only on success.
         ''' </summary>
         Public Function BookTickets(order As OrderRecord, sessionId As Integer, autoAllocate As Boolean, hasLoyaltyMember As Boolean) As Integer
@@ -281,7 +400,14 @@ Namespace Global.StandIn
                     Dim free = GetFreeSeats(session, order.UserSessionId)
                     Dim ownSeats = New HashSet(Of String)(orderSession.Tickets.SelectMany(Function(t) t.Seats))
                     free.RemoveAll(Function(f) ownSeats.Contains(f.Key))
-                    For Each areaTickets In newTickets.GroupBy(Function(t) t.AreaCategoryCode)
+                    Dim reserved = New Queue(Of String)(TakeReservedSeats(order, sessionId))
+                    For Each ticket In newTickets.Where(Function(t) t.IsAllocatable)
+                        While ticket.Seats.Count < ticket.SeatCount AndAlso reserved.Count > 0
+                            ticket.Seats.Add(reserved.Dequeue())
+                        End While
+                    Next
+                    free.RemoveAll(Function(f) orderSession.Tickets.Any(Function(t) t.Seats.Contains(f.Key)))
+                    For Each areaTickets In newTickets.Where(Function(t) t.Seats.Count = 0).GroupBy(Function(t) t.AreaCategoryCode)
                         Dim areaFree = free.Where(Function(f) f.Area.CategoryCode = areaTickets.Key).ToList()
                         Dim needed = areaTickets.Sum(Function(t) t.SeatCount)
                         If needed > areaFree.Count Then Return BookingInsufficientSeats

@@ -114,6 +114,8 @@ Namespace Global.StandIn
         Public Property PaymentStarted As Boolean
         Public Property IsCompleted As Boolean
         Public Property CurrentSessionId As String = ""
+        ''' <summary>The order's temporary sales-server transaction, which holds reserved seats.</summary>
+        Public Property TempTransactionId As String
         Public Property Sessions As New List(Of OrderSessionRecord)
 
         Public Function Clone() As OrderRecord
@@ -125,6 +127,8 @@ Namespace Global.StandIn
 
     Public Class OrderSessionRecord
         Public Property SessionId As Integer
+        ''' <summary>"Y" once the visitor has chosen the session's seats.</summary>
+        Public Property SeatSelectionDone As String = "N"
         Public Property Tickets As New List(Of TicketRecord)
 
         Public Function Clone() As OrderSessionRecord

@@ -10,7 +10,7 @@ Namespace Global.StandIn
         End Function
 
         Friend Function ToCinema(cinema As CinemaData) As Cinema
-            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions}
+            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions, .DisplaySofaSeats = cinema.SofaEnabled}
         End Function
 
         Friend Function ToSession(server As CinemaServer, session As SessionData) As Session
@@ -27,7 +27,10 @@ Namespace Global.StandIn
         End Function
 
         Friend Function ToSessionTicketType(ticketType As TicketTypeData, session As SessionData) As SessionTicketType
-            Return New SessionTicketType With {.TicketTypeCode = ticketType.Code, .Description = ticketType.Description, .DescriptionAlt = ticketType.DescriptionAlt,
+            Dim isThirdParty = ticketType.Category = "ThirdParty"
+            Return New SessionTicketType With {.IsPackageTicket = ticketType.Children.Count > 0,
+                .DisplaySequence = CinemaServer.Current.GetTicketTypes(session).IndexOf(ticketType) + 1,
+                .ThirdPartyMemberTicketType = If(isThirdParty, ThirdPartyMemberTicketTypes.Loyalty, ThirdPartyMemberTicketTypes.Undefined),.TicketTypeCode = ticketType.Code, .Description = ticketType.Description, .DescriptionAlt = ticketType.DescriptionAlt,
                 .PriceInCents = ticketType.PriceInCents, .TicketFeeInCents = ticketType.FeeInCents, .BookingFeeInCents = ticketType.BookingFeeInCents,
                 .TicketCategory = DirectCast([Enum].Parse(GetType(TicketCategories), ticketType.Category), TicketCategories),
                 .AreaCategoryCode = ticketType.AreaCategoryCode, .AreaCategorySequence = CInt(ticketType.AreaCategoryCode),
@@ -58,7 +61,8 @@ Namespace Global.StandIn
             order.PaymentStarted = record.PaymentStarted
             order.BookingFeeInCents = tickets.Sum(Function(t) t.BookingFeeInCents)
             order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents
-            order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
+            order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .SeatSelectionDone = s.SeatSelectionDone = "Y",
+                .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
         End Sub
 
     End Module

@@ -22,6 +22,12 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class AreaCategoryRepository
         Implements IAreaCategoryRepository
+
+        ''' <summary>The area categories of the cinema's screens, named as their areas are.</summary>
+        Public Function GetByCinema(cinemaId As String) As IEnumerable(Of AreaCategory) Implements IAreaCategoryRepository.GetByCinema
+            Return StandIn.CinemaServer.Current.FindCinema(cinemaId).Screens.SelectMany(Function(s) s.Areas).GroupBy(Function(a) a.CategoryCode).
+                Select(Function(g) New AreaCategory With {.ID = g.Key, .Description = New Translation With {.Primary = g.First().Name, .Alternate = g.First().NameAlt}}).ToList()
+        End Function
     End Class
 
     Public Class AttributeRepository
