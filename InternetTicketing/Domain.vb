@@ -57,6 +57,7 @@ Namespace Domain
 
         Public Overrides Sub Load()
             Bind(Of Configuration.IWebSeatingSettings)().To(Of Configuration.WebSeatingSettings)()
+            Bind(Of Services.ICurrentSessionQueryService)().To(Of Services.CurrentSessionQueryService)()
         End Sub
     End Class
 

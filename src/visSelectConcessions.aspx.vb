@@ -690,4 +690,65 @@ Partial Public Class visSelectConcessions
 
     End Function
 
+    ''' <summary>
+    ''' Fills PageData.Tabs from the items, in their order, with the quantities already in the
+    ''' order's current session. Returns False when there is nothing to show.
+    ''' </summary>
+    Private Function LoadConcessionsForDisplay(items As List(Of ConcessionItem)) As Boolean
+        If Not items.Any() Then Return False
+
+        Dim maxQuantity As Integer
+        If Not Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
+        Dim ordered = _order.CurrentSession.Concessions
+
+        For Each concession In items
+            Dim tab = PageData.Tabs.FirstOrDefault(Function(t) t.Id = concession.TabId)
+            If tab Is Nothing Then
+                tab = New Tab(concession.TabId, If(concession.TabName Is Nothing, "", concession.TabName.GetTranslation(IsPrimaryLanguage)))
+                PageData.Tabs.Add(tab)
+            End If
+
+            Dim displayItem As New Item With {
+                .Id = concession.Id,
+                .RecognitionId = concession.RecognitionId,
+                .Description = concession.GetDisplayDescription().GetTranslation(IsPrimaryLanguage),
+                .ExtendedDescription = concession.GetDisplayExtendedDescription().GetTranslation(IsPrimaryLanguage),
+                .PriceInCents = concession.PriceInCents,
+                .PromotionPrice = concession.PromotionPriceInCents,
+                .OriginalDisplayPrice = _formattingService.FormatCurrency(concession.PriceInCents, True, Nothing, True),
+                .PromotionDisplayPrice = _formattingService.FormatCurrency(If(concession.PromotionPriceInCents, concession.PriceInCents), True, Nothing, True),
+                .PromotionActivationCode = concession.PromotionActivationCode,
+                .MaxQuantity = maxQuantity,
+                .Quantity = ordered.Where(Function(c) c.ItemId = concession.Id AndAlso Nullable.Equals(c.RecognitionId, concession.RecognitionId)).Sum(Function(c) c.Quantity),
+                .IsUnavailable = (concession.RestrictToLoyalty OrElse concession.IsRecognition) AndAlso Not _userLoggedIn,
+                .ImageUri = concession.ImageUri
+            }
+            tab.Items.Add(displayItem)
+        Next
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Gives each item that the order's promotion code covers its promotion price: the
+    ''' promotion's price, else its percentage discount, else its amount off.
+    ''' </summary>
+    Private Sub ApplyPromotions(items As List(Of ConcessionItem))
+        Dim promotions = GetPromotionItems(mobjOrder).ToDictionary(Function(p) p.ItemId)
+
+        For Each concession In items.Where(Function(i) Not i.IsRecognition)
+            Dim promotion As Vista.Connect.Promotion = Nothing
+            If Not promotions.TryGetValue(concession.Id, promotion) Then Continue For
+
+            concession.PromotionPriceInCents = GetPromotionPrice(concession.PriceInCents, promotion)
+            concession.PromotionActivationCode = promotion.PromotionActivationCode
+        Next
+    End Sub
+
+    Friend Shared Function GetPromotionPrice(priceInCents As Integer, promotion As Vista.Connect.Promotion) As Integer
+        If promotion.Price > 0 Then Return promotion.Price
+        If promotion.Discount > 0 Then Return CInt(Math.Round(priceInCents * (100D - promotion.Discount) / 100D, MidpointRounding.AwayFromZero))
+        Return Math.Max(0, priceInCents - promotion.PriceOff)
+    End Function
+
 End Class

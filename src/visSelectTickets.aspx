@@ -30,7 +30,8 @@
                 <table>
                     <% foreach (var ticketType in tab) { %>
                     <tr>
-                        <td class="ticket-name"><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %></td>
+                        <td class="ticket-name"><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %>
+                            <% if (ticketType.IsPackageTicket) { %><a href="visTicketContents.aspx?visCinId=<%: CurrentSession.CinemaId %>&amp;visSessId=<%: CurrentSession.SessionId %>&amp;visTickId=<%: ticketType.TicketTypeCode %>&amp;visLang=<%= IsPrimaryLanguage ? "1" : "2" %>" target="_blank"><%: LanguageManager.GetText("visSelectTickets", "PackageContents") %></a><% } %></td>
                         <td class="ticket-price"><%: Formatter.FormatCurrency(GetTicketPriceInCents(ticketType), true, null, true) %> <small><%: GetTicketFeeForDisplay(ticketType) %></small></td>
                         <td><input type="number" min="0" max="<%= MaxTicketsPerTransaction %>" value="<%= GetSelectedTicketQuantity(ticketType) %>"
                                    name="ticket-<%: ticketType.TicketTypeCode %>;rid-<%: ticketType.LoyaltyRecognitionId %>;seq-<%= ticketType.LoyaltyRecognitionSequenceNumber %>" /></td>
@@ -70,10 +71,11 @@
     </form>
     <script>
         // Vouchers go to the page's own AJAX operations; the page is then reloaded to show the order.
+        // The JSON goes as text/plain: Mono's ScriptModule takes every JSON post to a page for a page method.
         function postVoucher(url, body, onReply) {
             var request = new XMLHttpRequest();
             request.open('POST', url);
-            request.setRequestHeader('Content-Type', 'application/json');
+            request.setRequestHeader('Content-Type', 'text/plain');
             request.onload = function () { onReply(JSON.parse(request.responseText)); };
             request.send(JSON.stringify(body));
         }

@@ -17,6 +17,7 @@ Namespace Controls.Cart
         ''' <summary>The visitor may change the session's seats from the cart.</summary>
         Public Property IsDisplayingChangeSeatsLink As Boolean
         Public Property Tickets As New List(Of CartTicketViewModel)
+        Public Property Concessions As New List(Of CartTicketViewModel)
     End Class
 
     Public Class CartViewModel
@@ -27,7 +28,7 @@ Namespace Controls.Cart
 
     ''' <summary>
     ''' Turns an order into what the cart shows: its sessions with their tickets grouped by type and
-    ''' price, the booking fee and the total.
+    ''' price, its concessions, the booking fee and the total.
     ''' </summary>
     Public Class CartMapper
         Private ReadOnly _configuration As IInternetTicketingConfigurationService
@@ -48,7 +49,9 @@ Namespace Controls.Cart
                     .Tickets = orderSession.Tickets.GroupBy(Function(t) t.TicketTypeCode & "|" & t.PriceEachInCents & "|" & t.VoucherBarcode).
                         Select(Function(g) New CartTicketViewModel With {
                             .Description = g.First().GetDisplayDescription().GetTranslation(isPrimaryLanguage), .Quantity = g.Count(),
-                            .TotalPriceInCents = g.Sum(Function(t) CLng(t.PriceEachInCents)), .Seats = String.Join(", ", g.SelectMany(Function(t) t.Seats))}).ToList()})
+                            .TotalPriceInCents = g.Sum(Function(t) CLng(t.PriceEachInCents)), .Seats = String.Join(", ", g.SelectMany(Function(t) t.Seats))}).ToList(),
+                    .Concessions = orderSession.Concessions.Select(Function(c) New CartTicketViewModel With {
+                            .Description = c.GetDisplayDescription().GetTranslation(isPrimaryLanguage), .Quantity = c.Quantity, .TotalPriceInCents = CLng(c.Quantity) * c.PriceInCents}).ToList()})
             Next
             Return cart
         End Function

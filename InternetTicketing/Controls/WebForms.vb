@@ -133,6 +133,12 @@ Namespace Controls.WebForms
                     Next
                     writer.Write("</ul>")
                 End If
+                writer.Write("<ul class=""cart-concessions"">")
+                For Each concession In cartSession.Concessions
+                    writer.Write(String.Format("<li><span class=""cart-concession"">{0} x {1}</span> <span class=""cart-price"">{2}</span></li>",
+                        concession.Quantity, HttpUtility.HtmlEncode(concession.Description), formatter.FormatCurrency(concession.TotalPriceInCents, True, Nothing, True)))
+                Next
+                writer.Write("</ul>")
                 If cartSession.IsDisplayingChangeSeatsLink Then
                     writer.Write("<a class=""cart-change-seats"" href=""#"" onclick=""Vista.Cart.SelectSeatsDialog.open('" &
                         HttpUtility.HtmlAttributeEncode(ResolveUrl("~/" & Infrastructure.Routing.TicketingUrls.GetSelectSeatsPopupUrl(CStr(cartSession.SessionId), isPrimary))) & "'); return false;"">" &

@@ -34,6 +34,7 @@ Namespace Domain.Services
         ReadOnly Property AllowPartSeatSelectionForUnusedSofas As Boolean
         ReadOnly Property AllowPartSeatSelectionForUsedSofas As Boolean
         ReadOnly Property DisplayPayWithPointsPage As Boolean
+        ReadOnly Property LoyaltyShowConcessionsToNonMembers As Boolean
     End Interface
 
     Public Interface ISalesAvailabilitySecurityOverrideService
@@ -256,6 +257,12 @@ Namespace Domain.Services
             End Get
         End Property
 
+        Public ReadOnly Property LoyaltyShowConcessionsToNonMembers As Boolean Implements IInternetTicketingConfigurationService.LoyaltyShowConcessionsToNonMembers
+            Get
+                Return IsOn("LoyaltyShowConcessionsToNonMembers")
+            End Get
+        End Property
+
         ''' <summary>The seat image sizes the map offers, as "20|25|30".</summary>
         Public ReadOnly Property ImageSizes As String Implements IInternetTicketingConfigurationService.ImageSizes
             Get
@@ -298,8 +305,55 @@ Namespace Domain.Services
         Implements ILoyaltyMemberUserSessionCacheService
     End Class
 
+    ''' <summary>
+    ''' Changes to the visitor's order that the pages ask for.
+    ''' </summary>
     Public Class OrderService
         Implements IOrderService
+
+        Private ReadOnly _orderConcessionRepository As IOrderConcessionRepository
+
+        Public Sub New(orderConcessionRepository As IOrderConcessionRepository)
+            _orderConcessionRepository = orderConcessionRepository
+        End Sub
+
+        ''' <summary>
+        ''' Stores the concessions the order holds for the session; False when the order has no such session.
+        ''' </summary>
+        Public Function OrderConcessions(order As Order, sessionId As Integer) As Boolean
+            If Not order.Sessions.Any(Function(s) s.Id = sessionId) Then Return False
+            _orderConcessionRepository.SaveConcessionsForSession(order, sessionId)
+            Return True
+        End Function
+    End Class
+
+    Public Interface ICurrentSessionQueryService
+        Function GetCurrentCinema(order As Order, requestCinemaId As String) As Cinema
+        Function GetCurrentFilm(cinemaId As String, scheduledFilmId As String) As ScheduledFilm
+    End Interface
+
+    ''' <summary>
+    ''' The cinema and film the visitor is ordering for.
+    ''' </summary>
+    Public Class CurrentSessionQueryService
+        Implements ICurrentSessionQueryService
+
+        Private ReadOnly _cinemaService As ICinemaService
+        Private ReadOnly _scheduledFilmRepository As IScheduledFilmRepository
+
+        Public Sub New(cinemaService As ICinemaService, scheduledFilmRepository As IScheduledFilmRepository)
+            _cinemaService = cinemaService
+            _scheduledFilmRepository = scheduledFilmRepository
+        End Sub
+
+        ''' <summary>The cinema the request names, else the order's.</summary>
+        Public Function GetCurrentCinema(order As Order, requestCinemaId As String) As Cinema Implements ICurrentSessionQueryService.GetCurrentCinema
+            Return _cinemaService.GetById(If(String.IsNullOrEmpty(requestCinemaId), order.CinemaId, requestCinemaId))
+        End Function
+
+        Public Function GetCurrentFilm(cinemaId As String, scheduledFilmId As String) As ScheduledFilm Implements ICurrentSessionQueryService.GetCurrentFilm
+            Return _scheduledFilmRepository.GetSingleScheduledFilm(cinemaId, scheduledFilmId)
+        End Function
     End Class
 
     Public Class SessionLoyaltyMemberCache

@@ -393,6 +393,51 @@ Namespace Infrastructure.Localisation
     End Class
 
     ''' <summary>
+    ''' Texts of section [Concession] in the language files.
+    ''' </summary>
+    Public Class Concession
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("Concession", key)
+        End Function
+
+        Public Shared ReadOnly Property ErrorMaxItem As String
+            Get
+                Return Text("ErrorMaxItem")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorMaxValue As String
+            Get
+                Return Text("ErrorMaxValue")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorMissingItem As String
+            Get
+                Return Text("ErrorMissingItem")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorMemberOnly As String
+            Get
+                Return Text("ErrorMemberOnly")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorLoading As String
+            Get
+                Return Text("ErrorLoading")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorConcessionLoad As String
+            Get
+                Return Text("ErrorConcessionLoad")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Texts of section [LoyaltySignIn] in the language files.
     ''' </summary>
     Public Class LoyaltySignIn

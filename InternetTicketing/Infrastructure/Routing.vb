@@ -73,6 +73,11 @@ Namespace Infrastructure.Routing
             Return WithLanguage(Pages.SelectSeatsUrl & "?cinemacode=" & HttpUtility.UrlEncode(cinemaId) & "&txtSessionId=" & HttpUtility.UrlEncode(sessionId), isPrimaryLanguage)
         End Function
 
+        ''' <summary>The seat page for the order's current session.</summary>
+        Public Shared Function GetSelectSeatsUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.SelectSeatsUrl, isPrimaryLanguage)
+        End Function
+
         Public Shared Function GetSelectTicketsUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.SelectTicketsUrl, isPrimaryLanguage)
         End Function

@@ -1,7 +1,8 @@
 <%@ Control Language="C#" AutoEventWireup="false" Inherits="norraNix.Controls.VoucherControl" %>
 <%@ Import Namespace="Vista.Web.Language" %>
 <fieldset id="voucher" class="ticket-category">
-    <legend><%: LanguageManager.GetText("visSelectTickets", "Vouchers") %></legend>
+    <legend><%: LanguageManager.GetText("visSelectTickets", "Vouchers") %>
+        <a href="visTicketContents.aspx?visMode=voucherentry&amp;visLang=<%= IsPrimaryLanguage ? "1" : "2" %>" target="_blank">?</a></legend>
     <ul class="ordered-vouchers">
         <% foreach (var ticket in OrderedVouchersTickets ?? new Vista.Connect.Ticket[0]) { %>
         <li><%: ticket.VoucherBarcode %> - <%: ticket.GetDisplayDescription().GetTranslation(IsPrimaryLanguage) %>

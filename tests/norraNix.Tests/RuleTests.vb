@@ -50,4 +50,12 @@ Public Class RuleTests
         Assert.Equal(New Object() {"A9", "A10", "B2"}, seats)
     End Sub
 
+    <Fact>
+    Public Sub APromotionGivesItsPriceElseItsDiscountElseItsAmountOff()
+        Assert.Equal(2000, visSelectConcessions.GetPromotionPrice(4500, New Vista.Connect.Promotion With {.Price = 2000, .Discount = 50}))
+        Assert.Equal(3600, visSelectConcessions.GetPromotionPrice(4500, New Vista.Connect.Promotion With {.Discount = 20}))
+        Assert.Equal(2500, visSelectConcessions.GetPromotionPrice(3500, New Vista.Connect.Promotion With {.PriceOff = 1000}))
+        Assert.Equal(0, visSelectConcessions.GetPromotionPrice(500, New Vista.Connect.Promotion With {.PriceOff = 1000}))
+    End Sub
+
 End Class

@@ -61,7 +61,11 @@ Public Module Site
         Return client.PostAsync(url, New FormUrlEncodedContent(form)).Result
     End Function
 
+    ''' <summary>
+    ''' Posts JSON as the pages' scripts do: to a page method (page.aspx/Method) as application/json,
+    ''' and to a page's own operations (?op=) as text/plain.
+    ''' </summary>
     Public Function PostJson(client As HttpClient, url As String, json As String) As String
-        Return client.PostAsync(url, New StringContent(json, Text.Encoding.UTF8, "application/json")).Result.Content.ReadAsStringAsync().Result
+        Return client.PostAsync(url, New StringContent(json, Text.Encoding.UTF8, If(url.Contains("?op="), "text/plain", "application/json"))).Result.Content.ReadAsStringAsync().Result
     End Function
 End Module

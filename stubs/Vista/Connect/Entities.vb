@@ -5,12 +5,6 @@ Namespace Connect
     Public Class Attribute
     End Class
 
-    Public Class Concession
-    End Class
-
-    Public Class ConcessionItem
-    End Class
-
     Public Class ChildTicket
     End Class
 

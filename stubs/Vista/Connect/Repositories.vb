@@ -87,6 +87,7 @@ Namespace Connect.Repositories
 
     Public Interface IOrderConcessionRepository
         Sub LoadConcessionsForOrder(order As Order)
+        Sub SaveConcessionsForSession(order As Order, sessionId As Integer)
     End Interface
 
     Public Interface IOrderDeliveryRepository

@@ -3,6 +3,7 @@ Imports Vista.Connect.Configuration
 Imports Vista.Connect.Configuration.Ticketing
 Imports Vista.Connect.Loyalty
 Imports Vista.Web
+Imports Vista.Loyalty.Interpreter
 Imports System.Globalization
 Imports Vista.Connect.Repositories
 
@@ -22,6 +23,7 @@ Namespace Connect.Services
 
     Public Interface ICinemaService
         Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean
+        Function GetById(cinemaId As String) As Cinema
     End Interface
 
     Public Interface ICinemaTimeQueryService
@@ -49,6 +51,7 @@ Namespace Connect.Services
 
     Public Interface IConcessionPromotionService
         Sub ApplyPromotionsToOrderConcessions(order As Order)
+        Sub ApplyPromotionsToConcessions(items As List(Of ConcessionItem), member As LoyaltyMember, cinemaId As String, sessionId As String)
     End Interface
 
     Public Interface IConfigurationService
@@ -136,6 +139,7 @@ Namespace Connect.Services
 
     Public Interface IOrderConcessionService
         Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order)
+        Function Map(item As ConcessionItem, quantity As Integer) As Concession
     End Interface
 
     Public Interface IOrderConfirmService
@@ -205,6 +209,7 @@ Namespace Connect.Services
 
     Public Interface IOrderValidationService
         Function ValidateForAddSessionToOrder(order As Order, session As Session, orderVersionTracker As IClientOrderVersionTracker) As ValidationResult(Of OrderErrors)
+        Function Validate(order As Order, orderVersionTracker As IClientOrderVersionTracker) As ValidationResult(Of OrderErrors)
     End Interface
 
     Public Interface IPaymentFieldConfigurationService
@@ -269,6 +274,7 @@ Namespace Connect.Services
 
     Public Interface ITicketingProcessConcessionItemService
         Function CinemaHasConcessionItemsForSaleForTicketingProcess(cinema As Cinema) As Boolean
+        Function GetConcessionsForTicketingProcess(cinema As Cinema) As IEnumerable(Of ConcessionItem)
     End Interface
 
     Public Interface IUserLanguageService
@@ -317,6 +323,12 @@ Namespace Connect.Services
         Public Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean Implements ICinemaService.CinemaAllowsAutomaticSeatAllocation
             Return True
         End Function
+
+        ''' <summary>The cinema, or Nothing for an unknown id.</summary>
+        Public Function GetById(cinemaId As String) As Cinema Implements ICinemaService.GetById
+            Dim cinema = StandIn.CinemaServer.Current.FindCinema(cinemaId)
+            Return If(cinema Is Nothing, Nothing, StandIn.ToCinema(cinema))
+        End Function
     End Class
 
     Public Class CinemaTimeQueryService
@@ -339,7 +351,11 @@ Namespace Connect.Services
         Implements IConcessionPromotionService
 
         Public Sub ApplyPromotionsToOrderConcessions(order As Order) Implements IConcessionPromotionService.ApplyPromotionsToOrderConcessions
-            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
+
+        Public Sub ApplyPromotionsToConcessions(items As List(Of ConcessionItem), member As LoyaltyMember, cinemaId As String, sessionId As String) Implements IConcessionPromotionService.ApplyPromotionsToConcessions
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Sub
     End Class
 
@@ -506,8 +522,17 @@ Namespace Connect.Services
         Implements IOrderConcessionService
 
         Public Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order) Implements IOrderConcessionService.SaveAllConcessionsAddedToOrder
-            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Sub
+
+        ''' <summary>
+        ''' The quantity of the item as an order concession, at the item's promotion price when a
+        ''' promotion code gave it one.
+        ''' </summary>
+        Public Function Map(item As ConcessionItem, quantity As Integer) As Concession Implements IOrderConcessionService.Map
+            Return New Concession With {.ItemId = item.Id, .Quantity = quantity, .PriceInCents = If(item.PromotionPriceInCents, item.PriceInCents),
+                .Description = item.Description, .DescriptionAlt = item.DescriptionAlt, .RecognitionId = item.RecognitionId, .PromotionCode = item.PromotionActivationCode}
+        End Function
     End Class
 
     Public Class OrderConfirmService
@@ -631,6 +656,27 @@ Namespace Connect.Services
             End If
             Return New ValidationResult(Of OrderErrors)()
         End Function
+
+        ''' <summary>
+        ''' An order needs a cinema, may not change once payment has started, and may hold at most
+        ''' appSetting MaxConcessionItemQuantity of one concession item and concessions worth at most
+        ''' appSetting MaxConcessionValueInCents in all.
+        ''' </summary>
+        Public Function Validate(order As Order, orderVersionTracker As IClientOrderVersionTracker) As ValidationResult(Of OrderErrors) Implements IOrderValidationService.Validate
+            Dim maxQuantity, maxValue As Integer
+            If Not Integer.TryParse(ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
+            If Not Integer.TryParse(ConfigurationManager.AppSettings("MaxConcessionValueInCents"), maxValue) Then maxValue = Integer.MaxValue
+            Dim concessions = order.AllConcessions.ToList()
+            Dim errors As New OrderErrors With {
+                .NoCinemaSet = String.IsNullOrEmpty(order.CinemaId),
+                .PaymentStarted = order.PaymentStarted,
+                .MaxItemQuantityExceeded = concessions.GroupBy(Function(c) c.ItemId).Any(Function(g) g.Sum(Function(c) c.Quantity) > maxQuantity), .MaxItemQuantity = maxQuantity,
+                .MaxItemValueExceeded = concessions.Sum(Function(c) CLng(c.Quantity) * c.PriceInCents) > maxValue, .MaxItemValueInCents = maxValue}
+            If errors.NoCinemaSet OrElse errors.PaymentStarted OrElse errors.MaxItemQuantityExceeded OrElse errors.MaxItemValueExceeded Then
+                Return New ValidationResult(Of OrderErrors) With {.ValidationError = errors}
+            End If
+            Return New ValidationResult(Of OrderErrors)()
+        End Function
     End Class
 
     Public Class PaymentFieldConfigurationService
@@ -728,14 +774,18 @@ Namespace Connect.Services
         End Sub
     End Class
 
+    ''' <summary>
+    ''' The concession items a cinema sells with tickets.
+    ''' </summary>
     Public Class TicketingProcessConcessionItemService
         Implements ITicketingProcessConcessionItemService
 
-        ''' <summary>
-        ''' Whether the cinema sells concessions alongside tickets.
-        ''' </summary>
         Public Function CinemaHasConcessionItemsForSaleForTicketingProcess(cinema As Cinema) As Boolean Implements ITicketingProcessConcessionItemService.CinemaHasConcessionItemsForSaleForTicketingProcess
-            Return StandIn.CinemaServer.Current.FindCinema(cinema.ID).HasConcessions
+            Return StandIn.CinemaServer.Current.FindCinema(cinema.ID).HasConcessions AndAlso GetConcessionsForTicketingProcess(cinema).Any()
+        End Function
+
+        Public Function GetConcessionsForTicketingProcess(cinema As Cinema) As IEnumerable(Of ConcessionItem) Implements ITicketingProcessConcessionItemService.GetConcessionsForTicketingProcess
+            Return StandIn.CinemaServer.Current.ConcessionItems.Where(Function(c) c.CinemaId = cinema.ID).Select(AddressOf StandIn.ToConcessionItem).ToList()
         End Function
     End Class
 
@@ -784,9 +834,14 @@ Namespace Connect.Services
     ''' Why an order may not be changed.
     ''' </summary>
     Public Class OrderErrors
+        Public Property NoCinemaSet As Boolean
         Public Property PaymentStarted As Boolean
         Public Property CanOnlyOrderItemsForSingleCinema As Boolean
         Public Property OrderModifiedElsewhere As Boolean
+        Public Property MaxItemQuantityExceeded As Boolean
+        Public Property MaxItemQuantity As Integer
+        Public Property MaxItemValueExceeded As Boolean
+        Public Property MaxItemValueInCents As Integer
     End Class
 
 End Namespace

@@ -8,6 +8,8 @@ Namespace Connect
         Public Property Name As Translation
         Public Property HasConcessions As Boolean
         Public Property DisplaySofaSeats As Boolean
+        ''' <summary>A gift store sells items and gifts only, with no sessions.</summary>
+        Public Property IsGiftStore As Boolean
 
         Public Function GetDisplayName() As Translation
             Return Name
@@ -191,6 +193,7 @@ Namespace Connect
         Public Property Tickets As New List(Of Ticket)
         ''' <summary>The visitor has chosen the session's seats (they may be reserved, not yet booked).</summary>
         Public Property SeatSelectionDone As Boolean
+        Public Property Concessions As IList(Of Concession) = New List(Of Concession)
 
         ''' <summary>Seats can be chosen when the session allocates seats and a ticket takes them.</summary>
         Public ReadOnly Property IsSeatSelectionAvailable As Boolean
@@ -229,8 +232,6 @@ Namespace Connect
         Public Property BookingFeeInCents As Integer
         Public Property FreightValueInCents As Long
         Public Property Sessions As New List(Of SessionOrder)
-        ''' <summary>The order's concessions, once loaded.</summary>
-        Public Property AllConcessions As New List(Of Concession)
 
         Public ReadOnly Property CurrentSession As SessionOrder
             Get
@@ -247,6 +248,13 @@ Namespace Connect
         Public ReadOnly Property AllTickets As IEnumerable(Of Ticket)
             Get
                 Return Sessions.SelectMany(Function(s) s.Tickets)
+            End Get
+        End Property
+
+        ''' <summary>The concessions of all the order's sessions, once loaded.</summary>
+        Public ReadOnly Property AllConcessions As IEnumerable(Of Concession)
+            Get
+                Return Sessions.SelectMany(Function(s) s.Concessions)
             End Get
         End Property
 
@@ -286,6 +294,68 @@ Namespace Connect
         Public Property AreaNumber As Integer
         Public Property RowIndex As Integer
         Public Property ColumnIndex As Integer
+    End Class
+
+    ''' <summary>
+    ''' A concession item a cinema sells, with the promotion price a promotion code gives it.
+    ''' </summary>
+    Public Class ConcessionItem
+        Public Property Id As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property ExtendedDescription As String
+        Public Property ExtendedDescriptionAlt As String
+        Public Property PriceInCents As Integer
+        Public Property TabId As Integer
+        Public Property TabName As Translation
+        Public Property ImageUri As String
+        Public Property RestrictToLoyalty As Boolean
+        Public Property RecognitionId As Integer?
+        Public Property PromotionPriceInCents As Integer?
+        Public Property PromotionActivationCode As String
+
+        Public ReadOnly Property IsRecognition As Boolean
+            Get
+                Return RecognitionId.HasValue
+            End Get
+        End Property
+
+        Public Function GetDisplayDescription() As Translation
+            Return New Translation With {.Primary = Description, .Alternate = DescriptionAlt}
+        End Function
+
+        Public Function GetDisplayExtendedDescription() As Translation
+            Return New Translation With {.Primary = ExtendedDescription, .Alternate = ExtendedDescriptionAlt}
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Concession items of one kind in an order, sold with a session.
+    ''' </summary>
+    Public Class Concession
+        Public Property ItemId As String
+        Public Property SessionId As Integer
+        Public Property Quantity As Integer
+        ''' <summary>The price of one, after any promotion.</summary>
+        Public Property PriceInCents As Integer
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property RecognitionId As Integer?
+        Public Property PromotionCode As String
+
+        Public Function GetDisplayDescription() As Translation
+            Return New Translation With {.Primary = Description, .Alternate = DescriptionAlt}
+        End Function
+    End Class
+
+    Public Class Promotion
+        Public Property Code As String
+        Public Property ItemId As String
+        Public Property ReportCode As String
+        Public Property Price As Integer
+        Public Property Discount As Decimal
+        Public Property PriceOff As Integer
+        Public Property PromotionActivationCode As String
     End Class
 
     Public Module EntityExtensions

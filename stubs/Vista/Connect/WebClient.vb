@@ -112,6 +112,106 @@ Namespace Connect.WebClient
             Throw New NotImplementedException("External-card confirm flow: visWebPaymentConfirm.aspx with the visOrderSummary.ascx cart summary")
         End Function
 
+        ''' <summary>Whether the cinema has promotion codes; result "OK".</summary>
+        Public Function HasActivePromotions(cinemaId As String, ByRef result As String) As Boolean
+            result = "OK"
+            Return CinemaServer.Current.Promotions.Any(Function(p) p.CinemaId = cinemaId)
+        End Function
+
+        ''' <summary>Column CinOperator_strCode: the session's cinema operator (the cinema itself here).</summary>
+        Public Function GetSessionDetail(cinemaId As String, sessionId As Integer, ByRef result As String) As DataSet
+            Dim session = CinemaServer.Current.FindSession(sessionId)
+            result = If(session Is Nothing, "Not found", "OK")
+            If session Is Nothing Then Return Table({"CinOperator_strCode"})
+            Return Table({"CinOperator_strCode"}, New Object() {session.CinemaId})
+        End Function
+
+        ''' <summary>
+        ''' The items of the cinema's promotion with the code, one row each: PromotionH_strCode,
+        ''' Item_strItemId, PromotionD_strRptCode, PromotionD_intPrice, PromotionD_decDiscount,
+        ''' PromotionD_intPriceOff, PromotionH_strPromCode. Codes match without regard to case.
+        ''' </summary>
+        Public Function GetPromotionDetails(cinemaId As String, membership As String, promotionCode As String, ByRef result As String) As DataSet
+            result = "OK"
+            Dim data As New DataSet
+            Dim rows = data.Tables.Add("Table")
+            rows.Columns.Add("PromotionH_strCode")
+            rows.Columns.Add("Item_strItemId")
+            rows.Columns.Add("PromotionD_strRptCode")
+            rows.Columns.Add("PromotionD_intPrice", GetType(Integer))
+            rows.Columns.Add("PromotionD_decDiscount", GetType(Decimal))
+            rows.Columns.Add("PromotionD_intPriceOff", GetType(Integer))
+            rows.Columns.Add("PromotionH_strPromCode")
+            For Each promotion In CinemaServer.Current.Promotions.Where(Function(p) p.CinemaId = cinemaId AndAlso String.Equals(p.Code, promotionCode, StringComparison.OrdinalIgnoreCase))
+                For Each item In promotion.Items
+                    rows.Rows.Add(promotion.Code, item.ItemId, promotion.ReportCode, If(item.PriceInCents.HasValue, CObj(item.PriceInCents.Value), DBNull.Value),
+                        If(item.DiscountPercent.HasValue, CObj(item.DiscountPercent.Value), DBNull.Value), If(item.PriceOffInCents.HasValue, CObj(item.PriceOffInCents.Value), DBNull.Value), promotion.Code)
+                Next
+            Next
+            Return data
+        End Function
+
+        ''' <summary>
+        ''' The item's names: Item_strDescription, Item_strDescriptionAlt, Item_strExtendedDescription,
+        ''' Item_strAltExtendedDescription; errorText "OK" when found.
+        ''' </summary>
+        Public Function GetConcessionItemDetail(cinemaId As String, itemId As String, clientId As String, ByRef errorText As String) As DataSet
+            Dim columns = {"Item_strDescription", "Item_strDescriptionAlt", "Item_strExtendedDescription", "Item_strAltExtendedDescription"}
+            Dim item = CinemaServer.Current.ConcessionItems.FirstOrDefault(Function(c) c.CinemaId = cinemaId AndAlso c.Id = itemId)
+            errorText = If(item Is Nothing, "Not found", "OK")
+            If item Is Nothing Then Return Table(columns)
+            Return Table(columns, New Object() {item.Description, item.DescriptionAlt, item.ExtendedDescription, item.ExtendedDescriptionAlt})
+        End Function
+
+        ''' <summary>
+        ''' The contents of a ticket package, one row each: PPack_strType "T" for a ticket
+        ''' (Price_strDescription/Alt) or "I" for an item (Item_strItemDescription/Alt), with
+        ''' PPack_intQuantity, PPack_strPackageDesc and Price_strTicket_Type_Description(_2).
+        ''' </summary>
+        Public Function GetTicketPackageDetail(cinemaId As String, sessionId As Integer, ticketTypeCode As String, ByRef result As String) As DataSet
+            Dim columns = {"PPack_strPackageDesc", "PPack_strType", "PPack_intQuantity", "Price_strTicket_Type_Description", "Price_strTicket_Type_Description_2",
+                           "Price_strDescription", "Price_strDescriptionAlt", "Item_strItemDescription", "Item_strItemDescriptionAlt"}
+            Dim server = CinemaServer.Current
+            Dim session = server.FindSession(sessionId)
+            Dim ticketTypes = If(session Is Nothing OrElse session.CinemaId <> cinemaId, New List(Of TicketTypeData), server.GetTicketTypes(session))
+            Dim package = ticketTypes.FirstOrDefault(Function(t) t.Code = ticketTypeCode)
+            result = If(package Is Nothing, "Not found", "OK")
+            If package Is Nothing Then Return Table(columns)
+            Dim rows As New List(Of Object())
+            For Each child In package.Children
+                Dim ticket = ticketTypes.First(Function(t) t.Code = child.Key)
+                rows.Add(New Object() {package.Description, "T", child.Value, package.Description, package.DescriptionAlt, ticket.Description, ticket.DescriptionAlt, "", ""})
+            Next
+            For Each child In package.ChildItems
+                Dim item = server.ConcessionItems.First(Function(c) c.CinemaId = cinemaId AndAlso c.Id = child.Key)
+                rows.Add(New Object() {package.Description, "I", child.Value, package.Description, package.DescriptionAlt, "", "", item.Description, item.DescriptionAlt})
+            Next
+            Return Table(columns, rows.ToArray())
+        End Function
+
+        ''' <summary>
+        ''' The barcodes of a ticket type, one row each: TTypeBarcode_strBarcode and
+        ''' Price_strTicket_Type_Description(_2).
+        ''' </summary>
+        Public Function GetTicketBarcodes(cinemaId As String, ticketTypeCode As String, ByRef result As String) As DataSet
+            Dim columns = {"Price_strTicket_Type_Description", "Price_strTicket_Type_Description_2", "TTypeBarcode_strBarcode"}
+            Dim ticketType = CinemaServer.Current.Sessions.Where(Function(s) s.CinemaId = cinemaId).
+                SelectMany(Function(s) CinemaServer.Current.GetTicketTypes(s)).FirstOrDefault(Function(t) t.Code = ticketTypeCode)
+            result = If(ticketType Is Nothing, "Not found", "OK")
+            If ticketType Is Nothing Then Return Table(columns)
+            Return Table(columns, ticketType.Barcodes.Select(Function(b) New Object() {ticketType.Description, ticketType.DescriptionAlt, b}).ToArray())
+        End Function
+
+        ''' <summary>The ticket type of the session: Price_strTicket_Type_Description(_2); result "OK" when it is sold.</summary>
+        Public Function GetTicketTypeDetail(cinemaId As String, sessionId As Integer, ticketTypeCode As String, ByRef result As String) As DataSet
+            Dim columns = {"Price_strTicket_Type_Description", "Price_strTicket_Type_Description_2"}
+            Dim session = CinemaServer.Current.FindSession(sessionId)
+            Dim ticketType = If(session Is Nothing OrElse session.CinemaId <> cinemaId, Nothing, CinemaServer.Current.GetTicketTypes(session).FirstOrDefault(Function(t) t.Code = ticketTypeCode))
+            result = If(ticketType Is Nothing, "Not found", "OK")
+            If ticketType Is Nothing Then Return Table(columns)
+            Return Table(columns, New Object() {ticketType.Description, ticketType.DescriptionAlt})
+        End Function
+
         Public Function IsCinemaLoyaltyEnabled(cinemaId As String) As Boolean
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
@@ -212,7 +312,17 @@ Namespace Connect.WebClient
 
         Public ReadOnly Property Sessions As New Sessions(Me)
 
-        Public ReadOnly Property Concessions As New Concessions
+        Public ReadOnly Property Concessions As New Concessions(Me)
+
+        ''' <summary>The promotion code the visitor entered last.</summary>
+        Public Property LastPromotionCode As String
+            Get
+                Return _record.LastPromotionCode
+            End Get
+            Set(value As String)
+                _record.LastPromotionCode = If(value, "")
+            End Set
+        End Property
 
         Public ReadOnly Property AllTickets As IEnumerable(Of Ticket)
             Get
@@ -632,40 +742,70 @@ Namespace Connect.WebClient
     End Class
 
     Public Class Concession
-        Public Property SessionID As String
-        Public Property Item_strItemId As String
+        Friend ReadOnly Record As ConcessionRecord
+
+        Friend Sub New(record As ConcessionRecord)
+            Me.Record = record
+        End Sub
+
+        Public ReadOnly Property SessionID As String
+            Get
+                Return CStr(Record.SessionId)
+            End Get
+        End Property
+
+        Public ReadOnly Property Item_strItemId As String
+            Get
+                Return Record.ItemId
+            End Get
+        End Property
     End Class
 
     ''' <summary>
-    ''' The concessions of a web-client order.
+    ''' The concessions of all the sessions of a web-client order.
     ''' </summary>
     Public Class Concessions
         Implements IEnumerable
 
-        Private ReadOnly _items As New List(Of Concession)
+        Private ReadOnly _order As Order
+
+        Friend Sub New(order As Order)
+            _order = order
+        End Sub
+
+        Private ReadOnly Property Items As List(Of ConcessionRecord)
+            Get
+                Return _order.Record.Sessions.SelectMany(Function(s) s.Concessions).ToList()
+            End Get
+        End Property
 
         Public ReadOnly Property Count As Integer
             Get
-                Return _items.Count
+                Return Items.Count
             End Get
         End Property
 
         Default Public ReadOnly Property Item(index As Integer) As Concession
             Get
-                Return _items(index)
+                Return New Concession(Items(index))
             End Get
         End Property
 
         Public Sub RemoveAt(index As Integer)
-            _items.RemoveAt(index)
+            Dim concession = Items(index)
+            For Each session In _order.Record.Sessions
+                session.Concessions.Remove(concession)
+            Next
         End Sub
 
         Public Sub RemoveByItemID(itemId As String)
-            _items.RemoveAll(Function(c) c.Item_strItemId = itemId)
+            For Each session In _order.Record.Sessions
+                session.Concessions.RemoveAll(Function(c) c.ItemId = itemId)
+            Next
         End Sub
 
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return _items.GetEnumerator()
+            Return Items.Select(Function(c) New Concession(c)).GetEnumerator()
         End Function
     End Class
 

@@ -3,6 +3,12 @@
 Namespace Loyalty.Interpreter
 
     Public Class LoyaltyReferenceData
+        Public Property Programs As New List(Of LoyaltyProgram)
+    End Class
+
+    ''' <summary>A loyalty programme; RenewItemId is the concession item that renews membership.</summary>
+    Public Class LoyaltyProgram
+        Public Property RenewItemId As String
     End Class
 
     ''' <summary>

@@ -37,6 +37,8 @@ Namespace Global.StandIn
         Public ReadOnly Property Sessions As New List(Of SessionData)
         Public ReadOnly Property PriceGroups As New Dictionary(Of String, List(Of TicketTypeData))
         Public ReadOnly Property Vouchers As New List(Of VoucherData)
+        Public ReadOnly Property ConcessionItems As New List(Of ConcessionItemData)
+        Public ReadOnly Property Promotions As New List(Of PromotionData)
 
         Public Shared ReadOnly Property Current As CinemaServer
             Get
@@ -70,6 +72,28 @@ Namespace Global.StandIn
                     .Id = CInt(session.@id), .CinemaId = session.@cinema, .FilmId = session.@film, .ScreenNumber = CInt(session.@screen),
                     .Showtime = Date.Today.AddDays(CInt(session.@day)).Add(TimeSpan.Parse(session.@time, CultureInfo.InvariantCulture)),
                     .PriceGroupCode = session.@priceGroup, .IsAllocatedSeating = session.@allocated = "Y", .SoldOut = session.@soldOut = "Y"})
+            Next
+            For Each concessions In data.<concessions>
+                For Each item In concessions.<item>
+                    Dim concession As New ConcessionItemData With {.Id = item.@id, .CinemaId = concessions.@cinema, .TabId = CInt(item.@tab),
+                        .TabName = item.@tabName, .TabNameAlt = item.@tabNameAlt, .Description = item.@description, .DescriptionAlt = item.@descriptionAlt,
+                        .ExtendedDescription = item.@extended, .ExtendedDescriptionAlt = item.@extendedAlt, .PriceInCents = CInt(item.@price),
+                        .Image = item.@image, .LoyaltyOnly = item.@loyaltyOnly = "Y", .RecognitionId = If(item.@recognition Is Nothing, CType(Nothing, Integer?), CInt(item.@recognition))}
+                    For Each child In item.<child>
+                        concession.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
+                    Next
+                    ConcessionItems.Add(concession)
+                Next
+            Next
+            For Each promotion In data.<promotions>.<promotion>
+                Dim promotionData As New PromotionData With {.Code = promotion.@code, .CinemaId = promotion.@cinema, .ReportCode = promotion.@reportCode}
+                For Each item In promotion.<item>
+                    promotionData.Items.Add(New PromotionItemData With {.ItemId = item.@id,
+                        .PriceInCents = If(item.@price Is Nothing, CType(Nothing, Integer?), CInt(item.@price)),
+                        .DiscountPercent = If(item.@discount Is Nothing, CType(Nothing, Decimal?), CDec(item.@discount)),
+                        .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))})
+                Next
+                Promotions.Add(promotionData)
             Next
             For Each voucher In data.<vouchers>.<voucher>
                 Vouchers.Add(New VoucherData With {.Barcode = voucher.@barcode, .Pin = voucher.@pin, .TicketTypeCode = voucher.@ticket})
@@ -125,6 +149,10 @@ Namespace Global.StandIn
             For Each child In element.<child>
                 ticketType.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
             Next
+            For Each child In element.<childItem>
+                ticketType.ChildItems.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
+            Next
+            ticketType.Barcodes.AddRange(Split(element.@barcodes))
             Return ticketType
         End Function
 

@@ -76,6 +76,10 @@ Namespace Global.StandIn
         Public Property MembershipName As String
         ''' <summary>Child ticket type codes and quantities of a package.</summary>
         Public ReadOnly Property Children As New List(Of KeyValuePair(Of String, Integer))
+        ''' <summary>Concession item codes and quantities a package includes.</summary>
+        Public ReadOnly Property ChildItems As New List(Of KeyValuePair(Of String, Integer))
+        ''' <summary>Barcodes that can be entered for the ticket type.</summary>
+        Public Property Barcodes As New List(Of String)
 
         Public ReadOnly Property SeatCount As Integer
             Get
@@ -93,6 +97,42 @@ Namespace Global.StandIn
         Public Property PriceGroupCode As String
         Public Property IsAllocatedSeating As Boolean
         Public Property SoldOut As Boolean
+    End Class
+
+    Public Class ConcessionItemData
+        Public Property Id As String
+        Public Property CinemaId As String
+        Public Property TabId As Integer
+        Public Property TabName As String
+        Public Property TabNameAlt As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property ExtendedDescription As String
+        Public Property ExtendedDescriptionAlt As String
+        Public Property PriceInCents As Integer
+        Public Property Image As String
+        Public Property LoyaltyOnly As Boolean
+        ''' <summary>The loyalty recognition the item is the reward of, if any.</summary>
+        Public Property RecognitionId As Integer?
+        ''' <summary>Item codes and quantities a package holds.</summary>
+        Public ReadOnly Property Children As New List(Of KeyValuePair(Of String, Integer))
+    End Class
+
+    ''' <summary>
+    ''' A promotion code and what it does to the price of each of its items.
+    ''' </summary>
+    Public Class PromotionData
+        Public Property Code As String
+        Public Property CinemaId As String
+        Public Property ReportCode As String
+        Public ReadOnly Property Items As New List(Of PromotionItemData)
+    End Class
+
+    Public Class PromotionItemData
+        Public Property ItemId As String
+        Public Property PriceInCents As Integer?
+        Public Property DiscountPercent As Decimal?
+        Public Property PriceOffInCents As Integer?
     End Class
 
     Public Class VoucherData
@@ -114,6 +154,7 @@ Namespace Global.StandIn
         Public Property PaymentStarted As Boolean
         Public Property IsCompleted As Boolean
         Public Property CurrentSessionId As String = ""
+        Public Property LastPromotionCode As String = ""
         ''' <summary>The order's temporary sales-server transaction, which holds reserved seats.</summary>
         Public Property TempTransactionId As String
         Public Property Sessions As New List(Of OrderSessionRecord)
@@ -130,11 +171,32 @@ Namespace Global.StandIn
         ''' <summary>"Y" once the visitor has chosen the session's seats.</summary>
         Public Property SeatSelectionDone As String = "N"
         Public Property Tickets As New List(Of TicketRecord)
+        Public Property Concessions As New List(Of ConcessionRecord)
 
         Public Function Clone() As OrderSessionRecord
             Dim copy = DirectCast(MemberwiseClone(), OrderSessionRecord)
             copy.Tickets = Tickets.Select(Function(t) t.Clone()).ToList()
+            copy.Concessions = Concessions.Select(Function(c) DirectCast(c.Clone(), ConcessionRecord)).ToList()
             Return copy
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Concession items of one kind in an order, sold with a session.
+    ''' </summary>
+    Public Class ConcessionRecord
+        Public Property ItemId As String
+        Public Property SessionId As Integer
+        Public Property Quantity As Integer
+        ''' <summary>The price of one, after any promotion.</summary>
+        Public Property PriceInCents As Integer
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property RecognitionId As Integer?
+        Public Property PromotionCode As String
+
+        Public Function Clone() As Object
+            Return MemberwiseClone()
         End Function
     End Class
 

@@ -49,6 +49,19 @@ Namespace Global.StandIn
                 .ThirdPartyMembershipName = If(ticket.MembershipName, ""), .ThirdPartyMemberCardNumber = ticket.MemberCard, .ThirdPartyMemberCardHash = ticket.MemberCardHash}
         End Function
 
+        Friend Function ToConcessionItem(item As ConcessionItemData) As ConcessionItem
+            Return New ConcessionItem With {.Id = item.Id, .Description = item.Description, .DescriptionAlt = item.DescriptionAlt,
+                .ExtendedDescription = item.ExtendedDescription, .ExtendedDescriptionAlt = item.ExtendedDescriptionAlt, .PriceInCents = item.PriceInCents,
+                .TabId = item.TabId, .TabName = Text(item.TabName, item.TabNameAlt), .ImageUri = item.Image, .RestrictToLoyalty = item.LoyaltyOnly,
+                .RecognitionId = item.RecognitionId}
+        End Function
+
+        Friend Function ToConcession(concession As ConcessionRecord) As Concession
+            Return New Concession With {.ItemId = concession.ItemId, .SessionId = concession.SessionId, .Quantity = concession.Quantity,
+                .PriceInCents = concession.PriceInCents, .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt,
+                .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
+        End Function
+
         ''' <summary>
         ''' Fills an order entity from the stored order: its sessions (tickets are loaded apart) and totals.
         ''' </summary>
@@ -60,7 +73,8 @@ Namespace Global.StandIn
             order.LastUpdatedTime = record.LastUpdated
             order.PaymentStarted = record.PaymentStarted
             order.BookingFeeInCents = tickets.Sum(Function(t) t.BookingFeeInCents)
-            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents
+            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents +
+                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
             order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .SeatSelectionDone = s.SeatSelectionDone = "Y",
                 .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
         End Sub

@@ -3,13 +3,23 @@
 Namespace Connect.Configuration.Cinema
 
     Public Interface ICinemaDisplaySettings
+        ReadOnly Property IncludeCinOperatorSite As Boolean
     End Interface
 
     Public Interface ICinemaPaymentSettings
     End Interface
 
+    ''' <summary>
+    ''' Whether the cinema operator's site counts as part of a cinema: appSetting includeCinOperatorSite = "Y".
+    ''' </summary>
     Public Class CinemaDisplaySettings
         Implements ICinemaDisplaySettings
+
+        Public ReadOnly Property IncludeCinOperatorSite As Boolean Implements ICinemaDisplaySettings.IncludeCinOperatorSite
+            Get
+                Return ConfigurationManager.AppSettings("includeCinOperatorSite") = "Y"
+            End Get
+        End Property
     End Class
 
     Public Class CinemaPaymentSettings

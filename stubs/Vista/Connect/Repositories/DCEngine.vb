@@ -172,10 +172,26 @@ Namespace Connect.Repositories.DCEngine
     Public Class OrderConcessionRepository
         Implements IOrderConcessionRepository
 
-        ''' <summary>
-        ''' Concessions are sold from the concessions issue on; until then an order holds none to load.
-        ''' </summary>
+        ''' <summary>Gives each of the order's sessions its concessions.</summary>
         Public Sub LoadConcessionsForOrder(order As Order) Implements IOrderConcessionRepository.LoadConcessionsForOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            For Each orderSession In order.Sessions
+                Dim sessionRecord = If(record Is Nothing, Nothing, record.Sessions.FirstOrDefault(Function(s) s.SessionId = orderSession.Id))
+                orderSession.Concessions = If(sessionRecord Is Nothing, New List(Of Concession), sessionRecord.Concessions.Select(AddressOf StandIn.ToConcession).ToList())
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' Stores the session's concessions as the order holds them now, in place of the stored ones.
+        ''' </summary>
+        Public Sub SaveConcessionsForSession(order As Order, sessionId As Integer) Implements IOrderConcessionRepository.SaveConcessionsForSession
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = server.GetOrder(order.UserSessionId)
+            Dim sessionRecord = record.Sessions.First(Function(s) s.SessionId = sessionId)
+            sessionRecord.Concessions = order.Sessions.First(Function(s) s.Id = sessionId).Concessions.
+                Select(Function(c) New StandIn.ConcessionRecord With {.ItemId = c.ItemId, .SessionId = sessionId, .Quantity = c.Quantity, .PriceInCents = c.PriceInCents,
+                    .Description = c.Description, .DescriptionAlt = c.DescriptionAlt, .RecognitionId = c.RecognitionId, .PromotionCode = c.PromotionCode}).ToList()
+            server.SaveOrder(record)
         End Sub
     End Class
 
