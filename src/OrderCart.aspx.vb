@@ -22,7 +22,7 @@ Public Class OrderCart
 
 #Region "Private Fields"
 
-    Private ReadOnly _logger As ILogger = Vista.Web.DependencyModule.Kernel.Get(Of ILogger)
+    Private ReadOnly _logger As Vista.Web.ILogger = Vista.Web.DependencyModule.Kernel.Get(Of Vista.Web.ILogger)
     Private ReadOnly _orderRepository As IOrderRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderRepository)
     Private ReadOnly _orderTicketRepository As IOrderTicketRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderTicketRepository)
     Private ReadOnly _orderConcessionRepository As IOrderConcessionRepository = Vista.Web.DependencyModule.Kernel.Get(Of IOrderConcessionRepository)
@@ -115,7 +115,7 @@ Public Class OrderCart
     Private Sub SetCountdownVisibility()
         ' AndAlso binds tighter than OrElse, so this is (cinema set and at least one session) or
         ' an online shop order.
-        If _webClientOrder.CinemaID <> "" AndAlso _webClientOrder.Sessions.Count > 0 OrElse _order.IsOnlineShopOrder Then 'We have details, so try to show timer.
+        If _webClientOrder.CinemaID <> "" AndAlso _webClientOrder.Sessions.Count > 0 OrElse _order?.IsOnlineShopOrder Then 'We have details, so try to show timer.
             ' Once payment has started the timer is hidden, but both buttons stay available.
             If _order.PaymentStarted Then
                 HideCountdown()
@@ -188,7 +188,7 @@ Public Class OrderCart
 
     Private Sub SetupCartControl()
         Cart.Order = _order
-        Cart.RenderMode = If(_order.IsOnlineShopOrder, CartControl.Mode.OnlineStoreCheckout, CartControl.Mode.AdmitOneCheckout)
+        Cart.RenderMode = If(_order?.IsOnlineShopOrder, CartControl.Mode.OnlineStoreCheckout, CartControl.Mode.AdmitOneCheckout)
         Cart.Readonly = True
     End Sub
 
@@ -216,7 +216,7 @@ Public Class OrderCart
 
         ' Add show needs checkout allowed, multi-session orders enabled in configuration, and an
         ' order that is not an online shop order.
-        ibtnAddShow.Visible = _allowCheckout AndAlso _internetTicketingConfigService.AllowMultiSessionOrders AndAlso Not _order.IsOnlineShopOrder
+        ibtnAddShow.Visible = _allowCheckout AndAlso _internetTicketingConfigService.AllowMultiSessionOrders AndAlso Not _order?.IsOnlineShopOrder
     End Sub
 
     ''' <summary>

@@ -87,6 +87,31 @@
                 if (reply.response.voucherRequiresPIN) { document.getElementById('voucherPINRow').style.display = ''; }
             });
         }
+        // Member card tickets: the card is checked with its provider through the order API, then
+        // the approved tickets are added (or all the card's tickets removed) and the page reloaded.
+        function memberTicket(button) {
+            var row = button.closest('tr');
+            return { CinemaId: '<%= CurrentSession == null ? "" : CurrentSession.CinemaId %>', SessionId: <%= CurrentSession == null ? "0" : CurrentSession.SessionId %>,
+                TicketTypeCode: row.getAttribute('data-ticket-type'), MemberCardNumber: row.querySelector('.member-card').value,
+                Quantity: +row.querySelector('.member-quantity').value };
+        }
+        function postOrder(action, body, onReply) {
+            var request = new XMLHttpRequest();
+            request.open('POST', '<%= ResolveUrl("~/Api/Order/") %>' + action + '/');
+            request.setRequestHeader('Content-Type', 'application/json');
+            request.onload = function () { onReply(request.status === 200 ? JSON.parse(request.responseText) : null); };
+            request.send(JSON.stringify({ memberTicket: body }));
+        }
+        function addMemberTicket(button) {
+            var ticket = memberTicket(button), message = document.getElementById('memberTicketMessage');
+            postOrder('GetMemberTicketApproval', ticket, function (approval) {
+                if (!approval || !approval.IsApproved) { message.textContent = (approval && approval.MemberProviderMessage) || ''; return; }
+                postOrder('AddMemberTicket', ticket, function () { window.location.reload(); });
+            });
+        }
+        function removeMemberTicket(button) {
+            postOrder('RemoveMemberTicket', memberTicket(button), function () { window.location.reload(); });
+        }
         function removeVoucher(barcode) {
             postVoucher('<%= ResolveUrl(GetAjaxMethodUrl("RemoveVoucherTicket")) %>', { voucherBarcode: barcode }, function () { window.location.reload(); });
         }

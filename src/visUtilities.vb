@@ -303,7 +303,7 @@ Public Class visUtilities
     ''' CacheTextStrings on, results are kept application-wide under "section\language\key", so
     ''' edits to the files are not seen while a value stays cached.
     ''' </summary>
-    Public Shared Function ReadText(ByVal sSection As String, ByVal sLanguage As String, ByVal sKey As String, ByVal sDefault As String) As String
+    Public Shared Function ReadText(ByVal sSection As String, ByVal sLanguage As String, ByVal sKey As String, Optional ByVal sDefault As String = "") As String
 
         Dim lpReturnedValue As String = ""
         Dim RetLen As Long = 0
@@ -976,7 +976,7 @@ Public Class visUtilities
     End Function
 
     <Obsolete("Use IFormattingService")> _
-    Public Shared Function GetDate(ByVal DateTime As Date, ByVal CurrentLang As String, ByVal ApplyBizDate As Boolean) As String
+    Public Shared Function GetDate(ByVal DateTime As Date, ByVal CurrentLang As String, Optional ByVal ApplyBizDate As Boolean = False) As String
 
         Return GetDate(DateTime, CurrentLang, ApplyBizDate, False)
 

@@ -139,7 +139,7 @@ Namespace Controls.WebForms
                         concession.Quantity, HttpUtility.HtmlEncode(concession.Description), formatter.FormatCurrency(concession.TotalPriceInCents, True, Nothing, True)))
                 Next
                 writer.Write("</ul>")
-                If cartSession.IsDisplayingChangeSeatsLink Then
+                If cartSession.IsDisplayingChangeSeatsLink AndAlso Not [ReadOnly] Then
                     writer.Write("<a class=""cart-change-seats"" href=""#"" onclick=""Vista.Cart.SelectSeatsDialog.open('" &
                         HttpUtility.HtmlAttributeEncode(ResolveUrl("~/" & Infrastructure.Routing.TicketingUrls.GetSelectSeatsPopupUrl(CStr(cartSession.SessionId), isPrimary))) & "'); return false;"">" &
                         Text("ChangeSeats", "Change seats") & "</a>")

@@ -11,10 +11,21 @@ Namespace Domain.Cookies
 
         Private Const CookieName As String = "visLang"
         Private ReadOnly _httpContext As HttpContextBase
+        Private ReadOnly _configurationService As IConfigurationService
 
-        Public Sub New(httpContext As HttpContextBase)
+        Public Sub New(httpContext As HttpContextBase, configurationService As IConfigurationService)
             _httpContext = httpContext
+            _configurationService = configurationService
         End Sub
+
+        Public Function IsPrimaryLang() As Boolean Implements IUserLanguageService.IsPrimaryLang
+            Return Not IsAltLang()
+        End Function
+
+        ''' <summary>The visitor's language as a tag: the data language of language 1 or 2.</summary>
+        Public Function GetUserLanguageContext() As UserLanguageContext Implements IUserLanguageService.GetUserLanguageContext
+            Return New UserLanguageContext With {.UserLanguageTag = If(IsAltLang(), _configurationService.AlternateDataLanguage, _configurationService.PrimaryDataLanguage)}
+        End Function
 
         Public Function IsAltLang() As Boolean Implements IUserLanguageService.IsAltLang
             If ConfigurationManager.AppSettings("DualLanguageMode") <> "Y" Then Return False
@@ -53,6 +64,10 @@ Namespace Domain.Cookies
             End If
             Return cookie.Value
         End Function
+
+        Public Sub ResetUserSession() Implements IUserSessionService.ResetUserSession
+            SetUserSessionId(Nothing)
+        End Sub
 
         ''' <summary>
         ''' Nothing starts a new user session with a fresh id. The request sees the new id at once.

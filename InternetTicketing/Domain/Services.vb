@@ -312,9 +312,71 @@ Namespace Domain.Services
         Implements IOrderService
 
         Private ReadOnly _orderConcessionRepository As IOrderConcessionRepository
+        Private ReadOnly _orderRepository As IOrderRepository
+        Private ReadOnly _orderTicketRepository As IOrderTicketRepository
+        Private ReadOnly _orderDeliveryRepository As IOrderDeliveryRepository
+        Private ReadOnly _loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository
+        Private ReadOnly _userSessionService As IUserSessionService
 
-        Public Sub New(orderConcessionRepository As IOrderConcessionRepository)
+        Public Sub New(orderConcessionRepository As IOrderConcessionRepository, orderRepository As IOrderRepository, orderTicketRepository As IOrderTicketRepository,
+                       orderDeliveryRepository As IOrderDeliveryRepository, loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository, userSessionService As IUserSessionService)
             _orderConcessionRepository = orderConcessionRepository
+            _orderRepository = orderRepository
+            _orderTicketRepository = orderTicketRepository
+            _orderDeliveryRepository = orderDeliveryRepository
+            _loyaltyMemberSessionRepository = loyaltyMemberSessionRepository
+            _userSessionService = userSessionService
+        End Sub
+
+        ''' <summary>
+        ''' The visitor's order unless it has been paid for, with what propertiesToLoad asks for;
+        ''' Nothing when there is none.
+        ''' </summary>
+        Public Function GetInProgressOrder(propertiesToLoad As OrderPropertiesToLoad) As Order Implements IOrderService.GetInProgressOrder
+            Dim order = _orderRepository.GetInProgressOrder(_userSessionService.GetUserSessionId())
+            If order Is Nothing Then Return Nothing
+            If propertiesToLoad.Tickets Then _orderTicketRepository.LoadTicketsForOrder(order)
+            If propertiesToLoad.Concessions Then _orderConcessionRepository.LoadConcessionsForOrder(order)
+            If propertiesToLoad.Deliveries Then _orderDeliveryRepository.LoadDeliveriesForOrder(order)
+            Return order
+        End Function
+
+        ''' <summary>
+        ''' The visitor's order with everything it holds, and its loyalty member when a context is given.
+        ''' </summary>
+        Public Function GetEntireInProgressOrder(loyaltyMemberContext As Loyalty.ILoyaltyMemberContext) As Order Implements IOrderService.GetEntireInProgressOrder
+            Dim order = GetInProgressOrder(New OrderPropertiesToLoad With {.Tickets = True, .Concessions = True, .Deliveries = True})
+            If order IsNot Nothing AndAlso loyaltyMemberContext IsNot Nothing Then _loyaltyMemberSessionRepository.LoadLoyaltyMemberForOrder(order, loyaltyMemberContext)
+            Return order
+        End Function
+
+        ''' <summary>
+        ''' Takes one session, with its tickets, seats and concessions, out of the user session's order.
+        ''' </summary>
+        Public Sub CancelSession(userSessionId As String, orderSessionId As Integer)
+            Dim outcome As String = Nothing
+            Dim webOrder As New WebClient.Order(userSessionId, "", outcome, "", "", False)
+            If webOrder.CancelSession(orderSessionId, False, outcome) <> 0 Then Throw New Exception("Could not remove the session from the order: " & outcome)
+            If webOrder.CurrentSessionID = CStr(orderSessionId) Then webOrder.CurrentSessionID = If(webOrder.Sessions.Count > 0, CStr(webOrder.Sessions(0).SessionId), "")
+            webOrder.PersistOrder(outcome)
+        End Sub
+
+        ''' <summary>
+        ''' Takes the concession item (the loyalty reward of recognitionId, when one is given) out of
+        ''' every session of the user session's order. deliveryCode names the delivery of a gift-store
+        ''' item, which sessions' concessions do not have.
+        ''' </summary>
+        Public Sub RemoveConcession(userSessionId As String, concessionId As String, deliveryCode As String, recognitionId As String)
+            Dim order = _orderRepository.GetInProgressOrder(userSessionId)
+            If order Is Nothing Then Return
+            _orderConcessionRepository.LoadConcessionsForOrder(order)
+            For Each orderSession In order.Sessions
+                Dim kept = orderSession.Concessions.Where(Function(c) c.ItemId <> concessionId OrElse
+                    If(String.IsNullOrEmpty(recognitionId), c.RecognitionId.HasValue, CStr(c.RecognitionId) <> recognitionId)).ToList()
+                If kept.Count = orderSession.Concessions.Count Then Continue For
+                orderSession.Concessions = kept
+                _orderConcessionRepository.SaveConcessionsForSession(order, orderSession.Id)
+            Next
         End Sub
 
         ''' <summary>

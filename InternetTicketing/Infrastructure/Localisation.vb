@@ -438,6 +438,54 @@ Namespace Infrastructure.Localisation
     End Class
 
     ''' <summary>
+    ''' Texts of section [OrderCart] in the language files.
+    ''' </summary>
+    Public Class OrderCart
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("OrderCart", key)
+        End Function
+
+        Public Shared ReadOnly Property PaymentInProgress As String
+            Get
+                Return Text("PaymentInProgress")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property CinemaNotInOrder As String
+            Get
+                Return Text("CinemaNotInOrder")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property OrderModified As String
+            Get
+                Return Text("OrderModified")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Texts of section [Timeout] in the language files.
+    ''' </summary>
+    Public Class Timeout
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("Timeout", key)
+        End Function
+
+        Public Shared ReadOnly Property TimeoutMessage As String
+            Get
+                Return Text("TimeoutMessage")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property HomeButton As String
+            Get
+                Return Text("HomeButton")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Texts of section [LoyaltySignIn] in the language files.
     ''' </summary>
     Public Class LoyaltySignIn

@@ -36,7 +36,11 @@ Namespace Infrastructure.Routing
     ''' </summary>
     Friend Module LanguageQuery
         Friend Function WithLanguage(url As String, isPrimaryLanguage As Boolean) As String
-            Return If(isPrimaryLanguage, url, url & If(url.Contains("?"), "&", "?") & "visLang=2")
+            Return If(isPrimaryLanguage, url, AddQuery(url, "visLang", "2"))
+        End Function
+
+        Friend Function AddQuery(url As String, name As String, value As String) As String
+            Return url & If(url.Contains("?"), "&", "?") & name & "=" & HttpUtility.UrlEncode(value)
         End Function
     End Module
 
@@ -48,6 +52,19 @@ Namespace Infrastructure.Routing
 
         Public Shared Function GetHomeUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.HomeUrl, isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetCinemasDetailsUrl(cinemaId As String, isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(AddQuery(Pages.CinemaDetailsUrl, "cinemacode", cinemaId), isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetLoyaltyClubsUrl() As String
+            Return Pages.LoyaltyClubsUrl
+        End Function
+
+        ''' <summary>The browsing site's page for a cancelled order, told which user session it was.</summary>
+        Public Shared Function GetCancelOrderUrl(userSessionId As String) As String
+            Return AddQuery(Pages.CancelOrderUrl, "userSessionId", userSessionId)
         End Function
 
         Public Shared Function GetLoyaltyForgotPasswordPageUrl() As String

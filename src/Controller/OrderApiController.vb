@@ -4,16 +4,16 @@ Imports InternetTicketing.Infrastructure.Routing
 Imports InternetTicketing.Infrastructure.Security
 Imports InternetTicketing.Domain.Configuration
 Imports InternetTicketing.Domain.Services
-Imports ThirdPartyMemberTickets = Calrevel.Connect.ThirdPartyMemberTickets
-Imports Calrevel.Connect
-Imports Calrevel.Connect.Configuration.Ticketing
-Imports Calrevel.Connect.Formatters
-Imports Calrevel.Connect.Repositories
-Imports Calrevel.Connect.Services
-Imports Calrevel.Connect.WebClient
-Imports Calrevel.Web
-Imports Calrevel.Connect.Customers
-Imports Calrevel.Web.Language
+Imports ThirdPartyMemberTickets = Vista.Connect.ThirdPartyMemberTickets
+Imports Vista.Connect
+Imports Vista.Connect.Configuration.Ticketing
+Imports Vista.Connect.Formatters
+Imports Vista.Connect.Repositories
+Imports Vista.Connect.Services
+Imports Vista.Connect.WebClient
+Imports Vista.Web
+Imports Vista.Connect.Customers
+Imports Vista.Web.Language
 Imports norraNix.AjaxResponses
 Namespace Controller
 ''' <summary>
@@ -43,7 +43,7 @@ Public Class OrderApiController
   Private ReadOnly _orderUtilities As OrderUtilities
   Private ReadOnly _userLanguageService As IUserLanguageService
   Private ReadOnly _errorMessagesDisplaySettings As IErrorMessageDisplaySettings
-  Private ReadOnly _logger As ILogger
+  Private ReadOnly _logger As Vista.Web.ILogger
   Private ReadOnly _internetTicketingConfigurationService As IInternetTicketingConfigurationService
   Private ReadOnly _formattingService As IFormattingService
   Private ReadOnly _configurationService As IConfigurationService
@@ -68,7 +68,7 @@ Public Class OrderApiController
                     clientApplicationConfigurationService As IClientApplicationConfigurationService,
                     userLanguageService As IUserLanguageService,
                     errorMessagesDisplaySettings As IErrorMessageDisplaySettings,
-                    logger As ILogger,
+                    logger As Vista.Web.ILogger,
                     internetTicketingConfigurationService As IInternetTicketingConfigurationService,
                     formattingService As IFormattingService,
                     configurationService As IConfigurationService)
@@ -97,7 +97,7 @@ Public Class OrderApiController
     ' This service is taken from the shared Ninject kernel instead of the constructor. A different
     ' binding has to be registered on that kernel, because passing one to the constructor is not
     ' possible.
-    _thirdPartyMemberTicketService = Ninject.ResolutionExtensions.Get(Of Calrevel.Connect.ThirdPartyMemberTickets.IThirdPartyMemberTicketService)(Calrevel.Web.DependencyModule.Kernel)
+    _thirdPartyMemberTicketService = Ninject.ResolutionExtensions.Get(Of Vista.Connect.ThirdPartyMemberTickets.IThirdPartyMemberTicketService)(Vista.Web.DependencyModule.Kernel)
 
     ' The user session and loyalty context are captured once per controller instance. Every action
     ' works on the order of this user session.
@@ -277,7 +277,7 @@ Public Class OrderApiController
     Dim ticketList = mappedTickets.ToList()
 
     Dim userSessionID As String = _userSessionService.GetUserSessionId()
-    Dim currentOrder As Calrevel.Connect.WebClient.Order = GetOrder(userSessionID)
+    Dim currentOrder As Vista.Connect.WebClient.Order = GetOrder(userSessionID)
     ' The order must be set up for this cinema before the tickets are validated and added to it.
     _orderUtilities.SetupOrderForVss(currentOrder, cinema.ID)
 
@@ -342,12 +342,12 @@ Public Class OrderApiController
 
 
     Dim userSessionID As String = _userSessionService.GetUserSessionId()
-    Dim currentOrder As Calrevel.Connect.WebClient.Order = GetOrder(userSessionID)
+    Dim currentOrder As Vista.Connect.WebClient.Order = GetOrder(userSessionID)
     _orderUtilities.SetupOrderForVss(currentOrder, cinema.ID)
 
     ' Every ticket with this type, card and session is removed, whatever Quantity says. An empty
     ' match list is passed on as it is.
-    Dim ticketsToRemoveFromOrder As List(Of Calrevel.Connect.WebClient.Ticket) = (From t As Calrevel.Connect.WebClient.Ticket In currentOrder.AllTickets Where t.TicketType = memberTicket.TicketTypeCode AndAlso MatchesCardNumberOrCardHash(t, memberTicket.MemberCardNumber) AndAlso t.SessionId = Int32.Parse(session.SessionId)).ToList()
+    Dim ticketsToRemoveFromOrder As List(Of Vista.Connect.WebClient.Ticket) = (From t As Vista.Connect.WebClient.Ticket In currentOrder.AllTickets Where t.TicketType = memberTicket.TicketTypeCode AndAlso MatchesCardNumberOrCardHash(t, memberTicket.MemberCardNumber) AndAlso t.SessionId = Int32.Parse(session.SessionId)).ToList()
 
     Dim outcome As String = Nothing
     Dim resultCode As Integer = currentOrder.RemoveTickets(ticketsToRemoveFromOrder, outcome, True)
@@ -396,7 +396,7 @@ Public Class OrderApiController
   ''' When a ticket holds a card hash, the supplied value is compared with that hash only. The plain
   ''' card number is checked only on tickets without a hash.
   ''' </summary>
-  Private Function MatchesCardNumberOrCardHash(ticket As Calrevel.Connect.WebClient.Ticket, memberCardNumber As String) As Boolean
+  Private Function MatchesCardNumberOrCardHash(ticket As Vista.Connect.WebClient.Ticket, memberCardNumber As String) As Boolean
     If Not String.IsNullOrWhiteSpace(ticket.MemberCardHash) Then
       Return ticket.MemberCardHash = memberCardNumber
     End If
@@ -408,14 +408,14 @@ Public Class OrderApiController
   ''' Throws when the user session is empty or when the lookup does not return both an order and the
   ''' outcome "OK".
   ''' </summary>
-  Private Shared Function GetOrder(userSessionId As String) As Calrevel.Connect.WebClient.Order
+  Private Shared Function GetOrder(userSessionId As String) As Vista.Connect.WebClient.Order
     If System.String.IsNullOrEmpty(userSessionId) Then
       Throw New System.Exception("Customer ID cannot be resolved, therefore could not make an order for this customer as could not uniquely identify them.")
     End If
 
     Dim result As String = Nothing
 
-    Dim currentOrder As Calrevel.Connect.WebClient.Order = visUtilities.GetOrder(userSessionId, result)
+    Dim currentOrder As Vista.Connect.WebClient.Order = visUtilities.GetOrder(userSessionId, result)
 
     If currentOrder Is Nothing OrElse result <> "OK" Then
       Throw New System.Exception(System.String.Format("There was a problem getting your local order. Outcome: {0}", result))
@@ -465,7 +465,7 @@ Public Class OrderApiController
     If memberTicket.Quantity < 1 Then Throw New Exception($"Requested quantity ({memberTicket.Quantity}) must be greater than zero.")
   End Sub
 
-  Private Shared Function GetLastUpdatedTimeString(order As Calrevel.Connect.Order) As String
+  Private Shared Function GetLastUpdatedTimeString(order As Vista.Connect.Order) As String
     ' A null order gives a null time string instead of throwing.
     If order Is Nothing Then Return Nothing
     Return WebFormsOrderVersionTracker.SerializeDate(order.LastUpdatedTime)
@@ -475,7 +475,7 @@ Public Class OrderApiController
   ''' updatedOrderValues stays null when there is no order, so callers must handle a response that
   ''' has no totals.
   ''' </summary>
-  Private Shared Function GetOrderUpdateAjaxResponse(Of T)(customResponse As T, order As Calrevel.Connect.Order) As OrderUpdateAjaxResponse(Of T)
+  Private Shared Function GetOrderUpdateAjaxResponse(Of T)(customResponse As T, order As Vista.Connect.Order) As OrderUpdateAjaxResponse(Of T)
     Dim response As New OrderUpdateAjaxResponse(Of T)
     response.response = customResponse
     If order IsNot Nothing Then

@@ -8,9 +8,13 @@
             <td><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %></td>
             <td><%: Formatter.FormatCurrency(ticketType.PriceInCents, true, null, true) %></td>
             <td><input type="text" class="member-card" value="<%: GetDefaultCardNumberForTicketType(ticketType, ordered) %>" /></td>
+            <td><input type="number" class="member-quantity" min="1" value="1" />
+                <button type="button" onclick="addMemberTicket(this)"><%: LanguageManager.GetText("visSelectTickets", "AddMemberTicket") %></button></td>
             <td><%= ordered == null ? 0 : ordered.Quantity %>
-                <% if (ordered != null) { %>(<%: Formatter.FormatCurrency(GetTicketPriceInCents(ordered), true, null, true) %>)<% } %></td>
+                <% if (ordered != null) { %>(<%: Formatter.FormatCurrency(GetTicketPriceInCents(ordered), true, null, true) %>)
+                <button type="button" onclick="removeMemberTicket(this)"><%: LanguageManager.GetText("visSelectTickets", "RemoveMemberTicket") %></button><% } %></td>
         </tr>
         <% } %>
     </table>
+    <p id="memberTicketMessage" class="error"></p>
 </fieldset>

@@ -37,6 +37,10 @@ Namespace Infrastructure.Routing.Configuration
         ReadOnly Property LoyaltyForgotPasswordUrl As String
         ReadOnly Property LoyaltySignUpUrl As String
         ReadOnly Property LoyaltySignOutUrl As String
+        ReadOnly Property LoyaltyClubsUrl As String
+        ReadOnly Property CinemaDetailsUrl As String
+        ReadOnly Property CancelOrderUrl As String
+        ReadOnly Property IsCustomCancelOrderPageConfigured As Boolean
     End Interface
 
     Public Interface ITicketingPagesPathConfiguration
@@ -87,6 +91,32 @@ Namespace Infrastructure.Routing.Configuration
         Public ReadOnly Property LoyaltySignOutUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltySignOutUrl
             Get
                 Return _pageUrl("LoyaltySignOut", HomeUrl)
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyClubsUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltyClubsUrl
+            Get
+                Return _pageUrl("LoyaltyClubs", HomeUrl)
+            End Get
+        End Property
+
+        ''' <summary>A cinema's page, which shows its sessions; the cinema is added as ?cinemacode=.</summary>
+        Public ReadOnly Property CinemaDetailsUrl As String Implements IBrowsingPagesPathConfiguration.CinemaDetailsUrl
+            Get
+                Return _pageUrl("CinemaDetails", HomeUrl)
+            End Get
+        End Property
+
+        ''' <summary>The browsing site's own page for a cancelled order, if it has one.</summary>
+        Public ReadOnly Property CancelOrderUrl As String Implements IBrowsingPagesPathConfiguration.CancelOrderUrl
+            Get
+                Return _pageUrl("CancelOrder", "")
+            End Get
+        End Property
+
+        Public ReadOnly Property IsCustomCancelOrderPageConfigured As Boolean Implements IBrowsingPagesPathConfiguration.IsCustomCancelOrderPageConfigured
+            Get
+                Return CancelOrderUrl <> ""
             End Get
         End Property
     End Class

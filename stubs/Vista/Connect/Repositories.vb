@@ -83,6 +83,7 @@ Namespace Connect.Repositories
         Function GetLoyaltyMemberFromUserSessionId(loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember
         Function GetLoyaltyMemberFromUserSessionId(userSessionId As String, loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember
         Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date?
+        Sub ResetAssociatedUserSessionId(oldUserSessionId As String, newUserSessionId As String)
     End Interface
 
     Public Interface IOrderConcessionRepository

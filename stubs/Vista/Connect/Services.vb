@@ -70,6 +70,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IDuplicatePaymentService
+        Function EnableDuplicatePaymentPrevention() As Boolean
     End Interface
 
     Public Interface IDynamicTicketAvailabilityService
@@ -135,14 +136,19 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderCancellationService
+        Sub CancelOrder(userSessionId As String)
     End Interface
 
     Public Interface IOrderConcessionService
         Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order)
         Function Map(item As ConcessionItem, quantity As Integer) As Concession
+        Sub SetDefaultDeliveryMethod(order As Order)
+        Sub SetDeliveryMethod(order As Order, deliveryMethodCode As String)
+        Sub UpdateDeliveryDetails(order As Order, delivery As OrderDelivery)
     End Interface
 
     Public Interface IOrderConfirmService
+        Sub FinaliseOrderBeforePayments(order As Order, payment As Object, isUnpaidBooking As Boolean)
     End Interface
 
     Public Interface IOrderDeliveryAddressConfigurationService
@@ -156,7 +162,16 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderService
+        Function GetInProgressOrder(propertiesToLoad As OrderPropertiesToLoad) As Order
+        Function GetEntireInProgressOrder(loyaltyMemberContext As ILoyaltyMemberContext) As Order
     End Interface
+
+    ''' <summary>What to load with an order besides its sessions and totals.</summary>
+    Public Class OrderPropertiesToLoad
+        Public Property Tickets As Boolean
+        Public Property Concessions As Boolean
+        Public Property Deliveries As Boolean
+    End Class
 
     Public Interface IOrderSessionService
         Function IsSeatSelectionRequriedForOrderSession(orderSession As SessionOrder, cinema As Cinema) As Boolean
@@ -205,6 +220,7 @@ Namespace Connect.Services
     End Class
 
     Public Interface IOrderTimeoutService
+        Function IsOrderCancellableFromTimeout(order As Order, orderLastUpdatedTime As Date?) As Boolean
     End Interface
 
     Public Interface IOrderValidationService
@@ -264,6 +280,7 @@ Namespace Connect.Services
     Public Interface ITicketDataService
         Function GetTicketsForSession(session As Session, options As GetTicketsForSessionOptions) As IEnumerable(Of SessionTicketType)
         Sub LoadChildTickets(cinemaId As String, priceGroupCode As String, ticketTypes As IEnumerable(Of SessionTicketType))
+        Function GetSingleTicketTypeForSession(ticketTypeCode As String, session As Session, includeTicketPriceFees As Boolean, salesChannel As String) As SessionTicketType
     End Interface
 
     Public Class GetTicketsForSessionOptions
@@ -277,13 +294,24 @@ Namespace Connect.Services
         Function GetConcessionsForTicketingProcess(cinema As Cinema) As IEnumerable(Of ConcessionItem)
     End Interface
 
+    Public Interface IThirdPartyMemberTicketValidationService
+        Function ValidateThirdPartyMemberTicket(request As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketRequest) As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse
+    End Interface
+
     Public Interface IUserLanguageService
         Function IsAltLang() As Boolean
+        Function IsPrimaryLang() As Boolean
+        Function GetUserLanguageContext() As UserLanguageContext
     End Interface
+
+    Public Class UserLanguageContext
+        Public Property UserLanguageTag As String
+    End Class
 
     Public Interface IUserSessionService
         Function GetUserSessionId() As String
         Sub SetUserSessionId(userSessionId As String)
+        Sub ResetUserSession()
     End Interface
 
     Public Interface IVoucherService
@@ -434,8 +462,22 @@ Namespace Connect.Services
         Implements IConfirmOrderFieldConfigurationService
     End Class
 
+    ''' <summary>
+    ''' System setting EnableDuplicatePaymentPrevention: a cancelled order's visitor starts a new
+    ''' user session, so a payment still under way for the old one cannot land on a new order.
+    ''' </summary>
     Public Class DuplicatePaymentService
         Implements IDuplicatePaymentService
+
+        Private ReadOnly _configurationRepository As IConfigurationRepository
+
+        Public Sub New(configurationRepository As IConfigurationRepository)
+            _configurationRepository = configurationRepository
+        End Sub
+
+        Public Function EnableDuplicatePaymentPrevention() As Boolean Implements IDuplicatePaymentService.EnableDuplicatePaymentPrevention
+            Return _configurationRepository.GetSystemSetting(Of String)("EnableDuplicatePaymentPrevention") = "Y"
+        End Function
     End Class
 
     Public Class DynamicTicketAvailabilityService
@@ -516,6 +558,11 @@ Namespace Connect.Services
 
     Public Class OrderCancellationService
         Implements IOrderCancellationService
+
+        ''' <summary>Cancels the user session's order at the server, which frees what it held.</summary>
+        Public Sub CancelOrder(userSessionId As String) Implements IOrderCancellationService.CancelOrder
+            StandIn.CinemaServer.Current.CancelOrder(userSessionId)
+        End Sub
     End Class
 
     Public Class OrderConcessionService
@@ -529,6 +576,33 @@ Namespace Connect.Services
         ''' The quantity of the item as an order concession, at the item's promotion price when a
         ''' promotion code gave it one.
         ''' </summary>
+        ''' <summary>Gives the order the first delivery method when it has none.</summary>
+        Public Sub SetDefaultDeliveryMethod(order As Order) Implements IOrderConcessionService.SetDefaultDeliveryMethod
+            If String.IsNullOrEmpty(order.DeliveryMethodCode) Then SetDeliveryMethod(order, StandIn.CinemaServer.Current.DeliveryMethods.First().Code)
+        End Sub
+
+        ''' <summary>Stores how the order's items are delivered; an unknown method is refused.</summary>
+        Public Sub SetDeliveryMethod(order As Order, deliveryMethodCode As String) Implements IOrderConcessionService.SetDeliveryMethod
+            Dim server = StandIn.CinemaServer.Current
+            If Not server.DeliveryMethods.Any(Function(m) m.Code = deliveryMethodCode) Then Throw New ArgumentException("Unknown delivery method " & deliveryMethodCode)
+            Dim record = server.GetOrder(order.UserSessionId)
+            record.DeliveryMethodCode = deliveryMethodCode
+            server.SaveOrder(record)
+            order.DeliveryMethodCode = deliveryMethodCode
+        End Sub
+
+        ''' <summary>Stores the recipient, sender and message of one of the order's deliveries.</summary>
+        Public Sub UpdateDeliveryDetails(order As Order, delivery As OrderDelivery) Implements IOrderConcessionService.UpdateDeliveryDetails
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = server.GetOrder(order.UserSessionId)
+            Dim stored = record.Deliveries.Single(Function(d) d.Code = delivery.Code)
+            stored.Name = delivery.DeliveryAddress.Name
+            stored.Email = delivery.DeliveryAddress.Email
+            stored.SenderName = delivery.BillingAddress.Name
+            stored.GiftMessage = delivery.GiftMessage
+            server.SaveOrder(record)
+        End Sub
+
         Public Function Map(item As ConcessionItem, quantity As Integer) As Concession Implements IOrderConcessionService.Map
             Return New Concession With {.ItemId = item.Id, .Quantity = quantity, .PriceInCents = If(item.PromotionPriceInCents, item.PriceInCents),
                 .Description = item.Description, .DescriptionAlt = item.DescriptionAlt, .RecognitionId = item.RecognitionId, .PromotionCode = item.PromotionActivationCode}
@@ -537,6 +611,19 @@ Namespace Connect.Services
 
     Public Class OrderConfirmService
         Implements IOrderConfirmService
+
+        ''' <summary>
+        ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
+        ''' it holds gift-store items to post, else none. The order is refreshed with the new totals.
+        ''' </summary>
+        Public Sub FinaliseOrderBeforePayments(order As Order, payment As Object, isUnpaidBooking As Boolean) Implements IOrderConfirmService.FinaliseOrderBeforePayments
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = server.GetOrder(order.UserSessionId)
+            Dim method = server.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
+            record.FreightInCents = If(method IsNot Nothing AndAlso order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered), method.FeeInCents, 0)
+            server.SaveOrder(record)
+            StandIn.CopyToOrder(server, server.GetOrder(order.UserSessionId), order)
+        End Sub
     End Class
 
     Public Class OrderDeliveryAddressConfigurationService
@@ -573,6 +660,38 @@ Namespace Connect.Services
                     .VoucherBarcode = g.First().VoucherBarcode, .VoucherPIN = g.First().VoucherPIN,
                     .ThirdPartyMembershipName = g.First().ThirdPartyMembershipName, .ThirdPartyMemberCardNumber = g.First().ThirdPartyMemberCardNumber,
                     .ThirdPartyMemberCardHash = g.First().ThirdPartyMemberCardHash}).ToList()
+        End Function
+    End Class
+
+    ''' <summary>
+    ''' Asks the membership provider (the stand-in's provider rules) whether the cards may buy the
+    ''' tickets: a card the provider refuses gets nothing; each card buys at most the provider's
+    ''' number of tickets per session, counting those all orders already hold; fewer than asked
+    ''' for is a partial approval, when the request allows one.
+    ''' </summary>
+    Public Class ThirdPartyMemberTicketValidationService
+        Implements IThirdPartyMemberTicketValidationService
+
+        Public Function ValidateThirdPartyMemberTicket(request As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketRequest) As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse Implements IThirdPartyMemberTicketValidationService.ValidateThirdPartyMemberTicket
+            Dim server = StandIn.CinemaServer.Current
+            Dim response As New ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse With {.IsApproved = True}
+            For Each ticket In request.Tickets
+                Dim provider = server.MemberProviders.FirstOrDefault(Function(p) p.Name = ticket.MemberProviderName)
+                If provider Is Nothing OrElse Not provider.Accepts(ticket.MemberCardNumber) Then
+                    Return New ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse With {.MemberProviderMessage = If(provider Is Nothing, "", provider.RefusedMessage)}
+                End If
+                Dim left = provider.MaxPerSession - server.CountMemberCardTickets(CInt(request.Session.SessionId), ticket.MemberCardNumber)
+                Dim approved = Math.Min(ticket.TicketQuantity, left)
+                If approved <= 0 OrElse (approved < ticket.TicketQuantity AndAlso Not request.AllowPartialApprovals) Then
+                    Return New ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse With {.MemberProviderMessage = String.Format(provider.LimitMessage, provider.MaxPerSession)}
+                End If
+                If approved < ticket.TicketQuantity Then
+                    response.IsPartialApproval = True
+                    response.MemberProviderMessage = String.Format(provider.LimitMessage, provider.MaxPerSession)
+                End If
+                response.MemberTicketApprovals.Add(New ThirdPartyMemberTickets.MemberTicketApproval With {.TicketTypeCode = ticket.TicketTypeCode, .ApprovedQty = approved, .ApprovedPriceInCents = provider.PriceInCents})
+            Next
+            Return response
         End Function
     End Class
 
@@ -636,6 +755,15 @@ Namespace Connect.Services
 
     Public Class OrderTimeoutService
         Implements IOrderTimeoutService
+
+        ''' <summary>
+        ''' True when the order has changed since the version the timed-out page showed (it has been
+        ''' worked on elsewhere and has its own time), so the cart shows it instead of it being
+        ''' cancelled; False without a version to compare.
+        ''' </summary>
+        Public Function IsOrderCancellableFromTimeout(order As Order, orderLastUpdatedTime As Date?) As Boolean Implements IOrderTimeoutService.IsOrderCancellableFromTimeout
+            Return orderLastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.Value <> orderLastUpdatedTime.Value
+        End Function
     End Class
 
     Public Class OrderValidationService
@@ -762,6 +890,14 @@ Namespace Connect.Services
         ''' <summary>
         ''' Gives each package its child ticket types.
         ''' </summary>
+        ''' <summary>The session's ticket type with this code, loyalty types included; Nothing when it has none.</summary>
+        Public Function GetSingleTicketTypeForSession(ticketTypeCode As String, session As Session, includeTicketPriceFees As Boolean, salesChannel As String) As SessionTicketType Implements ITicketDataService.GetSingleTicketTypeForSession
+            Dim server = StandIn.CinemaServer.Current
+            Dim sessionData = server.FindSession(CInt(session.SessionId))
+            Dim ticketType = server.GetTicketTypes(sessionData).FirstOrDefault(Function(t) t.Code = ticketTypeCode)
+            Return If(ticketType Is Nothing, Nothing, StandIn.ToSessionTicketType(ticketType, sessionData))
+        End Function
+
         Public Sub LoadChildTickets(cinemaId As String, priceGroupCode As String, ticketTypes As IEnumerable(Of SessionTicketType)) Implements ITicketDataService.LoadChildTickets
             Dim server = StandIn.CinemaServer.Current
             Dim groupTypes = server.PriceGroups(priceGroupCode)

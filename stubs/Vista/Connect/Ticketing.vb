@@ -231,7 +231,12 @@ Namespace Connect
         Public Property TotalPrice As Integer
         Public Property BookingFeeInCents As Integer
         Public Property FreightValueInCents As Long
+        Public Property DeliveryMethodCode As String
         Public Property Sessions As New List(Of SessionOrder)
+        ''' <summary>The recipients of the order's items, once loaded.</summary>
+        Public Property Deliveries As New List(Of OrderDelivery)
+        ''' <summary>Items bought from the cinema's gift store, once loaded.</summary>
+        Public Property GiftStoreConcessions As New List(Of GiftStoreConcession)
 
         Public ReadOnly Property CurrentSession As SessionOrder
             Get
@@ -279,6 +284,26 @@ Namespace Connect
         Public Function GetTicketsForSession(session As Session) As IEnumerable(Of Ticket)
             Return AllTickets.Where(Function(t) CStr(t.SessionId) = session.SessionId)
         End Function
+    End Class
+
+    ''' <summary>
+    ''' Where and to whom some of an order's items go; Code names it within the order.
+    ''' </summary>
+    Public Class OrderDelivery
+        Public Property Code As String
+        Public Property DeliveryAddress As New Address
+        Public Property BillingAddress As New Address
+        Public Property GiftMessage As String
+    End Class
+
+    Public Class Address
+        Public Property Name As String
+        Public Property Email As String
+    End Class
+
+    ''' <summary>An item bought from a gift store; an electronically delivered one needs no post.</summary>
+    Public Class GiftStoreConcession
+        Public Property IsElectronicallyDelivered As Boolean
     End Class
 
     ''' <summary>

@@ -4,7 +4,7 @@ Namespace Connect.Utilities
 
     Public Class WebClientUtilities
         Public Function GetWebClientOrderFromConnectOrder(order As Order, keepOrderLocked As Boolean) As WebClient.Order
-            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
     End Class
 

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's Vista.Connect.WebClient library (not available here): only the types and members
 ' this site uses. Its data calls are answered by the in-process stand-in server (StandIn.CinemaServer).
 Imports StandIn
+Imports System.Text.RegularExpressions
 Imports Vista.Loyalty.Interpreter
 
 Namespace Connect.WebClient
@@ -66,8 +67,57 @@ Namespace Connect.WebClient
         ''' Writes a row to the error-log table.
         ''' </summary>
         Public Shared Sub ClientErrorMgr(errorNumber As Integer, message As String, source As String, appId As String)
-            CinemaServer.Current.LogError(errorNumber, message, source, appId)
+            CinemaServer.Current.LogError(errorNumber, message, source, appId, "Client Error")
         End Sub
+
+        ''' <summary>
+        ''' Answers a query of the error-log table, tblLogVistaWebClient, of the form SELECT TOP n
+        ''' [PERCENT] * FROM tblLogVistaWebClient [WHERE column = 'text' [AND ...]] [ORDER BY column
+        ''' [ASC|DESC]]; message "OK", else what could not be answered. Every column is text, the
+        ''' time as yyyy-MM-dd HH:mm:ss.fff, which sorts as time does.
+        ''' </summary>
+        Public Function GetSQLDataSet(sql As String, ByRef message As String) As DataSet
+            Dim query = Regex.Match(If(sql, ""), "^\s*SELECT\s+TOP\s+(\d+)(\s+PERCENT)?\s+\*\s+FROM\s+tblLogVistaWebClient(?:\s+WHERE\s+(.+?))?(?:\s+ORDER\s+BY\s+(\w+)(?:\s+(ASC|DESC))?)?\s*$", RegexOptions.IgnoreCase)
+            If Not query.Success Then
+                message = "Only queries of tblLogVistaWebClient can be answered."
+                Return Nothing
+            End If
+            Dim data = Table({"Log_dtmDateTime", "Log_strServerName", "Log_strVersion", "Log_strSource", "Log_strLoggingMethod", "Log_strSalesChannel", "Log_strDetail", "Log_strTicketDetail"})
+            Dim log = data.Tables(0)
+            SyncLock CinemaServer.Current.ErrorLog
+                For Each entry In CinemaServer.Current.ErrorLog
+                    log.Rows.Add(entry.Logged.ToString("yyyy-MM-dd HH:mm:ss.fff", Globalization.CultureInfo.InvariantCulture), entry.ServerName, entry.Version, entry.Source, entry.LoggingMethod, entry.SalesChannel, entry.Message, entry.TicketDetail)
+                Next
+            End SyncLock
+            Dim rows = log.Rows.Cast(Of DataRow)()
+            If query.Groups(3).Success Then
+                For Each condition In Regex.Split(query.Groups(3).Value, "\s+AND\s+", RegexOptions.IgnoreCase)
+                    Dim test = Regex.Match(condition, "^(\w+)\s*=\s*'((?:[^']|'')*)'$")
+                    If Not test.Success OrElse Not log.Columns.Contains(test.Groups(1).Value) Then
+                        message = "Cannot answer the condition " & condition
+                        Return Nothing
+                    End If
+                    Dim column = test.Groups(1).Value, value = test.Groups(2).Value.Replace("''", "'")
+                    rows = rows.Where(Function(r) String.Equals(Convert.ToString(r(column)), value, StringComparison.OrdinalIgnoreCase))
+                Next
+            End If
+            If query.Groups(4).Success Then
+                Dim column = query.Groups(4).Value
+                rows = If(String.Equals(query.Groups(5).Value, "DESC", StringComparison.OrdinalIgnoreCase),
+                    rows.OrderByDescending(Function(r) r(column), Comparer(Of Object).Default), rows.OrderBy(Function(r) r(column), Comparer(Of Object).Default))
+            End If
+            Dim selected = rows.ToList()
+            Dim count = CInt(query.Groups(1).Value)
+            If query.Groups(2).Success Then count = CInt(Math.Ceiling(selected.Count * count / 100.0))
+            Dim result = log.Clone()
+            For Each row In selected.Take(count)
+                result.ImportRow(row)
+            Next
+            data.Tables.Clear()
+            data.Tables.Add(result)
+            message = "OK"
+            Return data
+        End Function
 
         ''' <summary>
         ''' Column Cinema_strIsSofaEnabled (Y/N) of the cinema; isFound "Y" when the cinema exists.
@@ -345,6 +395,19 @@ Namespace Connect.WebClient
             Return True
         End Function
 
+        ''' <summary>Payment may start again from the beginning.</summary>
+        Public Sub ResetPaymentStatus()
+            _record.PaymentStarted = False
+            CinemaServer.Current.SaveOrder(_record)
+        End Sub
+
+        ''' <summary>
+        ''' Cancels the user session's order at the server without loading it first.
+        ''' </summary>
+        Public Shared Sub CancelOrderDirect(userSessionId As String, appId As String, connectString As String, ByRef queryUrl As String)
+            CinemaServer.Current.CancelOrder(userSessionId)
+        End Sub
+
         ''' <summary>
         ''' Cancels the order at the server; False, with the reason in outcome, when it cannot be.
         ''' </summary>
@@ -443,7 +506,7 @@ Namespace Connect.WebClient
         Public Property LoyaltyMember As LoyaltyMember
 
         Public Function LoadLoyaltyMemberReferenceData(ByRef errorCode As Integer, fallbackToSite As Boolean, localMode As String, ByRef errorMessage As String, member As Object) As LoyaltyReferenceData
-            Throw New NotImplementedException("Concessions: visSelectConcessions.aspx and the info pop-ups")
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
     End Class
 
@@ -451,6 +514,8 @@ Namespace Connect.WebClient
     ''' The sessions of a web-client order.
     ''' </summary>
     Public Class Sessions
+        Implements IEnumerable(Of Session)
+
         Private ReadOnly _order As Order
 
         Friend Sub New(order As Order)
@@ -473,6 +538,14 @@ Namespace Connect.WebClient
         Public Function Session(sessionId As Integer) As Session
             Dim record = _order.Record.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
             Return If(record Is Nothing, Nothing, New Session(_order.Record, record))
+        End Function
+
+        Public Function GetEnumerator() As IEnumerator(Of Session) Implements IEnumerable(Of Session).GetEnumerator
+            Return _order.Record.Sessions.Select(Function(s) New Session(_order.Record, s)).GetEnumerator()
+        End Function
+
+        Private Function GetNonGenericEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
         End Function
 
         ''' <summary>Adds the session to the order (once) and returns it; Nothing for an unknown session.</summary>

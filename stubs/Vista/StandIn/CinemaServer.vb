@@ -39,6 +39,8 @@ Namespace Global.StandIn
         Public ReadOnly Property Vouchers As New List(Of VoucherData)
         Public ReadOnly Property ConcessionItems As New List(Of ConcessionItemData)
         Public ReadOnly Property Promotions As New List(Of PromotionData)
+        Public ReadOnly Property MemberProviders As New List(Of MemberProviderData)
+        Public ReadOnly Property DeliveryMethods As New List(Of DeliveryMethodData)
 
         Public Shared ReadOnly Property Current As CinemaServer
             Get
@@ -94,6 +96,16 @@ Namespace Global.StandIn
                         .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))})
                 Next
                 Promotions.Add(promotionData)
+            Next
+            For Each element In data.<memberProviders>.<provider>
+                Dim providerData As New MemberProviderData With {.Name = element.@name, .CardPattern = element.@cardPattern, .MaxPerSession = CInt(element.@maxPerSession),
+                    .PriceInCents = CInt(element.@price), .RefusedMessage = element.@refusedMessage, .LimitMessage = element.@limitMessage}
+                providerData.RefusedCards.AddRange(Split(element.@refused))
+                MemberProviders.Add(providerData)
+            Next
+            For Each method In data.<deliveryMethods>.<method>
+                DeliveryMethods.Add(New DeliveryMethodData With {.Code = method.@code, .Description = method.@description, .DescriptionAlt = method.@descriptionAlt,
+                    .FeeInCents = CInt(method.@fee), .IsElectronic = method.@electronic = "Y"})
             Next
             For Each voucher In data.<vouchers>.<voucher>
                 Vouchers.Add(New VoucherData With {.Barcode = voucher.@barcode, .Pin = voucher.@pin, .TicketTypeCode = voucher.@ticket})
@@ -198,13 +210,27 @@ Namespace Global.StandIn
             End SyncLock
         End Function
 
+        ''' <summary>The tickets that all orders hold for the session on the member card.</summary>
+        Public Function CountMemberCardTickets(sessionId As Integer, cardNumber As String) As Integer
+            SyncLock _orders
+                Return (From o In _orders.Values From s In o.Sessions Where s.SessionId = sessionId
+                        From t In s.Tickets Where t.MemberCard = cardNumber).Count()
+            End SyncLock
+        End Function
+
 #End Region
 
 #Region "Order database"
 
-        Public Sub LogError(errorNumber As Integer, message As String, source As String, appId As String)
+        ''' <summary>
+        ''' Adds a row to the error-log table, from this server, for the sales channel the appSetting
+        ''' ClientClass names.
+        ''' </summary>
+        Public Sub LogError(errorNumber As Integer, message As String, source As String, appId As String, loggingMethod As String)
             SyncLock ErrorLog
-                ErrorLog.Add(New ErrorLogEntry With {.Id = ErrorLog.Count + 1, .Logged = Date.Now, .ErrorNumber = errorNumber, .Message = message, .Source = source, .AppId = appId})
+                ErrorLog.Add(New ErrorLogEntry With {.Id = ErrorLog.Count + 1, .Logged = Date.Now, .ErrorNumber = errorNumber, .Message = message, .Source = source, .AppId = appId,
+                    .LoggingMethod = loggingMethod, .SalesChannel = ConfigurationManager.AppSettings("ClientClass"), .ServerName = Environment.MachineName,
+                    .Version = GetType(CinemaServer).Assembly.GetName().Version.ToString()})
             End SyncLock
         End Sub
 

@@ -142,6 +142,25 @@ Namespace Global.StandIn
     End Class
 
     ''' <summary>
+    ''' A third-party membership provider's rule: the cards it accepts (matching CardPattern and
+    ''' not refused), how many of its tickets a card may buy per session, and at what price each.
+    ''' </summary>
+    Public Class MemberProviderData
+        Public Property Name As String
+        Public Property CardPattern As String
+        Public Property RefusedCards As New List(Of String)
+        Public Property MaxPerSession As Integer
+        Public Property PriceInCents As Integer
+        Public Property RefusedMessage As String
+        ''' <summary>Told when a card has no tickets left; {0} is MaxPerSession.</summary>
+        Public Property LimitMessage As String
+
+        Public Function Accepts(cardNumber As String) As Boolean
+            Return Text.RegularExpressions.Regex.IsMatch(If(cardNumber, ""), CardPattern) AndAlso Not RefusedCards.Contains(cardNumber)
+        End Function
+    End Class
+
+    ''' <summary>
     ''' An order as the order database keeps it, under the visitor's user session id.
     ''' </summary>
     Public Class OrderRecord
@@ -158,12 +177,39 @@ Namespace Global.StandIn
         ''' <summary>The order's temporary sales-server transaction, which holds reserved seats.</summary>
         Public Property TempTransactionId As String
         Public Property Sessions As New List(Of OrderSessionRecord)
+        Public Property DeliveryMethodCode As String
+        ''' <summary>The delivery fee, settled before payment.</summary>
+        Public Property FreightInCents As Integer
+        Public Property Deliveries As New List(Of DeliveryRecord)
 
         Public Function Clone() As OrderRecord
             Dim copy = DirectCast(MemberwiseClone(), OrderRecord)
             copy.Sessions = Sessions.Select(Function(s) s.Clone()).ToList()
+            copy.Deliveries = Deliveries.Select(Function(d) DirectCast(d.Clone(), DeliveryRecord)).ToList()
             Return copy
         End Function
+    End Class
+
+    ''' <summary>A recipient of some of an order's items, with the sender's name and message.</summary>
+    Public Class DeliveryRecord
+        Public Property Code As String
+        Public Property Name As String
+        Public Property Email As String
+        Public Property SenderName As String
+        Public Property GiftMessage As String
+
+        Public Function Clone() As Object
+            Return MemberwiseClone()
+        End Function
+    End Class
+
+    ''' <summary>A way the cinema delivers items, and its fee.</summary>
+    Public Class DeliveryMethodData
+        Public Property Code As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
+        Public Property FeeInCents As Integer
+        Public Property IsElectronic As Boolean
     End Class
 
     Public Class OrderSessionRecord
@@ -233,13 +279,19 @@ Namespace Global.StandIn
         End Function
     End Class
 
+    ''' <summary>A row of the error-log table, tblLogVistaWebClient.</summary>
     Public Class ErrorLogEntry
         Public Property Id As Integer
         Public Property Logged As Date
         Public Property ErrorNumber As Integer
         Public Property Message As String
+        Public Property TicketDetail As String = ""
         Public Property Source As String
         Public Property AppId As String
+        Public Property LoggingMethod As String
+        Public Property SalesChannel As String
+        Public Property ServerName As String
+        Public Property Version As String
     End Class
 
 End Namespace

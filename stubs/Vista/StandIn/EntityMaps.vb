@@ -73,7 +73,9 @@ Namespace Global.StandIn
             order.LastUpdatedTime = record.LastUpdated
             order.PaymentStarted = record.PaymentStarted
             order.BookingFeeInCents = tickets.Sum(Function(t) t.BookingFeeInCents)
-            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents +
+            order.FreightValueInCents = record.FreightInCents
+            order.DeliveryMethodCode = record.DeliveryMethodCode
+            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents + record.FreightInCents +
                 record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
             order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .SeatSelectionDone = s.SeatSelectionDone = "Y",
                 .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()

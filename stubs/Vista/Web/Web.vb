@@ -37,9 +37,11 @@ Namespace Web
         End Sub
 
         ''' <summary>
-        ''' Writes the exception and its inner exceptions; the stack trace only when tracing is on.
+        ''' Writes the exception and its inner exceptions, the stack trace only when tracing is on,
+        ''' and adds it to the error-log table.
         ''' </summary>
         Public Sub LogException(ex As Exception) Implements ILogger.LogException
+            If ex IsNot Nothing Then StandIn.CinemaServer.Current.LogError(-1, ex.Message, ex.Source, "", "Exception")
             While ex IsNot Nothing
                 Write(ex.GetType().FullName & ": " & ex.Message & If(_traceLog, Environment.NewLine & ex.StackTrace, ""))
                 ex = ex.InnerException

@@ -163,6 +163,10 @@ Namespace Connect.Repositories.DCEngine
         Public Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date? Implements ILoyaltyMemberSessionRepository.UpdateLoyaltySessionExpiry
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
+
+        Public Sub ResetAssociatedUserSessionId(oldUserSessionId As String, newUserSessionId As String) Implements ILoyaltyMemberSessionRepository.ResetAssociatedUserSessionId
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
     End Class
 
     Public Class MembershipProgramRepository
@@ -199,7 +203,9 @@ Namespace Connect.Repositories.DCEngine
         Implements IOrderDeliveryRepository
 
         Public Sub LoadDeliveriesForOrder(order As Order) Implements IOrderDeliveryRepository.LoadDeliveriesForOrder
-            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            order.Deliveries = If(record Is Nothing, New List(Of OrderDelivery), record.Deliveries.Select(Function(d) New OrderDelivery With {.Code = d.Code,
+                .DeliveryAddress = New Address With {.Name = d.Name, .Email = d.Email}, .BillingAddress = New Address With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
         End Sub
     End Class
 
