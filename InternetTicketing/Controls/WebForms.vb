@@ -98,6 +98,8 @@ Namespace Controls.WebForms
         Public Enum Mode
             AdmitOneCheckout
             OnlineStoreCheckout
+            ConfirmOrder
+            ResumeConcessions
         End Enum
 
         Public Property Order As Vista.Connect.Order

@@ -5,6 +5,8 @@ Namespace Domain.Services.Requests.Authentication
     Public Class ValidateCredentialsRequest
         Public Property Username As String
         Public Property Password As String
+        Public Property MemberId As String
+        Public Property ClubId As Integer
     End Class
 
     Public Class SignInRequest
@@ -25,6 +27,7 @@ Namespace Domain.Services.Responses.Authentication
         Public Property LocalisedErrorMessage As String
         Public Property ValidatedMember As LoyaltyMember
         Public Property ValidatedMemberSessionExpiryDate As Date?
+        Public Property AccountRequiresActivation As Boolean
     End Class
 
 End Namespace

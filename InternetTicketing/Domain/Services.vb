@@ -82,7 +82,7 @@ Namespace Domain.Services
         ''' <summary>
         ''' How long an order may stay unpaid: appSetting OrderTimeLimitInSeconds, 15 minutes when it is missing.
         ''' </summary>
-        Public ReadOnly Property OrderTimeLimitInSeconds As Integer Implements IInternetTicketingConfigurationService.OrderTimeLimitInSeconds
+        Public ReadOnly Property OrderTimeLimitInSeconds As Integer Implements IInternetTicketingConfigurationService.OrderTimeLimitInSeconds, IClientApplicationConfigurationService.OrderTimeLimitInSeconds
             Get
                 Return Number("OrderTimeLimitInSeconds", 900)
             End Get
@@ -348,6 +348,16 @@ Namespace Domain.Services
             Dim order = GetInProgressOrder(New OrderPropertiesToLoad With {.Tickets = True, .Concessions = True, .Deliveries = True})
             If order IsNot Nothing AndAlso loyaltyMemberContext IsNot Nothing Then _loyaltyMemberSessionRepository.LoadLoyaltyMemberForOrder(order, loyaltyMemberContext)
             Return order
+        End Function
+
+        ''' <summary>Gift-store items that are posted need a delivery address.</summary>
+        Public Function OrderRequiresDeliveryInformation(order As Order) As Boolean Implements IOrderService.OrderRequiresDeliveryInformation
+            Return order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered)
+        End Function
+
+        ''' <summary>The orders here buy tickets and items, paid for in money.</summary>
+        Public Function GetOrderPurchaseType(order As Order) As OrderPurchaseType Implements IOrderService.GetOrderPurchaseType
+            Return OrderPurchaseType.Standard
         End Function
 
         ''' <summary>

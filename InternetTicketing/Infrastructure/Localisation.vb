@@ -486,6 +486,99 @@ Namespace Infrastructure.Localisation
     End Class
 
     ''' <summary>
+    ''' Texts of section [Confirm] in the language files.
+    ''' </summary>
+    Public Class Confirm
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("Confirm", key)
+        End Function
+
+        Public Shared ReadOnly Property UnpaidBookingsNoLongerAllowed As String
+            Get
+                Return Text("UnpaidBookingsNoLongerAllowed")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ConfirmOrderErrors As String
+            Get
+                Return Text("ConfirmOrderErrors")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LoyaltyMemberIsBannedFromMakingUnpaidBookings As String
+            Get
+                Return Text("LoyaltyMemberIsBannedFromMakingUnpaidBookings")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LoyaltyMembershipNotFoundForCardNumber As String
+            Get
+                Return Text("LoyaltyMembershipNotFoundForCardNumber")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Texts of section [PaymentError] in the language files.
+    ''' </summary>
+    Public Class PaymentError
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("PaymentError", key)
+        End Function
+
+        Public Shared ReadOnly Property PaymentResultErrorPostCharge As String
+            Get
+                Return Text("PaymentResultErrorPostCharge")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PaymentResultErrorDuplicatePayment As String
+            Get
+                Return Text("PaymentResultErrorDuplicatePayment")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PaymentResultError As String
+            Get
+                Return Text("PaymentResultError")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
+    ''' Texts of section [AssignGift] in the language files.
+    ''' </summary>
+    Public Class AssignGift
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("AssignGift", key)
+        End Function
+
+        Public Shared ReadOnly Property LabelRecipient As String
+            Get
+                Return Text("LabelRecipient")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LabelEmail As String
+            Get
+                Return Text("LabelEmail")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LabelSender As String
+            Get
+                Return Text("LabelSender")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property LabelGiftMessage As String
+            Get
+                Return Text("LabelGiftMessage")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Texts of section [LoyaltySignIn] in the language files.
     ''' </summary>
     Public Class LoyaltySignIn

@@ -55,7 +55,28 @@ Namespace Infrastructure.Routing
         End Function
 
         Public Shared Function GetCinemasDetailsUrl(cinemaId As String, isPrimaryLanguage As Boolean) As String
-            Return WithLanguage(AddQuery(Pages.CinemaDetailsUrl, "cinemacode", cinemaId), isPrimaryLanguage)
+            Return GetCinemaDetailsUrl(cinemaId, isPrimaryLanguage, Nothing)
+        End Function
+
+        ''' <summary>The cinema's page; with the visitor's user session, so the order can go on from there.</summary>
+        Public Shared Function GetCinemaDetailsUrl(cinemaId As String, isPrimaryLanguage As Boolean, userSessionId As String) As String
+            Dim url = AddQuery(Pages.CinemaDetailsUrl, "cinemacode", cinemaId)
+            If Not String.IsNullOrEmpty(userSessionId) Then url = AddQuery(url, "userSessionId", userSessionId)
+            Return WithLanguage(url, isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetTermsAndConditionsUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.TermsAndConditionsUrl, isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetLoyaltyActivationRequiredPageUrl() As String
+            Return Pages.LoyaltyActivationRequiredUrl
+        End Function
+
+        ''' <summary>The loyalty member's home page; after a purchase when afterPurchase.</summary>
+        Public Shared Function GetLoyaltyHomePageUrl(isAlternateLanguage As Boolean, afterPurchase As Boolean) As String
+            Dim url = If(afterPurchase, AddQuery(Pages.LoyaltyHomeUrl, "purchased", "Y"), Pages.LoyaltyHomeUrl)
+            Return WithLanguage(url, Not isAlternateLanguage)
         End Function
 
         Public Shared Function GetLoyaltyClubsUrl() As String
@@ -110,6 +131,15 @@ Namespace Infrastructure.Routing
 
         Public Shared Function GetConfirmUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.ConfirmUrl, isPrimaryLanguage)
+        End Function
+
+        Public Shared Function GetPaymentUrl(isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(Pages.PaymentUrl, isPrimaryLanguage)
+        End Function
+
+        ''' <summary>The confirmation of a completed booking; bookingNumber as InvokeNum SET_NUM writes it.</summary>
+        Public Shared Function GetConfirmationUrl(cinemaId As String, bookingNumber As String, isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(AddQuery(AddQuery(Pages.ConfirmationUrl, "cinemaid", cinemaId), "bookingnumber", bookingNumber), isPrimaryLanguage)
         End Function
 
         ''' <summary>

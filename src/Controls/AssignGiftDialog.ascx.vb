@@ -1,7 +1,7 @@
 Option Explicit On
 Option Strict On
 
-Imports Calrevel.Web.Metadata
+Imports Vista.Web.Metadata
 Imports InternetTicketing.Infrastructure
 Namespace Controls
 ''' <summary>

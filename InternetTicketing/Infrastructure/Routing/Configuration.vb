@@ -41,6 +41,9 @@ Namespace Infrastructure.Routing.Configuration
         ReadOnly Property CinemaDetailsUrl As String
         ReadOnly Property CancelOrderUrl As String
         ReadOnly Property IsCustomCancelOrderPageConfigured As Boolean
+        ReadOnly Property TermsAndConditionsUrl As String
+        ReadOnly Property LoyaltyActivationRequiredUrl As String
+        ReadOnly Property LoyaltyHomeUrl As String
     End Interface
 
     Public Interface ITicketingPagesPathConfiguration
@@ -52,6 +55,8 @@ Namespace Infrastructure.Routing.Configuration
         ReadOnly Property SelectConcessionsUrl As String
         ReadOnly Property ConfirmUrl As String
         ReadOnly Property TimeoutUrl As String
+        ReadOnly Property PaymentUrl As String
+        ReadOnly Property ConfirmationUrl As String
     End Interface
 
     ''' <summary>
@@ -119,6 +124,24 @@ Namespace Infrastructure.Routing.Configuration
                 Return CancelOrderUrl <> ""
             End Get
         End Property
+
+        Public ReadOnly Property TermsAndConditionsUrl As String Implements IBrowsingPagesPathConfiguration.TermsAndConditionsUrl
+            Get
+                Return _pageUrl("TermsAndConditions", HomeUrl)
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyActivationRequiredUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltyActivationRequiredUrl
+            Get
+                Return _pageUrl("LoyaltyActivationRequired", HomeUrl)
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyHomeUrl As String Implements IBrowsingPagesPathConfiguration.LoyaltyHomeUrl
+            Get
+                Return _pageUrl("LoyaltyHome", HomeUrl)
+            End Get
+        End Property
     End Class
 
     ''' <summary>
@@ -182,6 +205,18 @@ Namespace Infrastructure.Routing.Configuration
         Public ReadOnly Property TimeoutUrl As String Implements ITicketingPagesPathConfiguration.TimeoutUrl
             Get
                 Return _pageUrl("Timeout", "visTimeOut.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property PaymentUrl As String Implements ITicketingPagesPathConfiguration.PaymentUrl
+            Get
+                Return _pageUrl("Payment", "visWebPayment.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property ConfirmationUrl As String Implements ITicketingPagesPathConfiguration.ConfirmationUrl
+            Get
+                Return _pageUrl("Confirmation", "visConfirmation.aspx")
             End Get
         End Property
     End Class

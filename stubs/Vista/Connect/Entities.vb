@@ -53,7 +53,10 @@ Namespace Connect
     Public Class SessionAreaCategory
     End Class
 
+    ''' <summary>A data language: the name of its text files, and its IETF language tag.</summary>
     Public Class Language
+        Public Property FileName As String
+        Public Property IETFTag As String
     End Class
 
     ''' <summary>

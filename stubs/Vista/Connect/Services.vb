@@ -16,6 +16,8 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ICardWalletService
+        Function GetCardByToken(token As String) As WalletCard
+        Sub RemoveCardFromWallet(card As WalletCard)
     End Interface
 
     Public Interface ICinemaEventService
@@ -30,6 +32,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IClientApplicationConfigurationService
+        ReadOnly Property OrderTimeLimitInSeconds As Integer
         ReadOnly Property EnableManualSeatSelection As Boolean
         ReadOnly Property EnableSeatFirstOrdering As Boolean
         ReadOnly Property ClientId As String
@@ -67,6 +70,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IConfirmOrderFieldConfigurationService
+        Function GetConfirmOrderFieldsMetadata(loyaltyMember As LoyaltyMember) As Web.Metadata.FieldMetadata(Of ConfirmOrderFields)
     End Interface
 
     Public Interface IDuplicatePaymentService
@@ -84,6 +88,7 @@ Namespace Connect.Services
         Function FormatCurrency(valueInCents As Long, includeCurrencySymbol As Boolean, culture As CultureInfo, alwaysShowDecimals As Boolean) As String
         Function FormatLtyPoints(points As Decimal, decimalPlaces As Integer?) As String
         Function FormatTime(value As DateTime) As String
+        Function FormatDate(value As DateTime) As String
     End Interface
 
     Public Interface IGiftStoreService
@@ -118,6 +123,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IMaxPaymentAttemptsService
+        Function IsMaxPaymentAttemptsExceeded(userSessionId As String) As Boolean
     End Interface
 
     Public Interface IMembershipProgramService
@@ -148,10 +154,36 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderConfirmService
-        Sub FinaliseOrderBeforePayments(order As Order, payment As Object, isUnpaidBooking As Boolean)
+        Sub FinaliseOrderBeforePayments(order As Order, orderVersionTracker As IClientOrderVersionTracker, isUnpaidBooking As Boolean)
+        Function Validate(order As Order, fields As ConfirmOrderFields) As ValidationResult(Of OrderConfirmValidationResult)
+        Function StartPaymentProcess(order As Order, fields As ConfirmOrderFields, paymentMethods As PaymentMethods, returnUrl As String, isPrimaryLanguage As Boolean, orderVersionTracker As IClientOrderVersionTracker) As StartPaymentProcessResult
+        Function GetConfirmOrderFieldsForOrder(order As Order) As ConfirmOrderFields
     End Interface
 
+    Public Class OrderConfirmValidationResult
+        Public Property LoyaltyMemberIsBannedFromMakingUnpaidBookings As Boolean
+        Public Property LoyaltyThresholdNumberOfUncollectedUnpaidBookings As Integer?
+        Public Property LoyaltyLimitInDaysForUncollectedUnpaidBookings As Integer?
+        Public Property LoyaltyMemberIsBannedFromMakingUnpaidBookingsUntil As Date?
+        Public Property LoyaltyMembershipNotFoundForCardNumber As Boolean
+    End Class
+
+    Public Enum PaymentProcessType
+        ExternallyHostedPaymentRequired
+        VistaHostedPaymentRequired
+        PaymentNotRequired
+    End Enum
+
+    Public Class StartPaymentProcessResult
+        Public Property Succeeded As Boolean
+        Public Property PaymentProcessType As PaymentProcessType
+        Public Property ExternallyHostedPaymentUrl As String
+        Public Property UnpaidBookingsNoLongerAvailable As Boolean
+    End Class
+
     Public Interface IOrderDeliveryAddressConfigurationService
+        Function GetDeliveryFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress)
+        Function GetBillingFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress)
     End Interface
 
     Public Interface IOrderLoyaltyService
@@ -159,11 +191,32 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IOrderPaymentService
+        Function CanSaveCardToWalletForOrder(order As Order) As Boolean
+        Function ValidatePaymentFields(fields As PaymentFields) As ValidationResult(Of IEnumerable(Of String))
+        Function PayForEntireOrder(order As Order, fields As PaymentFields, headers As HttpHeaderPaymentInfo, languageTag As String) As OrderPaymentResult
+        Sub UpdateWebPaymentData(order As Order, fields As PaymentFields)
+        Function GetPaymentMethodsForOrder(order As Order) As PaymentMethods
+        Function CompleteOrderWithNonRedirectPayment(order As Order, cinema As Cinema, fields As ConfirmOrderFields, orderVersionTracker As IClientOrderVersionTracker, isPrimaryLanguage As Boolean) As OrderPaymentResult
     End Interface
+
+    Public Class OrderPaymentResult
+        Public Property IsSuccessful As Boolean
+        Public Property Requires3dRedirect As Boolean
+        Public Property ThreeDRedirectData As IDictionary(Of String, String)
+        Public Property PaymentDeclined As Boolean
+        Public Property PaymentDeclinedMessage As String
+        Public Property PaymentDeclinedErrorCode As Integer
+        Public Property IsPostChargeError As Boolean
+        Public Property IsDuplicatePaymentError As Boolean
+        Public Property LoyaltyPointsBalanceUpdateString As String
+        Public Property CardBalance As Integer
+    End Class
 
     Public Interface IOrderService
         Function GetInProgressOrder(propertiesToLoad As OrderPropertiesToLoad) As Order
         Function GetEntireInProgressOrder(loyaltyMemberContext As ILoyaltyMemberContext) As Order
+        Function OrderRequiresDeliveryInformation(order As Order) As Boolean
+        Function GetOrderPurchaseType(order As Order) As OrderPurchaseType
     End Interface
 
     ''' <summary>What to load with an order besides its sessions and totals.</summary>
@@ -229,6 +282,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IPaymentFieldConfigurationService
+        Function GetPaymentFieldsMetadata() As Web.Metadata.FieldMetadata(Of PaymentFields)
     End Interface
 
     Public Interface IRestLoyaltyService
@@ -458,8 +512,31 @@ Namespace Connect.Services
         End Property
     End Class
 
+    ''' <summary>
+    ''' The confirm page's customer fields: the system settings ConfirmOrderDisplayedFields and
+    ''' ConfirmOrderRequiredFields list them (Name;Email;Phone;AgreeToTerms); labels from the texts.
+    ''' </summary>
     Public Class ConfirmOrderFieldConfigurationService
         Implements IConfirmOrderFieldConfigurationService
+
+        Private ReadOnly _configurationRepository As IConfigurationRepository
+
+        Public Sub New(configurationRepository As IConfigurationRepository)
+            _configurationRepository = configurationRepository
+        End Sub
+
+        Public Function GetConfirmOrderFieldsMetadata(loyaltyMember As LoyaltyMember) As Web.Metadata.FieldMetadata(Of ConfirmOrderFields) Implements IConfirmOrderFieldConfigurationService.GetConfirmOrderFieldsMetadata
+            Dim displayed = If(_configurationRepository.GetSystemSetting(Of String)("ConfirmOrderDisplayedFields"), "").Split(";"c)
+            Dim required = If(_configurationRepository.GetSystemSetting(Of String)("ConfirmOrderRequiredFields"), "").Split(";"c)
+            Dim field = Function(name As String) New Web.Metadata.InputFieldMetadata With {.IsDisplayed = displayed.Contains(name), .IsRequired = required.Contains(name),
+                .IsEmail = name = "Email", .LabelText = Web.Language.LanguageManager.GetText("ConfirmOrderFields", name)}
+            Dim metadata As New Web.Metadata.FieldMetadata(Of ConfirmOrderFields)
+            metadata.Add(Function(f) f.Name, field("Name"))
+            metadata.Add(Function(f) f.Email, field("Email"))
+            metadata.Add(Function(f) f.Phone, field("Phone"))
+            metadata.Add(Function(f) f.AgreeToTerms, field("AgreeToTerms"))
+            Return metadata
+        End Function
     End Class
 
     ''' <summary>
@@ -519,6 +596,10 @@ Namespace Connect.Services
             Return points.ToString("N" & If(decimalPlaces, 0), CultureInfo.InvariantCulture)
         End Function
 
+        Public Function FormatDate(value As DateTime) As String Implements IFormattingService.FormatDate
+            Return value.ToString("d MMM yyyy", CultureInfo.InvariantCulture)
+        End Function
+
         Public Function FormatTime(value As DateTime) As String Implements IFormattingService.FormatTime
             Return value.ToString("HH:mm", CultureInfo.InvariantCulture)
         End Function
@@ -536,8 +617,16 @@ Namespace Connect.Services
         Implements IGiftStoreService
     End Class
 
+    ''' <summary>An order's card may be declined at most appSetting MaxPaymentAttemps times (3 without it).</summary>
     Public Class MaxPaymentAttemptsService
         Implements IMaxPaymentAttemptsService
+
+        Public Function IsMaxPaymentAttemptsExceeded(userSessionId As String) As Boolean Implements IMaxPaymentAttemptsService.IsMaxPaymentAttemptsExceeded
+            Dim maximum As Integer
+            If Not Integer.TryParse(ConfigurationManager.AppSettings("MaxPaymentAttemps"), maximum) Then maximum = 3
+            Dim record = StandIn.CinemaServer.Current.GetOrder(userSessionId)
+            Return record IsNot Nothing AndAlso record.FailedPaymentAttempts >= maximum
+        End Function
     End Class
 
     Public Class MobileDeviceService
@@ -614,24 +703,173 @@ Namespace Connect.Services
 
         ''' <summary>
         ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
-        ''' it holds gift-store items to post, else none. The order is refreshed with the new totals.
+        ''' it holds gift-store items to post, else none. The order takes the new totals.
         ''' </summary>
-        Public Sub FinaliseOrderBeforePayments(order As Order, payment As Object, isUnpaidBooking As Boolean) Implements IOrderConfirmService.FinaliseOrderBeforePayments
+        Private ReadOnly _fieldConfigurationService As IConfirmOrderFieldConfigurationService
+
+        Public Sub New(fieldConfigurationService As IConfirmOrderFieldConfigurationService)
+            _fieldConfigurationService = fieldConfigurationService
+        End Sub
+
+        ''' <summary>
+        ''' The required customer fields must be filled in (terms agreed to, when required); a loyalty
+        ''' card number must belong to a member.
+        ''' </summary>
+        Public Function Validate(order As Order, fields As ConfirmOrderFields) As ValidationResult(Of OrderConfirmValidationResult) Implements IOrderConfirmService.Validate
+            If fields.IsLoyaltyMember Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim metadata = _fieldConfigurationService.GetConfirmOrderFieldsMetadata(order.LoyaltyMember)
+            Dim values As New Dictionary(Of String, Boolean) From {{"Name", Not String.IsNullOrWhiteSpace(fields.Name)}, {"Email", Not String.IsNullOrWhiteSpace(fields.Email)},
+                {"Phone", Not String.IsNullOrWhiteSpace(fields.Phone)}, {"AgreeToTerms", fields.AgreeToTerms}}
+            If values.Any(Function(v) metadata(v.Key).IsRequired AndAlso Not v.Value) Then
+                Return New ValidationResult(Of OrderConfirmValidationResult) With {.ValidationError = New OrderConfirmValidationResult}
+            End If
+            Return New ValidationResult(Of OrderConfirmValidationResult)()
+        End Function
+
+        ''' <summary>
+        ''' Keeps the customer's details with the order and marks its payment as started; fails when
+        ''' the order has changed since the page was built. Nothing to pay, or a wallet card, needs no
+        ''' payment page; an external payment method is not offered by this cinema.
+        ''' </summary>
+        Public Function StartPaymentProcess(order As Order, fields As ConfirmOrderFields, paymentMethods As PaymentMethods, returnUrl As String, isPrimaryLanguage As Boolean, orderVersionTracker As IClientOrderVersionTracker) As StartPaymentProcessResult Implements IOrderConfirmService.StartPaymentProcess
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = server.GetOrder(order.UserSessionId)
+            Dim pageVersion = orderVersionTracker.GetClientOrderLastUpdatedTime()
+            If record Is Nothing OrElse (pageVersion.HasValue AndAlso pageVersion.Value <> record.LastUpdated) OrElse Not String.IsNullOrEmpty(fields.WebRedirectPaymentMethod) Then
+                Return New StartPaymentProcessResult
+            End If
+            record.CustomerName = fields.Name
+            record.CustomerEmail = fields.Email
+            record.CustomerPhone = fields.Phone
+            record.PaymentStarted = True
+            server.SaveOrder(record)
+            Dim type = If(Not paymentMethods.PaymentIsRequired OrElse fields.IsPayOnPickup OrElse fields.IsCardWalletPayment, PaymentProcessType.PaymentNotRequired, PaymentProcessType.VistaHostedPaymentRequired)
+            Return New StartPaymentProcessResult With {.Succeeded = True, .PaymentProcessType = type}
+        End Function
+
+        Public Function GetConfirmOrderFieldsForOrder(order As Order) As ConfirmOrderFields Implements IOrderConfirmService.GetConfirmOrderFieldsForOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Return New ConfirmOrderFields With {.Name = record?.CustomerName, .Email = record?.CustomerEmail, .Phone = record?.CustomerPhone}
+        End Function
+
+        Public Sub FinaliseOrderBeforePayments(order As Order, orderVersionTracker As IClientOrderVersionTracker, isUnpaidBooking As Boolean) Implements IOrderConfirmService.FinaliseOrderBeforePayments
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)
             Dim method = server.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
             record.FreightInCents = If(method IsNot Nothing AndAlso order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered), method.FeeInCents, 0)
             server.SaveOrder(record)
-            StandIn.CopyToOrder(server, server.GetOrder(order.UserSessionId), order)
+            order.FreightValueInCents = record.FreightInCents
+            order.TotalPrice = StandIn.OrderTotalInCents(record)
+            order.LastUpdatedTime = record.LastUpdated
         End Sub
     End Class
 
     Public Class OrderDeliveryAddressConfigurationService
         Implements IOrderDeliveryAddressConfigurationService
+
+        Public Function GetDeliveryFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress) Implements IOrderDeliveryAddressConfigurationService.GetDeliveryFieldsMetadata
+            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+        End Function
+
+        Public Function GetBillingFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress) Implements IOrderDeliveryAddressConfigurationService.GetBillingFieldsMetadata
+            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+        End Function
     End Class
 
+    ''' <summary>
+    ''' Card payments through the payment gateway (the stand-in server): a card is approved when its
+    ''' number passes the Luhn check and it has not expired; a card enrolled in 3-D Secure first sends
+    ''' its holder to the issuer. Every decline counts towards the order's payment attempts.
+    ''' </summary>
     Public Class OrderPaymentService
         Implements IOrderPaymentService
+
+        Private ReadOnly _paymentFieldConfigurationService As IPaymentFieldConfigurationService
+
+        Public Sub New(paymentFieldConfigurationService As IPaymentFieldConfigurationService)
+            _paymentFieldConfigurationService = paymentFieldConfigurationService
+        End Sub
+
+        Public Function CanSaveCardToWalletForOrder(order As Order) As Boolean Implements IOrderPaymentService.CanSaveCardToWalletForOrder
+            Return order.LoyaltyMember IsNot Nothing
+        End Function
+
+        ''' <summary>The required fields must be filled in, the card number be 12 to 19 digits and the security code 3 or 4.</summary>
+        Public Function ValidatePaymentFields(fields As PaymentFields) As ValidationResult(Of IEnumerable(Of String)) Implements IOrderPaymentService.ValidatePaymentFields
+            Dim metadata = _paymentFieldConfigurationService.GetPaymentFieldsMetadata()
+            Dim values As New Dictionary(Of String, String) From {{"CardType", fields.CardType}, {"CardName", fields.CardName}, {"CardNumber", fields.CardNumber},
+                {"CardCVC", fields.CardCVC}, {"CardExpiryDate", If(fields.CardExpiryDate.HasValue, "set", "")}}
+            Dim errors = values.Where(Function(v) metadata(v.Key).IsRequired AndAlso String.IsNullOrWhiteSpace(v.Value)).
+                Select(Function(v) String.Format(Localisation.Payment.FieldRequired, metadata(v.Key).LabelText)).ToList()
+            If Not String.IsNullOrEmpty(fields.CardNumber) AndAlso Not Text.RegularExpressions.Regex.IsMatch(fields.CardNumber, "^[0-9]{12,19}$") Then errors.Add(Localisation.Payment.InvalidCardNumber)
+            If Not String.IsNullOrEmpty(fields.CardCVC) AndAlso Not Text.RegularExpressions.Regex.IsMatch(fields.CardCVC, "^[0-9]{3,4}$") Then errors.Add(Localisation.Payment.InvalidCardSecurityCode)
+            Return New ValidationResult(Of IEnumerable(Of String)) With {.ValidationError = If(errors.Any(), errors, Nothing)}
+        End Function
+
+        Public Function PayForEntireOrder(order As Order, fields As PaymentFields, headers As HttpHeaderPaymentInfo, languageTag As String) As OrderPaymentResult Implements IOrderPaymentService.PayForEntireOrder
+            Dim server = StandIn.CinemaServer.Current
+            Dim declineReason = StandIn.CinemaServer.GetDeclineReason(fields.CardNumber, fields.CardExpiryDate)
+            If declineReason IsNot Nothing Then
+                server.RecordFailedPayment(order.UserSessionId)
+                Return New OrderPaymentResult With {.PaymentDeclined = True, .PaymentDeclinedMessage = declineReason, .PaymentDeclinedErrorCode = StandIn.CinemaServer.PaymentDeclined}
+            End If
+            If server.IsEnrolledIn3DSecure(fields.CardNumber) Then
+                Return New OrderPaymentResult With {.IsSuccessful = True, .Requires3dRedirect = True, .ThreeDRedirectData = New Dictionary(Of String, String) From {
+                    {"RedirectUrl", server.Payment.IssuerUrl}, {"PaReq", server.Begin3DSecure(order.UserSessionId, order.TotalPrice)}}}
+            End If
+            server.RecordPayment(order.UserSessionId, order.TotalPrice, fields.CardType, fields.CardNumber)
+            If fields.SaveCardToWallet AndAlso order.LoyaltyMember IsNot Nothing Then
+                SyncLock server.WalletCards
+                    server.WalletCards.Add(New StandIn.WalletCardData With {.Token = Guid.NewGuid().ToString("N"), .MemberId = order.LoyaltyMember.MemberId,
+                        .CardType = fields.CardType, .MaskedCardNumber = New String("*"c, fields.CardNumber.Length - 4) & fields.CardNumber.Substring(fields.CardNumber.Length - 4)})
+                End SyncLock
+            End If
+            Return New OrderPaymentResult With {.IsSuccessful = True}
+        End Function
+
+        ''' <summary>
+        ''' Keeps the card details for the rest of a 3-D Secure payment: the card number with its
+        ''' middle digits masked (they travel in MD), the expiry, and the bank service.
+        ''' </summary>
+        Public Sub UpdateWebPaymentData(order As Order, fields As PaymentFields) Implements IOrderPaymentService.UpdateWebPaymentData
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = server.GetOrder(order.UserSessionId)
+            Dim number = If(fields.CardNumber, "")
+            Dim data = record.WebPaymentData
+            data("OrderWP_strBankService") = server.Payment.BankService
+            data("OrderWP_strCardType") = fields.CardType
+            data("OrderWP_strEmail") = record.CustomerEmail
+            data("OrderWP_strCustName") = If(record.CustomerName, fields.CardName)
+            data("OrderWP_strPhone") = record.CustomerPhone
+            data("OrderWP_strCardNumber") = If(number.Length > 10, number.Substring(0, 6) & New String("."c, number.Length - 10) & number.Substring(number.Length - 4), number)
+            data("OrderWP_strCardExpiryMonth") = If(fields.CardExpiryDate.HasValue, fields.CardExpiryDate.Value.ToString("MM"), Nothing)
+            data("OrderWP_strCardExpiryYear") = If(fields.CardExpiryDate.HasValue, fields.CardExpiryDate.Value.ToString("yyyy"), Nothing)
+            data("OrderWP_strCardIssueNum") = fields.CardIssueNumber
+            data("OrderWP_strZipCode") = fields.ZipCode
+            data("OrderWP_strGatewayAuthID") = fields.GatewayAuthId
+            server.SaveOrder(record)
+        End Sub
+
+        ''' <summary>The card payment page always; a signed-in member's wallet cards too.</summary>
+        Public Function GetPaymentMethodsForOrder(order As Order) As PaymentMethods Implements IOrderPaymentService.GetPaymentMethodsForOrder
+            Dim wallet = If(order.LoyaltyMember Is Nothing, New List(Of WalletCard), StandIn.CinemaServer.Current.WalletCards.Where(Function(c) c.MemberId = order.LoyaltyMember.MemberId).
+                Select(Function(c) New WalletCard With {.AccessToken = c.Token, .CardType = c.CardType, .MaskedCardNumber = c.MaskedCardNumber}).ToList())
+            Return New PaymentMethods With {.PaymentIsRequired = order.TotalPrice > 0, .CardWallets = wallet}
+        End Function
+
+        ''' <summary>
+        ''' Completes an order that needs no payment page: one with nothing to pay, or paid with a
+        ''' wallet card. The order is booked and gets its booking number.
+        ''' </summary>
+        Public Function CompleteOrderWithNonRedirectPayment(order As Order, cinema As Cinema, fields As ConfirmOrderFields, orderVersionTracker As IClientOrderVersionTracker, isPrimaryLanguage As Boolean) As OrderPaymentResult Implements IOrderPaymentService.CompleteOrderWithNonRedirectPayment
+            Dim server = StandIn.CinemaServer.Current
+            If order.TotalPrice > 0 Then
+                If Not fields.IsCardWalletPayment OrElse fields.CardWalletToPayWith Is Nothing Then Return New OrderPaymentResult
+                server.RecordPayment(order.UserSessionId, order.TotalPrice, fields.CardWalletToPayWith.CardType, fields.CardWalletToPayWith.MaskedCardNumber)
+            End If
+            order.BookingNumber = server.CompleteOrder(order.UserSessionId)
+            Return New OrderPaymentResult With {.IsSuccessful = True}
+        End Function
     End Class
 
     Public Class OrderSessionService
@@ -807,8 +1045,20 @@ Namespace Connect.Services
         End Function
     End Class
 
+    ''' <summary>The card payment form: card type, name, number, security code and expiry, all required.</summary>
     Public Class PaymentFieldConfigurationService
         Implements IPaymentFieldConfigurationService
+
+        Public Function GetPaymentFieldsMetadata() As Web.Metadata.FieldMetadata(Of PaymentFields) Implements IPaymentFieldConfigurationService.GetPaymentFieldsMetadata
+            Dim field = Function(name As String) New Web.Metadata.InputFieldMetadata With {.IsDisplayed = True, .IsRequired = True, .LabelText = Web.Language.LanguageManager.GetText("PaymentFields", name)}
+            Dim metadata As New Web.Metadata.FieldMetadata(Of PaymentFields)
+            metadata.Add(Function(f) f.CardType, field("CardType"))
+            metadata.Add(Function(f) f.CardName, field("CardName"))
+            metadata.Add(Function(f) f.CardNumber, field("CardNumber"))
+            metadata.Add(Function(f) f.CardCVC, field("CardCVC"))
+            metadata.Add(Function(f) f.CardExpiryDate, field("CardExpiryDate"))
+            Return metadata
+        End Function
     End Class
 
     Public Class SalesProfileService

@@ -237,6 +237,29 @@ Namespace Connect
         Public Property Deliveries As New List(Of OrderDelivery)
         ''' <summary>Items bought from the cinema's gift store, once loaded.</summary>
         Public Property GiftStoreConcessions As New List(Of GiftStoreConcession)
+        ''' <summary>What has been paid towards the order, once loaded.</summary>
+        Public Property Payments As New List(Of OrderPayment)
+        ''' <summary>The cinema's number for the completed booking.</summary>
+        Public Property BookingNumber As Integer?
+
+        Public ReadOnly Property IsFullyPaid As Boolean
+            Get
+                Return Payments.Any() AndAlso Payments.Sum(Function(p) CLng(p.AmountInCents)) >= TotalPrice
+            End Get
+        End Property
+
+        Public ReadOnly Property IsDeliveryMethodSet As Boolean
+            Get
+                Return Not String.IsNullOrEmpty(DeliveryMethodCode)
+            End Get
+        End Property
+
+        ''' <summary>The delivery of an online shop order's items: its first delivery.</summary>
+        Public ReadOnly Property OrderDelivery As OrderDelivery
+            Get
+                Return Deliveries.FirstOrDefault()
+            End Get
+        End Property
 
         Public ReadOnly Property CurrentSession As SessionOrder
             Get
@@ -291,15 +314,126 @@ Namespace Connect
     ''' </summary>
     Public Class OrderDelivery
         Public Property Code As String
-        Public Property DeliveryAddress As New Address
-        Public Property BillingAddress As New Address
+        Public Property DeliveryAddress As New OrderDeliveryAddress
+        Public Property BillingAddress As New OrderDeliveryAddress
         Public Property GiftMessage As String
+        Public Property IsGiftWrapped As Boolean
     End Class
 
-    Public Class Address
+    Public Class OrderDeliveryAddress
+        Public Property Name As String
+        Public Property CompanyName As String
+        Public Property Address1 As String
+        Public Property Address2 As String
+        Public Property Address3 As String
+        Public Property Town As String
+        Public Property Country As String
+        Public Property Postcode As String
+        Public Property PhoneNumber As String
+        Public Property Email As String
+
+        Public Sub CopyFrom(address As OrderDeliveryAddress)
+            Name = address.Name
+            CompanyName = address.CompanyName
+            Address1 = address.Address1
+            Address2 = address.Address2
+            Address3 = address.Address3
+            Town = address.Town
+            Country = address.Country
+            Postcode = address.Postcode
+            PhoneNumber = address.PhoneNumber
+            Email = address.Email
+        End Sub
+    End Class
+
+    ''' <summary>A payment made towards an order.</summary>
+    Public Class OrderPayment
+        Public Property AmountInCents As Integer
+        Public Property CardType As String
+        Public Property MaskedCardNumber As String
+    End Class
+
+    ''' <summary>What the visitor entered on the card payment page.</summary>
+    Public Class PaymentFields
+        Public Property CardType As String
+        Public Property CardName As String
+        Public Property CardNumber As String
+        Public Property CardCVC As String
+        Public Property ZipCode As String
+        Public Property BankAccountNumber As String
+        Public Property BankSortCode As String
+        Public Property BankName As String
+        Public Property CardIssueNumber As String
+        Public Property GatewayAuthId As String
+        Public Property CardExpiryDate As Date?
+        Public Property CardValidFromDate As Date?
+        Public Property NumberOfInstalments As Integer?
+        Public Property SaveCardToWallet As Boolean
+    End Class
+
+    Public Class HttpHeaderPaymentInfo
+        Public Property Accept As String
+        Public Property UserAgent As String
+    End Class
+
+    ''' <summary>How an order may be paid.</summary>
+    Public Class PaymentMethods
+        Public Property PaymentIsRequired As Boolean
+        Public Property IsPayOnPickupAllowed As Boolean
+        Public Property LoyaltyBalanceAsPayTypeAllowed As Boolean
+        Public Property GiftCardPaymentsAreAllowed As Boolean
+        Public Property IsLoyaltyGiftCard As Boolean
+        Public Property ExternallyHostedPaymentMethods As IEnumerable(Of String) = New List(Of String)
+        Public Property CardWallets As IEnumerable(Of WalletCard) = New List(Of WalletCard)
+        ''' <summary>The card payment page is always one of the methods.</summary>
+        Public ReadOnly Property NumberOfPaymentMethods As Integer
+            Get
+                Return 1 + If(IsPayOnPickupAllowed, 1, 0) + If(LoyaltyBalanceAsPayTypeAllowed, 1, 0) + If(GiftCardPaymentsAreAllowed, 1, 0) +
+                    If(CardWallets.Any(), 1, 0) + ExternallyHostedPaymentMethods.Count()
+            End Get
+        End Property
+
+        Public ReadOnly Property HasSinglePaymentMethod As Boolean
+            Get
+                Return NumberOfPaymentMethods = 1
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>The customer's details and payment choice on the confirm page.</summary>
+    Public Class ConfirmOrderFields
         Public Property Name As String
         Public Property Email As String
+        Public Property Phone As String
+        Public Property MobileMake As String
+        Public Property MobileModel As String
+        Public Property PickupComments As String
+        Public Property LoyaltyCardNumber As String
+        Public Property CardNumber As String
+        Public Property WebRedirectPaymentMethod As String
+        Public Property SendSMSConfirmation As Boolean
+        Public Property IsLoyaltyMember As Boolean
+        Public Property AgreeToTerms As Boolean
+        Public Property IsPayOnPickup As Boolean
+        Public Property IsLoyaltyCardPayment As Boolean
+        Public Property IsGiftCardPayment As Boolean
+        Public Property IsCardWalletPayment As Boolean
+        Public Property IsVistaHostedPayment As Boolean
+        Public Property CardWalletToPayWith As WalletCard
     End Class
+
+    ''' <summary>A card saved in a loyalty member's wallet, known by its token.</summary>
+    Public Class WalletCard
+        Public Property AccessToken As String
+        Public Property MaskedCardNumber As String
+        Public Property CardType As String
+    End Class
+
+    Public Enum OrderPurchaseType
+        Standard
+        LoyaltyPointsCompleteOrder
+        LoyaltyPointsTransactionOnly
+    End Enum
 
     ''' <summary>An item bought from a gift store; an electronically delivered one needs no post.</summary>
     Public Class GiftStoreConcession

@@ -270,9 +270,36 @@ Namespace Connect.WebClient
             Throw New NotImplementedException("Print-at-home tickets: visPrintAtHome.aspx, PrintAtHomePdfGenerator and the ceTe.DynamicPDF replacement")
         End Function
 
+        ''' <summary>
+        ''' Carries a value in digits only (for URLs and MD): SET_NUM writes each character as its
+        ''' three-digit character code, GET_NUM reads such digits back.
+        ''' </summary>
         Public Shared Function InvokeNum(action As String, value As String) As String
-            Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
+            value = If(value, "")
+            Select Case action
+                Case "SET_NUM"
+                    Return String.Concat(value.Select(Function(c) AscW(c).ToString("000")))
+                Case "GET_NUM"
+                    Return String.Concat(Enumerable.Range(0, value.Length \ 3).Select(Function(i) ChrW(Integer.Parse(value.Substring(i * 3, 3)))))
+                Case Else
+                    Throw New ArgumentException("Unknown action " & action)
+            End Select
         End Function
+
+        ''' <summary>
+        ''' The bank service web payments of the card type go through, with the fields its 3-D
+        ''' Secure steps pass (WebPay_str... columns); message "OK".
+        ''' </summary>
+        Public Function GetPayTypeBankService(cardType As String, cinemaId As String, ByRef message As String) As DataSet
+            Dim payment = CinemaServer.Current.Payment
+            message = "OK"
+            Return Table({"WebPay_strBankService", "WebPay_strLinkPage", "WebPay_strCCTwoPhase", "WebPay_strVista3DSInputFields2", "WebPay_strVista3DSOutputFields2", "WebPay_strVista3DSReturnFields"},
+                New Object() {payment.BankService, "", payment.TwoPhase, payment.InputFields, payment.OutputFields, payment.ReturnFields})
+        End Function
+
+        Public Sub CreateLoyaltyMemberActivation(memberId As String, isActivated As Boolean, activationCode As String, email As String)
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
         End Sub
@@ -359,6 +386,75 @@ Namespace Connect.WebClient
                 Return _record.PaymentStarted
             End Get
         End Property
+
+        Public ReadOnly Property OrderValueinCents As Long
+            Get
+                Return StandIn.OrderTotalInCents(_record)
+            End Get
+        End Property
+
+        ''' <summary>The booking number of the completed order, 0 before; it numbers the sales transaction too.</summary>
+        Public ReadOnly Property VistaBookingNumber As Integer
+            Get
+                Return If(_record.BookingNumber, 0)
+            End Get
+        End Property
+
+        Public ReadOnly Property VistaTransNumber As Integer
+            Get
+                Return VistaBookingNumber
+            End Get
+        End Property
+
+        ''' <summary>
+        ''' The card details kept for the order's web payment (OrderWP_str... columns), one row;
+        ''' message "OK".
+        ''' </summary>
+        Public Function GetWebPaymentData(userId As String, ByRef message As String) As DataSet
+            Dim columns = {"BankService", "CardType", "Email", "CustName", "Phone", "MobileMake", "MobileModel", "SMSChecked", "LoyaltyCardNumber", "Language", "WSCode",
+                "CardNumber", "CardExpiryMonth", "CardExpiryYear", "CardValidMonth", "CardValidYear", "CardIssueNum", "ZipCode", "GatewayAuthID", "VistaTransRef"}
+            Dim data As New DataSet
+            Dim table = data.Tables.Add("Table")
+            For Each column In columns
+                table.Columns.Add("OrderWP_str" & column)
+            Next
+            Dim stored = _record.WebPaymentData
+            table.Rows.Add(columns.Select(Function(c) If(stored.ContainsKey("OrderWP_str" & c) AndAlso stored("OrderWP_str" & c) IsNot Nothing, CObj(stored("OrderWP_str" & c)), DBNull.Value)).ToArray())
+            message = "OK"
+            Return data
+        End Function
+
+        ''' <summary>
+        ''' The gateway's purchase that ends a 3-D Secure payment: the issuer's answer (PA_RES) must
+        ''' pass this order and amount, and the card be accepted. 0 when paid, with the payment's
+        ''' reference as CONTACTREF when asked for; -14 when declined.
+        ''' </summary>
+        Public Function VistaPaymentRequest(action As String, amountInCents As Long, wsCode As String, cardNumber As String, cardType As String, expiryMonth As String, expiryYear As String,
+                                            validMonth As String, validYear As String, issueNumber As String, cvc As String, isWebPayment As Boolean, parameters As Hashtable,
+                                            outputFields As String, ByRef message As String) As Integer
+            Dim server = CinemaServer.Current
+            Dim month, year As Integer
+            Dim expiry As Date? = If(Integer.TryParse(expiryMonth, month) AndAlso Integer.TryParse(expiryYear, year) AndAlso month >= 1 AndAlso month <= 12, New Date(year, month, 1), CType(Nothing, Date?))
+            message = CinemaServer.GetDeclineReason(cardNumber, expiry)
+            If message Is Nothing AndAlso Not server.Finish3DSecure(_record.UserSessionId, CInt(amountInCents), CStr(parameters("PA_RES"))) Then message = "The card holder did not pass 3-D Secure."
+            If message IsNot Nothing Then
+                server.RecordFailedPayment(_record.UserSessionId)
+                Return CinemaServer.PaymentDeclined
+            End If
+            Dim reference = server.RecordPayment(_record.UserSessionId, CInt(amountInCents), cardType, cardNumber)
+            If If(outputFields, "").Split(";"c).Contains("CONTACTREF") Then parameters("CONTACTREF") = reference
+            message = "OK"
+            Return CinemaServer.PaymentOk
+        End Function
+
+        ''' <summary>
+        ''' The loyalty browser session of the user's order: that of its signed-in member; visitors
+        ''' who have not signed in have none. Message "OK".
+        ''' </summary>
+        Public Shared Function GetLoyaltyBrowserSession(userId As String, appId As String, connectString As String, ByRef message As String) As String
+            message = "OK"
+            Return ""
+        End Function
 
         Public ReadOnly Property Sessions As New Sessions(Me)
 
@@ -493,7 +589,7 @@ Namespace Connect.WebClient
         ''' Keeps the order's sales-server transaction going; the stand-in's transactions do not lapse,
         ''' so no buyer confirmation is ever needed.
         ''' </summary>
-        Public Function TransContinue(ByRef buyerConfirmationRequired As String) As Integer
+        Public Function TransContinue(Optional ByRef buyerConfirmationRequired As String = Nothing) As Integer
             buyerConfirmationRequired = "N"
             Return 0
         End Function

@@ -19,6 +19,10 @@ Namespace Loyalty.Interpreter
         Public Property CardNumber As String
         Public Property Username As String
         Public Property CurrentClubId As Integer
+        Public Property ClubID As Integer
+        ''' <summary>The member's card holds a gift card balance.</summary>
+        Public Property GiftCard As Boolean
+        Public Property GiftCardBalance As Decimal
     End Class
 
 End Namespace

@@ -41,6 +41,12 @@ Namespace Global.StandIn
         Public ReadOnly Property Promotions As New List(Of PromotionData)
         Public ReadOnly Property MemberProviders As New List(Of MemberProviderData)
         Public ReadOnly Property DeliveryMethods As New List(Of DeliveryMethodData)
+        Public ReadOnly Property Languages As New List(Of Global.Vista.Connect.Language)
+        Public ReadOnly Property Payment As New PaymentSettingsData
+        Public ReadOnly Property WalletCards As New List(Of WalletCardData)
+        ''' <summary>3-D Secure authentications under way: the order's user session and amount, by request id.</summary>
+        Private ReadOnly _threeDSecureRequests As New Dictionary(Of String, KeyValuePair(Of String, Integer))
+        Private _nextBookingNumber As Integer = 100000
 
         Public Shared ReadOnly Property Current As CinemaServer
             Get
@@ -106,6 +112,21 @@ Namespace Global.StandIn
             For Each method In data.<deliveryMethods>.<method>
                 DeliveryMethods.Add(New DeliveryMethodData With {.Code = method.@code, .Description = method.@description, .DescriptionAlt = method.@descriptionAlt,
                     .FeeInCents = CInt(method.@fee), .IsElectronic = method.@electronic = "Y"})
+            Next
+            For Each language In data.<languages>.<language>
+                Languages.Add(New Global.Vista.Connect.Language With {.FileName = language.@fileName, .IETFTag = language.@ietfTag})
+            Next
+            For Each element In data.<payment>
+                Me.Payment.BankService = element.@bankService
+                Me.Payment.TwoPhase = element.@twoPhase
+                Me.Payment.InputFields = element.@inputFields
+                Me.Payment.OutputFields = element.@outputFields
+                Me.Payment.ReturnFields = element.@returnFields
+                Me.Payment.ThreeDSecurePrefixes.AddRange(Split(element.@threeDSecurePrefixes))
+                Me.Payment.IssuerUrl = element.@issuerUrl
+            Next
+            For Each card In data.<walletCards>.<card>
+                WalletCards.Add(New WalletCardData With {.Token = card.@token, .MemberId = card.@member, .CardType = card.@type, .MaskedCardNumber = card.@number})
             Next
             For Each voucher In data.<vouchers>.<voucher>
                 Vouchers.Add(New VoucherData With {.Barcode = voucher.@barcode, .Pin = voucher.@pin, .TicketTypeCode = voucher.@ticket})
@@ -269,6 +290,90 @@ Namespace Global.StandIn
                 Return True
             End SyncLock
         End Function
+
+        ''' <summary>
+        ''' Completes the user session's order: it is booked for good and given a booking number.
+        ''' </summary>
+        Public Function CompleteOrder(userSessionId As String) As Integer
+            SyncLock _orders
+                Dim record = GetOrder(userSessionId)
+                _nextBookingNumber += 1
+                record.BookingNumber = _nextBookingNumber
+                record.IsCompleted = True
+                record.PaymentStarted = False
+                SaveOrder(record)
+                Return _nextBookingNumber
+            End SyncLock
+        End Function
+
+#End Region
+
+#Region "Payment gateway"
+
+        ''' <summary>Gateway answers to a payment request.</summary>
+        Public Const PaymentOk As Integer = 0
+        Public Const PaymentDeclined As Integer = -14
+
+        ''' <summary>
+        ''' Why the gateway declines the card: its number fails the Luhn check, or it has expired;
+        ''' Nothing when it is accepted.
+        ''' </summary>
+        Public Shared Function GetDeclineReason(cardNumber As String, expiry As Date?) As String
+            Dim digits = If(cardNumber, "")
+            If digits.Length < 12 OrElse Not digits.All(AddressOf Char.IsDigit) Then Return "The card number is not valid."
+            Dim sum = 0
+            For i = 0 To digits.Length - 1
+                Dim digit = AscW(digits(digits.Length - 1 - i)) - AscW("0"c)
+                If i Mod 2 = 1 Then digit = If(digit * 2 > 9, digit * 2 - 9, digit * 2)
+                sum += digit
+            Next
+            If sum Mod 10 <> 0 Then Return "The card number is not valid."
+            If Not expiry.HasValue OrElse New Date(expiry.Value.Year, expiry.Value.Month, 1).AddMonths(1) <= Date.Today Then Return "The card has expired."
+            Return Nothing
+        End Function
+
+        Public Function IsEnrolledIn3DSecure(cardNumber As String) As Boolean
+            Return Payment.ThreeDSecurePrefixes.Any(Function(p) If(cardNumber, "").StartsWith(p))
+        End Function
+
+        ''' <summary>Starts the card holder's 3-D Secure authentication; the id goes to the issuer as PaReq.</summary>
+        Public Function Begin3DSecure(userSessionId As String, amountInCents As Integer) As String
+            SyncLock _threeDSecureRequests
+                Dim id = Guid.NewGuid().ToString("N")
+                _threeDSecureRequests(id) = New KeyValuePair(Of String, Integer)(userSessionId, amountInCents)
+                Return id
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' Ends an authentication with the issuer's answer (PaRes "id|Y" or "id|N"): True when the
+        ''' card holder passed it for this order and amount. Each answer counts once.
+        ''' </summary>
+        Public Function Finish3DSecure(userSessionId As String, amountInCents As Integer, paRes As String) As Boolean
+            Dim parts = If(paRes, "").Split("|"c)
+            SyncLock _threeDSecureRequests
+                Dim request As KeyValuePair(Of String, Integer)
+                If parts.Length <> 2 OrElse Not _threeDSecureRequests.TryGetValue(parts(0), request) Then Return False
+                _threeDSecureRequests.Remove(parts(0))
+                Return parts(1) = "Y" AndAlso request.Key = userSessionId AndAlso request.Value = amountInCents
+            End SyncLock
+        End Function
+
+        ''' <summary>Records a payment the gateway took for the order; its reference is returned.</summary>
+        Public Function RecordPayment(userSessionId As String, amountInCents As Integer, cardType As String, cardNumber As String) As String
+            Dim record = GetOrder(userSessionId)
+            Dim reference = "P" & Guid.NewGuid().ToString("N").Substring(0, 10).ToUpperInvariant()
+            record.Payments.Add(New PaymentRecord With {.AmountInCents = amountInCents, .CardType = cardType, .Reference = reference,
+                .MaskedCardNumber = New String("*"c, Math.Max(0, cardNumber.Length - 4)) & cardNumber.Substring(Math.Max(0, cardNumber.Length - 4))})
+            SaveOrder(record)
+            Return reference
+        End Function
+
+        Public Sub RecordFailedPayment(userSessionId As String)
+            Dim record = GetOrder(userSessionId)
+            record.FailedPaymentAttempts += 1
+            SaveOrder(record)
+        End Sub
 
 #End Region
 

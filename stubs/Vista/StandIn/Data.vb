@@ -181,13 +181,53 @@ Namespace Global.StandIn
         ''' <summary>The delivery fee, settled before payment.</summary>
         Public Property FreightInCents As Integer
         Public Property Deliveries As New List(Of DeliveryRecord)
+        Public Property CustomerName As String
+        Public Property CustomerEmail As String
+        Public Property CustomerPhone As String
+        Public Property Payments As New List(Of PaymentRecord)
+        Public Property FailedPaymentAttempts As Integer
+        ''' <summary>The card details of the web payment (OrderWP_str... columns), kept for 3-D Secure.</summary>
+        Public Property WebPaymentData As New Dictionary(Of String, String)
+        Public Property BookingNumber As Integer?
 
         Public Function Clone() As OrderRecord
             Dim copy = DirectCast(MemberwiseClone(), OrderRecord)
             copy.Sessions = Sessions.Select(Function(s) s.Clone()).ToList()
             copy.Deliveries = Deliveries.Select(Function(d) DirectCast(d.Clone(), DeliveryRecord)).ToList()
+            copy.Payments = New List(Of PaymentRecord)(Payments)
+            copy.WebPaymentData = New Dictionary(Of String, String)(WebPaymentData)
             Return copy
         End Function
+    End Class
+
+    ''' <summary>A payment the gateway took for an order.</summary>
+    Public Class PaymentRecord
+        Public Property AmountInCents As Integer
+        Public Property CardType As String
+        Public Property MaskedCardNumber As String
+        Public Property Reference As String
+    End Class
+
+    ''' <summary>
+    ''' The payment gateway's set-up: the bank service web payments go through with its 3-D Secure
+    ''' fields, the card numbers (by prefix) enrolled in 3-D Secure, and the issuer's page.
+    ''' </summary>
+    Public Class PaymentSettingsData
+        Public Property BankService As String
+        Public Property TwoPhase As String
+        Public Property InputFields As String
+        Public Property OutputFields As String
+        Public Property ReturnFields As String
+        Public Property ThreeDSecurePrefixes As New List(Of String)
+        Public Property IssuerUrl As String
+    End Class
+
+    ''' <summary>A card saved in a loyalty member's wallet.</summary>
+    Public Class WalletCardData
+        Public Property Token As String
+        Public Property MemberId As String
+        Public Property CardType As String
+        Public Property MaskedCardNumber As String
     End Class
 
     ''' <summary>A recipient of some of an order's items, with the sender's name and message.</summary>

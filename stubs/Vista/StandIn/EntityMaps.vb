@@ -62,6 +62,13 @@ Namespace Global.StandIn
                 .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
         End Function
 
+        ''' <summary>Tickets, booking fees, concessions and the delivery fee of a stored order.</summary>
+        Friend Function OrderTotalInCents(record As OrderRecord) As Integer
+            Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
+            Return tickets.Sum(Function(t) t.PriceInCents + t.BookingFeeInCents) + record.FreightInCents +
+                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
+        End Function
+
         ''' <summary>
         ''' Fills an order entity from the stored order: its sessions (tickets are loaded apart) and totals.
         ''' </summary>
@@ -75,8 +82,8 @@ Namespace Global.StandIn
             order.BookingFeeInCents = tickets.Sum(Function(t) t.BookingFeeInCents)
             order.FreightValueInCents = record.FreightInCents
             order.DeliveryMethodCode = record.DeliveryMethodCode
-            order.TotalPrice = tickets.Sum(Function(t) t.PriceInCents) + order.BookingFeeInCents + record.FreightInCents +
-                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
+            order.TotalPrice = OrderTotalInCents(record)
+            order.BookingNumber = record.BookingNumber
             order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .SeatSelectionDone = s.SeatSelectionDone = "Y",
                 .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
         End Sub

@@ -12,6 +12,7 @@ Namespace Web.Metadata
         Public Property IsEmail As Boolean
         Public Property IsPassword As Boolean
         Public Property LabelText As String
+        Public Property MaxLength As Integer?
     End Class
 
     ''' <summary>
@@ -27,6 +28,13 @@ Namespace Web.Metadata
         Default Public ReadOnly Property Item(propertyName As String) As InputFieldMetadata
             Get
                 Return _fields(propertyName)
+            End Get
+        End Property
+
+        ''' <summary>The fields in the order they were added, by property name.</summary>
+        Public ReadOnly Property Fields As IEnumerable(Of KeyValuePair(Of String, InputFieldMetadata))
+            Get
+                Return _fields
             End Get
         End Property
     End Class

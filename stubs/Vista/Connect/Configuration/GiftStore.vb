@@ -3,6 +3,7 @@
 Namespace Connect.Configuration.GiftStore
 
     Public Interface IGiftStoreSettings
+        ReadOnly Property AllowGiftWrapping As Boolean
     End Interface
 
 End Namespace

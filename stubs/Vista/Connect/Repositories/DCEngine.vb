@@ -124,7 +124,11 @@ Namespace Connect.Repositories.DCEngine
     End Class
 
     Public Class LanguageRepository
-        Implements IGetAllRepository(Of Language)
+        Implements IGetAllRepository(Of Language), IListingRepository(Of Language)
+
+        Public Function GetAll() As IEnumerable(Of Language) Implements IListingRepository(Of Language).GetAll
+            Return StandIn.CinemaServer.Current.Languages
+        End Function
     End Class
 
     Public Class LoyaltyCinemaRepository
@@ -205,12 +209,18 @@ Namespace Connect.Repositories.DCEngine
         Public Sub LoadDeliveriesForOrder(order As Order) Implements IOrderDeliveryRepository.LoadDeliveriesForOrder
             Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
             order.Deliveries = If(record Is Nothing, New List(Of OrderDelivery), record.Deliveries.Select(Function(d) New OrderDelivery With {.Code = d.Code,
-                .DeliveryAddress = New Address With {.Name = d.Name, .Email = d.Email}, .BillingAddress = New Address With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
+                .DeliveryAddress = New OrderDeliveryAddress With {.Name = d.Name, .Email = d.Email}, .BillingAddress = New OrderDeliveryAddress With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
         End Sub
     End Class
 
     Public Class OrderPaymentRepository
         Implements IOrderPaymentRepository
+
+        Public Sub LoadPaymentsForOrder(order As Order) Implements IOrderPaymentRepository.LoadPaymentsForOrder
+            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            order.Payments = If(record Is Nothing, New List(Of OrderPayment), record.Payments.Select(Function(p) New OrderPayment With {
+                .AmountInCents = p.AmountInCents, .CardType = p.CardType, .MaskedCardNumber = p.MaskedCardNumber}).ToList())
+        End Sub
     End Class
 
     Public Class OrderPrintStreamRepository

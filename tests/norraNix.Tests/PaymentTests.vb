@@ -1,0 +1,99 @@
+Imports System.Text.RegularExpressions
+
+Public Class PaymentTests
+    Private Const Payment As String = "visWebPayment.aspx"
+    Private Const Finish As String = "/visWebPaymentFinish.aspx?visWebPay=Y"
+
+    ''' <summary>A visitor whose order of one ticket (kr 95.00) has gone from the confirm page to payment.</summary>
+    Private Shared Function VisitorAtPayment() As HttpClient
+        Dim visitor = NewClient()
+        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=1")
+        Confirm(visitor, "name=Ann", "email=ann@example.org", "terms-conditions-agree=on")
+        Return visitor
+    End Function
+
+    Private Shared Function Confirm(visitor As HttpClient, ParamArray fields As String()) As HttpResponseMessage
+        Return PostBack(visitor, "Confirm.aspx", visitor.GetStringAsync("Confirm.aspx").Result, "next", fields)
+    End Function
+
+    Private Shared Function Pay(visitor As HttpClient, cardNumber As String, Optional expiryYear As Integer = 2030, Optional cvc As String = "123") As HttpResponseMessage
+        Return PostBack(visitor, Payment, visitor.GetStringAsync(Payment).Result, "pay", "card-type=VISA", "card-name=Ann", "card-number=" & cardNumber, "card-cvc=" & cvc,
+                        "card-expiry=" & expiryYear & "-05-01", "card-expiry-month=05", "card-expiry-year=" & expiryYear)
+    End Function
+
+    Private Shared Function Text(response As HttpResponseMessage) As String
+        Return Net.WebUtility.HtmlDecode(response.Content.ReadAsStringAsync().Result)
+    End Function
+
+    <Fact>
+    Public Sub ConfirmAsksForTheRequiredFieldsThenGoesToPayment()
+        Dim visitor = NewClient()
+        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=2")
+        Dim page = GetPage(visitor, "Confirm.aspx")
+        Assert.Contains("2 x Adult", page)
+        Assert.Contains("name=""email""", page)
+        Dim missing = Text(Confirm(visitor, "email=ann@example.org"))
+        Assert.Contains("Name: please fill this in.", missing)
+        Assert.Contains("Please agree to the terms and conditions.", missing)
+        Assert.DoesNotContain("E-mail: please fill this in.", missing)
+        Assert.Equal("/visWebPayment.aspx", Confirm(visitor, "name=Ann", "email=ann@example.org", "terms-conditions-agree=on").Headers.Location.OriginalString)
+        Assert.Contains("Amount to pay: kr 190.00", GetPage(visitor, Payment))
+    End Sub
+
+    <Fact>
+    Public Sub AValidCardPaysTheOrder()
+        Dim visitor = VisitorAtPayment()
+        Assert.Contains("Card number: please fill this in.", Text(Pay(visitor, "")))
+        Assert.Contains("The security code must be 3 or 4 digits.", Text(Pay(visitor, "4111111111111111", cvc:="12")))
+        Assert.Equal(Finish, Pay(visitor, "4111111111111111").Headers.Location.OriginalString)
+        Assert.Equal(Finish, Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
+    End Sub
+
+    <Fact>
+    Public Sub DeclinedCardsShowTheReasonUntilTheAttemptsRunOut()
+        Dim visitor = VisitorAtPayment()
+        Assert.Contains("The card number is not valid.", Text(Pay(visitor, "4111111111111112")))
+        Assert.Contains("The card has expired.", Text(Pay(visitor, "4111111111111111", expiryYear:=2020)))
+        Assert.Equal("/visError.aspx?AltMessage=MaxPaymentAttempts", Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
+    End Sub
+
+    <Fact>
+    Public Sub ACardEnrolledIn3DSecureIsPaidAfterTheIssuerAuthenticates()
+        Dim visitor = VisitorAtPayment()
+        Dim redirect = Text(Pay(visitor, "4000000000000002"))
+        Dim field = Function(html As String, name As String) Regex.Match(html, "name=""" & name & """ value=""([^""]*)""").Groups(1).Value
+        Assert.Contains("action=""StandInIssuer.axd""", redirect)
+        Assert.StartsWith(New Uri(visitor.BaseAddress, "visWebPayment3DSecureWait.aspx").ToString(), field(redirect, "TermUrl"))
+        Dim issuer = visitor.PostAsync("StandInIssuer.axd", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"PaReq", field(redirect, "PaReq")}, {"MD", field(redirect, "MD")}, {"TermUrl", field(redirect, "TermUrl")}})).Result.Content.ReadAsStringAsync().Result
+        Dim authenticated = Regex.Match(issuer, "name=""PaRes"" value=""([^""]*\|Y)""").Groups(1).Value
+        Dim wait = visitor.PostAsync("visWebPayment3DSecureWait.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Result.Content.ReadAsStringAsync().Result
+        Assert.Contains("document.frmWebPayment3DSecureWait.action='visWebPayment3DSecurePay.aspx'", wait)
+        visitor.PostAsync("visWebPayment3DSecurePay.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Wait()
+        Assert.Equal(Finish, Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
+
+        Dim refused = VisitorAtPayment()
+        redirect = Text(Pay(refused, "4000000000000002"))
+        Dim declined = refused.PostAsync("visWebPayment3DSecurePay.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"MD", field(redirect, "MD")}, {"PaRes", field(redirect, "PaReq") & "|N"}})).Result
+        Assert.Equal("/visPaymentError.aspx?visLang=1", declined.Headers.Location.OriginalString)
+    End Sub
+
+    <Fact>
+    Public Sub CancellingOnThePaymentPageCancelsTheOrder()
+        Dim visitor = VisitorAtPayment()
+        Assert.Equal("/CancelUserSession.aspx", PostBack(visitor, Payment, visitor.GetStringAsync(Payment).Result, "cancelOrder").Headers.Location.OriginalString)
+        Assert.Contains("Your order is empty.", GetPage(visitor, "OrderCart.aspx"))
+    End Sub
+
+    <Fact>
+    Public Sub ASavedCardIsDeletedFromTheWallet()
+        Dim visitor = NewClient()
+        Dim delete = Function() visitor.PostAsync("Confirm.aspx/DeleteCardFromCardWallet", New StringContent("{""cardWalletToken"":""WALLET-0001""}", System.Text.Encoding.UTF8, "application/json")).Result.StatusCode
+        Assert.Equal(Net.HttpStatusCode.OK, delete())
+        Assert.NotEqual(Net.HttpStatusCode.OK, delete())
+    End Sub
+
+End Class
