@@ -60,7 +60,7 @@ Partial Public Class visConfirmation
     Private ReadOnly _cartDisplaySettings As ICartDisplaySettings = DependencyModule.Kernel.Get(Of ICartDisplaySettings)
     Private ReadOnly _internetTicketingConfigurationService As IInternetTicketingConfigurationService = DependencyModule.Kernel.Get(Of IInternetTicketingConfigurationService)
     Private _vistaBookingNumber As Integer
-    Private _deliveryMethodsForConcessions As IDictionary(Of Concession, DeliveryMethod)
+    Private _deliveryMethodsForConcessions As IDictionary(Of Vista.Connect.Concession, DeliveryMethod)
 
 #Region "Properties"
     Protected Property HasErrors As Boolean
@@ -78,7 +78,7 @@ Partial Public Class visConfirmation
     Protected Property IsDisplayingBookingNumber As Boolean
 
     Protected Property Cinema As Cinema
-    Protected Property Order As Order
+    Protected Property Order As Vista.Connect.Order
     Protected Property BankDisplayData As WebVPMClientUtility.DisplayData
     Protected Property LoyaltyPointsBalance As LoyaltyPointsAccrual
     Protected Property RowSeatSeparator As String
@@ -109,7 +109,7 @@ Partial Public Class visConfirmation
 #End Region
 
 #Region "Markup Methods"
-    Protected Function GetGroupedTicketListForDisplay(tickets As IEnumerable(Of Ticket)) As IEnumerable(Of GroupedTicket)
+    Protected Function GetGroupedTicketListForDisplay(tickets As IEnumerable(Of Vista.Connect.Ticket)) As IEnumerable(Of GroupedTicket)
         Return _orderTicketService.GetGroupedTicketList(tickets)
     End Function
 
@@ -140,7 +140,7 @@ Partial Public Class visConfirmation
         Return ticketType.TotalPriceInCents - If(ticketType.TotalTicketFeeAmountInCentsPerTicket, 0) * ticketType.Quantity
     End Function
 
-    Protected Function GetTotalTicketFeeInCents(order As Order) As Integer
+    Protected Function GetTotalTicketFeeInCents(order As Vista.Connect.Order) As Integer
         If _configurationService.TicketFeeDisplayMode = ETicketFeeDisplayMode.Inclusive Then
             Return order.Sessions.Sum(Function(session) GetTotalTicketFeeInCentsForSession(session))
         End If
@@ -229,6 +229,39 @@ Partial Public Class visConfirmation
         _logger.LogTrace("visConfirmation.aspx", "Load", String.Format("Final order confirmation loaded for Booking Number {0} at Cinema {1}", _vistaBookingNumber, Me.txtCinemaID.Value))
     End Sub
 
+    ''' <summary>
+    ''' Fills what the page shows of the completed order besides the order itself: its cinema, how
+    ''' the e-mail and SMS went, the loyalty points it earned, the bank's payment details and what
+    ''' became of its gift-store items.
+    ''' </summary>
+    Private Sub LoadDisplayDetails()
+        Cinema = _cinemaRepository.GetById(Order.CinemaId)
+        IsPrintAtHomeEnabled = _cinemaService.IsCinemaPrintAtHomeAllowed(Cinema)
+        IsDisplayingBookingNumber = Order.BookingNumber.HasValue
+        RowSeatSeparator = _configurationService.RowSeatSeparator
+        SessionsSortOrder = _cartDisplaySettings.BasketSessionsSortOrder
+
+        HasSentEmailConfirmation = txtEmailSent.Value = "Y"
+        HasEmailConfirmationFailed = Not HasSentEmailConfirmation AndAlso _configurationService.SendBookingConfirmationEmails
+        HasSentSmsConfirmation = txtSMSSuccess.Value = "Success" OrElse txtSMSSuccess.Value = "Y"
+        HasSmsConfirmationFailed = txtSMSSuccess.Value = "Fail" OrElse txtSMSSuccess.Value = "N"
+
+        LoadLoyaltyPointsBalance()
+        IsShowingLoyaltyPointsAccrual = LoyaltyPointsBalance IsNot Nothing
+        HasFailedLoyaltyPointsAccrual = Request("txtLtyTimeoutErr") = "Y"
+
+        If WebVPMClientUtility.IsDisplayDataAvailable() Then BankDisplayData = WebVPMClientUtility.GetBankDisplayData()
+
+        DisplayFacebookSendButton = ConfigurationManager.AppSettings("DisplayFacebookSendButton") = "Y"
+        DisplayTwitterShareButton = ConfigurationManager.AppSettings("DisplayTwitterShareButton") = "Y"
+        If DisplayTwitterShareButton Then TwitterHashTags = GetFilmTwitterHashTagsForOrder()
+
+        HasShippedItems = Order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered)
+        HasElectronicallyDeliveredItems = Order.GiftStoreConcessions.Any(Function(c) c.IsElectronicallyDelivered)
+        CinemaOperators = _cinemaOperatorRepository.GetByCinema(Order.CinemaId)
+        _deliveryMethodsForConcessions = New Dictionary(Of Vista.Connect.Concession, DeliveryMethod)
+    End Sub
+
     Private Sub LoadLoyaltyPointsBalance()
         Try
             Dim balanceTypes As New List(Of Vista.Loyalty.Interpreter.BalanceType)
@@ -287,12 +320,12 @@ Partial Public Class visConfirmation
     Private Function GetFilmTwitterHashTagsForOrder() As IEnumerable(Of String)
         Dim twitterHashTags As ICollection(Of String) = New Collection(Of String)()
         If Order.Sessions IsNot Nothing Then
-            For Each session In Order.Sessions
-                Dim film = _filmRepository.GetFilmForScheduledFilm(Order.CinemaId, session.ScheduledFilmId)
+            For Each orderSession In Order.Sessions
+                Dim film = _filmRepository.GetFilmForScheduledFilm(Order.CinemaId, orderSession.ScheduledFilmId)
                 If Not film Is Nothing AndAlso Not String.IsNullOrWhiteSpace(film.TwitterTag) Then
                     twitterHashTags.Add(film.TwitterTag)
                 Else
-                    twitterHashTags.Add(session.FilmName)
+                    twitterHashTags.Add(orderSession.FilmName)
                 End If
             Next
         End If
@@ -303,7 +336,7 @@ Partial Public Class visConfirmation
         Return "visConfirmation.aspx"
     End Function
 
-    Protected Function GetDeliveryMethodNameForConcession(concession As Concession) As String
+    Protected Function GetDeliveryMethodNameForConcession(concession As Vista.Connect.Concession) As String
         Dim deliveryMethod As DeliveryMethod = _deliveryMethodsForConcessions(concession)
         Return deliveryMethod.GetDisplayName.GetTranslation(Me.IsPrimaryLanguage)
     End Function

@@ -1950,7 +1950,7 @@ Public Class visPaymentFinishCommon
     ''' Nothing here catches, so failures reach the caller. Example: 2 × 1999 gives a subtotal of
     ''' 3998 cents.
     ''' </summary>
-    Private Shared Function SendGiftStoreConfirmationEmail(emailSettings As EmailSettings, fields As GiftStoreConfirmationFields, currentLang As String) As Vista.Connect.Services.EmailResult
+    Friend Shared Function SendGiftStoreConfirmationEmail(emailSettings As EmailSettings, fields As GiftStoreConfirmationFields, currentLang As String) As Vista.Connect.Services.EmailResult
 
         Dim sbEmailBodyItems As New System.Text.StringBuilder()
         Const itemDescriptionField As String = "Item_strItemDescription"

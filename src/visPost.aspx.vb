@@ -184,7 +184,7 @@ Public Class visPost
         ' In dual-language mode the current language is appended, so the confirmation page keeps
         ' the language chosen here.
         If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
-            btnSubmit.PostBackUrl = strAction + "?visLang=" + mstrCurrentLang
+            btnSubmit.PostBackUrl = strAction + If(strAction.Contains("?"), "&", "?") + "visLang=" + mstrCurrentLang
         Else
             btnSubmit.PostBackUrl = strAction
         End If

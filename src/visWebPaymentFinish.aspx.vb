@@ -1203,7 +1203,7 @@ SkipAssignBalances:
 
     Dim url As String = TicketingUrls.GetConfirmationUrl(mstrCinemaId, mstrBookingNoEnc, _userLanguageService.IsPrimaryLang)
     If _configurationService.IsDualLanguage Then
-      btnSubmit.PostBackUrl = url & "?visLang=" & mstrCurrentLang
+      btnSubmit.PostBackUrl = url & If(url.Contains("?"), "&", "?") & "visLang=" & mstrCurrentLang
     Else
       btnSubmit.PostBackUrl = url
     End If

@@ -35,6 +35,11 @@ Namespace Domain.Services
         ReadOnly Property AllowPartSeatSelectionForUsedSofas As Boolean
         ReadOnly Property DisplayPayWithPointsPage As Boolean
         ReadOnly Property LoyaltyShowConcessionsToNonMembers As Boolean
+        ReadOnly Property DisplayCinemaInCart As Boolean
+        ReadOnly Property RestrictLoyaltyToDefaultClub As Boolean
+        ReadOnly Property LoyaltyDefaultClubId As String
+        ReadOnly Property SendSMSDuringPayment As Boolean
+        ReadOnly Property AppId As String
     End Interface
 
     Public Interface ISalesAvailabilitySecurityOverrideService
@@ -73,6 +78,37 @@ Namespace Domain.Services
         Private Shared Function IsOn(name As String) As Boolean
             Return Setting(name) = "Y"
         End Function
+
+        Public ReadOnly Property DisplayCinemaInCart As Boolean Implements IInternetTicketingConfigurationService.DisplayCinemaInCart
+            Get
+                Return IsOn("DisplayCinemaInCart")
+            End Get
+        End Property
+
+        Public ReadOnly Property RestrictLoyaltyToDefaultClub As Boolean Implements IInternetTicketingConfigurationService.RestrictLoyaltyToDefaultClub
+            Get
+                Return IsOn("RestrictLoyaltyToDefaultClub")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyDefaultClubId As String Implements IInternetTicketingConfigurationService.LoyaltyDefaultClubId
+            Get
+                Return If(_configurationRepository.GetSystemSetting(Of String)("LoyaltyDefaultClubID"), "")
+            End Get
+        End Property
+
+        Public ReadOnly Property SendSMSDuringPayment As Boolean Implements IInternetTicketingConfigurationService.SendSMSDuringPayment
+            Get
+                Return IsOn("SendSMSDuringPayment")
+            End Get
+        End Property
+
+        ''' <summary>The site's application id in the order database: appSetting DatabaseAppId.</summary>
+        Public ReadOnly Property AppId As String Implements IInternetTicketingConfigurationService.AppId
+            Get
+                Return Setting("DatabaseAppId")
+            End Get
+        End Property
 
         Private Shared Function Number(name As String, defaultValue As Integer) As Integer
             Dim value As Integer
@@ -160,7 +196,7 @@ Namespace Domain.Services
             End Get
         End Property
 
-        Public ReadOnly Property ClientClass As String Implements IInternetTicketingConfigurationService.ClientClass, IClientApplicationConfigurationService.ClientClass
+        Public ReadOnly Property ClientClass As String Implements IInternetTicketingConfigurationService.ClientClass, IClientApplicationConfigurationService.ClientClass, IClientApplicationIdentifiers.ClientClass
             Get
                 Return Setting("ClientClass")
             End Get

@@ -543,6 +543,12 @@ Namespace Infrastructure.Localisation
                 Return Text("PaymentResultError")
             End Get
         End Property
+
+        Public Shared ReadOnly Property PaymentDeclined As String
+            Get
+                Return Text("PaymentDeclined")
+            End Get
+        End Property
     End Class
 
     ''' <summary>

@@ -6,6 +6,15 @@ Namespace Infrastructure.Routing
     ''' Why the visitor is sent to the order cart. The values are the cart's message codes
     ''' (visUtilities.CartMessage), which the cart reads from cartMessage=.
     ''' </summary>
+    ''' <summary>The payment error page's messages, by its ErrCode.</summary>
+    Public Enum PaymentErrorMessages
+        CancelledByUser = 1
+        Unspecified = 5
+        PaymentPromotionFail = 6
+        GatewayMessage = 7
+        PaymentDeclined = 8
+    End Enum
+
     Public Enum OrderCartMessageModes
         None = 0
         PaymentInProgress = 2
@@ -131,6 +140,11 @@ Namespace Infrastructure.Routing
 
         Public Shared Function GetConfirmUrl(isPrimaryLanguage As Boolean) As String
             Return WithLanguage(Pages.ConfirmUrl, isPrimaryLanguage)
+        End Function
+
+        ''' <summary>The payment error page, with ErrCode for the message.</summary>
+        Public Shared Function GetPaymentErrorUrl(message As PaymentErrorMessages, isPrimaryLanguage As Boolean) As String
+            Return WithLanguage(AddQuery(Pages.PaymentErrorUrl, "ErrCode", CInt(message).ToString("00")), isPrimaryLanguage)
         End Function
 
         Public Shared Function GetPaymentUrl(isPrimaryLanguage As Boolean) As String

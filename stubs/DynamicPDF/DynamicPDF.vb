@@ -64,6 +64,10 @@ Public Class Document
     Public Property Author As String
     Public Property Title As String
     Public ReadOnly Property Pages As New List(Of Page)
+
+    Public Sub Draw(filePath As String)
+        Throw New NotImplementedException("Print-at-home tickets: visPrintAtHome.aspx, PrintAtHomePdfGenerator and the ceTe.DynamicPDF replacement")
+    End Sub
 End Class
 
 Public Class Page

@@ -1,25 +1,7 @@
 Imports System.Text.RegularExpressions
 
 Public Class PaymentTests
-    Private Const Payment As String = "visWebPayment.aspx"
     Private Const Finish As String = "/visWebPaymentFinish.aspx?visWebPay=Y"
-
-    ''' <summary>A visitor whose order of one ticket (kr 95.00) has gone from the confirm page to payment.</summary>
-    Private Shared Function VisitorAtPayment() As HttpClient
-        Dim visitor = NewClient()
-        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=1")
-        Confirm(visitor, "name=Ann", "email=ann@example.org", "terms-conditions-agree=on")
-        Return visitor
-    End Function
-
-    Private Shared Function Confirm(visitor As HttpClient, ParamArray fields As String()) As HttpResponseMessage
-        Return PostBack(visitor, "Confirm.aspx", visitor.GetStringAsync("Confirm.aspx").Result, "next", fields)
-    End Function
-
-    Private Shared Function Pay(visitor As HttpClient, cardNumber As String, Optional expiryYear As Integer = 2030, Optional cvc As String = "123") As HttpResponseMessage
-        Return PostBack(visitor, Payment, visitor.GetStringAsync(Payment).Result, "pay", "card-type=VISA", "card-name=Ann", "card-number=" & cardNumber, "card-cvc=" & cvc,
-                        "card-expiry=" & expiryYear & "-05-01", "card-expiry-month=05", "card-expiry-year=" & expiryYear)
-    End Function
 
     Private Shared Function Text(response As HttpResponseMessage) As String
         Return Net.WebUtility.HtmlDecode(response.Content.ReadAsStringAsync().Result)
@@ -70,8 +52,9 @@ Public Class PaymentTests
         Dim wait = visitor.PostAsync("visWebPayment3DSecureWait.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
             {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Result.Content.ReadAsStringAsync().Result
         Assert.Contains("document.frmWebPayment3DSecureWait.action='visWebPayment3DSecurePay.aspx'", wait)
-        visitor.PostAsync("visWebPayment3DSecurePay.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
-            {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Wait()
+        Dim finished = visitor.PostAsync("visWebPayment3DSecurePay.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
+            {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Result.Content.ReadAsStringAsync().Result
+        Assert.Matches("document.frmWebPaymentFinish.bookingnumber.value='\d+';", finished)
         Assert.Equal(Finish, Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
 
         Dim refused = VisitorAtPayment()

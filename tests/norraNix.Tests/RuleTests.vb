@@ -58,4 +58,10 @@ Public Class RuleTests
         Assert.Equal(0, visSelectConcessions.GetPromotionPrice(500, New Vista.Connect.Promotion With {.PriceOff = 1000}))
     End Sub
 
+    <Fact>
+    Public Sub TemplatesTakeTheirTokensValues()
+        Dim values As New Hashtable From {{"<SESS_BOOKING>", "100042"}, {"<MBR_FNAME>", "Ann"}}
+        Assert.Equal("Dear Ann, booking 100042 (100042)", visUtilities.EmailInsertDynamicInfo("Dear <MBR_FNAME>, booking <SESS_BOOKING> (<SESS_BOOKING>)", values))
+    End Sub
+
 End Class

@@ -26,7 +26,19 @@ Public Module Site
     ''' A client with its own cookies that does not follow redirects.
     ''' </summary>
     Public Function NewClient(Optional baseUrl As String = Nothing) As HttpClient
-        Return New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = New Net.CookieContainer()}) With {.BaseAddress = New Uri(If(baseUrl, Site.BaseUrl))}
+        Dim cookies As New Net.CookieContainer()
+        Dim client = New HttpClient(New HttpClientHandler With {.AllowAutoRedirect = False, .CookieContainer = cookies}) With {.BaseAddress = New Uri(If(baseUrl, Site.BaseUrl))}
+        _cookies.Add(client, cookies)
+        Return client
+    End Function
+
+    Private ReadOnly _cookies As New Runtime.CompilerServices.ConditionalWeakTable(Of HttpClient, Net.CookieContainer)
+
+    ''' <summary>The user session id the site gave the client (its visSessionID cookie).</summary>
+    Public Function UserSessionId(client As HttpClient) As String
+        Dim cookies As Net.CookieContainer = Nothing
+        _cookies.TryGetValue(client, cookies)
+        Return cookies.GetCookies(client.BaseAddress)("visSessionID").Value
     End Function
 
     ''' <summary>
@@ -67,5 +79,24 @@ Public Module Site
     ''' </summary>
     Public Function PostJson(client As HttpClient, url As String, json As String) As String
         Return client.PostAsync(url, New StringContent(json, Text.Encoding.UTF8, If(url.Contains("?op="), "text/plain", "application/json"))).Result.Content.ReadAsStringAsync().Result
+    End Function
+    Public Const Payment As String = "visWebPayment.aspx"
+
+    ''' <summary>A visitor whose order of one ticket (kr 95.00) has gone from the confirm page to payment.</summary>
+    Public Function VisitorAtPayment(ParamArray confirmFields As String()) As HttpClient
+        Dim visitor = NewClient()
+        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=1")
+        Confirm(visitor, If(confirmFields.Length = 0, {"name=Ann", "email=ann@example.org", "terms-conditions-agree=on"}, confirmFields))
+        Return visitor
+    End Function
+
+    Public Function Confirm(visitor As HttpClient, ParamArray fields As String()) As HttpResponseMessage
+        Return PostBack(visitor, "Confirm.aspx", visitor.GetStringAsync("Confirm.aspx").Result, "next", fields)
+    End Function
+
+    ''' <summary>Posts the payment page's card form.</summary>
+    Public Function Pay(visitor As HttpClient, cardNumber As String, Optional expiryYear As Integer = 2030, Optional cvc As String = "123") As HttpResponseMessage
+        Return PostBack(visitor, Payment, visitor.GetStringAsync(Payment).Result, "pay", "card-type=VISA", "card-name=Ann", "card-number=" & cardNumber, "card-cvc=" & cvc,
+                        "card-expiry=" & expiryYear & "-05-01", "card-expiry-month=05", "card-expiry-year=" & expiryYear)
     End Function
 End Module

@@ -56,6 +56,7 @@ Namespace Infrastructure.Routing.Configuration
         ReadOnly Property ConfirmUrl As String
         ReadOnly Property TimeoutUrl As String
         ReadOnly Property PaymentUrl As String
+        ReadOnly Property PaymentErrorUrl As String
         ReadOnly Property ConfirmationUrl As String
     End Interface
 
@@ -205,6 +206,12 @@ Namespace Infrastructure.Routing.Configuration
         Public ReadOnly Property TimeoutUrl As String Implements ITicketingPagesPathConfiguration.TimeoutUrl
             Get
                 Return _pageUrl("Timeout", "visTimeOut.aspx")
+            End Get
+        End Property
+
+        Public ReadOnly Property PaymentErrorUrl As String Implements ITicketingPagesPathConfiguration.PaymentErrorUrl
+            Get
+                Return _pageUrl("PaymentError", "visPaymentError.aspx")
             End Get
         End Property
 

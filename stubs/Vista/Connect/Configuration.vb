@@ -44,7 +44,14 @@ Namespace Connect.Configuration
     End Interface
 
     Public Interface IPrintAtHomeSettings
+        ReadOnly Property BookingPrintFormat As PrintFormat
+        ReadOnly Property PrintTemplateName As String
     End Interface
+
+    Public Enum PrintFormat
+        PaperTicket
+        SinglePdf
+    End Enum
 
     Public Interface IPrinterFriendlyShowtimesSettings
     End Interface
@@ -122,8 +129,21 @@ Namespace Connect.Configuration
         Implements ILoyaltyPaymentSettings
     End Class
 
+    ''' <summary>How print-at-home bookings print: system settings BookingPrintFormat and PrintAtHomeTemplate.</summary>
     Public Class PrintAtHomeSettings
         Implements IPrintAtHomeSettings
+
+        Public ReadOnly Property BookingPrintFormat As PrintFormat Implements IPrintAtHomeSettings.BookingPrintFormat
+            Get
+                Return DirectCast([Enum].Parse(GetType(PrintFormat), StandIn.CinemaServer.Current.GetSetting("BookingPrintFormat")), PrintFormat)
+            End Get
+        End Property
+
+        Public ReadOnly Property PrintTemplateName As String Implements IPrintAtHomeSettings.PrintTemplateName
+            Get
+                Return StandIn.CinemaServer.Current.GetSetting("PrintAtHomeTemplate")
+            End Get
+        End Property
     End Class
 
     Public Class PrinterFriendlyShowtimesSettings

@@ -18,6 +18,7 @@ Namespace Connect
     End Class
 
     Public Class Film
+        Public Property TwitterTag As String
     End Class
 
     Public Class FilmGenre

@@ -30,6 +30,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface ICinemaOperatorRepository
+        Function GetByCinema(cinemaId As String) As IEnumerable(Of CinemaOperator)
     End Interface
 
     Public Interface IConcessionItemAlternatesRepository
@@ -61,6 +62,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IFilmRepository
+        Function GetFilmForScheduledFilm(cinemaId As String, scheduledFilmId As String) As Film
     End Interface
 
     Public Interface IGetAllRepository(Of T)
@@ -119,6 +121,7 @@ Namespace Connect.Repositories
         Function GetInProgressOrder(userSessionId As String) As Order
         Function GetByUserSessionId(userSessionId As String) As Order
         Sub ReloadOrder(order As Order)
+        Function GetOrderHistory(cinemaId As String, bookingNumber As Integer) As Order
     End Interface
 
     Public Interface IOrderTicketRepository

@@ -26,6 +26,7 @@ Namespace Connect.Services
     Public Interface ICinemaService
         Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean
         Function GetById(cinemaId As String) As Cinema
+        Function IsCinemaPrintAtHomeAllowed(cinema As Cinema) As Boolean
     End Interface
 
     Public Interface ICinemaTimeQueryService
@@ -41,6 +42,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IClientApplicationIdentifiers
+        ReadOnly Property ClientClass As String
     End Interface
 
     Public Interface IConceptAttributeService
@@ -67,6 +69,12 @@ Namespace Connect.Services
         ReadOnly Property TicketFeeDisplayMode As ETicketFeeDisplayMode
         ReadOnly Property VoucherTextFormat As VoucherTextFormat
         ReadOnly Property PrimaryLanguageCultureInfo As CultureInfo
+        ReadOnly Property SendBookingConfirmationEmails As Boolean
+        ReadOnly Property SendPrintAtHomeTicketWithEmail As Boolean
+        ReadOnly Property IsDualLanguage As Boolean
+        ReadOnly Property RowSeatSeparator As String
+        ReadOnly Property LoyaltyViaSalesServer As Boolean
+        Function LoyaltyLocalSettings(clientClass As String) As String
     End Interface
 
     Public Interface IConfirmOrderFieldConfigurationService
@@ -352,6 +360,49 @@ Namespace Connect.Services
         Function ValidateThirdPartyMemberTicket(request As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketRequest) As ThirdPartyMemberTickets.ValidateThirdPartyMemberTicketResponse
     End Interface
 
+    ''' <summary>How a sent e-mail went; the numbers are the site's own EmailResult's.</summary>
+    Public Enum EmailResult
+        SUCCESS = 0
+        SUCCESSNOATTACH = 1
+        FAIL = 5
+    End Enum
+
+    ''' <summary>An SMS ticket to send; Outcome tells how the sending went.</summary>
+    Public Class SMSTicketParams
+        Public Property PhoneNumber As String
+        Public Property BarcodeBookingNum As String
+        Public Property BodyText As String
+        Public Property MobileMake As String
+        Public Property MobileModel As String
+        Public Property SessionMovieName As String
+        Public Property SessionCinemaName As String
+        Public Property SessionDateTime As Date
+        Public Property Outcome As String
+    End Class
+
+    ''' <summary>The order values the payment-finish step passes on (SMS ticket and session display).</summary>
+    Public Class PaymentFinishOrderDetails
+        Public Property CustomerPhone As String
+        Public Property BarcodeBookingNumber As String
+        Public Property SMSBodyText As String
+        Public Property SMSMovieName As String
+        Public Property SMSCinemaName As String
+        Public Property SMSSessionDateTime As Date
+        Public Property SessionDisplayDate As String
+        Public Property SessionDisplayTime As String
+    End Class
+
+    ''' <summary>Makes mobile passes of a pass type for a booking: one per order, carrying its booking number.</summary>
+    Public Class PassGenerationService
+        Public Sub New(service As PassManagement.Service, engine As Data.DCEngine)
+        End Sub
+
+        Public Function GetPassesForOrder(passType As String, order As Order, useAlternateLanguage As Boolean) As IEnumerable(Of PassManagement.Contracts.Pass)
+            Dim content = String.Format("{0} {1} {2}", passType, order.CinemaId, order.BookingNumber)
+            Return {New PassManagement.Contracts.Pass(passType & "-" & order.BookingNumber, "txt", System.Text.Encoding.UTF8.GetBytes(content))}
+        End Function
+    End Class
+
     Public Interface IUserLanguageService
         Function IsAltLang() As Boolean
         Function IsPrimaryLang() As Boolean
@@ -398,6 +449,12 @@ Namespace Connect.Services
 
     Public Class CinemaService
         Implements ICinemaService
+
+        ''' <summary>Print-at-home tickets, as appSetting PrintAtHome allows them: ALL, or a list of cinema ids.</summary>
+        Public Function IsCinemaPrintAtHomeAllowed(cinema As Cinema) As Boolean Implements ICinemaService.IsCinemaPrintAtHomeAllowed
+            Dim allowed = If(ConfigurationManager.AppSettings("PrintAtHome"), "")
+            Return allowed = "ALL" OrElse allowed.Split(";"c).Contains(cinema.ID)
+        End Function
 
         ''' <summary>
         ''' The sales server seats a group side by side itself wherever a row has room.
@@ -455,6 +512,42 @@ Namespace Connect.Services
 
         Private Function Setting(name As String) As String
             Return If(_configurationRepository.GetSystemSetting(Of String)(name), "")
+        End Function
+
+        Public ReadOnly Property SendBookingConfirmationEmails As Boolean Implements IConfigurationService.SendBookingConfirmationEmails
+            Get
+                Return Setting("SendBookingConfirmationEmails") = "Y"
+            End Get
+        End Property
+
+        Public ReadOnly Property SendPrintAtHomeTicketWithEmail As Boolean Implements IConfigurationService.SendPrintAtHomeTicketWithEmail
+            Get
+                Return Setting("SendPrintAtHomeTicketWithEmail") = "Y"
+            End Get
+        End Property
+
+        ''' <summary>A second data language is set up.</summary>
+        Public ReadOnly Property IsDualLanguage As Boolean Implements IConfigurationService.IsDualLanguage
+            Get
+                Return AlternateDataLanguage <> ""
+            End Get
+        End Property
+
+        ''' <summary>What goes between a seat's row and number, e.g. "B-3".</summary>
+        Public ReadOnly Property RowSeatSeparator As String Implements IConfigurationService.RowSeatSeparator
+            Get
+                Return Setting("RowSeatSeparator")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyViaSalesServer As Boolean Implements IConfigurationService.LoyaltyViaSalesServer
+            Get
+                Return ConfigurationManager.AppSettings("LoyaltyViaSalesServer") = "Y"
+            End Get
+        End Property
+
+        Public Function LoyaltyLocalSettings(clientClass As String) As String Implements IConfigurationService.LoyaltyLocalSettings
+            Return If(ConfigurationManager.AppSettings("LoyaltyLocalSettings"), "")
         End Function
 
         Public ReadOnly Property PrimaryDataLanguage As String Implements IConfigurationService.PrimaryDataLanguage
@@ -741,6 +834,7 @@ Namespace Connect.Services
             record.CustomerName = fields.Name
             record.CustomerEmail = fields.Email
             record.CustomerPhone = fields.Phone
+            record.WebPaymentData("OrderWP_strSMSChecked") = If(fields.SendSMSConfirmation, "Y", "N")
             record.PaymentStarted = True
             server.SaveOrder(record)
             Dim type = If(Not paymentMethods.PaymentIsRequired OrElse fields.IsPayOnPickup OrElse fields.IsCardWalletPayment, PaymentProcessType.PaymentNotRequired, PaymentProcessType.VistaHostedPaymentRequired)

@@ -195,6 +195,36 @@ Namespace Connect
         Public Property SeatSelectionDone As Boolean
         Public Property Concessions As IList(Of Concession) = New List(Of Concession)
 
+        Public ReadOnly Property ScheduledFilmId As String
+            Get
+                Return Session.ScheduledFilmId
+            End Get
+        End Property
+
+        Public ReadOnly Property FilmName As String
+            Get
+                Return Session.FilmTitle.Primary
+            End Get
+        End Property
+
+        ''' <summary>The cinema itself runs its sessions.</summary>
+        Public ReadOnly Property CinemaOperatorCode As String
+            Get
+                Return Session.CinemaId
+            End Get
+        End Property
+
+        Public Function GetDisplayScreenName() As Translation
+            Return Session.ScreenName
+        End Function
+
+        ''' <summary>The session's tickets and concessions.</summary>
+        Public ReadOnly Property SubtotalInCents As Long
+            Get
+                Return Tickets.Sum(Function(t) CLng(t.PriceEachInCents)) + Concessions.Sum(Function(c) CLng(c.Quantity) * c.PriceInCents)
+            End Get
+        End Property
+
         ''' <summary>Seats can be chosen when the session allocates seats and a ticket takes them.</summary>
         Public ReadOnly Property IsSeatSelectionAvailable As Boolean
             Get
@@ -241,6 +271,10 @@ Namespace Connect
         Public Property Payments As New List(Of OrderPayment)
         ''' <summary>The cinema's number for the completed booking.</summary>
         Public Property BookingNumber As Integer?
+        Public Property CustomerName As String
+        Public Property CustomerEmail As String
+        ''' <summary>The order buys a loyalty membership that must be activated before use.</summary>
+        Public Property IsLoyaltyActivationPurchase As Boolean
 
         Public ReadOnly Property IsFullyPaid As Boolean
             Get
@@ -433,6 +467,8 @@ Namespace Connect
         Standard
         LoyaltyPointsCompleteOrder
         LoyaltyPointsTransactionOnly
+        Registration
+        BasketLoyalty
     End Enum
 
     ''' <summary>An item bought from a gift store; an electronically delivered one needs no post.</summary>
@@ -532,5 +568,50 @@ Namespace Connect
         Public Property RowId As String
         Public Property SeatNumber As String
     End Class
+
+    ''' <summary>A way the cinema delivers items.</summary>
+    Public Class DeliveryMethod
+        Public Property Code As String
+        Public Property Name As Translation
+
+        Public Function GetDisplayName() As Translation
+            Return Name
+        End Function
+    End Class
+
+    ''' <summary>A cinema operator (the company running a cinema): its code and long name.</summary>
+    Public Class CinemaOperator
+        Public Property OperatorCode As String
+        Public Property LongName As String
+    End Class
+
+    ''' <summary>The loyalty points of one balance type before and after an order.</summary>
+    Public Class LoyaltyPointsAccrual
+        Public Property BalanceTypeName As String
+        Public Property PointsBefore As Decimal
+        Public Property PointsAfter As Decimal
+        Public Property IsDefaultBalanceType As Boolean
+
+        Public ReadOnly Property PointsEarned As Decimal
+            Get
+                Return PointsAfter - PointsBefore
+            End Get
+        End Property
+    End Class
+
+    Public Class BookingConfirmationService
+        ''' <summary>
+        ''' Reads "Name|before|after|Name2|before|after..." (the payment-finish step's balances); the
+        ''' member's first balance type is the default one.
+        ''' </summary>
+        Public Shared Function ParseLoyaltyPointsAccrual(balances As String, balanceTypes As List(Of BalanceType)) As IEnumerable(Of LoyaltyPointsAccrual)
+            Dim parts = balances.Split("|"c)
+            Dim defaultName = balanceTypes.Select(Function(b) b.Name).FirstOrDefault()
+            Return Enumerable.Range(0, parts.Length \ 3).Select(Function(i) New LoyaltyPointsAccrual With {.BalanceTypeName = parts(i * 3),
+                .PointsBefore = Decimal.Parse(parts(i * 3 + 1), Globalization.CultureInfo.InvariantCulture), .PointsAfter = Decimal.Parse(parts(i * 3 + 2), Globalization.CultureInfo.InvariantCulture),
+                .IsDefaultBalanceType = parts(i * 3) = defaultName}).ToList()
+        End Function
+    End Class
+
 
 End Namespace

@@ -138,20 +138,108 @@ Namespace Connect.WebClient
             Return Table({"Item_strID"})
         End Function
 
+        ''' <summary>The display names of the session's cinema (Cinema_strDisplayName, ...Alt).</summary>
         Public Function GetCinemaNameBySession(sessionId As Integer, cinemaId As String, includeCinemaOperator As Boolean, ByRef outcome As String) As DataSet
-            Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
+            Dim cinema = CinemaServer.Current.FindCinema(cinemaId)
+            outcome = If(cinema Is Nothing, "Not found", "OK")
+            If cinema Is Nothing Then Return Table({"Cinema_strDisplayName", "Cinema_strDisplayNameAlt"})
+            Return Table({"Cinema_strDisplayName", "Cinema_strDisplayNameAlt"}, New Object() {cinema.Name, cinema.NameAlt})
         End Function
 
+        ''' <summary>CinOperator_strName: the company running the cinema, the cinema itself here.</summary>
         Public Function GetCinemaOpName(cinemaId As String, sessionId As String, ByRef result As String) As DataSet
-            Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
+            Dim cinema = CinemaServer.Current.FindCinema(cinemaId)
+            result = If(cinema Is Nothing, "Not found", "OK")
+            If cinema Is Nothing Then Return Table({"CinOperator_strName"})
+            Return Table({"CinOperator_strName"}, New Object() {cinema.Name})
         End Function
 
+        ''' <summary>How the cinema's SMS numbers are written: its country code and the leading digits to drop.</summary>
         Public Function GetCinemaPhoneDetails(cinemaId As String, ByRef outcome As String) As DataSet
-            Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
+            Dim cinema = CinemaServer.Current.FindCinema(cinemaId)
+            outcome = If(cinema Is Nothing, "Not found", "OK")
+            If cinema Is Nothing Then Return Table({"Cinema_strPhoneCountryCode", "Cinema_intRemovePhoneLeadingDigits"})
+            Return Table({"Cinema_strPhoneCountryCode", "Cinema_intRemovePhoneLeadingDigits"}, New Object() {cinema.PhoneCountryCode, cinema.RemovePhoneLeadingDigits})
         End Function
 
+        ''' <summary>The cinema's print-at-home flag and e-mail sender (Cinema_strPrint@Home, Cinema_strP@H_...).</summary>
         Public Function GetCinemaList(cinemaOperatorId As String, siteGroupId As String, includeClosed As Boolean, includeCinemaOperator As Boolean, language As String, cinemaId As String, ByRef outcome As String) As DataSet
-            Throw New NotImplementedException("Finishing a payment and confirming the booking: visWebPaymentFinish.aspx, visPost.aspx, visConfirmation.aspx, visPaymentError.aspx")
+            Dim columns = {"Cinema_strPrint@Home", "Cinema_strP@H_EmailDisplayName", "Cinema_strP@H_EmailFromAddress", "Cinema_strP@H_EmailCopyAddress"}
+            Dim cinema = CinemaServer.Current.FindCinema(cinemaId)
+            outcome = If(cinema Is Nothing, "Not found", "OK")
+            If cinema Is Nothing Then Return Table(columns)
+            Return Table(columns, New Object() {If(cinema.PrintAtHome, "Y", "N"), cinema.Name, ConfigurationManager.AppSettings("EmailFromAddress"), ""})
+        End Function
+
+        ''' <summary>The names and time of the session for the SMS ticket.</summary>
+        Public Function GetSMSSessionData(cinemaId As String, sessionId As String, ByRef whereFrom As String) As DataSet
+            Dim columns = {"Movie_strName", "Movie_strName_2", "Movie_strShortName", "Movie_strShortName_2", "Cinema_strName", "Cinema_strName_2", "Cinema_strNameShort",
+                "Cinema_strNameShort_2", "Screen_strName", "Session_dtmDate_Time"}
+            Dim server = CinemaServer.Current
+            Dim id As Integer
+            Dim session = If(Integer.TryParse(sessionId, id), server.FindSession(id), Nothing)
+            whereFrom = "SessionData"
+            If session Is Nothing OrElse session.CinemaId <> cinemaId Then Return Table(columns)
+            Dim film = server.FindFilm(session.FilmId)
+            Dim cinema = server.FindCinema(cinemaId)
+            Return Table(columns, New Object() {film.Title, film.TitleAlt, film.Title, film.TitleAlt, cinema.Name, cinema.NameAlt, cinema.Name, cinema.NameAlt,
+                server.GetScreen(session).Name, session.Showtime})
+        End Function
+
+        ''' <summary>WebPay_strCardDetailsInVista and WebPay_strResultPages: the pages a web payment may return from.</summary>
+        Public Function GetPayTypeServiceSettings(cardType As String, bankService As String, cinemaId As String, clientId As String) As DataSet
+            Return Table({"WebPay_strCardDetailsInVista", "WebPay_strResultPages"}, New Object() {"Y", "visWebPayment.aspx;visWebPayment3DSecurePay.aspx"})
+        End Function
+
+        Public Function GetOrderHistoryEmailSent(cinemaId As String, transactionNumber As Integer) As Boolean
+            Dim record = CinemaServer.Current.GetOrderHistory(cinemaId, transactionNumber)
+            Return record IsNot Nothing AndAlso record.ConfirmationEmailSent
+        End Function
+
+        Public Sub UpdateOrderHistoryEmailSent(cinemaId As String, transactionNumber As Integer)
+            CinemaServer.Current.MarkConfirmationEmailSent(cinemaId, transactionNumber)
+        End Sub
+
+        ''' <summary>The history id of the cinema's transaction: its booking number.</summary>
+        Public Function GetOrderHistoryID(cinemaId As String, transactionNumber As String, clientId As String, ByRef info As String) As String
+            Dim number As Integer
+            Dim record = If(Integer.TryParse(transactionNumber, number), CinemaServer.Current.GetOrderHistory(cinemaId, number), Nothing)
+            info = If(record Is Nothing, "Not found", "OK")
+            Return If(record Is Nothing, "", cinemaId & "|" & number)
+        End Function
+
+        Private Shared Function HistoryRecord(historyId As String) As OrderRecord
+            Dim parts = If(historyId, "").Split("|"c)
+            Return If(parts.Length = 2, CinemaServer.Current.GetOrderHistory(parts(0), CInt(parts(1))), Nothing)
+        End Function
+
+        ''' <summary>The tickets of a completed order, one row each.</summary>
+        Public Function GetOrderConfirmationTicketListByHID(historyId As String, ByRef info As String) As DataSet
+            Dim columns = {"Price_strCode", "Price_strDescription", "Price_strDescriptionAlt", "OrderTH_strLoyaltyRecognitionId", "OrderTH_intPackageGroupNo", "OrderTH_intTicketPriceInCents",
+                "OrderTH_intDiscountInCents", "SeatCount", "OrderTH_strVoucherBarcode"}
+            Dim record = HistoryRecord(historyId)
+            info = If(record Is Nothing, "Not found", "OK")
+            If record Is Nothing Then Return Table(columns)
+            Return Table(columns, record.Sessions.SelectMany(Function(s) s.Tickets).Select(Function(t) New Object() {t.TicketTypeCode, t.Description, t.DescriptionAlt,
+                t.LoyaltyRecognitionId, 0, t.PriceInCents, 0, t.SeatCount, t.VoucherBarcode}).ToArray())
+        End Function
+
+        ''' <summary>The concession items of a completed order, one row each.</summary>
+        Public Function GetOrderConfirmationInventoryByHID(historyId As String, ByRef info As String) As DataSet
+            Dim columns = {"Item_strItemDescription", "Item_strItemDescriptionAlt", "OrderIH_intQty", "OrderIH_intPriceInCents", "OrderIH_intDiscountInCents", "OrderIH_intDiscountQty"}
+            Dim record = HistoryRecord(historyId)
+            info = If(record Is Nothing, "Not found", "OK")
+            If record Is Nothing Then Return Table(columns)
+            Return Table(columns, record.Sessions.SelectMany(Function(s) s.Concessions).Select(Function(c) New Object() {c.Description, c.DescriptionAlt, c.Quantity, c.PriceInCents, 0, 0}).ToArray())
+        End Function
+
+        ''' <summary>The seats of a completed order, one row each.</summary>
+        Public Function GetOrderConfirmationSeatDataByHID(historyId As String, ByRef info As String) As DataSet
+            Dim columns = {"Price_strCode", "OrderTH_strSeatRowId", "OrderTH_strSeatNum"}
+            Dim record = HistoryRecord(historyId)
+            info = If(record Is Nothing, "Not found", "OK")
+            If record Is Nothing Then Return Table(columns)
+            Return Table(columns, (From s In record.Sessions From t In s.Tickets From seat In t.Seats Let p = seat.Split("|"c) Select New Object() {t.TicketTypeCode, p(1), p(2)}).ToArray())
         End Function
 
         Public Function GetMobileList(ByRef message As String) As DataSet
@@ -317,7 +405,8 @@ Namespace Connect.WebClient
         ''' outcome "OK".
         ''' </summary>
         Public Sub New(sessionId As String, appId As String, ByRef outcome As String, connectString As String, debugFlag As String, keepOrderLocked As Boolean)
-            _record = If(CinemaServer.Current.GetOrder(sessionId), New OrderRecord With {.UserSessionId = sessionId, .LastUpdated = Date.Now})
+            Dim stored = CinemaServer.Current.GetOrder(sessionId)
+            _record = If(stored Is Nothing OrElse stored.IsCompleted, New OrderRecord With {.UserSessionId = sessionId, .LastUpdated = Date.Now}, stored)
             outcome = "OK"
         End Sub
 
@@ -491,6 +580,123 @@ Namespace Connect.WebClient
             Return True
         End Function
 
+        Public Enum ValidateLoyaltyMemberMode
+            vlmmLogin
+            vlmmUpdate
+        End Enum
+
+        Public ReadOnly Property CustomerID As String
+            Get
+                Return _record.UserSessionId
+            End Get
+        End Property
+
+        Public ReadOnly Property CustomerEmail As String
+            Get
+                Return _record.CustomerEmail
+            End Get
+        End Property
+
+        Public ReadOnly Property CustomerPhone As String
+            Get
+                Return _record.CustomerPhone
+            End Get
+        End Property
+
+        ''' <summary>The phone the customer gave; the site asks for one number only.</summary>
+        Public ReadOnly Property CustomerMobilePhone As String
+            Get
+                Return _record.CustomerPhone
+            End Get
+        End Property
+
+        Public ReadOnly Property BookingRef As String
+            Get
+                Return CStr(VistaBookingNumber)
+            End Get
+        End Property
+
+        Public ReadOnly Property VistaBookingId As String
+            Get
+                Return If(_record.BookingNumber.HasValue, _record.CinemaId & "-" & _record.BookingNumber.Value, "")
+            End Get
+        End Property
+
+        Public ReadOnly Property BFeeValueinCents As Integer
+            Get
+                Return _record.Sessions.SelectMany(Function(s) s.Tickets).Sum(Function(t) t.BookingFeeInCents)
+            End Get
+        End Property
+
+        Public ReadOnly Property TicketValueinCents As Integer
+            Get
+                Return _record.Sessions.SelectMany(Function(s) s.Tickets).Sum(Function(t) t.PriceInCents)
+            End Get
+        End Property
+
+        Public ReadOnly Property ConcessionValueinCents As Integer
+            Get
+                Return _record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
+            End Get
+        End Property
+
+        ''' <summary>Tickets and concession items in the order.</summary>
+        Public ReadOnly Property TotalOrderCount As Integer
+            Get
+                Return _record.Sessions.Sum(Function(s) s.Tickets.Count + s.Concessions.Sum(Function(c) c.Quantity))
+            End Get
+        End Property
+
+        ''' <summary>The order buys a loyalty membership.</summary>
+        Public ReadOnly Property IsLoyaltyMembershipPurchase As Boolean
+            Get
+                Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            End Get
+        End Property
+
+        Public Property LoyaltyLocalTimeoutSecs As Integer
+
+        Public Function ValidateLoyaltyMember(mode As ValidateLoyaltyMemberMode, parameters As String(), ByRef errorText As String, viaSalesServer As Boolean, localSettings As String,
+                                              isLogin As Boolean, loyaltySessionId As String, ByRef group As String) As Integer
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
+
+        ''' <summary>Keeps the gateway's error text for the payment error page (OrderWP_strErrorMessage/Alt).</summary>
+        Public Sub SetWebPaymentErrorMessage(message As String, messageAlt As String, ByRef outcome As String)
+            _record.WebPaymentData("OrderWP_strErrorMessage") = message
+            _record.WebPaymentData("OrderWP_strErrorMessageAlt") = messageAlt
+            CinemaServer.Current.SaveOrder(_record)
+            outcome = "OK"
+        End Sub
+
+        ''' <summary>
+        ''' Commits the paid order at the sales server: it is completed with a booking number (also its
+        ''' history id), its seats stay sold. An order not yet paid in full is refused unless it is an
+        ''' unpaid booking. 0 when committed, with outcome "OK".
+        ''' </summary>
+        Public Function ActionVistaPaymentCompletionPhase(request As Services.Requests.ActionVistaPaymentCompletionPhaseRequest, commit As Boolean, includeHistory As Boolean,
+                                                          finishTransaction As Boolean, ByRef orderHistoryId As String, ByRef outcome As String) As Integer
+            Dim server = CinemaServer.Current
+            Dim stored = server.GetOrder(_record.UserSessionId)
+            If stored Is Nothing OrElse stored.IsCompleted Then
+                outcome = "There is no order in progress to commit."
+                Return -1
+            End If
+            If Not request.UnpaidBooking AndAlso stored.Payments.Sum(Function(p) p.AmountInCents) < StandIn.OrderTotalInCents(stored) Then
+                outcome = "The order has not been paid in full."
+                Return -1
+            End If
+            If Not String.IsNullOrEmpty(request.BookingName) AndAlso String.IsNullOrEmpty(stored.CustomerName) Then
+                stored.CustomerName = request.BookingName
+                server.SaveOrder(stored)
+            End If
+            _record.BookingNumber = server.CompleteOrder(_record.UserSessionId)
+            _record.IsCompleted = True
+            orderHistoryId = CStr(_record.BookingNumber)
+            outcome = "OK"
+            Return 0
+        End Function
+
         ''' <summary>Payment may start again from the beginning.</summary>
         Public Sub ResetPaymentStatus()
             _record.PaymentStarted = False
@@ -559,7 +765,7 @@ Namespace Connect.WebClient
         ''' server's reason (see StandIn.CinemaServer).
         ''' </summary>
         Public Function OrderTickets(sessionId As Integer, skipAutoAllocateSeats As Boolean, replaceOrderedTickets As Boolean, hasSeatReservations As Boolean, ByRef outcome As String) As Integer
-            Dim returnCode = CinemaServer.Current.BookTickets(_record, sessionId, Not (skipAutoAllocateSeats OrElse hasSeatReservations), LoyaltyMember IsNot Nothing)
+            Dim returnCode = CinemaServer.Current.BookTickets(_record, sessionId, Not (skipAutoAllocateSeats OrElse hasSeatReservations), LoyaltyMemberData IsNot Nothing)
             outcome = If(returnCode = CinemaServer.BookingOk, "OK", "The cinema could not book the tickets (code " & returnCode & ").")
             Return returnCode
         End Function
@@ -599,7 +805,7 @@ Namespace Connect.WebClient
         End Function
 
         ''' <summary>The signed-in loyalty member the order is for, if any.</summary>
-        Public Property LoyaltyMember As LoyaltyMember
+        Public Property LoyaltyMemberData As LoyaltyMember
 
         Public Function LoadLoyaltyMemberReferenceData(ByRef errorCode As Integer, fallbackToSite As Boolean, localMode As String, ByRef errorMessage As String, member As Object) As LoyaltyReferenceData
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
@@ -764,6 +970,26 @@ Namespace Connect.WebClient
             End Get
         End Property
 
+        Public ReadOnly Property FilmClassification As String
+            Get
+                Dim server = CinemaServer.Current
+                Return server.FindFilm(server.FindSession(_record.SessionId).FilmId).Rating
+            End Get
+        End Property
+
+        Public ReadOnly Property AltFilmClassification As String
+            Get
+                Dim server = CinemaServer.Current
+                Return server.FindFilm(server.FindSession(_record.SessionId).FilmId).RatingAlt
+            End Get
+        End Property
+
+        Public ReadOnly Property AllocatedSeating As Boolean
+            Get
+                Return CinemaServer.Current.FindSession(_record.SessionId).IsAllocatedSeating
+            End Get
+        End Property
+
         ''' <summary>Minutes between the cinema's clock and the web server's; both run here.</summary>
         Public ReadOnly Property ServerOffsetInMins As Integer
             Get
@@ -779,6 +1005,23 @@ Namespace Connect.WebClient
     End Class
 
     Namespace Services.Requests
+
+        ''' <summary>What committing a paid order asks of the sales server.</summary>
+        Public Class ActionVistaPaymentCompletionPhaseRequest
+            Public Property BookingName As String
+            Public Property UnpaidBooking As Boolean
+            Public Property GetPrintData As Boolean
+            Public Property PrintTemplate As String
+            Public Property LoyaltyViaSalesServer As Boolean
+            Public Property LoyaltyLocalSettings As String
+            Public Property BrowserSession As String
+            Public Property SetMemberOnPayment As Boolean
+            Public Property PrintTickets As Boolean
+            Public Property GenerateConcessionVoucherPrintStream As Boolean
+            Public Property PrintReceipt As Boolean
+            Public Property UserLanguageTag As String
+            Public Property PayData As PaymentData
+        End Class
 
         ''' <summary>
         ''' What a seat plan request asks the sales server for.
@@ -811,7 +1054,17 @@ Namespace Connect.WebClient
     ''' The tickets of one session of a web-client order.
     ''' </summary>
     Public Class Tickets
+        Implements IEnumerable(Of Ticket)
+
         Private ReadOnly _session As OrderSessionRecord
+
+        Public Function GetEnumerator() As IEnumerator(Of Ticket) Implements IEnumerable(Of Ticket).GetEnumerator
+            Return _session.Tickets.Select(Function(t) New Ticket(t)).GetEnumerator()
+        End Function
+
+        Private Function GetNonGenericEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return GetEnumerator()
+        End Function
 
         Public Enum AddReturn
             Success
@@ -881,6 +1134,56 @@ Namespace Connect.WebClient
                 Return Record.MemberCardHash
             End Get
         End Property
+
+        Public ReadOnly Property Description As String
+            Get
+                Return Record.Description
+            End Get
+        End Property
+
+        Public ReadOnly Property AltDescription As String
+            Get
+                Return Record.DescriptionAlt
+            End Get
+        End Property
+
+        Public ReadOnly Property TicketPriceinCents As Integer
+            Get
+                Return Record.PriceInCents
+            End Get
+        End Property
+
+        Private ReadOnly Property TicketType_ As TicketTypeData
+            Get
+                Dim server = CinemaServer.Current
+                Return server.GetTicketTypes(server.FindSession(Record.SessionId)).FirstOrDefault(Function(t) t.Code = Record.TicketTypeCode)
+            End Get
+        End Property
+
+        Public ReadOnly Property IsTicketPackage As Boolean
+            Get
+                Return TicketType_ IsNot Nothing AndAlso TicketType_.Children.Any()
+            End Get
+        End Property
+
+        ''' <summary>The tickets a package holds, one for each seat it sells.</summary>
+        Public ReadOnly Property PackageTickets As IEnumerable(Of Ticket)
+            Get
+                Dim server = CinemaServer.Current
+                Dim types = server.GetTicketTypes(server.FindSession(Record.SessionId))
+                Return TicketType_.Children.SelectMany(Function(c) Enumerable.Repeat(types.First(Function(t) t.Code = c.Key), c.Value)).
+                    Select(Function(t) New Ticket(New TicketRecord With {.SessionId = Record.SessionId, .TicketTypeCode = t.Code, .Description = t.Description, .DescriptionAlt = t.DescriptionAlt})).ToList()
+            End Get
+        End Property
+
+        ''' <summary>The ticket's first seat as "row-seat"; "" without a seat.</summary>
+        Public ReadOnly Property SeatDataWithSplit As String
+            Get
+                If Not Record.Seats.Any() Then Return ""
+                Dim parts = Record.Seats.First().Split("|"c)
+                Return parts(1) & "-" & parts(2)
+            End Get
+        End Property
     End Class
 
     ''' <summary>
@@ -926,6 +1229,31 @@ Namespace Connect.WebClient
         Public ReadOnly Property Item_strItemId As String
             Get
                 Return Record.ItemId
+            End Get
+        End Property
+
+        Public ReadOnly Property Item_strItemDescription As String
+            Get
+                Return Record.Description
+            End Get
+        End Property
+
+        Public ReadOnly Property Item_strItemDescriptionAlt As String
+            Get
+                Return Record.DescriptionAlt
+            End Get
+        End Property
+
+        Public ReadOnly Property OrderI_intQty As Integer
+            Get
+                Return Record.Quantity
+            End Get
+        End Property
+
+        ''' <summary>The price of one.</summary>
+        Public ReadOnly Property OrderI_intPriceInCents As Integer
+            Get
+                Return Record.PriceInCents
             End Get
         End Property
     End Class
@@ -976,6 +1304,23 @@ Namespace Connect.WebClient
         Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
             Return Items.Select(Function(c) New Concession(c)).GetEnumerator()
         End Function
+    End Class
+
+    ''' <summary>A payment as the web-client order passes it to the sales server.</summary>
+    Public Class PaymentData
+        Public Property PaymentValueinCents As Integer
+        Public Property BankTransactionNumber As String
+        Public Property CardNumber As String
+        Public Property CardHash As String
+        Public Property PaymentWSCode As String
+        Public Property OfflinePayment As Boolean
+        Public Property CardType As String
+        Public Property CardExpiryMonth As String
+        Public Property CardExpiryYear As String
+        Public Property CardValidFromMonth As String
+        Public Property CardValidFromYear As String
+        Public Property CardIssueNumber As String
+        Public Property PaymentExtraParams As New Dictionary(Of Object, Object)
     End Class
 
 End Namespace

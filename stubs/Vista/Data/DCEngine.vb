@@ -10,6 +10,7 @@ Namespace Data
         Implements IDisposable
 
         Public Property AppId As String
+        Public Property ConnectionString As String
         Public ReadOnly Property IsDisposed As Boolean
 
         Public Sub Dispose() Implements IDisposable.Dispose

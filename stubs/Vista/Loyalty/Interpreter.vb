@@ -6,6 +6,12 @@ Namespace Loyalty.Interpreter
         Public Property Programs As New List(Of LoyaltyProgram)
     End Class
 
+    ''' <summary>A kind of loyalty points and how many of them a member has.</summary>
+    Public Class BalanceType
+        Public Property Name As String
+        Public Property PointsRemaining As Double
+    End Class
+
     ''' <summary>A loyalty programme; RenewItemId is the concession item that renews membership.</summary>
     Public Class LoyaltyProgram
         Public Property RenewItemId As String
@@ -23,6 +29,8 @@ Namespace Loyalty.Interpreter
         ''' <summary>The member's card holds a gift card balance.</summary>
         Public Property GiftCard As Boolean
         Public Property GiftCardBalance As Decimal
+        ''' <summary>The member's point balances (BalanceType items).</summary>
+        Public Property BalanceList As New ArrayList
     End Class
 
 End Namespace

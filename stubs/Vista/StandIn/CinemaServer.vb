@@ -24,6 +24,8 @@ Namespace Global.StandIn
 
         Private ReadOnly _dataFolder As String
         Private ReadOnly _orders As New Dictionary(Of String, OrderRecord)
+        ''' <summary>Completed orders (the order history), which keep what they bought.</summary>
+        Private ReadOnly _history As New List(Of OrderRecord)
         ''' <summary>Seats held by temporary sales-server transactions, by transaction and session.</summary>
         Private ReadOnly _reservations As New Dictionary(Of String, Dictionary(Of Integer, List(Of String)))
         Private _nextTicketId As Integer
@@ -139,7 +141,8 @@ Namespace Global.StandIn
 
         Private Shared Function ReadCinema(element As XElement) As CinemaData
             Dim cinema As New CinemaData With {.Id = element.@id, .Name = element.@name, .NameAlt = element.@nameAlt,
-                .HasConcessions = element.@concessions = "Y", .SofaEnabled = element.@sofaEnabled = "Y", .Status = element.@status}
+                .HasConcessions = element.@concessions = "Y", .SofaEnabled = element.@sofaEnabled = "Y", .Status = element.@status,
+                .PrintAtHome = element.@printAtHome = "Y", .PhoneCountryCode = element.@phoneCountryCode, .RemovePhoneLeadingDigits = CInt(If(element.@removePhoneLeadingDigits, "0"))}
             For Each screenElement In element.<screen>
                 Dim screen As New ScreenData With {.Number = CInt(screenElement.@number), .Name = screenElement.@name, .NameAlt = screenElement.@nameAlt,
                     .Capacity = CInt(If(screenElement.@capacity, "0"))}
@@ -226,7 +229,7 @@ Namespace Global.StandIn
         ''' <summary>Whether another visitor's order holds the voucher.</summary>
         Public Function IsVoucherHeldElsewhere(barcode As String, userSessionId As String) As Boolean
             SyncLock _orders
-                Return _orders.Values.Any(Function(o) o.UserSessionId <> userSessionId AndAlso
+                Return AllOrders().Any(Function(o) o.UserSessionId <> userSessionId AndAlso
                     o.Sessions.Any(Function(s) s.Tickets.Any(Function(t) String.Equals(t.VoucherBarcode, barcode, StringComparison.OrdinalIgnoreCase))))
             End SyncLock
         End Function
@@ -234,7 +237,7 @@ Namespace Global.StandIn
         ''' <summary>The tickets that all orders hold for the session on the member card.</summary>
         Public Function CountMemberCardTickets(sessionId As Integer, cardNumber As String) As Integer
             SyncLock _orders
-                Return (From o In _orders.Values From s In o.Sessions Where s.SessionId = sessionId
+                Return (From o In AllOrders() From s In o.Sessions Where s.SessionId = sessionId
                         From t In s.Tickets Where t.MemberCard = cardNumber).Count()
             End SyncLock
         End Function
@@ -291,18 +294,45 @@ Namespace Global.StandIn
             End SyncLock
         End Function
 
+        Private Function NextBookingNumber() As Integer
+            SyncLock _orders
+                _nextBookingNumber += 1
+                Return _nextBookingNumber
+            End SyncLock
+        End Function
+
+        ''' <summary>A copy of the completed order of the cinema with the booking number, or Nothing.</summary>
+        Public Function GetOrderHistory(cinemaId As String, bookingNumber As Integer) As OrderRecord
+            SyncLock _orders
+                Dim record = _history.FirstOrDefault(Function(o) o.CinemaId = cinemaId AndAlso o.BookingNumber = bookingNumber)
+                Return If(record Is Nothing, Nothing, record.Clone())
+            End SyncLock
+        End Function
+
+        Public Sub MarkConfirmationEmailSent(cinemaId As String, bookingNumber As Integer)
+            SyncLock _orders
+                Dim record = _history.FirstOrDefault(Function(o) o.CinemaId = cinemaId AndAlso o.BookingNumber = bookingNumber)
+                If record IsNot Nothing Then record.ConfirmationEmailSent = True
+            End SyncLock
+        End Sub
+
+        ''' <summary>Orders in progress and completed ones: all that hold seats and vouchers.</summary>
+        Private Function AllOrders() As IEnumerable(Of OrderRecord)
+            Return _orders.Values.Union(_history)
+        End Function
+
         ''' <summary>
         ''' Completes the user session's order: it is booked for good and given a booking number.
         ''' </summary>
         Public Function CompleteOrder(userSessionId As String) As Integer
             SyncLock _orders
                 Dim record = GetOrder(userSessionId)
-                _nextBookingNumber += 1
-                record.BookingNumber = _nextBookingNumber
+                If Not record.BookingNumber.HasValue Then record.BookingNumber = NextBookingNumber()
                 record.IsCompleted = True
                 record.PaymentStarted = False
                 SaveOrder(record)
-                Return _nextBookingNumber
+                _history.Add(_orders(userSessionId))
+                Return record.BookingNumber.Value
             End SyncLock
         End Function
 
@@ -386,7 +416,7 @@ Namespace Global.StandIn
         Public Function GetTakenSeats(sessionId As Integer, excludingUserSessionId As String) As HashSet(Of String)
             SyncLock _orders
                 Dim ownTransaction = If(_orders.ContainsKey(If(excludingUserSessionId, "")), _orders(excludingUserSessionId).TempTransactionId, Nothing)
-                Dim taken = New HashSet(Of String)(From o In _orders.Values Where o.UserSessionId <> excludingUserSessionId
+                Dim taken = New HashSet(Of String)(From o In AllOrders() Where o.UserSessionId <> excludingUserSessionId OrElse o.IsCompleted
                                                    From s In o.Sessions Where s.SessionId = sessionId
                                                    From t In s.Tickets From seat In t.Seats Select seat)
                 For Each reservation In _reservations.Where(Function(r) r.Key <> ownTransaction AndAlso r.Value.ContainsKey(sessionId))
@@ -530,7 +560,7 @@ Namespace Global.StandIn
         Public Function GetRemainingCapacity(session As SessionData, userSessionId As String) As Integer
             If session.SoldOut Then Return 0
             SyncLock _orders
-                Dim sold = (From o In _orders.Values Where o.UserSessionId <> userSessionId
+                Dim sold = (From o In AllOrders() Where o.UserSessionId <> userSessionId OrElse o.IsCompleted
                             From s In o.Sessions Where s.SessionId = session.Id
                             From t In s.Tickets Where t.IsOrdered Select t.SeatCount).Sum()
                 Return GetScreen(session).SeatCount - sold
@@ -541,7 +571,7 @@ Namespace Global.StandIn
         ''' Books the order's new tickets for the session: they must fit in the seats left and, for
         ''' allocated seating, take the seats the order's transaction reserved, else are given seats
         ''' next to each other where a row has room (unless autoAllocate is off, when the visitor picks
-        ''' them). Loyalty tickets need a signed-in member.
+        ''' them). Loyalty tickets need a signed-in member. The order's first booking gives it its booking number.
         ''' Returns BookingOk or the reason the booking failed; the order is changed only on success.
         ''' </summary>
         Public Function BookTickets(order As OrderRecord, sessionId As Integer, autoAllocate As Boolean, hasLoyaltyMember As Boolean) As Integer
@@ -582,6 +612,7 @@ Namespace Global.StandIn
                 For Each ticket In newTickets
                     ticket.IsOrdered = True
                 Next
+                If Not order.BookingNumber.HasValue Then order.BookingNumber = NextBookingNumber()
                 Return BookingOk
             End SyncLock
         End Function

@@ -9,6 +9,10 @@ Namespace Global.StandIn
         Public Property NameAlt As String
         Public Property HasConcessions As Boolean
         Public Property SofaEnabled As Boolean
+        Public Property PrintAtHome As Boolean
+        ''' <summary>The country code SMS numbers start with, and how many leading digits of a local number to drop.</summary>
+        Public Property PhoneCountryCode As String
+        Public Property RemovePhoneLeadingDigits As Integer
         ''' <summary>Open, ClosedBackendSystem or ClosedWebSite.</summary>
         Public Property Status As String
         Public ReadOnly Property Screens As New List(Of ScreenData)
@@ -189,6 +193,7 @@ Namespace Global.StandIn
         ''' <summary>The card details of the web payment (OrderWP_str... columns), kept for 3-D Secure.</summary>
         Public Property WebPaymentData As New Dictionary(Of String, String)
         Public Property BookingNumber As Integer?
+        Public Property ConfirmationEmailSent As Boolean
 
         Public Function Clone() As OrderRecord
             Dim copy = DirectCast(MemberwiseClone(), OrderRecord)

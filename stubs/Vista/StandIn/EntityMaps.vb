@@ -62,6 +62,12 @@ Namespace Global.StandIn
                 .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
         End Function
 
+        ''' <summary>The stored order an order entity was read from: the completed one of its booking, else the user session's.</summary>
+        Friend Function FindRecord(order As Order) As OrderRecord
+            Dim completed = If(order.BookingNumber.HasValue, CinemaServer.Current.GetOrderHistory(order.CinemaId, order.BookingNumber.Value), Nothing)
+            Return If(completed, CinemaServer.Current.GetOrder(order.UserSessionId))
+        End Function
+
         ''' <summary>Tickets, booking fees, concessions and the delivery fee of a stored order.</summary>
         Friend Function OrderTotalInCents(record As OrderRecord) As Integer
             Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
@@ -84,6 +90,8 @@ Namespace Global.StandIn
             order.DeliveryMethodCode = record.DeliveryMethodCode
             order.TotalPrice = OrderTotalInCents(record)
             order.BookingNumber = record.BookingNumber
+            order.CustomerName = record.CustomerName
+            order.CustomerEmail = record.CustomerEmail
             order.Sessions = record.Sessions.Select(Function(s) New SessionOrder With {.Id = s.SessionId, .SeatSelectionDone = s.SeatSelectionDone = "Y",
                 .Session = ToSession(server, server.FindSession(s.SessionId))}).ToList()
         End Sub

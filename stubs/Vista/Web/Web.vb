@@ -12,6 +12,7 @@ Namespace Web
 
     Public Interface ILogger
         Sub LogMessage(message As String)
+        Sub LogMessage(message As String, ex As Exception)
         Sub LogException(ex As Exception)
         Sub LogTrace(category As String, method As String, message As String)
     End Interface
@@ -34,6 +35,11 @@ Namespace Web
 
         Public Sub LogMessage(message As String) Implements ILogger.LogMessage
             Write(message)
+        End Sub
+
+        Public Sub LogMessage(message As String, ex As Exception) Implements ILogger.LogMessage
+            Write(message)
+            LogException(ex)
         End Sub
 
         ''' <summary>

@@ -7,6 +7,7 @@ Namespace Connect.Configuration.Cinema
     End Interface
 
     Public Interface ICinemaPaymentSettings
+        ReadOnly Property AppendCinemaIdForPayments As Boolean
     End Interface
 
     ''' <summary>
@@ -22,8 +23,15 @@ Namespace Connect.Configuration.Cinema
         End Property
     End Class
 
+    ''' <summary>appSetting AppendCinemaIDForPayments: payments name the cinema after the workstation.</summary>
     Public Class CinemaPaymentSettings
         Implements ICinemaPaymentSettings
+
+        Public ReadOnly Property AppendCinemaIdForPayments As Boolean Implements ICinemaPaymentSettings.AppendCinemaIdForPayments
+            Get
+                Return ConfigurationManager.AppSettings("AppendCinemaIDForPayments") = "Y"
+            End Get
+        End Property
     End Class
 
 End Namespace

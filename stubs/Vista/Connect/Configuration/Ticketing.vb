@@ -32,6 +32,7 @@ Namespace Connect.Configuration.Ticketing
     ''' </summary>
     Public Enum ETicketFeeDisplayMode
         Hidden
+        Inclusive
         IncludedSeparateLine
         ShowAtTotalLevel
     End Enum

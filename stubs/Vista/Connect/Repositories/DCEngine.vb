@@ -58,6 +58,12 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class CinemaOperatorRepository
         Implements ICinemaOperatorRepository
+
+        ''' <summary>Who runs the cinema's sessions: each stand-in cinema runs its own.</summary>
+        Public Function GetByCinema(cinemaId As String) As IEnumerable(Of CinemaOperator) Implements ICinemaOperatorRepository.GetByCinema
+            Dim cinema = StandIn.CinemaServer.Current.FindCinema(cinemaId)
+            Return If(cinema Is Nothing, New List(Of CinemaOperator), New List(Of CinemaOperator) From {New CinemaOperator With {.OperatorCode = cinema.Id, .LongName = cinema.Name}})
+        End Function
     End Class
 
     Public Class CinemaRepository
@@ -121,6 +127,11 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class FilmRepository
         Implements IGetAllRepository(Of Film), IFilmRepository
+
+        ''' <summary>The stand-in's films carry no Twitter tag.</summary>
+        Public Function GetFilmForScheduledFilm(cinemaId As String, scheduledFilmId As String) As Film Implements IFilmRepository.GetFilmForScheduledFilm
+            Return If(StandIn.CinemaServer.Current.FindFilm(scheduledFilmId) Is Nothing, Nothing, New Film)
+        End Function
     End Class
 
     Public Class LanguageRepository
@@ -182,7 +193,7 @@ Namespace Connect.Repositories.DCEngine
 
         ''' <summary>Gives each of the order's sessions its concessions.</summary>
         Public Sub LoadConcessionsForOrder(order As Order) Implements IOrderConcessionRepository.LoadConcessionsForOrder
-            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Dim record = StandIn.FindRecord(order)
             For Each orderSession In order.Sessions
                 Dim sessionRecord = If(record Is Nothing, Nothing, record.Sessions.FirstOrDefault(Function(s) s.SessionId = orderSession.Id))
                 orderSession.Concessions = If(sessionRecord Is Nothing, New List(Of Concession), sessionRecord.Concessions.Select(AddressOf StandIn.ToConcession).ToList())
@@ -207,7 +218,7 @@ Namespace Connect.Repositories.DCEngine
         Implements IOrderDeliveryRepository
 
         Public Sub LoadDeliveriesForOrder(order As Order) Implements IOrderDeliveryRepository.LoadDeliveriesForOrder
-            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Dim record = StandIn.FindRecord(order)
             order.Deliveries = If(record Is Nothing, New List(Of OrderDelivery), record.Deliveries.Select(Function(d) New OrderDelivery With {.Code = d.Code,
                 .DeliveryAddress = New OrderDeliveryAddress With {.Name = d.Name, .Email = d.Email}, .BillingAddress = New OrderDeliveryAddress With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
         End Sub
@@ -217,7 +228,7 @@ Namespace Connect.Repositories.DCEngine
         Implements IOrderPaymentRepository
 
         Public Sub LoadPaymentsForOrder(order As Order) Implements IOrderPaymentRepository.LoadPaymentsForOrder
-            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Dim record = StandIn.FindRecord(order)
             order.Payments = If(record Is Nothing, New List(Of OrderPayment), record.Payments.Select(Function(p) New OrderPayment With {
                 .AmountInCents = p.AmountInCents, .CardType = p.CardType, .MaskedCardNumber = p.MaskedCardNumber}).ToList())
         End Sub
@@ -232,6 +243,12 @@ Namespace Connect.Repositories.DCEngine
     ''' </summary>
     Public Class OrderRepository
         Implements IOrderRepository
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(engine As Data.DCEngine)
+        End Sub
 
         ''' <summary>The user session's order unless it has been paid for.</summary>
         Public Function GetInProgressOrder(userSessionId As String) As Order Implements IOrderRepository.GetInProgressOrder
@@ -250,11 +267,20 @@ Namespace Connect.Repositories.DCEngine
             Return order
         End Function
 
+        ''' <summary>The completed order with the booking number; its tickets are loaded apart.</summary>
+        Public Function GetOrderHistory(cinemaId As String, bookingNumber As Integer) As Order Implements IOrderRepository.GetOrderHistory
+            Dim record = StandIn.CinemaServer.Current.GetOrderHistory(cinemaId, bookingNumber)
+            If record Is Nothing Then Throw New Exceptions.NoRowFoundException(String.Format("No booking {0} at cinema {1}.", bookingNumber, cinemaId))
+            Dim order As New Order
+            StandIn.CopyToOrder(StandIn.CinemaServer.Current, record, order)
+            Return order
+        End Function
+
         ''' <summary>
         ''' Reads the order again into the same object; its tickets are loaded apart.
         ''' </summary>
         Public Sub ReloadOrder(order As Order) Implements IOrderRepository.ReloadOrder
-            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Dim record = StandIn.FindRecord(order)
             If record IsNot Nothing Then StandIn.CopyToOrder(StandIn.CinemaServer.Current, record, order)
         End Sub
     End Class
@@ -262,9 +288,15 @@ Namespace Connect.Repositories.DCEngine
     Public Class OrderTicketRepository
         Implements IOrderTicketRepository
 
+        Public Sub New()
+        End Sub
+
+        Public Sub New(engine As Data.DCEngine)
+        End Sub
+
         ''' <summary>Gives each of the order's sessions its tickets.</summary>
         Public Sub LoadTicketsForOrder(order As Order) Implements IOrderTicketRepository.LoadTicketsForOrder
-            Dim record = StandIn.CinemaServer.Current.GetOrder(order.UserSessionId)
+            Dim record = StandIn.FindRecord(order)
             For Each orderSession In order.Sessions
                 Dim sessionRecord = If(record Is Nothing, Nothing, record.Sessions.FirstOrDefault(Function(s) s.SessionId = orderSession.Id))
                 orderSession.Tickets = If(sessionRecord Is Nothing, New List(Of Ticket), sessionRecord.Tickets.Select(AddressOf StandIn.ToTicket).ToList())
