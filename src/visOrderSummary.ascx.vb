@@ -11,8 +11,8 @@ Imports System.Web.UI.HtmlControls
 Imports System.Xml
 Imports System.IO
 Imports Ninject
-Imports Calrevel.Connect.WebClient.Order
-Imports Calrevel.Connect.Services
+Imports Vista.Connect.WebClient.Order
+Imports Vista.Connect.Services
 
 Partial Public Class visOrderSummary
     Inherits System.Web.UI.UserControl
@@ -22,7 +22,7 @@ Partial Public Class visOrderSummary
     ''' "2" selects the alternate-language texts and fields throughout this control.
     ''' </summary>
     Private mstrCurrentLang As String = "1"
-    Private mobjOrder As Calrevel.Connect.WebClient.Order
+    Private mobjOrder As Vista.Connect.WebClient.Order
     Private mblnShowTotals As Boolean = True
     Private mblnShowButtons As Boolean = True
     ''' <summary>
@@ -43,7 +43,7 @@ Partial Public Class visOrderSummary
     ''' Resolved from the Ninject kernel when the control is constructed. It supplies the separator
     ''' between row and seat.
     ''' </summary>
-    Private ReadOnly _configurationService As Calrevel.Connect.Services.IConfigurationService = Calrevel.Web.DependencyModule.Kernel.Get(Of IConfigurationService)()
+    Private ReadOnly _configurationService As Vista.Connect.Services.IConfigurationService = Vista.Web.DependencyModule.Kernel.Get(Of IConfigurationService)()
 
     Public Enum PageModeType
         PAYMENT = 1
@@ -79,11 +79,11 @@ Partial Public Class visOrderSummary
     ''' <value></value>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Public Property Order() As Calrevel.Connect.WebClient.Order
+    Public Property Order() As Vista.Connect.WebClient.Order
         Get
             Return mobjOrder
         End Get
-        Set(value As Calrevel.Connect.WebClient.Order)
+        Set(value As Vista.Connect.WebClient.Order)
             mobjOrder = value
         End Set
     End Property
@@ -177,16 +177,16 @@ Partial Public Class visOrderSummary
     ''' <summary>
     ''' This prop helps identify the Booking Type currently used in the summary (mainly used for applying language specific to each Booking Type)
     ''' </summary>
-    Public Property OrderBookingType() As Calrevel.Connect.WebClient.Order.BookingType
+    Public Property OrderBookingType() As Vista.Connect.WebClient.Order.BookingType
         Get
             ' Only chooses the booking-fee label text.
             Return _OrderBookingType
         End Get
-        Set(value As Calrevel.Connect.WebClient.Order.BookingType)
+        Set(value As Vista.Connect.WebClient.Order.BookingType)
             _OrderBookingType = value
         End Set
     End Property
-    Private _OrderBookingType As Calrevel.Connect.WebClient.Order.BookingType
+    Private _OrderBookingType As Vista.Connect.WebClient.Order.BookingType
 
 
     Protected Sub Page_Load(sender As Object, e As System.EventArgs) Handles Me.Load
@@ -244,7 +244,7 @@ Partial Public Class visOrderSummary
             InitLang()
 
         Catch ex As Exception
-            Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-Page_Load", visUtilities.GetDBAppId())
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-Page_Load", visUtilities.GetDBAppId())
             bHasError = True
 
         Finally
@@ -272,9 +272,9 @@ Partial Public Class visOrderSummary
         ' Only the Zero_Value and UnPaid booking types change the booking-fee label key. All other
         ' types use "lblBookingFee".
         Select Case OrderBookingType
-            Case Calrevel.Connect.WebClient.Order.BookingType.Zero_Value
+            Case Vista.Connect.WebClient.Order.BookingType.Zero_Value
                 _BFeeText = "lblBookingFee_ZeroValue"
-            Case Calrevel.Connect.WebClient.Order.BookingType.UnPaid
+            Case Vista.Connect.WebClient.Order.BookingType.UnPaid
                 _BFeeText = "lblBookingFee_Unpaid"
         End Select
 
@@ -368,7 +368,7 @@ Partial Public Class visOrderSummary
         dt.Columns.Add("CinOperator")
         dt.Columns.Add("SessionShowTime")
 
-        For Each oSession As Calrevel.Connect.WebClient.Session In Order.Sessions
+        For Each oSession As Vista.Connect.WebClient.Session In Order.Sessions
             ' The cinema name is looked up once, from the first session, while the label is empty.
             ' Every session is shown under Order.CinemaID.
             If txtCinemaDetails.Text = "" Then
@@ -440,10 +440,10 @@ Partial Public Class visOrderSummary
         dt.Columns.Add("ItemPoints")
         dt.Columns.Add("ItemMiscField")
 
-        Dim oSession As Calrevel.Connect.WebClient.Session = Order.Sessions.Session(SessionId)
+        Dim oSession As Vista.Connect.WebClient.Session = Order.Sessions.Session(SessionId)
 
         If Not oSession Is Nothing Then
-            For Each oTicket As Calrevel.Connect.WebClient.Ticket In oSession.Tickets
+            For Each oTicket As Vista.Connect.WebClient.Ticket In oSession.Tickets
                 If intItems = 0 Then
                     j = 1
                     sTicketType = oTicket.TicketType
@@ -623,7 +623,7 @@ Partial Public Class visOrderSummary
             dt.Rows.Add(Row)
         End If
 
-        For Each oC As Calrevel.Connect.WebClient.Concession In Order.Concessions
+        For Each oC As Vista.Connect.WebClient.Concession In Order.Concessions
             If oC.SessionID = SessionId Then
                 ' A concession line is split in two. OrderI_intQty minus DiscountQty is charged at
                 ' OrderI_intPriceInCents with no points, and DiscountQty is charged at
@@ -738,6 +738,10 @@ Partial Public Class visOrderSummary
 
                 ibtnDelete.Attributes.Add("onclick", "DisableFormImageButtons();" & Me.Parent.Page.ClientScript.GetPostBackEventReference(ibtnDelete, Nothing) & ";")
                 AddHandler ibtnDelete.Click, AddressOf ibtnDelete_Click
+
+                ' Mono keeps looking controls up under the IDs they had at the first FindControl;
+                ' adding a control to the item makes it look them up afresh, under the new IDs.
+                e.Item.Controls.Add(New LiteralControl())
             End If
 
             Dim rptItemList As Repeater = CType(e.Item.FindControl("rptItemList"), Repeater)
@@ -838,7 +842,7 @@ Partial Public Class visOrderSummary
             OnCartChange(Me, New EventArgs())
 
         Catch ex As Exception
-            Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnModifyTickets_Click", visUtilities.GetDBAppId())
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnModifyTickets_Click", visUtilities.GetDBAppId())
             bError = True
         Finally
             ' Both outcomes redirect from Finally, so even the early Exit Sub after a failed
@@ -880,7 +884,7 @@ Partial Public Class visOrderSummary
             OnCartChange(Me, New EventArgs())
 
         Catch ex As Exception
-            Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnModifyConcs_Click", visUtilities.GetDBAppId())
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnModifyConcs_Click", visUtilities.GetDBAppId())
             bError = True
         Finally
             If bError Then
@@ -910,7 +914,7 @@ Partial Public Class visOrderSummary
         Dim bExit As Boolean
         Dim I As Integer
         Dim dtShowDetails As DataTable
-        Dim oSession As Calrevel.Connect.WebClient.Session
+        Dim oSession As Vista.Connect.WebClient.Session
 
         Try
             'get the session object from the order by sesion id
@@ -925,7 +929,7 @@ Partial Public Class visOrderSummary
                     ' Walks backwards so that RemoveAt does not shift the indexes still to be
                     ' visited.
                     For I = (Order.Concessions.Count - 1) To 0 Step -1
-                        Dim conc As Calrevel.Connect.WebClient.Concession = Order.Concessions(I)
+                        Dim conc As Vista.Connect.WebClient.Concession = Order.Concessions(I)
 
                         If (conc.SessionID = sender.Attributes("SessionId")) Then
                             Order.Concessions.RemoveAt(I)
@@ -966,7 +970,7 @@ Partial Public Class visOrderSummary
             End If
 
         Catch ex As Exception
-            Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnDelete_Click", visUtilities.GetDBAppId())
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & "-ibtnDelete_Click", visUtilities.GetDBAppId())
             bError = True
         Finally
             If bError Then
@@ -1034,17 +1038,17 @@ Partial Public Class visOrderSummary
                     ' if there was an error cancelling the order at cinema then
                     ' delete the order and move the Order XML means the volume will still be maintained
                     ' On cinema being back online the Movex file will be popped and the order cancel posted
-                    Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, "Could not cancel the order at the cinema, so moving to ActiveTrans for cleanup when cinema is back online", CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
+                    Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, "Could not cancel the order at the cinema, so moving to ActiveTrans for cleanup when cinema is back online", CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
                     ' The order is kept for a later cancel attempt. Both failures are logged.
                     If Not mobjOrder.MoveOrderForCancelling(sErr) Then
-                        Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, "There was not only a problem cancelling your order (cinema may be unreachable) but there was also a problem moving your order for cancelling later on and deleting it. Technical personnel will be needed before this user can carry on with sales.", CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
+                        Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, "There was not only a problem cancelling your order (cinema may be unreachable) but there was also a problem moving your order for cancelling later on and deleting it. Technical personnel will be needed before this user can carry on with sales.", CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
                         bError = True
                     End If
                 End If
             End If
         Catch ex As Exception
             bError = True
-            Calrevel.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString(), CLASSNAME & " - CancelOrder", visUtilities.GetDBAppId())
         Finally
             If bError Then
                 bResult = False

@@ -34,6 +34,12 @@ Public Class visUtilities
         CART_ORDER_MODIFIED_RECONFIRM
         NO_CART_GENERAL_ERROR
         CART_ORDER_EXPIRED
+        PaymentStarted = CART_PAYMENT_IN_PROGRESS
+        OrderChanged = CART_ORDER_MODIFIED
+        OrderExpired = CART_ORDER_EXPIRED
+        OrderTimedOut = CART_ORDER_EXPIRED
+        UnexpectedError = CART_GENERAL_ERROR
+        CheckPointsBalance = CART_REQUIRES_LOYALTY
     End Enum
 
     ''' <summary>
@@ -1111,7 +1117,7 @@ Public Class visUtilities
     ''' of the first name when there is no last name. It then fills [SALUTATION], [FIRSTNAME],
     ''' [MIDDLEINITIAL] and [LASTNAME]. Any failure returns "first last".
     ''' </summary>
-    Public Shared Function FormatPersonsName(ByVal FirstName As String, ByVal MiddleInitial As String, ByVal LastName As String, ByVal Salutation As String) As String
+    Public Shared Function FormatPersonsName(ByVal FirstName As String, ByVal MiddleInitial As String, ByVal LastName As String, Optional ByVal Salutation As String = "") As String
 
         ' This assembles multiple parts of a name into a formatted name and returns to caller
         Dim FullName As String

@@ -2699,7 +2699,7 @@ Public Class visWebPaymentConfirm
 
         Me.visOrderSummary.CurrentLanguage = mstrCurrentLang
         Me.visOrderSummary.Order = mobjOrder
-        Me.visOrderSummary.PageMode = CStr(CInt(CartMode.PaymentConfirmation))
+        Me.visOrderSummary.PageMode = CStr(CInt(norraNix.visOrderSummary.PageModeType.CONFIRMPAYMENT))
 
         If visConfigSettings.EnableShoppingCart() Then
             Me.visOrderSummary.ShowButtons = True

@@ -5,7 +5,7 @@ Public Class FinishTests
     ''' <summary>
     ''' Follows the payment-finish page's self-posting form to the confirmation page, as its script does.
     ''' </summary>
-    Private Shared Function FollowToConfirmation(visitor As HttpClient, finish As String) As String
+    Friend Shared Function FollowToConfirmation(visitor As HttpClient, finish As String) As String
         Dim fields As New Dictionary(Of String, String)
         For Each field As Match In Regex.Matches(finish, "\.(\w+)\.value\s?=\s?'([^']*)'")
             fields(field.Groups(1).Value) = field.Groups(2).Value

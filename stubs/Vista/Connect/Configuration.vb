@@ -35,6 +35,7 @@ Namespace Connect.Configuration
         ReadOnly Property LoyaltyDefaultCinemaId As String
         ReadOnly Property LoyaltyViaSalesServer As Boolean
         ReadOnly Property LoyaltyLocalSettings As String
+        ReadOnly Property LoyaltyConnectionTimeoutInSeconds As Integer
     End Interface
 
     Public Interface ILoyaltyItemSettings
@@ -117,6 +118,12 @@ Namespace Connect.Configuration
         Public ReadOnly Property LoyaltyLocalSettings As String Implements ILoyaltyCommunicationSettings.LoyaltyLocalSettings
             Get
                 Return If(ConfigurationManager.AppSettings("LoyaltyLocalSettings"), "")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyConnectionTimeoutInSeconds As Integer Implements ILoyaltyCommunicationSettings.LoyaltyConnectionTimeoutInSeconds
+            Get
+                Return CInt(ConfigurationManager.AppSettings("LoyaltyConnectionTimeoutInSeconds"))
             End Get
         End Property
     End Class

@@ -65,21 +65,6 @@ Namespace Connect.Repositories
         Function GetFilmForScheduledFilm(cinemaId As String, scheduledFilmId As String) As Film
     End Interface
 
-    Public Interface IGetAllRepository(Of T)
-    End Interface
-
-    ''' <summary>A repository whose entities can be listed.</summary>
-    Public Interface IListingRepository(Of T)
-        Function GetAll() As IEnumerable(Of T)
-    End Interface
-
-    Public Module GetAllRepositoryExtensions
-        ''' <summary>All the repository's entities; it must be one that lists them.</summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function GetAll(Of T)(repository As IGetAllRepository(Of T)) As IEnumerable(Of T)
-            Return DirectCast(repository, IListingRepository(Of T)).GetAll()
-        End Function
-    End Module
 
     Public Interface IGetSingleRepository(Of T)
     End Interface

@@ -242,12 +242,16 @@ Namespace Connect.WebClient
             Return Table(columns, (From s In record.Sessions From t In s.Tickets From seat In t.Seats Let p = seat.Split("|"c) Select New Object() {t.TicketTypeCode, p(1), p(2)}).ToArray())
         End Function
 
+        ''' <summary>The makes of mobile phone SMS tickets can be sent to (Mobile_strMake); message "OK".</summary>
         Public Function GetMobileList(ByRef message As String) As DataSet
-            Throw New NotImplementedException("External-card confirm flow: visWebPaymentConfirm.aspx with the visOrderSummary.ascx cart summary")
+            message = "OK"
+            Return Table({"Mobile_strMake"}, CinemaServer.Current.MobilePhones.Select(Function(p) p.Key).Distinct().Select(Function(m) New Object() {m}).ToArray())
         End Function
 
+        ''' <summary>The models of the make (Mobile_strModel); message "OK".</summary>
         Public Function GetMobileList(make As String, ByRef message As String) As DataSet
-            Throw New NotImplementedException("External-card confirm flow: visWebPaymentConfirm.aspx with the visOrderSummary.ascx cart summary")
+            message = "OK"
+            Return Table({"Mobile_strModel"}, CinemaServer.Current.MobilePhones.Where(Function(p) p.Key = make).Select(Function(p) New Object() {p.Value}).ToArray())
         End Function
 
         ''' <summary>Whether the cinema has promotion codes; result "OK".</summary>
@@ -382,7 +386,7 @@ Namespace Connect.WebClient
             Dim payment = CinemaServer.Current.Payment
             message = "OK"
             Return Table({"WebPay_strBankService", "WebPay_strLinkPage", "WebPay_strCCTwoPhase", "WebPay_strVista3DSInputFields2", "WebPay_strVista3DSOutputFields2", "WebPay_strVista3DSReturnFields"},
-                New Object() {payment.BankService, "", payment.TwoPhase, payment.InputFields, payment.OutputFields, payment.ReturnFields})
+                New Object() {payment.BankService, payment.LinkPage, payment.TwoPhase, payment.InputFields, payment.OutputFields, payment.ReturnFields})
         End Function
 
         Public Sub CreateLoyaltyMemberActivation(memberId As String, isActivated As Boolean, activationCode As String, email As String)
@@ -580,6 +584,13 @@ Namespace Connect.WebClient
             Return True
         End Function
 
+        ''' <summary>How the order is paid: in full, not at all (paid at the cinema), or nothing to pay.</summary>
+        Public Enum BookingType
+            Paid
+            UnPaid
+            Zero_Value
+        End Enum
+
         Public Enum ValidateLoyaltyMemberMode
             vlmmLogin
             vlmmUpdate
@@ -591,16 +602,69 @@ Namespace Connect.WebClient
             End Get
         End Property
 
-        Public ReadOnly Property CustomerEmail As String
+        Public Property CustomerEmail As String
             Get
                 Return _record.CustomerEmail
             End Get
+            Set(value As String)
+                _record.CustomerEmail = value
+            End Set
         End Property
 
-        Public ReadOnly Property CustomerPhone As String
+        Public Property CustomerPhone As String
             Get
                 Return _record.CustomerPhone
             End Get
+            Set(value As String)
+                _record.CustomerPhone = value
+            End Set
+        End Property
+
+        ''' <summary>The loyalty member the sales server books the order for.</summary>
+        Public Property CustomerMemberCode As String
+            Get
+                Return If(_record.CustomerMemberCode, "")
+            End Get
+            Set(value As String)
+                _record.CustomerMemberCode = value
+            End Set
+        End Property
+
+        ''' <summary>The customer's address, kept with the order for the sales server.</summary>
+        Public WriteOnly Property CustomerZipCode As String
+            Set(value As String)
+                _record.CustomerAddress("ZipCode") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property CustomerAddress1 As String
+            Set(value As String)
+                _record.CustomerAddress("Address1") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property CustomerAddress2 As String
+            Set(value As String)
+                _record.CustomerAddress("Address2") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property CustomerSuburb As String
+            Set(value As String)
+                _record.CustomerAddress("Suburb") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property CustomerCity As String
+            Set(value As String)
+                _record.CustomerAddress("City") = value
+            End Set
+        End Property
+
+        Public WriteOnly Property CustomerState As String
+            Set(value As String)
+                _record.CustomerAddress("State") = value
+            End Set
         End Property
 
         ''' <summary>The phone the customer gave; the site asks for one number only.</summary>
@@ -696,6 +760,70 @@ Namespace Connect.WebClient
             outcome = "OK"
             Return 0
         End Function
+
+        ''' <summary>
+        ''' Sends the order's payments to the sales server ahead of committing it (the split payment
+        ''' process; ActionVistaPaymentCompletionPhase commits): the customer's details are kept, each
+        ''' payment is recorded and the payment counts as started. 0 when recorded, with the booking id;
+        ''' -2 when there is no order in progress.
+        ''' </summary>
+        Public Function ActionVistaPayment(request As Services.Requests.ActionVistaPaymentRequest, payments As PaymentData(), ByRef success As Boolean, ByRef external As Boolean,
+                                           ByRef singleSignOn As Boolean, ByRef loyaltyTransactionId As String, ByRef bookingId As String) As Integer
+            Dim server = CinemaServer.Current
+            Dim stored = server.GetOrder(_record.UserSessionId)
+            success = stored IsNot Nothing AndAlso Not stored.IsCompleted
+            If Not success Then Return -2
+            If Not String.IsNullOrEmpty(request.BookingName) Then _record.CustomerName = request.BookingName
+            _record.PaymentStarted = True
+            server.SaveOrder(_record)
+            For Each payment In payments
+                server.RecordPayment(_record.UserSessionId, payment.PaymentValueinCents, payment.CardType, payment.CardNumber)
+            Next
+            bookingId = VistaBookingId
+            Return 0
+        End Function
+
+        ''' <summary>
+        ''' Keeps the card and transaction details of an external payment with the order (the
+        ''' OrderWP_str... columns that the finish page reads); message "OK".
+        ''' </summary>
+        Public Sub RecordWebPaymentData(payment As PaymentData, cardType As String, bankService As String, cardName As String, zipCode As String, mobileMake As String,
+                                        mobileModel As String, sendSms As Boolean, loyaltyCardNumber As String, language As String, gatewayAuthId As String,
+                                        transactionNumber As String, cardDetailsInVista As String, cardIssueNumber As String, ByRef message As String)
+            Dim server = CinemaServer.Current
+            Dim record = server.GetOrder(_record.UserSessionId)
+            Dim data = record.WebPaymentData
+            data("OrderWP_strCardType") = cardType
+            data("OrderWP_strBankService") = bankService
+            data("OrderWP_strCustName") = cardName
+            data("OrderWP_strEmail") = record.CustomerEmail
+            data("OrderWP_strPhone") = record.CustomerPhone
+            data("OrderWP_strZipCode") = zipCode
+            data("OrderWP_strMobileMake") = mobileMake
+            data("OrderWP_strMobileModel") = mobileModel
+            data("OrderWP_strSMSChecked") = If(sendSms, "Y", "N")
+            data("OrderWP_strLoyaltyCardNumber") = loyaltyCardNumber
+            data("OrderWP_strLanguage") = language
+            data("OrderWP_strWSCode") = payment.PaymentWSCode
+            data("OrderWP_strCardNumber") = payment.CardNumber
+            data("OrderWP_strCardIssueNum") = cardIssueNumber
+            data("OrderWP_strGatewayAuthID") = gatewayAuthId
+            data("OrderWP_strVistaTransRef") = transactionNumber
+            server.SaveOrder(record)
+            message = "OK"
+        End Sub
+
+        ''' <summary>The loyalty members the last LoyaltyMemberSearch found.</summary>
+        Public Property LoyaltyMemberList As List(Of LoyaltyMember)
+
+        Public Function LoyaltyMemberSearch(cardNumber As String, firstName As String, lastName As String, email As String, viaSalesServer As Boolean, localSettings As String,
+                                            ByRef message As String) As Integer
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Function
+
+        Public Sub RefreshBrowserSession(loyaltySessionId As String, timeoutSeconds As Integer, absoluteTimeoutSeconds As Integer, ByRef message As String)
+            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        End Sub
 
         ''' <summary>Payment may start again from the beginning.</summary>
         Public Sub ResetPaymentStatus()
@@ -997,6 +1125,13 @@ Namespace Connect.WebClient
             End Get
         End Property
 
+        Public ReadOnly Property ScreenName As String
+            Get
+                Dim server = CinemaServer.Current
+                Return server.GetScreen(server.FindSession(_record.SessionId)).Name
+            End Get
+        End Property
+
         Public ReadOnly Property Tickets As Tickets
             Get
                 Return New Tickets(_record)
@@ -1021,6 +1156,12 @@ Namespace Connect.WebClient
             Public Property PrintReceipt As Boolean
             Public Property UserLanguageTag As String
             Public Property PayData As PaymentData
+        End Class
+
+        ''' <summary>What sending an order's payments asks of the sales server.</summary>
+        Public Class ActionVistaPaymentRequest
+            Inherits ActionVistaPaymentCompletionPhaseRequest
+            Public Property SplitPaymentProcess As Boolean
         End Class
 
         ''' <summary>
@@ -1092,7 +1233,8 @@ Namespace Connect.WebClient
                     .BookingFeeInCents = ticketType.BookingFeeInCents, .SeatCount = ticketType.SeatCount, .AreaCategoryCode = ticketType.AreaCategoryCode,
                     .IsAllocatable = ticket.IsSeatAllocationOn, .VoucherBarcode = ticket.VoucherBarcode, .VoucherPIN = ticket.VoucherPIN,
                     .LoyaltyRecognitionId = ticket.LoyaltyRecognitionId, .MembershipName = ticket.MMCProviderName,
-                    .MemberCard = ticket.MemberTicketCardNumber, .MemberCardHash = ticket.MemberTicketCardNumberHash})
+                    .MemberCard = ticket.MemberTicketCardNumber, .MemberCardHash = ticket.MemberTicketCardNumberHash,
+                    .IsLoyaltyReward = ticket.IsLoyaltyReward, .LoyaltyPointsCost = ticket.LoyaltyPointsCost})
             Next
             Return AddReturn.Success
         End Function
@@ -1176,6 +1318,56 @@ Namespace Connect.WebClient
             End Get
         End Property
 
+        Public ReadOnly Property IsSeatAllocationOn As Boolean
+            Get
+                Return Record.IsAllocatable
+            End Get
+        End Property
+
+        ''' <summary>A ticket type sold to signed-in loyalty members only.</summary>
+        Public ReadOnly Property IsLoyaltyTicket As Boolean
+            Get
+                Return Record.Category = "Loyalty"
+            End Get
+        End Property
+
+        Public ReadOnly Property IsLoyaltyRewardTicket As Boolean
+            Get
+                Return Record.IsLoyaltyReward
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyRecognitionId As String
+            Get
+                Return Record.LoyaltyRecognitionId
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyPointsCost As Decimal
+            Get
+                Return Record.LoyaltyPointsCost
+            End Get
+        End Property
+
+        ''' <summary>The ticket is paid partly with points: DiscountPrice in cents and DiscountPointsCost more points.</summary>
+        Public ReadOnly Property ApplyDiscount As Boolean
+            Get
+                Return Record.DiscountPriceInCents.HasValue
+            End Get
+        End Property
+
+        Public ReadOnly Property DiscountPrice As Integer
+            Get
+                Return Record.DiscountPriceInCents.GetValueOrDefault()
+            End Get
+        End Property
+
+        Public ReadOnly Property DiscountPointsCost As Decimal
+            Get
+                Return Record.DiscountPointsCost
+            End Get
+        End Property
+
         ''' <summary>The ticket's first seat as "row-seat"; "" without a seat.</summary>
         Public ReadOnly Property SeatDataWithSplit As String
             Get
@@ -1256,6 +1448,31 @@ Namespace Connect.WebClient
                 Return Record.PriceInCents
             End Get
         End Property
+
+        ''' <summary>How many of the quantity are paid partly with points, each at DiscountPrice and DiscountPointsCost.</summary>
+        Public ReadOnly Property DiscountQty As Integer
+            Get
+                Return Record.DiscountQuantity
+            End Get
+        End Property
+
+        Public ReadOnly Property ApplyDiscount As Boolean
+            Get
+                Return Record.DiscountQuantity > 0
+            End Get
+        End Property
+
+        Public ReadOnly Property DiscountPrice As Integer
+            Get
+                Return Record.DiscountPriceInCents
+            End Get
+        End Property
+
+        Public ReadOnly Property DiscountPointsCost As Decimal
+            Get
+                Return Record.DiscountPointsCost
+            End Get
+        End Property
     End Class
 
     ''' <summary>
@@ -1321,6 +1538,12 @@ Namespace Connect.WebClient
         Public Property CardValidFromYear As String
         Public Property CardIssueNumber As String
         Public Property PaymentExtraParams As New Dictionary(Of Object, Object)
+    End Class
+
+    ''' <summary>A payment that may carry gift cards; HonourForceUnpaidFlag lets the cinema book it unpaid.</summary>
+    Public Class PaymentDataGiftCards
+        Inherits PaymentData
+        Public Property HonourForceUnpaidFlag As Boolean
     End Class
 
 End Namespace

@@ -31,6 +31,25 @@ Namespace Loyalty.Interpreter
         Public Property GiftCardBalance As Decimal
         ''' <summary>The member's point balances (BalanceType items).</summary>
         Public Property BalanceList As New ArrayList
+        Public Property FirstName As String
+        Public Property MiddleName As String
+        Public Property LastName As String
+        Public Property Email As String
+        Public Property HomePhone As String
+        Public Property MobilePhone As String
+        Public Property FaxNumber As String
+        Public Property Address1 As String
+        Public Property Address2 As String
+        Public Property Suburb As String
+        Public Property City As String
+        Public Property State As String
+        Public Property ZipCode As String
+
+        Public ReadOnly Property FullName As String
+            Get
+                Return (FirstName & " " & LastName).Trim()
+            End Get
+        End Property
     End Class
 
 End Namespace

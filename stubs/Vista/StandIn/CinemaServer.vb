@@ -46,6 +46,8 @@ Namespace Global.StandIn
         Public ReadOnly Property Languages As New List(Of Global.Vista.Connect.Language)
         Public ReadOnly Property Payment As New PaymentSettingsData
         Public ReadOnly Property WalletCards As New List(Of WalletCardData)
+        ''' <summary>The mobile phones SMS tickets can be sent to, as make and model.</summary>
+        Public ReadOnly Property MobilePhones As New List(Of KeyValuePair(Of String, String))
         ''' <summary>3-D Secure authentications under way: the order's user session and amount, by request id.</summary>
         Private ReadOnly _threeDSecureRequests As New Dictionary(Of String, KeyValuePair(Of String, Integer))
         Private _nextBookingNumber As Integer = 100000
@@ -126,6 +128,10 @@ Namespace Global.StandIn
                 Me.Payment.ReturnFields = element.@returnFields
                 Me.Payment.ThreeDSecurePrefixes.AddRange(Split(element.@threeDSecurePrefixes))
                 Me.Payment.IssuerUrl = element.@issuerUrl
+                Me.Payment.LinkPage = element.@linkPage
+            Next
+            For Each phone In data.<mobilePhones>.<phone>
+                MobilePhones.Add(New KeyValuePair(Of String, String)(phone.@make, phone.@model))
             Next
             For Each card In data.<walletCards>.<card>
                 WalletCards.Add(New WalletCardData With {.Token = card.@token, .MemberId = card.@member, .CardType = card.@type, .MaskedCardNumber = card.@number})

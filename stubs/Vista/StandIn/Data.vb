@@ -188,6 +188,9 @@ Namespace Global.StandIn
         Public Property CustomerName As String
         Public Property CustomerEmail As String
         Public Property CustomerPhone As String
+        Public Property CustomerMemberCode As String
+        ''' <summary>The customer's address lines by name (ZipCode, Address1, Address2, Suburb, City, State).</summary>
+        Public Property CustomerAddress As New Dictionary(Of String, String)
         Public Property Payments As New List(Of PaymentRecord)
         Public Property FailedPaymentAttempts As Integer
         ''' <summary>The card details of the web payment (OrderWP_str... columns), kept for 3-D Secure.</summary>
@@ -201,6 +204,7 @@ Namespace Global.StandIn
             copy.Deliveries = Deliveries.Select(Function(d) DirectCast(d.Clone(), DeliveryRecord)).ToList()
             copy.Payments = New List(Of PaymentRecord)(Payments)
             copy.WebPaymentData = New Dictionary(Of String, String)(WebPaymentData)
+            copy.CustomerAddress = New Dictionary(Of String, String)(CustomerAddress)
             Return copy
         End Function
     End Class
@@ -225,6 +229,8 @@ Namespace Global.StandIn
         Public Property ReturnFields As String
         Public Property ThreeDSecurePrefixes As New List(Of String)
         Public Property IssuerUrl As String
+        ''' <summary>The gateway's page that takes a payment the buyer authorised at the gateway.</summary>
+        Public Property LinkPage As String
     End Class
 
     ''' <summary>A card saved in a loyalty member's wallet.</summary>
@@ -285,6 +291,10 @@ Namespace Global.StandIn
         Public Property DescriptionAlt As String
         Public Property RecognitionId As Integer?
         Public Property PromotionCode As String
+        ''' <summary>How many are paid partly with points, each at DiscountPriceInCents and DiscountPointsCost.</summary>
+        Public Property DiscountQuantity As Integer
+        Public Property DiscountPriceInCents As Integer
+        Public Property DiscountPointsCost As Decimal
 
         Public Function Clone() As Object
             Return MemberwiseClone()
@@ -316,6 +326,11 @@ Namespace Global.StandIn
         Public Property MembershipName As String
         Public Property MemberCard As String
         Public Property MemberCardHash As String
+        Public Property IsLoyaltyReward As Boolean
+        Public Property LoyaltyPointsCost As Decimal
+        ''' <summary>Set when the ticket is paid partly with points: its price in cents, plus DiscountPointsCost points.</summary>
+        Public Property DiscountPriceInCents As Integer?
+        Public Property DiscountPointsCost As Decimal
 
         Public Function Clone() As TicketRecord
             Dim copy = DirectCast(MemberwiseClone(), TicketRecord)

@@ -6,9 +6,9 @@ Namespace Web
     ''' <summary>
     ''' Holds the application's one Ninject kernel, set at start-up and read by every page.
     ''' </summary>
-    Public Class DependencyModule
-        Public Shared Property Kernel As IKernel
-    End Class
+    Public Module DependencyModule
+        Public Property Kernel As IKernel
+    End Module
 
     Public Interface ILogger
         Sub LogMessage(message As String)

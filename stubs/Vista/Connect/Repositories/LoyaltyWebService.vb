@@ -1,6 +1,7 @@
 ' Stand-in for the maker's Vista.Connect.Repositories.LoyaltyWebService library (not available here): only the types and members this site uses.
 Imports Vista.Connect.Loyalty
 Imports Vista.Connect.Repositories
+Imports Vista.Web.Repository
 
 Namespace Connect.Repositories.LoyaltyWebService
 
