@@ -26,7 +26,7 @@ Public Class visPrintAtHome
     Private ReadOnly _userLanguageService As IUserLanguageService = DependencyModule.Kernel.Get(Of IUserLanguageService)
     Private ReadOnly _orderPrintStreamRepository As IOrderPrintStreamRepository = DependencyModule.Kernel.Get(Of IOrderPrintStreamRepository)
     Private ReadOnly _printAtHomeSettings As IPrintAtHomeSettings = DependencyModule.Kernel.Get(Of IPrintAtHomeSettings)
-    Private ReadOnly _logger As ILogger = DependencyModule.Kernel.Get(Of ILogger)
+    Private ReadOnly _logger As Vista.Web.ILogger = DependencyModule.Kernel.Get(Of Vista.Web.ILogger)
 
     Private designerPlaceholderDeclaration As System.Object
 

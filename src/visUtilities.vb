@@ -2511,13 +2511,14 @@ Public Class visUtilities
     ''' Builds one copy of every &lt;page&gt; in the XML template for each order in the print
     ''' stream: 3 orders and a 2-page template give 6 PDF pages. Sales data whose key matches an
     ''' element id replaces that element's template value. On any failure it returns Nothing, with
-    ''' Success False and Outcome set.
+    ''' Success False and Outcome set. PrintStreamText, when given, is drawn instead of the print
+    ''' stream the order database holds for BrowserSessionId.
     ''' </summary>
     <Obsolete("Method replaced by visWebClient.PrintAtHomePdfGenerator")>
     Public Shared Function pdfCreatePrintAtHome( _
         ByVal Path As String, ByVal CurrentLang As Integer, ByVal BrowserSessionId As String, _
         ByRef ExtraPrintDetails As Hashtable, _
-        ByRef Outcome As String, ByRef Success As Boolean, ByVal Preview As Boolean) As ceTe.DynamicPDF.Document
+        ByRef Outcome As String, ByRef Success As Boolean, ByVal Preview As Boolean, Optional ByVal PrintStreamText As String = Nothing) As ceTe.DynamicPDF.Document
 
         Success = False
 
@@ -2592,7 +2593,7 @@ Public Class visUtilities
             If UCase(Nz(ConfigurationManager.AppSettings("AllowTemplatePreview"), "")) = "Y" And Preview Then
                 PrintAtHomeOrders.Add(New Hashtable())
             Else
-                pdfLoadSalesData(BrowserSessionId, ExtraPrintDetails, PrintAtHomeOrders)
+                pdfLoadSalesData(BrowserSessionId, ExtraPrintDetails, PrintAtHomeOrders, PrintStreamText)
 
                 If PrintAtHomeOrders Is Nothing OrElse PrintAtHomeOrders.Count = 0 Then
 
@@ -3056,7 +3057,7 @@ Public Class visUtilities
     Private Shared Sub pdfLoadSalesData( _
         ByVal BrowserSessionId As String, _
         ByRef ExtraPrintDetails As Hashtable, _
-        ByRef SalesDataCollection As ArrayList)
+        ByRef SalesDataCollection As ArrayList, Optional ByVal PrintStreamText As String = Nothing)
 
         ' This routine retrieves the pdf print data from the order print table and formats it into a form 
         ' recognised by the Print at home classes.
@@ -3075,7 +3076,7 @@ Public Class visUtilities
         SectionDelimeter = Nz(ConfigurationManager.AppSettings("PrintstreamSectionSeparator"), "^")
 
         ' Retrieve view stream - structure is v~<cinema data>^<booking data>^<reward data>^<ecoupon data 1>^<ecoupon data 2>
-        PrintStream = pdfLoadPrintStream("V", BrowserSessionId, ExtraPrintDetails)
+        PrintStream = If(PrintStreamText, pdfLoadPrintStream("V", BrowserSessionId, ExtraPrintDetails))
 
         If Not PrintStream = "" Then
             SectionData = PrintStream.Split(CChar(SectionDelimeter))

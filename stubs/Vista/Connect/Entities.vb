@@ -14,6 +14,11 @@ Namespace Connect
     Public Class Setting
     End Class
 
+    ''' <summary>What the sales server prints for a booking, as text (sections split by "^", fields "key=value" split by "~").</summary>
+    Public Class PrintStream
+        Public Property Text As String
+    End Class
+
     Public Class Client
     End Class
 

@@ -100,6 +100,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IOrderPrintStreamRepository
+        Function GetTicketVoucherPrintStreamForUserSessionId(userSessionId As String, includeVouchers As Boolean) As PrintStream
     End Interface
 
     Public Interface IOrderRepository

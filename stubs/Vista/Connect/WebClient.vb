@@ -358,8 +358,16 @@ Namespace Connect.WebClient
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
 
+        ''' <summary>The print stream of the user session's last booking with its vouchers (OrderP_... columns), no row without one; message "OK".</summary>
         Public Function GetPrintStream(browserSessionId As String, printDocumentType As String, ByRef message As String) As DataSet
-            Throw New NotImplementedException("Print-at-home tickets: visPrintAtHome.aspx, PrintAtHomePdfGenerator and the ceTe.DynamicPDF replacement")
+            Dim columns = {"OrderP_strPrintSteam", "OrderP_strCinemaID", "OrderP_intVistaBookingNumber", "OrderP_strCustomerEmail", "OrderP_strCustomerName",
+                "OrderP_strCustomerAddress1", "OrderP_strCustomerAddress2", "OrderP_strCustomerZipCode"}
+            Dim record = CinemaServer.Current.GetCompletedOrder(browserSessionId)
+            message = "OK"
+            If record Is Nothing Then Return Table(columns)
+            Dim address = Function(line As String) If(record.CustomerAddress.ContainsKey(line), record.CustomerAddress(line), "")
+            Return Table(columns, New Object() {CinemaServer.Current.GetPrintStream(record, True), record.CinemaId, record.BookingNumber, record.CustomerEmail, record.CustomerName,
+                address("Address1"), address("Address2"), address("ZipCode")})
         End Function
 
         ''' <summary>

@@ -322,6 +322,39 @@ Namespace Global.StandIn
             End SyncLock
         End Sub
 
+        ''' <summary>The user session's last completed order, if any.</summary>
+        Public Function GetCompletedOrder(userSessionId As String) As OrderRecord
+            SyncLock _orders
+                Dim record = _history.LastOrDefault(Function(o) o.UserSessionId = userSessionId)
+                Return If(record Is Nothing, Nothing, record.Clone())
+            End SyncLock
+        End Function
+
+        ''' <summary>
+        ''' The print stream of a completed order, as the sales server prints it: sections split by "^",
+        ''' fields "key=value" split by "~". The first section holds the cinema and booking, each middle
+        ''' one a ticket (a field repeated for each of its seats), or with vouchers also one concession
+        ''' item, and the last the customer.
+        ''' </summary>
+        Public Function GetPrintStream(record As OrderRecord, includeVouchers As Boolean) As String
+            Dim cinema = FindCinema(record.CinemaId)
+            Dim money = Function(cents As Integer) GetSetting("CurrencySymbol") & (cents / 100).ToString("0.00", Globalization.CultureInfo.InvariantCulture)
+            Dim sections As New List(Of String) From {String.Format("V~Cinema={0}~CinemaAlt={1}~BookingNumber={2}~pdfTitle={0} {2}~pdfAuthor={0}", cinema.Name, cinema.NameAlt, record.BookingNumber)}
+            For Each orderSession In record.Sessions
+                Dim session = FindSession(orderSession.SessionId)
+                Dim film = FindFilm(session.FilmId)
+                Dim shown = String.Format("Film={0}~FilmAlt={1}~SessionTime={2:yyyy-MM-dd HH:mm}~Screen={3}", film.Title, film.TitleAlt, session.Showtime, GetScreen(session).Name)
+                sections.AddRange(orderSession.Tickets.Select(Function(t) String.Concat(shown, "~TicketType=", t.Description, "~TicketTypeAlt=", t.DescriptionAlt, "~Price=", money(t.PriceInCents),
+                    String.Concat(t.Seats.Select(Function(s) "~Seat=" & s.Split("|"c)(1) & "-" & s.Split("|"c)(2))))))
+                If includeVouchers Then
+                    sections.AddRange(From c In orderSession.Concessions From unit In Enumerable.Range(1, c.Quantity)
+                                      Select String.Concat(shown, "~TicketType=", c.Description, "~TicketTypeAlt=", c.DescriptionAlt, "~Price=", money(c.PriceInCents)))
+                End If
+            Next
+            sections.Add("Customer=" & record.CustomerName)
+            Return String.Join("^", sections)
+        End Function
+
         ''' <summary>Orders in progress and completed ones: all that hold seats and vouchers.</summary>
         Private Function AllOrders() As IEnumerable(Of OrderRecord)
             Return _orders.Values.Union(_history)

@@ -236,6 +236,12 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class OrderPrintStreamRepository
         Implements IOrderPrintStreamRepository
+
+        ''' <summary>The print stream of the user session's last booking, with its concession vouchers when asked; Nothing without one.</summary>
+        Public Function GetTicketVoucherPrintStreamForUserSessionId(userSessionId As String, includeVouchers As Boolean) As PrintStream Implements IOrderPrintStreamRepository.GetTicketVoucherPrintStreamForUserSessionId
+            Dim record = StandIn.CinemaServer.Current.GetCompletedOrder(userSessionId)
+            Return If(record Is Nothing, Nothing, New PrintStream With {.Text = StandIn.CinemaServer.Current.GetPrintStream(record, includeVouchers)})
+        End Function
     End Class
 
     ''' <summary>
