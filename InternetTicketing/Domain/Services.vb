@@ -464,11 +464,23 @@ Namespace Domain.Services
         End Function
     End Class
 
+    ''' <summary>The member signed in on the visitor's user session.</summary>
     Public Class SessionLoyaltyMemberCache
         Implements ILoyaltyMemberCacheService
 
+        Private ReadOnly _loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository
+        Private ReadOnly _userSessionService As IUserSessionService
+        Private ReadOnly _formsAuthentication As Infrastructure.Security.IFormsAuthentication
+
+        Public Sub New(loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository, userSessionService As IUserSessionService, formsAuthentication As Infrastructure.Security.IFormsAuthentication)
+            _loyaltyMemberSessionRepository = loyaltyMemberSessionRepository
+            _userSessionService = userSessionService
+            _formsAuthentication = formsAuthentication
+        End Sub
+
         Public Function GetCurrentLoyaltyMember() As LoyaltyMember Implements ILoyaltyMemberCacheService.GetCurrentLoyaltyMember
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim userSessionId = _userSessionService.GetUserSessionId()
+            Return _loyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId(_formsAuthentication.GetLoyaltyMemberContext(userSessionId))
         End Function
     End Class
 
@@ -482,19 +494,47 @@ Namespace Domain.Services
         Sub SignOut(request As Requests.Authentication.SignOutRequest)
     End Interface
 
+    ''' <summary>
+    ''' Signs loyalty members in and out. The loyalty server checks the credentials (a member id
+    ''' alone names a member already known); a signed-in member is tied to the visitor's user
+    ''' session for the loyalty session timeout and carries a forms-authentication ticket.
+    ''' </summary>
     Public Class AuthenticationService
         Implements IAuthenticationService
 
+        Private ReadOnly _loyaltyMemberService As ILoyaltyMemberService
+        Private ReadOnly _loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository
+        Private ReadOnly _userSessionService As IUserSessionService
+        Private ReadOnly _formsAuthentication As Infrastructure.Security.IFormsAuthentication
+        Private ReadOnly _configurationService As IInternetTicketingConfigurationService
+
+        Public Sub New(loyaltyMemberService As ILoyaltyMemberService, loyaltyMemberSessionRepository As ILoyaltyMemberSessionRepository, userSessionService As IUserSessionService,
+                       formsAuthentication As Infrastructure.Security.IFormsAuthentication, configurationService As IInternetTicketingConfigurationService)
+            _loyaltyMemberService = loyaltyMemberService
+            _loyaltyMemberSessionRepository = loyaltyMemberSessionRepository
+            _userSessionService = userSessionService
+            _formsAuthentication = formsAuthentication
+            _configurationService = configurationService
+        End Sub
+
         Public Function ValidateCredentials(request As Requests.Authentication.ValidateCredentialsRequest) As Responses.Authentication.ValidateCredentialsResponse Implements IAuthenticationService.ValidateCredentials
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim member = If(String.IsNullOrEmpty(request.MemberId), _loyaltyMemberService.ValidateMember(request.Username, request.Password), _loyaltyMemberService.GetMember(request.MemberId))
+            If member Is Nothing Then
+                Return New Responses.Authentication.ValidateCredentialsResponse With {.LocalisedErrorMessage = Infrastructure.Localisation.LoyaltySignIn.SignInFailed}
+            End If
+            Return New Responses.Authentication.ValidateCredentialsResponse With {.ValidationSuccessful = True, .ValidatedMember = member,
+                .ValidatedMemberSessionExpiryDate = Date.Now.AddSeconds(_configurationService.LoyaltyTimeoutInSeconds)}
         End Function
 
         Public Sub SignIn(request As Requests.Authentication.SignInRequest) Implements IAuthenticationService.SignIn
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim expiry = If(request.SessionExpiryDate, Date.Now.AddSeconds(_configurationService.LoyaltyTimeoutInSeconds))
+            _loyaltyMemberSessionRepository.SetLoyaltyMemberForUserSession(_userSessionService.GetUserSessionId(), request.ValidatedMember, expiry)
+            _formsAuthentication.SignIn(request.ValidatedMember.MemberId, expiry)
         End Sub
 
         Public Sub SignOut(request As Requests.Authentication.SignOutRequest) Implements IAuthenticationService.SignOut
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            _loyaltyMemberSessionRepository.RemoveLoyaltyMemberFromUserSession(_userSessionService.GetUserSessionId())
+            _formsAuthentication.SignOut()
         End Sub
     End Class
 

@@ -663,6 +663,12 @@ Namespace Infrastructure.Localisation
                 Return Text("Password")
             End Get
         End Property
+
+        Public Shared ReadOnly Property SignInFailed As String
+            Get
+                Return Text("SignInFailed")
+            End Get
+        End Property
     End Class
 
 End Namespace

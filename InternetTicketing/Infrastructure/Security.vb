@@ -15,6 +15,8 @@ Namespace Infrastructure.Security
         ReadOnly Property IsAuthenticated As Boolean
         Function GetLoyaltyMemberContext(userSessionId As String) As ILoyaltyMemberContext
         Sub ResetAuthenticationTicketExpiry(expiry As Date)
+        Sub SignIn(name As String, expiry As Date)
+        Sub SignOut()
     End Interface
 
     ''' <summary>
@@ -23,11 +25,13 @@ Namespace Infrastructure.Security
     Public Class LoyaltyMemberContext
         Implements ILoyaltyMemberContext
 
-        Public Sub New(isAuthenticated As Boolean)
+        Public Sub New(isAuthenticated As Boolean, userSessionId As String)
             Me.IsAuthenticated = isAuthenticated
+            Me.UserSessionId = userSessionId
         End Sub
 
         Public ReadOnly Property IsAuthenticated As Boolean Implements ILoyaltyMemberContext.IsAuthenticated
+        Public ReadOnly Property UserSessionId As String Implements ILoyaltyMemberContext.UserSessionId
     End Class
 
     Public Class InternetTicketingPrincipal
@@ -87,11 +91,23 @@ Namespace Infrastructure.Security
         End Property
 
         Public Function GetLoyaltyMemberContext(userSessionId As String) As ILoyaltyMemberContext Implements IFormsAuthentication.GetLoyaltyMemberContext
-            Return New LoyaltyMemberContext(IsAuthenticated)
+            Return New LoyaltyMemberContext(IsAuthenticated, userSessionId)
         End Function
 
+        ''' <summary>The signed-in visitor's ticket runs until the new expiry.</summary>
         Public Sub ResetAuthenticationTicketExpiry(expiry As Date) Implements IFormsAuthentication.ResetAuthenticationTicketExpiry
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim ticket = ReadTicket()
+            If ticket IsNot Nothing Then SignIn(ticket.Name, expiry)
+        End Sub
+
+        ''' <summary>Gives the visitor a ticket in the name given, valid until the expiry.</summary>
+        Public Sub SignIn(name As String, expiry As Date) Implements IFormsAuthentication.SignIn
+            Dim ticket As New FormsAuthenticationTicket(1, name, Date.Now, expiry, False, "")
+            _httpContext.Response.Cookies.Add(New HttpCookie(FormsAuthentication.FormsCookieName, FormsAuthentication.Encrypt(ticket)) With {.HttpOnly = True})
+        End Sub
+
+        Public Sub SignOut() Implements IFormsAuthentication.SignOut
+            _httpContext.Response.Cookies.Add(New HttpCookie(FormsAuthentication.FormsCookieName, "") With {.Expires = Date.Now.AddDays(-1)})
         End Sub
 
         Private Function ReadTicket() As FormsAuthenticationTicket

@@ -84,6 +84,8 @@ Namespace Connect.Repositories
         Function GetLoyaltyMemberFromUserSessionId(userSessionId As String, loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember
         Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date?
         Sub ResetAssociatedUserSessionId(oldUserSessionId As String, newUserSessionId As String)
+        Sub SetLoyaltyMemberForUserSession(userSessionId As String, member As LoyaltyMember, sessionExpiry As Date)
+        Sub RemoveLoyaltyMemberFromUserSession(userSessionId As String)
     End Interface
 
     Public Interface IOrderConcessionRepository

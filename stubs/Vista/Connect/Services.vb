@@ -122,6 +122,8 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ILoyaltyMemberService
+        Function ValidateMember(login As String, password As String) As Vista.Loyalty.Interpreter.LoyaltyMember
+        Function GetMember(memberId As String) As Vista.Loyalty.Interpreter.LoyaltyMember
     End Interface
 
     Public Interface ILoyaltyPreferenceService

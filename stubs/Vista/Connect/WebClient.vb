@@ -413,12 +413,13 @@ Namespace Connect.WebClient
         Private ReadOnly _record As OrderRecord
 
         ''' <summary>
-        ''' Loads the user session's order, or starts a new one (stored on the first PersistOrder);
-        ''' outcome "OK".
+        ''' Loads the user session's order, or starts a new one (stored on the first PersistOrder), with
+        ''' the member signed in on the session; outcome "OK".
         ''' </summary>
         Public Sub New(sessionId As String, appId As String, ByRef outcome As String, connectString As String, debugFlag As String, keepOrderLocked As Boolean)
             Dim stored = CinemaServer.Current.GetOrder(sessionId)
             _record = If(stored Is Nothing OrElse stored.IsCompleted, New OrderRecord With {.UserSessionId = sessionId, .LastUpdated = Date.Now}, stored)
+            LoyaltyMemberData = CinemaServer.Current.ToLoyaltyMember(CinemaServer.Current.GetSessionMember(sessionId))
             outcome = "OK"
         End Sub
 

@@ -46,6 +46,10 @@ Namespace Global.StandIn
         Public ReadOnly Property Languages As New List(Of Global.Vista.Connect.Language)
         Public ReadOnly Property Payment As New PaymentSettingsData
         Public ReadOnly Property WalletCards As New List(Of WalletCardData)
+        Public ReadOnly Property LoyaltyClubs As New List(Of Global.Vista.Connect.Loyalty.Club)
+        Public ReadOnly Property LoyaltyMembers As New List(Of LoyaltyMemberData)
+        ''' <summary>The member signed in on each user session, with the end of their loyalty session.</summary>
+        Private ReadOnly _memberSessions As New Dictionary(Of String, KeyValuePair(Of String, Date))
         ''' <summary>The mobile phones SMS tickets can be sent to, as make and model.</summary>
         Public ReadOnly Property MobilePhones As New List(Of KeyValuePair(Of String, String))
         ''' <summary>3-D Secure authentications under way: the order's user session and amount, by request id.</summary>
@@ -132,6 +136,13 @@ Namespace Global.StandIn
             Next
             For Each phone In data.<mobilePhones>.<phone>
                 MobilePhones.Add(New KeyValuePair(Of String, String)(phone.@make, phone.@model))
+            Next
+            For Each club In data.<loyaltyClubs>.<club>
+                LoyaltyClubs.Add(New Global.Vista.Connect.Loyalty.Club With {.ID = club.@id, .Name = club.@name, .NameAlt = club.@nameAlt})
+            Next
+            For Each member In data.<loyaltyMembers>.<member>
+                LoyaltyMembers.Add(New LoyaltyMemberData With {.Id = member.@id, .CardNumber = member.@card, .Email = member.@email, .Username = member.@username, .Password = member.@password,
+                    .FirstName = member.@firstName, .LastName = member.@lastName, .ClubId = CInt(member.@club), .Points = CDec(member.@points)})
             Next
             For Each card In data.<walletCards>.<card>
                 WalletCards.Add(New WalletCardData With {.Token = card.@token, .MemberId = card.@member, .CardType = card.@type, .MaskedCardNumber = card.@number})
@@ -372,6 +383,45 @@ Namespace Global.StandIn
                 SaveOrder(record)
                 _history.Add(_orders(userSessionId))
                 Return record.BookingNumber.Value
+            End SyncLock
+        End Function
+
+#End Region
+
+#Region "Loyalty server"
+
+        ''' <summary>The member whose e-mail address, username or card number is given, with that password; Nothing when there is none.</summary>
+        Public Function ValidateMember(login As String, password As String) As LoyaltyMemberData
+            Return LoyaltyMembers.FirstOrDefault(Function(m) (String.Equals(m.Email, login, StringComparison.OrdinalIgnoreCase) OrElse String.Equals(m.Username, login, StringComparison.OrdinalIgnoreCase) OrElse
+                m.CardNumber = login) AndAlso m.Password = password)
+        End Function
+
+        Public Function FindMember(memberId As String) As LoyaltyMemberData
+            Return LoyaltyMembers.FirstOrDefault(Function(m) m.Id = memberId)
+        End Function
+
+        ''' <summary>The member as the loyalty server describes them, with their points balance.</summary>
+        Public Function ToLoyaltyMember(member As LoyaltyMemberData) As Global.Vista.Loyalty.Interpreter.LoyaltyMember
+            If member Is Nothing Then Return Nothing
+            SyncLock LoyaltyMembers
+                Return New Global.Vista.Loyalty.Interpreter.LoyaltyMember With {.MemberId = member.Id, .CardNumber = member.CardNumber, .Username = member.Username, .Email = member.Email,
+                    .FirstName = member.FirstName, .LastName = member.LastName, .ClubID = member.ClubId, .CurrentClubId = member.ClubId,
+                    .BalanceList = New ArrayList From {New Global.Vista.Loyalty.Interpreter.BalanceType With {.Name = "Points", .PointsRemaining = member.Points}}}
+            End SyncLock
+        End Function
+
+        ''' <summary>Signs the member in on the user session until the expiry, or signs the session's member out when memberId is Nothing.</summary>
+        Public Sub SetSessionMember(userSessionId As String, memberId As String, expiry As Date)
+            SyncLock _memberSessions
+                If memberId Is Nothing Then _memberSessions.Remove(userSessionId) Else _memberSessions(userSessionId) = New KeyValuePair(Of String, Date)(memberId, expiry)
+            End SyncLock
+        End Sub
+
+        ''' <summary>The member signed in on the user session, while their loyalty session lasts.</summary>
+        Public Function GetSessionMember(userSessionId As String) As LoyaltyMemberData
+            SyncLock _memberSessions
+                Dim session As KeyValuePair(Of String, Date)
+                Return If(_memberSessions.TryGetValue(If(userSessionId, ""), session) AndAlso session.Value > Date.Now, FindMember(session.Key), Nothing)
             End SyncLock
         End Function
 

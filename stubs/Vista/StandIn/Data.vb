@@ -233,6 +233,19 @@ Namespace Global.StandIn
         Public Property LinkPage As String
     End Class
 
+    ''' <summary>A member of a loyalty club, with their sign-in details and points balance.</summary>
+    Public Class LoyaltyMemberData
+        Public Property Id As String
+        Public Property CardNumber As String
+        Public Property Email As String
+        Public Property Username As String
+        Public Property Password As String
+        Public Property FirstName As String
+        Public Property LastName As String
+        Public Property ClubId As Integer
+        Public Property Points As Decimal
+    End Class
+
     ''' <summary>A card saved in a loyalty member's wallet.</summary>
     Public Class WalletCardData
         Public Property Token As String

@@ -28,6 +28,7 @@ Namespace Connect.Loyalty
     ''' </summary>
     Public Interface ILoyaltyMemberContext
         ReadOnly Property IsAuthenticated As Boolean
+        ReadOnly Property UserSessionId As String
     End Interface
 
 End Namespace

@@ -12,7 +12,7 @@ Namespace Connect.Loyalty.Services
         Implements ILoyaltyClubDataService
 
         Public Function GetAllClubs() As IEnumerable(Of Club) Implements ILoyaltyClubDataService.GetAllClubs
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Return StandIn.CinemaServer.Current.LoyaltyClubs
         End Function
     End Class
 
@@ -28,8 +28,20 @@ Namespace Connect.Loyalty.Services
         Implements ILoyaltyMemberRecognitionService
     End Class
 
+    ''' <summary>The loyalty server's members.</summary>
     Public Class LoyaltyMemberService
         Implements ILoyaltyMemberService
+
+        ''' <summary>The member with that e-mail address, username or card number and password; Nothing when the details do not match.</summary>
+        Public Function ValidateMember(login As String, password As String) As Vista.Loyalty.Interpreter.LoyaltyMember Implements ILoyaltyMemberService.ValidateMember
+            Dim server = StandIn.CinemaServer.Current
+            Return server.ToLoyaltyMember(server.ValidateMember(login, password))
+        End Function
+
+        Public Function GetMember(memberId As String) As Vista.Loyalty.Interpreter.LoyaltyMember Implements ILoyaltyMemberService.GetMember
+            Dim server = StandIn.CinemaServer.Current
+            Return server.ToLoyaltyMember(server.FindMember(memberId))
+        End Function
     End Class
 
     Public Class LoyaltyPreferenceService
@@ -47,8 +59,11 @@ Namespace Connect.Loyalty.Services
     Public Class OrderLoyaltyService
         Implements IOrderLoyaltyService
 
+        ''' <summary>Reads the order's member, with their points balance, from the loyalty server again.</summary>
         Public Sub RefreshLoyaltyMemberData(order As Order) Implements IOrderLoyaltyService.RefreshLoyaltyMemberData
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            If order.LoyaltyMember Is Nothing Then Return
+            Dim server = StandIn.CinemaServer.Current
+            order.LoyaltyMember = server.ToLoyaltyMember(server.FindMember(order.LoyaltyMember.MemberId))
         End Sub
     End Class
 

@@ -160,27 +160,44 @@ Namespace Connect.Repositories.DCEngine
     Public Class LoyaltyMemberSessionRepository
         Implements ILoyaltyMemberClubService, ILoyaltyMemberSessionRepository
 
-        ''' <summary>An anonymous visitor's order has no member.</summary>
+        ''' <summary>The order gets the member signed in on its user session; an anonymous visitor's order has none.</summary>
         Public Sub LoadLoyaltyMemberForOrder(order As Order, loyaltyMemberContext As ILoyaltyMemberContext) Implements ILoyaltyMemberSessionRepository.LoadLoyaltyMemberForOrder
-            If loyaltyMemberContext.IsAuthenticated Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
-            order.LoyaltyMember = Nothing
+            order.LoyaltyMember = If(loyaltyMemberContext.IsAuthenticated, GetLoyaltyMemberFromUserSessionId(order.UserSessionId, loyaltyMemberContext), Nothing)
         End Sub
 
         Public Function GetLoyaltyMemberFromUserSessionId(loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember Implements ILoyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId
-            If loyaltyMemberContext.IsAuthenticated Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
-            Return Nothing
+            Return If(loyaltyMemberContext.IsAuthenticated, GetLoyaltyMemberFromUserSessionId(loyaltyMemberContext.UserSessionId, loyaltyMemberContext), Nothing)
         End Function
 
+        ''' <summary>The member signed in on the user session, while their loyalty session lasts; Nothing without one.</summary>
         Public Function GetLoyaltyMemberFromUserSessionId(userSessionId As String, loyaltyMemberContext As ILoyaltyMemberContext) As LoyaltyMember Implements ILoyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim server = StandIn.CinemaServer.Current
+            Return server.ToLoyaltyMember(server.GetSessionMember(userSessionId))
         End Function
 
+        ''' <summary>Extends the member's loyalty session by the timeout; the new end, or Nothing when no member is signed in.</summary>
         Public Function UpdateLoyaltySessionExpiry(userSessionId As String, timeoutInSeconds As Integer) As Date? Implements ILoyaltyMemberSessionRepository.UpdateLoyaltySessionExpiry
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim member = StandIn.CinemaServer.Current.GetSessionMember(userSessionId)
+            If member Is Nothing Then Return Nothing
+            Dim expiry = Date.Now.AddSeconds(timeoutInSeconds)
+            StandIn.CinemaServer.Current.SetSessionMember(userSessionId, member.Id, expiry)
+            Return expiry
         End Function
 
+        ''' <summary>The member signed in on the old user session moves to the new one.</summary>
         Public Sub ResetAssociatedUserSessionId(oldUserSessionId As String, newUserSessionId As String) Implements ILoyaltyMemberSessionRepository.ResetAssociatedUserSessionId
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim member = StandIn.CinemaServer.Current.GetSessionMember(oldUserSessionId)
+            If member Is Nothing Then Return
+            StandIn.CinemaServer.Current.SetSessionMember(newUserSessionId, member.Id, Date.Now.AddSeconds(CInt(StandIn.CinemaServer.Current.GetSetting("LoyaltySessionTimeout"))))
+            StandIn.CinemaServer.Current.SetSessionMember(oldUserSessionId, Nothing, Date.Now)
+        End Sub
+
+        Public Sub SetLoyaltyMemberForUserSession(userSessionId As String, member As LoyaltyMember, sessionExpiry As Date) Implements ILoyaltyMemberSessionRepository.SetLoyaltyMemberForUserSession
+            StandIn.CinemaServer.Current.SetSessionMember(userSessionId, member.MemberId, sessionExpiry)
+        End Sub
+
+        Public Sub RemoveLoyaltyMemberFromUserSession(userSessionId As String) Implements ILoyaltyMemberSessionRepository.RemoveLoyaltyMemberFromUserSession
+            StandIn.CinemaServer.Current.SetSessionMember(userSessionId, Nothing, Date.Now)
         End Sub
     End Class
 
