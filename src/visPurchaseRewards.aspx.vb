@@ -123,14 +123,14 @@ Partial Public Class visPurchaseRewards
     ''' show as redeemed or not according to the same rules used for the script data.
     ''' </summary>
     Private Sub rptPayWithPoints_ItemDataBound(sender As Object, e As System.Web.UI.WebControls.RepeaterItemEventArgs) Handles rptPayWithPoints.ItemDataBound
-        Dim ctrl As Web.UI.Control
-        Dim btn As Web.UI.WebControls.ImageButton
-        Dim lbl As Web.UI.WebControls.Label
+        Dim ctrl As System.Web.UI.Control
+        Dim btn As System.Web.UI.WebControls.ImageButton
+        Dim lbl As System.Web.UI.WebControls.Label
         Dim dataId, itemDesc As String
         Dim CurQty As Integer
         Dim ticketPrice As Integer
         Dim discPointsCost As Decimal
-        Dim row As Web.UI.HtmlControls.HtmlTableRow
+        Dim row As System.Web.UI.HtmlControls.HtmlTableRow
         Dim ButtonsDisplayed As Boolean
 
         dataId = GetOrderItemJsonId(e.Item.DataItem)
@@ -160,13 +160,13 @@ Partial Public Class visPurchaseRewards
                 ticketPrice = .OrderI_intPriceInCents
                 discPointsCost = .DiscountPointsCost
 
-                Dim redeemedItemRow As Web.UI.HtmlControls.HtmlTableRow
+                Dim redeemedItemRow As System.Web.UI.HtmlControls.HtmlTableRow
 
                 ' Repeater.Items holds only the rows bound before this one, and each of those got
                 ' its jsondataid below, so CurQty counts earlier rows of the same concession and
                 ' never the current one.
-                For Each rptRow As Web.UI.WebControls.RepeaterItem In rptPayWithPoints.Items
-                    redeemedItemRow = TryCast(rptRow.FindControl("trRedeemableItem"), Web.UI.HtmlControls.HtmlTableRow)
+                For Each rptRow As System.Web.UI.WebControls.RepeaterItem In rptPayWithPoints.Items
+                    redeemedItemRow = TryCast(rptRow.FindControl("trRedeemableItem"), System.Web.UI.HtmlControls.HtmlTableRow)
 
                     If redeemedItemRow IsNot Nothing Then
                         If redeemedItemRow.Attributes("jsondataid") = dataId Then
@@ -187,7 +187,7 @@ Partial Public Class visPurchaseRewards
         End If
 
         ctrl = e.Item.FindControl("trRedeemableItem")
-        row = TryCast(ctrl, Web.UI.HtmlControls.HtmlTableRow)
+        row = TryCast(ctrl, System.Web.UI.HtmlControls.HtmlTableRow)
 
         If row IsNot Nothing Then
             ' Add the JSON Data ID
@@ -200,7 +200,7 @@ Partial Public Class visPurchaseRewards
         End If
 
         ctrl = e.Item.FindControl("ibtnUndo")
-        btn = TryCast(ctrl, Web.UI.WebControls.ImageButton)
+        btn = TryCast(ctrl, System.Web.UI.WebControls.ImageButton)
 
         If btn IsNot Nothing Then
             If mstrCurrentLang = "2" Then
@@ -211,7 +211,7 @@ Partial Public Class visPurchaseRewards
         End If
 
         ctrl = e.Item.FindControl("ibtnRedeem")
-        btn = TryCast(ctrl, Web.UI.WebControls.ImageButton)
+        btn = TryCast(ctrl, System.Web.UI.WebControls.ImageButton)
 
         If btn IsNot Nothing Then
             If mstrCurrentLang = "2" Then
@@ -222,21 +222,21 @@ Partial Public Class visPurchaseRewards
         End If
 
         ctrl = e.Item.FindControl("lblItemDesc")
-        lbl = TryCast(ctrl, Web.UI.WebControls.Label)
+        lbl = TryCast(ctrl, System.Web.UI.WebControls.Label)
 
         If lbl IsNot Nothing Then
             lbl.Text = itemDesc
         End If
 
         ctrl = e.Item.FindControl("lblItemPrice")
-        lbl = TryCast(ctrl, Web.UI.WebControls.Label)
+        lbl = TryCast(ctrl, System.Web.UI.WebControls.Label)
 
         If lbl IsNot Nothing Then
             lbl.Text = visUtilities.FormatCcy(ticketPrice)
         End If
 
         ctrl = e.Item.FindControl("lblPointsRequired")
-        lbl = TryCast(ctrl, Web.UI.WebControls.Label)
+        lbl = TryCast(ctrl, System.Web.UI.WebControls.Label)
 
         If lbl IsNot Nothing Then
             ' A redeemed row shows "-" for points required and the cost under points used. An
@@ -249,7 +249,7 @@ Partial Public Class visPurchaseRewards
         End If
 
         ctrl = e.Item.FindControl("lblPointsUsed")
-        lbl = TryCast(ctrl, Web.UI.WebControls.Label)
+        lbl = TryCast(ctrl, System.Web.UI.WebControls.Label)
 
         If lbl IsNot Nothing Then
             If ButtonsDisplayed Then
@@ -598,6 +598,28 @@ Partial Public Class visPurchaseRewards
         Else
             Return True
         End If
+    End Function
+
+    ''' <summary>
+    ''' Pays the items the member chose (m_RedeemedItemList, one entry a row) with points: a ticket
+    ''' row redeems its ticket, and the redeemed rows of a concession give its DiscountQty. The order
+    ''' is saved only when the member's points cover them all; False otherwise.
+    ''' </summary>
+    Private Function SetDiscountsOnItems() As Boolean
+        Dim tickets As ArrayList = Nothing
+        Dim concessions As ArrayList = Nothing
+        Dim strResponse As String = ""
+
+        If m_RedeemedItemList Is Nothing Then Return True
+        m_objOrder.ItemsAvailableForLtyPointsDiscountPayment(tickets, concessions)
+        For Each ticket As Ticket In tickets
+            ticket.ApplyDiscount = m_RedeemedItemList.Any(Function(item) item.itemId = GetOrderItemJsonId(ticket) AndAlso item.redeemedQty > 0)
+        Next
+        For Each concession As Concession In concessions
+            concession.DiscountQty = Math.Min(concession.OrderI_intQty, m_RedeemedItemList.Where(Function(item) item.itemId = GetOrderItemJsonId(concession)).Sum(Function(item) item.redeemedQty))
+        Next
+
+        Return ValidateItemDiscount() AndAlso m_objOrder.PersistOrder(strResponse)
     End Function
 
     ''' <summary>

@@ -1,5 +1,8 @@
 Imports System.Text.RegularExpressions
 
+' The tests share one running site and its seats and members, so they run one at a time.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' The running site that ./test starts: its URL (SITE_URL) and its files.
 ''' </summary>

@@ -763,6 +763,7 @@ Namespace Connect.WebClient
                 stored.CustomerName = request.BookingName
                 server.SaveOrder(stored)
             End If
+            If LoyaltyMemberData IsNot Nothing Then server.UsePoints(LoyaltyMemberData.MemberId, StandIn.PointsUsed(stored))
             _record.BookingNumber = server.CompleteOrder(_record.UserSessionId)
             _record.IsCompleted = True
             orderHistoryId = CStr(_record.BookingNumber)
@@ -937,8 +938,24 @@ Namespace Connect.WebClient
             Return 0
         End Function
 
-        Public Function ItemsAvailableForLtyPointsDiscountPayment(ByRef concessionItems As ArrayList, ByRef ticketItems As ArrayList) As Boolean
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+        ''' <summary>
+        ''' The signed-in member may pay with points for the current session's tickets and the
+        ''' order's concessions that have a points price; False when there are none or no member.
+        ''' </summary>
+        Public Function ItemsAvailableForLtyPointsDiscountPayment(ByRef ticketItems As ArrayList, ByRef concessionItems As ArrayList) As Boolean
+            Dim current = Sessions.Cast(Of Session)().FirstOrDefault(Function(s) CStr(s.SessionId) = CurrentSessionID)
+            ticketItems = New ArrayList(If(current Is Nothing, New List(Of Ticket), current.Tickets.Where(Function(t) t.DiscountPointsCost > 0).ToList()))
+            concessionItems = New ArrayList(Concessions.Cast(Of Concession)().Where(Function(c) c.DiscountPointsCost > 0).ToList())
+            Return LoyaltyMemberData IsNot Nothing AndAlso ticketItems.Count + concessionItems.Count > 0
+        End Function
+
+        ''' <summary>The member's points balance covers the points the order's items are paid with.</summary>
+        Public Function CheckLtyPointsDiscountPaymentIsValid() As Boolean
+            Return LoyaltyMemberData IsNot Nothing AndAlso StandIn.PointsUsed(_record) <= CType(LoyaltyMemberData.BalanceList(0), BalanceType).PointsRemaining
+        End Function
+
+        Public Function OrderTickets(sessionId As Integer, sofaEnabled As Boolean, ByRef outcome As String) As Integer
+            Return OrderTickets(sessionId, False, False, False, outcome)
         End Function
 
         ''' <summary>The signed-in loyalty member the order is for, if any.</summary>
@@ -1358,22 +1375,41 @@ Namespace Connect.WebClient
             End Get
         End Property
 
-        ''' <summary>The ticket is paid partly with points: DiscountPrice in cents and DiscountPointsCost more points.</summary>
-        Public ReadOnly Property ApplyDiscount As Boolean
+        ''' <summary>The ticket is paid with DiscountPointsCost points instead of its price.</summary>
+        Public Property ApplyDiscount As Boolean
             Get
-                Return Record.DiscountPriceInCents.HasValue
+                Return Record.DiscountApplied
             End Get
+            Set(value As Boolean)
+                Record.DiscountApplied = value
+            End Set
         End Property
 
+        ''' <summary>What the ticket costs in money when it is paid with points: nothing.</summary>
         Public ReadOnly Property DiscountPrice As Integer
             Get
-                Return Record.DiscountPriceInCents.GetValueOrDefault()
+                Return 0
             End Get
         End Property
 
+        ''' <summary>The points its type may be paid with; 0 when it cannot.</summary>
         Public ReadOnly Property DiscountPointsCost As Decimal
             Get
-                Return Record.DiscountPointsCost
+                Return If(TicketType_?.PointsCost, 0D)
+            End Get
+        End Property
+
+        Public ReadOnly Property TicketID As Integer
+            Get
+                Return Record.Id
+            End Get
+        End Property
+
+        ''' <summary>The concession items a package includes, priced as sold alone.</summary>
+        Public ReadOnly Property PackageConcessions As IEnumerable(Of Concession)
+            Get
+                Return TicketType_.ChildItems.Select(Function(c) CinemaServer.Current.ConcessionItems.First(Function(i) i.Id = c.Key)).Zip(TicketType_.ChildItems, Function(item, c) New Concession(New ConcessionRecord With {
+                    .ItemId = item.Id, .SessionId = Record.SessionId, .Quantity = c.Value, .PriceInCents = item.PriceInCents, .Description = item.Description, .DescriptionAlt = item.DescriptionAlt})).ToList()
             End Get
         End Property
 
@@ -1458,11 +1494,14 @@ Namespace Connect.WebClient
             End Get
         End Property
 
-        ''' <summary>How many of the quantity are paid partly with points, each at DiscountPrice and DiscountPointsCost.</summary>
-        Public ReadOnly Property DiscountQty As Integer
+        ''' <summary>How many of the quantity are paid with points (DiscountPointsCost each) instead of money.</summary>
+        Public Property DiscountQty As Integer
             Get
                 Return Record.DiscountQuantity
             End Get
+            Set(value As Integer)
+                Record.DiscountQuantity = value
+            End Set
         End Property
 
         Public ReadOnly Property ApplyDiscount As Boolean
@@ -1471,15 +1510,59 @@ Namespace Connect.WebClient
             End Get
         End Property
 
+        ''' <summary>What one costs in money when it is paid with points: nothing.</summary>
         Public ReadOnly Property DiscountPrice As Integer
             Get
-                Return Record.DiscountPriceInCents
+                Return 0
             End Get
         End Property
 
+        ''' <summary>The points one may be paid with; 0 when it cannot.</summary>
         Public ReadOnly Property DiscountPointsCost As Decimal
             Get
-                Return Record.DiscountPointsCost
+                Return If(CinemaServer.Current.ConcessionItems.FirstOrDefault(Function(i) i.Id = Record.ItemId)?.PointsCost, 0D)
+            End Get
+        End Property
+
+        Public ReadOnly Property DeliveryCode As String
+            Get
+                Return ""
+            End Get
+        End Property
+
+        Public ReadOnly Property BackOrder As Boolean
+            Get
+                Return False
+            End Get
+        End Property
+
+        Public ReadOnly Property PromotionCode As String
+            Get
+                Return Record.PromotionCode
+            End Get
+        End Property
+
+        Public ReadOnly Property PromotionReportCode As String
+            Get
+                Return CinemaServer.Current.Promotions.FirstOrDefault(Function(p) p.Code = Record.PromotionCode)?.ReportCode
+            End Get
+        End Property
+
+        Public ReadOnly Property DiscountCodeToApply As String
+            Get
+                Return ""
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyRecognitionId As String
+            Get
+                Return If(Record.RecognitionId.HasValue, CStr(Record.RecognitionId.Value), "")
+            End Get
+        End Property
+
+        Public ReadOnly Property LoyaltyRecognitionSequence As Integer
+            Get
+                Return 0
             End Get
         End Property
     End Class
@@ -1520,6 +1603,19 @@ Namespace Connect.WebClient
                 session.Concessions.Remove(concession)
             Next
         End Sub
+
+        ''' <summary>Adds the item to the session's concessions; the delivery, promotion and discount codes are not kept.</summary>
+        Public Function Add(itemId As String, quantity As Integer, sessionId As Integer, deliveryCode As String, backOrder As Boolean, promotionCode As String, promotionReportCode As String,
+                            priceInCents As Integer, discountPrice As Integer, applyDiscount As Boolean, discountQuantity As Integer, discountCodeToApply As String, discountPointsCost As Decimal,
+                            recognitionId As String, recognitionSequence As Integer) As Boolean
+            Dim session = _order.Record.Sessions.FirstOrDefault(Function(s) s.SessionId = sessionId)
+            Dim item = CinemaServer.Current.ConcessionItems.FirstOrDefault(Function(i) i.Id = itemId)
+            If session Is Nothing OrElse item Is Nothing Then Return False
+            session.Concessions.Add(New ConcessionRecord With {.ItemId = itemId, .SessionId = sessionId, .Quantity = quantity, .PriceInCents = priceInCents, .Description = item.Description,
+                .DescriptionAlt = item.DescriptionAlt, .PromotionCode = promotionCode, .DiscountQuantity = If(applyDiscount, discountQuantity, 0),
+                .RecognitionId = If(String.IsNullOrEmpty(recognitionId), CType(Nothing, Integer?), CInt(recognitionId))})
+            Return True
+        End Function
 
         Public Sub RemoveByItemID(itemId As String)
             For Each session In _order.Record.Sessions

@@ -94,7 +94,8 @@ Namespace Global.StandIn
                     Dim concession As New ConcessionItemData With {.Id = item.@id, .CinemaId = concessions.@cinema, .TabId = CInt(item.@tab),
                         .TabName = item.@tabName, .TabNameAlt = item.@tabNameAlt, .Description = item.@description, .DescriptionAlt = item.@descriptionAlt,
                         .ExtendedDescription = item.@extended, .ExtendedDescriptionAlt = item.@extendedAlt, .PriceInCents = CInt(item.@price),
-                        .Image = item.@image, .LoyaltyOnly = item.@loyaltyOnly = "Y", .RecognitionId = If(item.@recognition Is Nothing, CType(Nothing, Integer?), CInt(item.@recognition))}
+                        .Image = item.@image, .LoyaltyOnly = item.@loyaltyOnly = "Y", .RecognitionId = If(item.@recognition Is Nothing, CType(Nothing, Integer?), CInt(item.@recognition)),
+                        .PointsCost = If(item.@points Is Nothing, CType(Nothing, Decimal?), CDec(item.@points))}
                     For Each child In item.<child>
                         concession.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
                     Next
@@ -198,7 +199,8 @@ Namespace Global.StandIn
         Private Shared Function ReadTicketType(element As XElement) As TicketTypeData
             Dim ticketType As New TicketTypeData With {.Code = element.@code, .Description = element.@description, .DescriptionAlt = element.@descriptionAlt,
                 .PriceInCents = CInt(element.@price), .FeeInCents = CInt(element.@fee), .BookingFeeInCents = CInt(element.@bookingFee),
-                .Category = element.@category, .AreaCategoryCode = element.@areaCategory, .MembershipName = element.@membership}
+                .Category = element.@category, .AreaCategoryCode = element.@areaCategory, .MembershipName = element.@membership,
+                .PointsCost = If(element.@points Is Nothing, CType(Nothing, Decimal?), CDec(element.@points))}
             For Each child In element.<child>
                 ticketType.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
             Next
@@ -409,6 +411,13 @@ Namespace Global.StandIn
                     .BalanceList = New ArrayList From {New Global.Vista.Loyalty.Interpreter.BalanceType With {.Name = "Points", .PointsRemaining = member.Points}}}
             End SyncLock
         End Function
+
+        ''' <summary>Takes the points from the member's balance.</summary>
+        Public Sub UsePoints(memberId As String, points As Decimal)
+            SyncLock LoyaltyMembers
+                FindMember(memberId).Points -= points
+            End SyncLock
+        End Sub
 
         ''' <summary>Signs the member in on the user session until the expiry, or signs the session's member out when memberId is Nothing.</summary>
         Public Sub SetSessionMember(userSessionId As String, memberId As String, expiry As Date)

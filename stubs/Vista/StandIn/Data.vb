@@ -78,6 +78,8 @@ Namespace Global.StandIn
         Public Property Category As String
         Public Property AreaCategoryCode As String
         Public Property MembershipName As String
+        ''' <summary>The points a loyalty member may pay the ticket with instead of its price, if any.</summary>
+        Public Property PointsCost As Decimal?
         ''' <summary>Child ticket type codes and quantities of a package.</summary>
         Public ReadOnly Property Children As New List(Of KeyValuePair(Of String, Integer))
         ''' <summary>Concession item codes and quantities a package includes.</summary>
@@ -116,6 +118,8 @@ Namespace Global.StandIn
         Public Property PriceInCents As Integer
         Public Property Image As String
         Public Property LoyaltyOnly As Boolean
+        ''' <summary>The points a loyalty member may pay one with instead of its price, if any.</summary>
+        Public Property PointsCost As Decimal?
         ''' <summary>The loyalty recognition the item is the reward of, if any.</summary>
         Public Property RecognitionId As Integer?
         ''' <summary>Item codes and quantities a package holds.</summary>
@@ -304,10 +308,8 @@ Namespace Global.StandIn
         Public Property DescriptionAlt As String
         Public Property RecognitionId As Integer?
         Public Property PromotionCode As String
-        ''' <summary>How many are paid partly with points, each at DiscountPriceInCents and DiscountPointsCost.</summary>
+        ''' <summary>How many are paid with points instead of money (at the item's points price).</summary>
         Public Property DiscountQuantity As Integer
-        Public Property DiscountPriceInCents As Integer
-        Public Property DiscountPointsCost As Decimal
 
         Public Function Clone() As Object
             Return MemberwiseClone()
@@ -341,9 +343,8 @@ Namespace Global.StandIn
         Public Property MemberCardHash As String
         Public Property IsLoyaltyReward As Boolean
         Public Property LoyaltyPointsCost As Decimal
-        ''' <summary>Set when the ticket is paid partly with points: its price in cents, plus DiscountPointsCost points.</summary>
-        Public Property DiscountPriceInCents As Integer?
-        Public Property DiscountPointsCost As Decimal
+        ''' <summary>The ticket is paid with points instead of money (at its type's points price).</summary>
+        Public Property DiscountApplied As Boolean
 
         Public Function Clone() As TicketRecord
             Dim copy = DirectCast(MemberwiseClone(), TicketRecord)

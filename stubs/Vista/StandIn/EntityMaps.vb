@@ -68,11 +68,18 @@ Namespace Global.StandIn
             Return If(completed, CinemaServer.Current.GetOrder(order.UserSessionId))
         End Function
 
-        ''' <summary>Tickets, booking fees, concessions and the delivery fee of a stored order.</summary>
+        ''' <summary>The points the order's tickets and concessions are paid with.</summary>
+        Friend Function PointsUsed(record As OrderRecord) As Decimal
+            Dim server = CinemaServer.Current
+            Return record.Sessions.Sum(Function(s) s.Tickets.Where(Function(t) t.DiscountApplied).Sum(Function(t) If(server.GetTicketTypes(server.FindSession(s.SessionId)).First(Function(tt) tt.Code = t.TicketTypeCode).PointsCost, 0D)) +
+                s.Concessions.Sum(Function(c) c.DiscountQuantity * If(server.ConcessionItems.First(Function(i) i.Id = c.ItemId).PointsCost, 0D)))
+        End Function
+
+        ''' <summary>Tickets, booking fees, concessions and the delivery fee of a stored order; what is paid with points costs nothing.</summary>
         Friend Function OrderTotalInCents(record As OrderRecord) As Integer
             Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
-            Return tickets.Sum(Function(t) t.PriceInCents + t.BookingFeeInCents) + record.FreightInCents +
-                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) c.Quantity * c.PriceInCents)
+            Return tickets.Sum(Function(t) If(t.DiscountApplied, 0, t.PriceInCents) + t.BookingFeeInCents) + record.FreightInCents +
+                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) (c.Quantity - c.DiscountQuantity) * c.PriceInCents)
         End Function
 
         ''' <summary>
