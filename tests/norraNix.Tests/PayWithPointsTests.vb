@@ -3,13 +3,14 @@ Imports System.Text.RegularExpressions
 Public Class PayWithPointsTests
     Private Const Page As String = "visPayWithPoints.aspx"
 
-    ''' <summary>A member signed in with two adult tickets (150 points each) for session 1003 and two small popcorns (50 points each).</summary>
+    ''' <summary>A member signed in with two adult tickets (150 points each) for session 1003 and two small popcorns (50 points each), sent on to pay with points.</summary>
     Private Shared Function MemberWithOrder(username As String, password As String) As HttpClient
         Const Tickets As String = "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1003"
         Dim visitor = NewClient()
         PostBack(visitor, Tickets, visitor.GetStringAsync(Tickets).Result, "SignInWidget$signInButton", "username=" & username, "password=" & password)
         OrderTickets(visitor, Tickets, "ticket-0001;rid-;seq-0=2")
-        PostBack(visitor, "visSelectConcessions.aspx", visitor.GetStringAsync("visSelectConcessions.aspx").Result, "btnConcessionsNext", "item-C001=2")
+        Dim chosen = PostBack(visitor, "visSelectConcessions.aspx", visitor.GetStringAsync("visSelectConcessions.aspx").Result, "btnConcessionsNext", "item-C001=2")
+        Assert.Equal("/visPayWithPoints.aspx?visLang=1", chosen.Headers.Location.OriginalString)
         Return visitor
     End Function
 

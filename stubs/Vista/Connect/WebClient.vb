@@ -354,8 +354,9 @@ Namespace Connect.WebClient
             Return Table(columns, New Object() {ticketType.Description, ticketType.DescriptionAlt})
         End Function
 
+        ''' <summary>The stand-in's cinemas all take part in the loyalty programme when the site has loyalty integration.</summary>
         Public Function IsCinemaLoyaltyEnabled(cinemaId As String) As Boolean
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Return CinemaServer.Current.FindCinema(cinemaId) IsNot Nothing AndAlso CinemaServer.Current.GetSetting("HasLoyaltyIntegration") = "Y"
         End Function
 
         ''' <summary>The print stream of the user session's last booking with its vouchers (OrderP_... columns), no row without one; message "OK".</summary>
