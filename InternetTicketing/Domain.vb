@@ -80,13 +80,14 @@ Namespace Domain
     End Class
 
     ''' <summary>
-    ''' Makes the user session id available to every request.
+    ''' Makes the user session id available to every request: a request that comes without one
+    ''' gets a new id, whose cookie goes back with the reply.
     ''' </summary>
     Public Class UserSessionIdHttpModule
         Implements IHttpModule
 
         Public Sub Init(context As HttpApplication) Implements IHttpModule.Init
-            Throw New NotImplementedException("Card hash check (CreditCardHash/StoreCardHashDetails) and the user-session HTTP module")
+            AddHandler context.BeginRequest, Sub(sender, e) Ninject.ResolutionExtensions.Get(Of Vista.Connect.Services.IUserSessionService)(Vista.Web.DependencyModule.Kernel).GetUserSessionId()
         End Sub
 
         Public Sub Dispose() Implements IHttpModule.Dispose

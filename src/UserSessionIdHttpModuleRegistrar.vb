@@ -2,6 +2,8 @@ Imports System.Web
 Imports Microsoft.Web.Infrastructure.DynamicModuleHelper
 Imports InternetTicketing.Domain
 
+<Assembly: PreApplicationStartMethod(GetType(UserSessionIdHttpModuleRegistrar), "Start")>
+
 ''' <summary>
 ''' Class for registering the UserSessionIdHttpModule.
 ''' </summary>
