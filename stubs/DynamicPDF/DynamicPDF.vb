@@ -91,8 +91,17 @@ Public Class Font
         End Get
     End Property
 
-    ''' <summary>The file as named (a Windows path too), else the first of its name in the machine's font folders.</summary>
+    Private Shared ReadOnly _located As New Concurrent.ConcurrentDictionary(Of String, String)
+
+    ''' <summary>
+    ''' The file as named (a Windows path too), else the first of its name in the machine's font
+    ''' folders; each name is looked up once.
+    ''' </summary>
     Friend Shared Function Locate(fileName As String) As String
+        Return _located.GetOrAdd(fileName, AddressOf Find)
+    End Function
+
+    Private Shared Function Find(fileName As String) As String
         Dim named = fileName.Replace("\"c, Path.DirectorySeparatorChar)
         If File.Exists(named) Then Return Path.GetFullPath(named)
         For Each folder In {"/usr/share/fonts", "/usr/local/share/fonts", Environment.GetFolderPath(Environment.SpecialFolder.Fonts)}

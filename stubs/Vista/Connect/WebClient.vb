@@ -1417,9 +1417,7 @@ Namespace Connect.WebClient
         ''' <summary>The ticket's first seat as "row-seat"; "" without a seat.</summary>
         Public ReadOnly Property SeatDataWithSplit As String
             Get
-                If Not Record.Seats.Any() Then Return ""
-                Dim parts = Record.Seats.First().Split("|"c)
-                Return parts(1) & "-" & parts(2)
+                Return If(Record.Seats.Any(), SeatName(Record.Seats.First()), "")
             End Get
         End Property
     End Class

@@ -358,7 +358,7 @@ Namespace Global.StandIn
                 Dim film = FindFilm(session.FilmId)
                 Dim shown = String.Format("Film={0}~FilmAlt={1}~SessionTime={2:yyyy-MM-dd HH:mm}~Screen={3}", film.Title, film.TitleAlt, session.Showtime, GetScreen(session).Name)
                 sections.AddRange(orderSession.Tickets.Select(Function(t) String.Concat(shown, "~TicketType=", t.Description, "~TicketTypeAlt=", t.DescriptionAlt, "~Price=", money(t.PriceInCents),
-                    String.Concat(t.Seats.Select(Function(s) "~Seat=" & s.Split("|"c)(1) & "-" & s.Split("|"c)(2))))))
+                    String.Concat(t.Seats.Select(Function(s) "~Seat=" & SeatName(s))))))
                 If includeVouchers Then
                     sections.AddRange(From c In orderSession.Concessions From unit In Enumerable.Range(1, c.Quantity)
                                       Select String.Concat(shown, "~TicketType=", c.Description, "~TicketTypeAlt=", c.DescriptionAlt, "~Price=", money(c.PriceInCents)))

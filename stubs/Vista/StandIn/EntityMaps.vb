@@ -44,7 +44,7 @@ Namespace Global.StandIn
                 .TicketCategory = DirectCast([Enum].Parse(GetType(TicketCategories), ticket.Category), TicketCategories),
                 .PriceEachInCents = ticket.PriceInCents, .TotalTicketFeeAmountInCents = ticket.FeeInCents, .BookingFeeInCents = ticket.BookingFeeInCents,
                 .SeatCount = ticket.SeatCount, .IsAllocatedSeat = ticket.IsAllocatable,
-                .Seats = ticket.Seats.Select(Function(s) s.Split("|"c)(1) & "-" & s.Split("|"c)(2)).ToList(),
+                .Seats = ticket.Seats.Select(AddressOf SeatName).ToList(),
                 .LoyaltyRecognitionId = If(ticket.LoyaltyRecognitionId, ""), .VoucherBarcode = ticket.VoucherBarcode, .VoucherPIN = ticket.VoucherPIN,
                 .ThirdPartyMembershipName = If(ticket.MembershipName, ""), .ThirdPartyMemberCardNumber = ticket.MemberCard, .ThirdPartyMemberCardHash = ticket.MemberCardHash}
         End Function
@@ -70,9 +70,14 @@ Namespace Global.StandIn
 
         ''' <summary>The points the order's tickets and concessions are paid with.</summary>
         Friend Function PointsUsed(record As OrderRecord) As Decimal
-            Dim server = CinemaServer.Current
-            Return record.Sessions.Sum(Function(s) s.Tickets.Where(Function(t) t.DiscountApplied).Sum(Function(t) If(server.GetTicketTypes(server.FindSession(s.SessionId)).First(Function(tt) tt.Code = t.TicketTypeCode).PointsCost, 0D)) +
-                s.Concessions.Sum(Function(c) c.DiscountQuantity * If(server.ConcessionItems.First(Function(i) i.Id = c.ItemId).PointsCost, 0D)))
+            Return record.Sessions.Sum(Function(s) s.Tickets.Where(Function(t) t.DiscountApplied).Sum(Function(t) New Global.Vista.Connect.WebClient.Ticket(t).DiscountPointsCost) +
+                s.Concessions.Sum(Function(c) c.DiscountQuantity * New Global.Vista.Connect.WebClient.Concession(c).DiscountPointsCost))
+        End Function
+
+        ''' <summary>A held seat ("area|row|seat") as the customer reads it: "row-seat".</summary>
+        Friend Function SeatName(seat As String) As String
+            Dim parts = seat.Split("|"c)
+            Return parts(1) & "-" & parts(2)
         End Function
 
         ''' <summary>Tickets, booking fees, concessions and the delivery fee of a stored order; what is paid with points costs nothing.</summary>
