@@ -35,6 +35,26 @@
                 <% } %>
             </fieldset>
 
+            <% if (Model.DisplayPostageDetails) { var shop = Model.Shop; %>
+            <fieldset class="delivery-address">
+                <legend><%: LanguageManager.GetText("Confirm", "DeliveryAddress") %></legend>
+                <% foreach (var field in shop.DeliveryAddressMetaData.Fields) { %>
+                <p><label><%: field.Value.LabelText %> <input type="text" name="delivery-<%= field.Key.ToLowerInvariant() %>" value="<%: shop.DeliveryAddressFields == null ? "" : DataBinder.Eval(shop.DeliveryAddressFields, field.Key) %>"<%= field.Value.IsRequired ? " required" : "" %> /></label></p>
+                <% } %>
+                <% if (Model.DisplayGiftWrappingDetails) { %>
+                <p><label><input type="checkbox" name="is-gift-wrapped"<%= shop.IsGiftWrapped ? " checked" : "" %> /> <%: LanguageManager.GetText("Confirm", "GiftWrapping") %></label></p>
+                <p><label><%: LanguageManager.GetText("Confirm", "GiftMessage") %> <input type="text" name="gift-message" value="<%: shop.GiftMessage %>" /></label></p>
+                <% } %>
+                <p><label><input type="checkbox" name="billing-same-as-delivery" checked onclick="document.getElementById('billing-address').style.display = this.checked ? 'none' : 'block'" /> <%: LanguageManager.GetText("Confirm", "BillingSameAsDelivery") %></label></p>
+            </fieldset>
+            <fieldset id="billing-address" class="billing-address" style="display: none">
+                <legend><%: LanguageManager.GetText("Confirm", "BillingAddress") %></legend>
+                <% foreach (var field in shop.BillingAddressMetaData.Fields) { %>
+                <p><label><%: field.Value.LabelText %> <input type="text" name="billing-<%= field.Key.ToLowerInvariant() %>" /></label></p>
+                <% } %>
+            </fieldset>
+            <% } %>
+
             <% if (Model.PaymentMethods.PaymentIsRequired && Model.IsDisplayingPaymentMethods) { %>
             <fieldset class="payment-methods">
                 <legend><%: LanguageManager.GetText("Confirm", "PaymentMethod") %></legend>

@@ -252,7 +252,7 @@ Public Class Confirm
     Private Sub LoadOrder()
         _order = LoadInProgressOrder()
 
-        If Not _order.CurrentSessionId.HasValue Then
+        If Not _order.CurrentSessionId.HasValue AndAlso Not _order.IsOnlineShopOrder Then
             _order.CurrentSessionId = _order.Sessions.First.Id
         End If
     End Sub

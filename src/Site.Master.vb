@@ -1,8 +1,8 @@
 Imports Ninject
-Imports Calrevel.Web
-Imports Calrevel.Connect
-Imports Calrevel.Connect.Services
-Imports Calrevel.Web.Repository
+Imports Vista.Web
+Imports Vista.Connect
+Imports Vista.Connect.Services
+Imports Vista.Web.Repository
 Imports InternetTicketing.Infrastructure
 Imports InternetTicketing.Domain.Services
 Imports InternetTicketing.Infrastructure.Security

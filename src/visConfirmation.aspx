@@ -33,14 +33,26 @@
                 <p class="subtotal"><%: FormattingService.FormatCurrency(GetOrderSessionSubtotal(orderSession), true, null, true) %></p>
             </div>
             <% } %>
+            <% if (Order.IsOnlineShopOrder) { %>
+            <ul class="confirmation-gift-store">
+                <% foreach (var item in Order.GiftStoreConcessions) { var delivery = Order.Deliveries.FirstOrDefault(d => d.Code == item.DeliveryCode); %>
+                <li><%= item.Quantity %> x <%: item.GetDisplayDescription().GetTranslation(primary) %> <%: FormattingService.FormatCurrency((long)item.Quantity * item.PriceInCents, true, null, true) %><% if (item.IsGift && delivery != null) { %>
+                    <span class="gift"><%: LanguageManager.GetText("Cart", "GiftFor") %> <%: delivery.DeliveryAddress.Name %> &lt;<%: delivery.DeliveryAddress.Email %>&gt;</span><% } %></li>
+                <% } %>
+            </ul>
+            <% if (Order.FreightValueInCents > 0) { %><p class="delivery"><%: LanguageManager.GetText("Cart", "Delivery") %> <%: FormattingService.FormatCurrency(Order.FreightValueInCents, true, null, true) %></p><% } %>
+            <% if (HasShippedItems) { %><p class="items-posted"><%: LanguageManager.GetText("visConfirmation", "ItemsPosted") %></p><% } %>
+            <% if (HasElectronicallyDeliveredItems) { %><p class="items-emailed"><%: LanguageManager.GetText("visConfirmation", "ItemsEmailed") %></p><% } %>
+            <% } else { %>
             <p class="booking-fee"><%: LanguageManager.GetText("Cart", "BookingFee") %> <%: FormattingService.FormatCurrency(Order.BookingFeeInCents, true, null, true) %></p>
+            <% } %>
             <p class="total"><%: LanguageManager.GetText("Cart", "Total") %> <%: FormattingService.FormatCurrency(Order.TotalPrice, true, null, true) %></p>
             <% if (HasSentEmailConfirmation) { %><p class="email-sent"><%: LanguageManager.GetText("visConfirmation", "EmailSent") %></p><% } %>
             <% if (HasEmailConfirmationFailed) { %><p class="error"><%: LanguageManager.GetText("visConfirmation", "EmailFailed") %></p><% } %>
             <% if (HasSentSmsConfirmation) { %><p class="sms-sent"><%: LanguageManager.GetText("visConfirmation", "SmsSent") %></p><% } %>
             <% if (HasSmsConfirmationFailed) { %><p class="error"><%: LanguageManager.GetText("visConfirmation", "SmsFailed") %></p><% } %>
             <% if (IsShowingLoyaltyPointsAccrual) { %><p class="points"><%: LanguageManager.GetText("visConfirmation", "PointsEarned") %> <%: LoyaltyPointsBalance.PointsEarned %></p><% } %>
-            <% if (IsPrintAtHomeEnabled) { %><p><a href="<%: PrintAtHomePdfUrl %>"><%: LanguageManager.GetText("visConfirmation", "PrintAtHome") %></a></p><% } %>
+            <% if (IsPrintAtHomeEnabled && !Order.IsOnlineShopOrder) { %><p><a href="<%: PrintAtHomePdfUrl %>"><%: LanguageManager.GetText("visConfirmation", "PrintAtHome") %></a></p><% } %>
             <% } %>
         </div>
         <input id="cinemaid" type="hidden" runat="server" />

@@ -147,6 +147,37 @@ Partial Public Class visShop
         Me.cartControl.RenderMode = CartControl.Mode.GiftStore
     End Sub
 
+    ''' <summary>
+    ''' Fills PageData.Tabs from the catalogue, in its order, with the quantities the order already
+    ''' holds for the customer.
+    ''' </summary>
+    Private Sub LoadCatalogForDisplay()
+        Dim maxQuantity As Integer
+        If Not Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
+        Dim ordered = GetOrderConcessions()
+
+        For Each concession In _concessionItems
+            Dim tab = PageData.Tabs.FirstOrDefault(Function(t) t.Id = concession.TabId)
+            If tab Is Nothing Then
+                tab = New Tab(concession.TabId, If(concession.TabName Is Nothing, "", concession.TabName.GetTranslation(IsPrimaryLanguage)))
+                PageData.Tabs.Add(tab)
+            End If
+
+            Dim quantity As Integer
+            ordered.TryGetValue(concession.Id, quantity)
+            tab.Items.Add(New Item(concession.Id) With {
+                .PriceInCents = concession.PriceInCents,
+                .PriceForDisplay = _formattingService.FormatCurrency(concession.PriceInCents, True, Nothing, True),
+                .Quantity = quantity,
+                .MaxQuantity = maxQuantity,
+                .Description = concession.GetDisplayDescription().GetTranslation(IsPrimaryLanguage),
+                .ExtendedDescription = concession.GetDisplayExtendedDescription().GetTranslation(IsPrimaryLanguage),
+                .ImageUri = concession.ImageUri,
+                .IsGiftable = concession.IsElectronicallyDelivered
+            })
+        Next
+    End Sub
+
     Private Function OrderConcessions() As Boolean
         If _order Is Nothing Then
             _order = New Vista.Connect.Order(_userSesssionService.GetUserSessionId(), _giftStore.ID)

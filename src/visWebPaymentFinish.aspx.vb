@@ -731,6 +731,7 @@ Partial Public Class visWebPaymentFinish
         If HashTbl_CinemaAfterPayment Is Nothing Then
           mstrCinemaId = mobjOrder.CinemaID
           mintOrderInCents = mobjOrder.OrderValueinCents
+          mstrBookingNo = CStr(mobjOrder.VistaBookingNumber)
         Else
           mstrCinemaId = HashTbl_CinemaAfterPayment("CINEMA_ID")
           mstrCinemaName = HashTbl_CinemaAfterPayment("CINEMA_NAME")

@@ -100,6 +100,7 @@ Namespace Controls.WebForms
             OnlineStoreCheckout
             ConfirmOrder
             ResumeConcessions
+            GiftStore
         End Enum
 
         Public Property Order As Vista.Connect.Order
@@ -117,6 +118,10 @@ Namespace Controls.WebForms
             Dim formatter = DependencyModule.Kernel.Get(Of IFormattingService)()
             Dim isPrimary = Not LanguageManager.UseAltLang
             writer.Write("<div id=""" & ClientID & """ class=""cart""><h2>" & Text("Title", "Your order") & "</h2>")
+            If Order IsNot Nothing AndAlso Order.GiftStoreConcessions.Any() Then
+                RenderGiftStoreConcessions(writer, formatter, isPrimary)
+                Return
+            End If
             If Order Is Nothing OrElse Not Order.AllTickets.Any() Then
                 If CurrentSession IsNot Nothing Then writer.Write("<p class=""cart-session"">" & HttpUtility.HtmlEncode(CurrentSessionName) & "</p>")
                 writer.Write("<p class=""cart-empty"">" & Text("Empty", "Your order is empty.") & "</p></div>")
@@ -153,6 +158,24 @@ Namespace Controls.WebForms
             writer.Write(DialogScript)
         End Sub
 
+        ''' <summary>The gift-store items, a gift with its recipient, then the delivery fee and the total.</summary>
+        Private Sub RenderGiftStoreConcessions(writer As HtmlTextWriter, formatter As IFormattingService, isPrimary As Boolean)
+            writer.Write("<ul class=""cart-gift-store"">")
+            For Each concession In Order.GiftStoreConcessions
+                Dim delivery = Order.Deliveries.FirstOrDefault(Function(d) d.Code = concession.DeliveryCode)
+                writer.Write(String.Format("<li><span class=""cart-concession"">{0} x {1}</span> <span class=""cart-price"">{2}</span>{3}</li>",
+                    concession.Quantity, HttpUtility.HtmlEncode(concession.GetDisplayDescription().GetTranslation(isPrimary)),
+                    formatter.FormatCurrency(CLng(concession.Quantity) * concession.PriceInCents, True, Nothing, True),
+                    If(concession.IsGift AndAlso delivery IsNot Nothing, " <span class=""cart-gift"">" & Text("GiftFor", "A gift for") & " " &
+                        HttpUtility.HtmlEncode(delivery.DeliveryAddress.Name & " <" & delivery.DeliveryAddress.Email & ">") & "</span>", "")))
+            Next
+            writer.Write("</ul>")
+            If Order.FreightValueInCents > 0 Then
+                writer.Write("<p class=""cart-delivery"">" & Text("Delivery", "Delivery") & " <span>" & formatter.FormatCurrency(Order.FreightValueInCents, True, Nothing, True) & "</span></p>")
+            End If
+            writer.Write("<p class=""cart-total"">" & Text("Total", "Total") & " <span>" & formatter.FormatCurrency(Order.TotalPrice, True, Nothing, True) & "</span></p></div>")
+        End Sub
+
         ''' <summary>
         ''' Opens the change-seats page over the page in a frame; the page closes it when the seats are
         ''' saved, and the cart is shown again.
@@ -162,6 +185,47 @@ Namespace Controls.WebForms
             "open: function (url) { var frame = document.createElement('iframe'); frame.id = 'select-seats-dialog'; frame.src = url; " &
             "frame.style.cssText = 'position:fixed;top:5%;left:5%;width:90%;height:90%;background:#fff;border:1px solid #888'; document.body.appendChild(frame); }, " &
             "close: function () { var frame = document.getElementById('select-seats-dialog'); if (frame) frame.parentNode.removeChild(frame); window.location.reload(); } };</script>"
+    End Class
+
+    ''' <summary>
+    ''' The master page's header: the navigation menu, its selected item marked, and the site groups with
+    ''' the visitor's one marked.
+    ''' </summary>
+    Public Class HeaderControl
+        Inherits WebControl
+
+        Public Property Model As InternetTicketingViewModel
+
+        Protected Overrides Sub Render(writer As HtmlTextWriter)
+            If Model Is Nothing OrElse Model.NavigationMenu Is Nothing Then Return
+            Dim menu = Model.NavigationMenu
+            writer.Write("<nav id=""" & ClientID & """ class=""navigation-menu""><ul>")
+            For Each item In menu.Items
+                writer.Write(String.Format("<li{0}><a href=""{1}"">{2}</a></li>", If(item.Option = menu.SelectedNavItem, " class=""selected""", ""),
+                                           HttpUtility.HtmlAttributeEncode(item.Url), HttpUtility.HtmlEncode(item.Text)))
+            Next
+            writer.Write("</ul><ul class=""site-groups"">")
+            For Each name In If(menu.SiteGroups, New Dictionary(Of String, String)).Keys
+                writer.Write(String.Format("<li{0}>{1}</li>", If(name = menu.SelectedSiteGroup, " class=""selected""", ""), HttpUtility.HtmlEncode(name)))
+            Next
+            writer.Write("</ul></nav>")
+        End Sub
+    End Class
+
+    ''' <summary>The master page's footer: the visitor's site group and its cinemas.</summary>
+    Public Class FooterControl
+        Inherits WebControl
+
+        Public Property Model As InternetTicketingViewModel
+
+        Protected Overrides Sub Render(writer As HtmlTextWriter)
+            If Model Is Nothing OrElse Model.Footer Is Nothing OrElse Model.Footer.SiteGroupName Is Nothing Then Return
+            writer.Write("<footer id=""" & ClientID & """><h2>" & HttpUtility.HtmlEncode(Model.Footer.SiteGroupName) & "</h2><ul>")
+            For Each cinema In Model.Footer.Cinemas
+                writer.Write("<li>" & HttpUtility.HtmlEncode(cinema.Name.GetTranslation(Not Model.IsAltLang)) & "</li>")
+            Next
+            writer.Write("</ul></footer>")
+        End Sub
     End Class
 
 End Namespace

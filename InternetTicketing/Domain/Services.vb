@@ -425,6 +425,19 @@ Namespace Domain.Services
             Next
         End Sub
 
+        ''' <summary>Cancels the user session's order at the cinema, releasing what it holds.</summary>
+        Public Sub CancelOrder(userSessionId As String)
+            Dim outcome As String = Nothing
+            Dim webOrder As New WebClient.Order(userSessionId, "", outcome, "", "", False)
+            If Not webOrder.Cancel(outcome) Then Throw New Exception("Could not cancel the order: " & outcome)
+        End Sub
+
+        ''' <summary>Stores the order's gift-store items, with the deliveries they go with, in place of the stored ones.</summary>
+        Public Function OrderGiftStoreConcessions(order As Order) As Boolean
+            _orderConcessionRepository.SaveGiftStoreConcessions(order)
+            Return True
+        End Function
+
         ''' <summary>
         ''' Stores the concessions the order holds for the session; False when the order has no such session.
         ''' </summary>

@@ -552,6 +552,33 @@ Namespace Infrastructure.Localisation
     End Class
 
     ''' <summary>
+    ''' Texts of section [Shop] in the language files.
+    ''' </summary>
+    Public Class Shop
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("Shop", key)
+        End Function
+
+        Public Shared ReadOnly Property ErrorMaxItem As String
+            Get
+                Return Text("ErrorMaxItem")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorMaxValue As String
+            Get
+                Return Text("ErrorMaxValue")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ErrorItemNoLongerAvailable As String
+            Get
+                Return Text("ErrorItemNoLongerAvailable")
+            End Get
+        End Property
+    End Class
+
+    ''' <summary>
     ''' Texts of section [AssignGift] in the language files.
     ''' </summary>
     Public Class AssignGift

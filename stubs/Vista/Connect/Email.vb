@@ -15,13 +15,65 @@ Namespace Connect.Email
         Sub SendConfirmationEmail(order As Order, isResend As Boolean)
     End Interface
 
+    ''' <summary>
+    ''' Sends a gift-store order's confirmation to its customer: the site's GiftStoreConfirmation templates
+    ''' (Main, an Item row per item and, for posted items, the Standard delivery information) with the
+    ''' order's values; a gift's row names its recipient and message.
+    ''' </summary>
     Public Class OrderEmailService
         Implements IOrderEmailService
 
+        Private ReadOnly _formattingService As IFormattingService
+
+        Public Sub New(formattingService As IFormattingService)
+            _formattingService = formattingService
+        End Sub
+
         Public Sub SendConfirmationEmail(order As Order, isResend As Boolean) Implements IOrderEmailService.SendConfirmationEmail
-            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+            Dim record = StandIn.FindRecord(order)
+            Dim isPrimary = Not Web.Language.LanguageManager.UseAltLang
+            Dim template = Function(part As String) File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "Email", "GiftStoreConfirmation", part, If(isPrimary, "Lang1", "Lang2"), "visTemplate.html"))
+            Dim money = Function(cents As Long) _formattingService.FormatCurrency(cents, True, Nothing, True)
+            Dim fill = Function(text As String, values As Dictionary(Of String, String)) values.Aggregate(text, Function(t, value) t.Replace(value.Key, value.Value))
+            Dim items As New Text.StringBuilder()
+            For Each item In record.GiftStoreConcessions
+                Dim delivery = record.Deliveries.First(Function(d) d.Code = item.DeliveryCode)
+                Dim description = HttpUtility.HtmlEncode(If(isPrimary, item.Description, item.DescriptionAlt) & If(item.IsGift, String.Format(" - {0} {1} <{2}>, {3}: {4}",
+                    Web.Language.LanguageManager.GetText("Cart", "GiftFor"), delivery.Name, delivery.Email, delivery.SenderName, delivery.GiftMessage), ""))
+                items.Append(fill(template("Item"), New Dictionary(Of String, String) From {{"<ITEM_DESCRIPTION>", description}, {"<ITEM_QUANTITY>", CStr(item.Quantity)},
+                    {"<ITEM_PRICE>", money(item.PriceInCents)}, {"<ITEM_SUBTOTAL>", money(CLng(item.Quantity) * item.PriceInCents)}}))
+            Next
+            Dim posted = record.Deliveries.FirstOrDefault(Function(d) record.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code AndAlso Not c.IsElectronic))
+            Dim method = StandIn.CinemaServer.Current.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
+            Dim body = fill(template("Main"), New Dictionary(Of String, String) From {
+                {"<ORDER_NAME>", HttpUtility.HtmlEncode(record.CustomerName)}, {"<BOOKING_NUMBER>", CStr(record.BookingNumber)}, {"<ORDER_ITEMS>", items.ToString()},
+                {"<ORDER_DELIVERY>", If(method Is Nothing, "", If(isPrimary, method.Description, method.DescriptionAlt))}, {"<ORDER_FREIGHT>", money(record.FreightInCents)},
+                {"<ORDER_DELIVERY_INFORMATION>", If(posted Is Nothing, "", fill(template(Path.Combine("DeliveryInfo", "Standard")), New Dictionary(Of String, String) From {{"<ORDER_SHIPPING>",
+                    String.Join("<br />", {posted.Name, posted.Address1, posted.Address2, posted.Postcode & " " & posted.Town, posted.Country}.Where(Function(line) Not String.IsNullOrWhiteSpace(line)).Select(AddressOf HttpUtility.HtmlEncode))}}))},
+                {"<ORDER_TOTAL>", money(StandIn.OrderTotalInCents(record))}})
+            Mailer.Send(record.CustomerEmail, Web.Language.LanguageManager.GetText("visShopConfirmation", "txtEmail_Subject"), body)
         End Sub
     End Class
+
+    ''' <summary>Sends the site's e-mails through its mail settings (a pickup folder here).</summary>
+    Friend Module Mailer
+        Public Sub Send(toAddress As String, subject As String, body As String)
+            Using message As New MailMessage(New MailAddress(ConfigurationManager.AppSettings("EmailFromAddress"), ConfigurationManager.AppSettings("EmailDisplayName")), New MailAddress(toAddress))
+                message.Subject = subject
+                message.Body = body
+                message.IsBodyHtml = True
+                message.BodyEncoding = Text.Encoding.UTF8
+                Dim client As New SmtpClient()
+                Dim settings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
+                If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                    client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
+                    client.PickupDirectoryLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, settings.SpecifiedPickupDirectory.PickupDirectoryLocation)
+                    Directory.CreateDirectory(client.PickupDirectoryLocation)
+                End If
+                client.Send(message)
+            End Using
+        End Sub
+    End Module
 
     Public Class ConfirmationEmail
         Private ReadOnly _order As Order
@@ -63,20 +115,7 @@ Namespace Connect.Email
                     {"<EML_DISPLAY_NAME>", HttpUtility.HtmlEncode(ConfigurationManager.AppSettings("EmailDisplayName"))}}
                 Dim body = values.Aggregate(template, Function(text, value) text.Replace(value.Key, value.Value))
                 Dim subject = String.Format(Vista.Web.Language.LanguageManager.GetText("visConfirmation", "txtEmail_Subject"), _order.BookingNumber)
-                Using message As New MailMessage(New MailAddress(ConfigurationManager.AppSettings("EmailFromAddress"), ConfigurationManager.AppSettings("EmailDisplayName")), New MailAddress(_order.CustomerEmail))
-                    message.Subject = subject
-                    message.Body = body
-                    message.IsBodyHtml = True
-                    message.BodyEncoding = Text.Encoding.UTF8
-                    Dim client As New SmtpClient()
-                    Dim settings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
-                    If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
-                        client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
-                        client.PickupDirectoryLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, settings.SpecifiedPickupDirectory.PickupDirectoryLocation)
-                        Directory.CreateDirectory(client.PickupDirectoryLocation)
-                    End If
-                    client.Send(message)
-                End Using
+                Mailer.Send(_order.CustomerEmail, subject, body)
                 Return True
             Catch ex As Exception
                 StandIn.CinemaServer.Current.LogError(-1, ex.Message, "ConfirmationEmail", "", "Exception")

@@ -44,10 +44,15 @@ Namespace Connect
     Public Class AdvanceBooking
     End Class
 
+    ''' <summary>A group of cinemas that the site can be shown for.</summary>
     Public Class SiteGroup
+        Public Property ID As String
+        Public Property Name As String
     End Class
 
     Public Class SiteGroupCinemaLink
+        Public Property SiteGroupId As String
+        Public Property CinemaId As String
     End Class
 
     Public Class CinemaEvent

@@ -91,6 +91,7 @@ Namespace Connect.Repositories
     Public Interface IOrderConcessionRepository
         Sub LoadConcessionsForOrder(order As Order)
         Sub SaveConcessionsForSession(order As Order, sessionId As Integer)
+        Sub SaveGiftStoreConcessions(order As Order)
     End Interface
 
     Public Interface IOrderDeliveryRepository

@@ -27,6 +27,7 @@ Namespace Connect.Services
         Function CinemaAllowsAutomaticSeatAllocation(cinema As Cinema) As Boolean
         Function GetById(cinemaId As String) As Cinema
         Function IsCinemaPrintAtHomeAllowed(cinema As Cinema) As Boolean
+        Function GetGiftStore() As Cinema
     End Interface
 
     Public Interface ICinemaTimeQueryService
@@ -100,6 +101,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IGiftStoreService
+        Function GetConcessionsForGeneralSales() As IEnumerable(Of ConcessionItem)
     End Interface
 
     Public Interface ILoyaltyAccountService
@@ -145,9 +147,6 @@ Namespace Connect.Services
     Public Interface IMovieService
     End Interface
 
-    Public Interface INavigationMenuService
-    End Interface
-
     Public Interface IOnlineVoucherValidationService
     End Interface
 
@@ -158,6 +157,7 @@ Namespace Connect.Services
     Public Interface IOrderConcessionService
         Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order)
         Function Map(item As ConcessionItem, quantity As Integer) As Concession
+        Sub AddGiftStoreConcessions(order As Order, delivery As OrderDelivery, concessions As IEnumerable(Of Concession), isGift As Boolean)
         Sub SetDefaultDeliveryMethod(order As Order)
         Sub SetDeliveryMethod(order As Order, deliveryMethodCode As String)
         Sub UpdateDeliveryDetails(order As Order, delivery As OrderDelivery)
@@ -470,6 +470,12 @@ Namespace Connect.Services
             Dim cinema = StandIn.CinemaServer.Current.FindCinema(cinemaId)
             Return If(cinema Is Nothing, Nothing, StandIn.ToCinema(cinema))
         End Function
+
+        ''' <summary>The cinemas' online gift store, or Nothing when the gift stores are not shown.</summary>
+        Public Function GetGiftStore() As Cinema Implements ICinemaService.GetGiftStore
+            Dim giftStore = StandIn.CinemaServer.Current.Cinemas.FirstOrDefault(Function(c) c.IsGiftStore)
+            Return If(giftStore Is Nothing OrElse Not New ConfigurationService(New Repositories.DCEngine.ConfigurationRepository()).DisplayGiftStores, Nothing, StandIn.ToCinema(giftStore))
+        End Function
     End Class
 
     Public Class CinemaTimeQueryService
@@ -708,8 +714,14 @@ Namespace Connect.Services
         End Function
     End Class
 
+    ''' <summary>The gift store's items, sold without a session.</summary>
     Public Class GiftStoreService
         Implements IGiftStoreService
+
+        Public Function GetConcessionsForGeneralSales() As IEnumerable(Of ConcessionItem) Implements IGiftStoreService.GetConcessionsForGeneralSales
+            Dim server = StandIn.CinemaServer.Current
+            Return server.ConcessionItems.Where(Function(c) server.FindCinema(c.CinemaId).IsGiftStore).Select(AddressOf StandIn.ToConcessionItem).ToList()
+        End Function
     End Class
 
     ''' <summary>An order's card may be declined at most appSetting MaxPaymentAttemps times (3 without it).</summary>
@@ -730,10 +742,6 @@ Namespace Connect.Services
 
     Public Class MovieService
         Implements IMovieService
-    End Class
-
-    Public Class NavigationMenuService
-        Implements INavigationMenuService
     End Class
 
     Public Class OnlineVoucherValidationService
@@ -762,7 +770,8 @@ Namespace Connect.Services
         ''' </summary>
         ''' <summary>Gives the order the first delivery method when it has none.</summary>
         Public Sub SetDefaultDeliveryMethod(order As Order) Implements IOrderConcessionService.SetDefaultDeliveryMethod
-            If String.IsNullOrEmpty(order.DeliveryMethodCode) Then SetDeliveryMethod(order, StandIn.CinemaServer.Current.DeliveryMethods.First().Code)
+            Dim posted = order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered)
+            If String.IsNullOrEmpty(order.DeliveryMethodCode) Then SetDeliveryMethod(order, StandIn.CinemaServer.Current.DeliveryMethods.First(Function(m) m.IsElectronic <> posted).Code)
         End Sub
 
         ''' <summary>Stores how the order's items are delivered; an unknown method is refused.</summary>
@@ -784,13 +793,33 @@ Namespace Connect.Services
             stored.Email = delivery.DeliveryAddress.Email
             stored.SenderName = delivery.BillingAddress.Name
             stored.GiftMessage = delivery.GiftMessage
-            server.SaveOrder(record)
+            stored.Address1 = delivery.DeliveryAddress.Address1
+            stored.Address2 = delivery.DeliveryAddress.Address2
+            stored.Town = delivery.DeliveryAddress.Town
+            stored.Postcode = delivery.DeliveryAddress.Postcode
+            stored.Country = delivery.DeliveryAddress.Country
+            server.SaveOrder(record, isChange:=False)
         End Sub
 
         Public Function Map(item As ConcessionItem, quantity As Integer) As Concession Implements IOrderConcessionService.Map
             Return New Concession With {.ItemId = item.Id, .Quantity = quantity, .PriceInCents = If(item.PromotionPriceInCents, item.PriceInCents),
                 .Description = item.Description, .DescriptionAlt = item.DescriptionAlt, .RecognitionId = item.RecognitionId, .PromotionCode = item.PromotionActivationCode}
         End Function
+
+        ''' <summary>
+        ''' Adds gift-store items to the order with their delivery, which takes the next delivery code
+        ''' when it has none; the order's gift-store items are stored with OrderService.OrderGiftStoreConcessions.
+        ''' </summary>
+        Public Sub AddGiftStoreConcessions(order As Order, delivery As OrderDelivery, concessions As IEnumerable(Of Concession), isGift As Boolean) Implements IOrderConcessionService.AddGiftStoreConcessions
+            If String.IsNullOrEmpty(delivery.Code) Then delivery.Code = CStr(order.Deliveries.Count + 1)
+            If Not order.Deliveries.Contains(delivery) Then order.Deliveries.Add(delivery)
+            Dim items = StandIn.CinemaServer.Current.ConcessionItems
+            For Each concession In concessions
+                order.GiftStoreConcessions.Add(New GiftStoreConcession With {.ItemId = concession.ItemId, .Quantity = concession.Quantity, .PriceInCents = concession.PriceInCents,
+                    .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt, .DeliveryCode = delivery.Code, .IsGift = isGift,
+                    .IsElectronicallyDelivered = items.First(Function(i) i.Id = concession.ItemId).IsElectronic})
+            Next
+        End Sub
     End Class
 
     Public Class OrderConfirmService
@@ -857,18 +886,34 @@ Namespace Connect.Services
             order.FreightValueInCents = record.FreightInCents
             order.TotalPrice = StandIn.OrderTotalInCents(record)
             order.LastUpdatedTime = record.LastUpdated
+            orderVersionTracker?.SetClientOrderLastUpdatedTime(record.LastUpdated)
         End Sub
     End Class
 
     Public Class OrderDeliveryAddressConfigurationService
         Implements IOrderDeliveryAddressConfigurationService
 
+        ''' <summary>The address posted items go to: name, street, town, postcode and country, all required.</summary>
         Public Function GetDeliveryFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress) Implements IOrderDeliveryAddressConfigurationService.GetDeliveryFieldsMetadata
-            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+            Return AddressFields(True)
         End Function
 
+        ''' <summary>The billing address, when it is not the delivery address: the same fields, none required.</summary>
         Public Function GetBillingFieldsMetadata() As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress) Implements IOrderDeliveryAddressConfigurationService.GetBillingFieldsMetadata
-            Throw New NotImplementedException("Gift store: visShop.aspx and the AssignGiftDialog control")
+            Return AddressFields(False)
+        End Function
+
+        Private Shared Function AddressFields(required As Boolean) As Web.Metadata.FieldMetadata(Of OrderDeliveryAddress)
+            Dim field = Function(name As String, isRequired As Boolean) New Web.Metadata.InputFieldMetadata With {.IsDisplayed = True, .IsRequired = required AndAlso isRequired,
+                .LabelText = Web.Language.LanguageManager.GetText("DeliveryAddressFields", name)}
+            Dim metadata As New Web.Metadata.FieldMetadata(Of OrderDeliveryAddress)
+            metadata.Add(Function(f) f.Name, field("Name", True))
+            metadata.Add(Function(f) f.Address1, field("Address1", True))
+            metadata.Add(Function(f) f.Address2, field("Address2", False))
+            metadata.Add(Function(f) f.Town, field("Town", True))
+            metadata.Add(Function(f) f.Postcode, field("Postcode", True))
+            metadata.Add(Function(f) f.Country, field("Country", True))
+            Return metadata
         End Function
     End Class
 
@@ -1128,7 +1173,7 @@ Namespace Connect.Services
             Dim maxQuantity, maxValue As Integer
             If Not Integer.TryParse(ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
             If Not Integer.TryParse(ConfigurationManager.AppSettings("MaxConcessionValueInCents"), maxValue) Then maxValue = Integer.MaxValue
-            Dim concessions = order.AllConcessions.ToList()
+            Dim concessions = order.AllConcessions.Concat(order.GiftStoreConcessions).ToList()
             Dim errors As New OrderErrors With {
                 .NoCinemaSet = String.IsNullOrEmpty(order.CinemaId),
                 .PaymentStarted = order.PaymentStarted,

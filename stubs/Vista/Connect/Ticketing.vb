@@ -276,6 +276,15 @@ Namespace Connect
         ''' <summary>The order buys a loyalty membership that must be activated before use.</summary>
         Public Property IsLoyaltyActivationPurchase As Boolean
 
+        Public Sub New()
+        End Sub
+
+        ''' <summary>A new order of the user session at the cinema (or gift store).</summary>
+        Public Sub New(userSessionId As String, cinemaId As String)
+            Me.UserSessionId = userSessionId
+            Me.CinemaId = cinemaId
+        End Sub
+
         Public ReadOnly Property IsFullyPaid As Boolean
             Get
                 Return Payments.Any() AndAlso Payments.Sum(Function(p) CLng(p.AmountInCents)) >= TotalPrice
@@ -472,8 +481,19 @@ Namespace Connect
     End Enum
 
     ''' <summary>An item bought from a gift store; an electronically delivered one needs no post.</summary>
+    ''' <summary>An item bought from the gift store, with the delivery it goes with.</summary>
     Public Class GiftStoreConcession
+        Inherits Concession
+
         Public Property IsElectronicallyDelivered As Boolean
+        Public Property IsGift As Boolean
+        Public Property DeliveryCode As String
+
+        Public ReadOnly Property ItemCode As String
+            Get
+                Return ItemId
+            End Get
+        End Property
     End Class
 
     ''' <summary>
@@ -508,6 +528,8 @@ Namespace Connect
         Public Property RecognitionId As Integer?
         Public Property PromotionPriceInCents As Integer?
         Public Property PromotionActivationCode As String
+        ''' <summary>A gift-store item that is sent by e-mail rather than posted.</summary>
+        Public Property IsElectronicallyDelivered As Boolean
 
         Public ReadOnly Property IsRecognition As Boolean
             Get

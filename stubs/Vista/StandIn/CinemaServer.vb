@@ -47,6 +47,7 @@ Namespace Global.StandIn
         Public ReadOnly Property Payment As New PaymentSettingsData
         Public ReadOnly Property WalletCards As New List(Of WalletCardData)
         Public ReadOnly Property LoyaltyClubs As New List(Of Global.Vista.Connect.Loyalty.Club)
+        Public ReadOnly Property SiteGroups As New List(Of SiteGroupData)
         Public ReadOnly Property LoyaltyMembers As New List(Of LoyaltyMemberData)
         ''' <summary>The member signed in on each user session, with the end of their loyalty session.</summary>
         Private ReadOnly _memberSessions As New Dictionary(Of String, KeyValuePair(Of String, Date))
@@ -94,7 +95,7 @@ Namespace Global.StandIn
                     Dim concession As New ConcessionItemData With {.Id = item.@id, .CinemaId = concessions.@cinema, .TabId = CInt(item.@tab),
                         .TabName = item.@tabName, .TabNameAlt = item.@tabNameAlt, .Description = item.@description, .DescriptionAlt = item.@descriptionAlt,
                         .ExtendedDescription = item.@extended, .ExtendedDescriptionAlt = item.@extendedAlt, .PriceInCents = CInt(item.@price),
-                        .Image = item.@image, .LoyaltyOnly = item.@loyaltyOnly = "Y", .RecognitionId = If(item.@recognition Is Nothing, CType(Nothing, Integer?), CInt(item.@recognition)),
+                        .Image = item.@image, .LoyaltyOnly = item.@loyaltyOnly = "Y", .IsElectronic = item.@electronic = "Y", .RecognitionId = If(item.@recognition Is Nothing, CType(Nothing, Integer?), CInt(item.@recognition)),
                         .PointsCost = If(item.@points Is Nothing, CType(Nothing, Decimal?), CDec(item.@points))}
                     For Each child In item.<child>
                         concession.Children.Add(New KeyValuePair(Of String, Integer)(child.@code, CInt(child.@quantity)))
@@ -141,6 +142,9 @@ Namespace Global.StandIn
             For Each club In data.<loyaltyClubs>.<club>
                 LoyaltyClubs.Add(New Global.Vista.Connect.Loyalty.Club With {.ID = club.@id, .Name = club.@name, .NameAlt = club.@nameAlt})
             Next
+            For Each group In data.<siteGroups>.<siteGroup>
+                SiteGroups.Add(New SiteGroupData With {.Id = group.@id, .Name = group.@name, .CinemaIds = group.<cinema>.Select(Function(c) c.@id).ToList()})
+            Next
             For Each member In data.<loyaltyMembers>.<member>
                 LoyaltyMembers.Add(New LoyaltyMemberData With {.Id = member.@id, .CardNumber = member.@card, .Email = member.@email, .Username = member.@username, .Password = member.@password,
                     .FirstName = member.@firstName, .LastName = member.@lastName, .ClubId = CInt(member.@club), .Points = CDec(member.@points)})
@@ -160,7 +164,7 @@ Namespace Global.StandIn
         Private Shared Function ReadCinema(element As XElement) As CinemaData
             Dim cinema As New CinemaData With {.Id = element.@id, .Name = element.@name, .NameAlt = element.@nameAlt,
                 .HasConcessions = element.@concessions = "Y", .SofaEnabled = element.@sofaEnabled = "Y", .Status = element.@status,
-                .PrintAtHome = element.@printAtHome = "Y", .PhoneCountryCode = element.@phoneCountryCode, .RemovePhoneLeadingDigits = CInt(If(element.@removePhoneLeadingDigits, "0"))}
+                .PrintAtHome = element.@printAtHome = "Y", .IsGiftStore = element.@giftStore = "Y", .PhoneCountryCode = element.@phoneCountryCode, .RemovePhoneLeadingDigits = CInt(If(element.@removePhoneLeadingDigits, "0"))}
             For Each screenElement In element.<screen>
                 Dim screen As New ScreenData With {.Number = CInt(screenElement.@number), .Name = screenElement.@name, .NameAlt = screenElement.@nameAlt,
                     .Capacity = CInt(If(screenElement.@capacity, "0"))}
@@ -288,15 +292,16 @@ Namespace Global.StandIn
         End Function
 
         ''' <summary>
-        ''' Stores a copy of the order, numbering its new tickets, and stamps its update time.
+        ''' Stores a copy of the order, numbering its new tickets, and stamps its update time unless
+        ''' only its customer's details changed (isChange False).
         ''' </summary>
-        Public Sub SaveOrder(order As OrderRecord)
+        Public Sub SaveOrder(order As OrderRecord, Optional isChange As Boolean = True)
             SyncLock _orders
                 For Each ticket In order.Sessions.SelectMany(Function(s) s.Tickets).Where(Function(t) t.Id = 0)
                     _nextTicketId += 1
                     ticket.Id = _nextTicketId
                 Next
-                order.LastUpdated = Date.Now
+                If isChange Then order.LastUpdated = Date.Now
                 _orders(order.UserSessionId) = order.Clone()
             End SyncLock
         End Sub
@@ -313,7 +318,7 @@ Namespace Global.StandIn
             End SyncLock
         End Function
 
-        Private Function NextBookingNumber() As Integer
+        Friend Function NextBookingNumber() As Integer
             SyncLock _orders
                 _nextBookingNumber += 1
                 Return _nextBookingNumber

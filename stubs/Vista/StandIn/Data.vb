@@ -10,6 +10,8 @@ Namespace Global.StandIn
         Public Property HasConcessions As Boolean
         Public Property SofaEnabled As Boolean
         Public Property PrintAtHome As Boolean
+        ''' <summary>The "cinema" is the online gift store, whose items are sold on their own.</summary>
+        Public Property IsGiftStore As Boolean
         ''' <summary>The country code SMS numbers start with, and how many leading digits of a local number to drop.</summary>
         Public Property PhoneCountryCode As String
         Public Property RemovePhoneLeadingDigits As Integer
@@ -118,6 +120,8 @@ Namespace Global.StandIn
         Public Property PriceInCents As Integer
         Public Property Image As String
         Public Property LoyaltyOnly As Boolean
+        ''' <summary>A gift-store item that is sent by e-mail rather than posted.</summary>
+        Public Property IsElectronic As Boolean
         ''' <summary>The points a loyalty member may pay one with instead of its price, if any.</summary>
         Public Property PointsCost As Decimal?
         ''' <summary>The loyalty recognition the item is the reward of, if any.</summary>
@@ -189,6 +193,8 @@ Namespace Global.StandIn
         ''' <summary>The delivery fee, settled before payment.</summary>
         Public Property FreightInCents As Integer
         Public Property Deliveries As New List(Of DeliveryRecord)
+        ''' <summary>Gift-store items, sold without a session.</summary>
+        Public Property GiftStoreConcessions As New List(Of ConcessionRecord)
         Public Property CustomerName As String
         Public Property CustomerEmail As String
         Public Property CustomerPhone As String
@@ -206,6 +212,7 @@ Namespace Global.StandIn
             Dim copy = DirectCast(MemberwiseClone(), OrderRecord)
             copy.Sessions = Sessions.Select(Function(s) s.Clone()).ToList()
             copy.Deliveries = Deliveries.Select(Function(d) DirectCast(d.Clone(), DeliveryRecord)).ToList()
+            copy.GiftStoreConcessions = GiftStoreConcessions.Select(Function(c) DirectCast(c.Clone(), ConcessionRecord)).ToList()
             copy.Payments = New List(Of PaymentRecord)(Payments)
             copy.WebPaymentData = New Dictionary(Of String, String)(WebPaymentData)
             copy.CustomerAddress = New Dictionary(Of String, String)(CustomerAddress)
@@ -265,10 +272,23 @@ Namespace Global.StandIn
         Public Property Email As String
         Public Property SenderName As String
         Public Property GiftMessage As String
+        ''' <summary>Where posted items go.</summary>
+        Public Property Address1 As String
+        Public Property Address2 As String
+        Public Property Town As String
+        Public Property Postcode As String
+        Public Property Country As String
 
         Public Function Clone() As Object
             Return MemberwiseClone()
         End Function
+    End Class
+
+    ''' <summary>A site group and the cinemas in it.</summary>
+    Public Class SiteGroupData
+        Public Property Id As String
+        Public Property Name As String
+        Public Property CinemaIds As List(Of String)
     End Class
 
     ''' <summary>A way the cinema delivers items, and its fee.</summary>
@@ -310,6 +330,10 @@ Namespace Global.StandIn
         Public Property PromotionCode As String
         ''' <summary>How many are paid with points instead of money (at the item's points price).</summary>
         Public Property DiscountQuantity As Integer
+        ''' <summary>For a gift-store item: the delivery it goes with, whether it is a gift and whether it is sent by e-mail.</summary>
+        Public Property DeliveryCode As String
+        Public Property IsGift As Boolean
+        Public Property IsElectronic As Boolean
 
         Public Function Clone() As Object
             Return MemberwiseClone()

@@ -10,7 +10,7 @@ Namespace Global.StandIn
         End Function
 
         Friend Function ToCinema(cinema As CinemaData) As Cinema
-            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions, .DisplaySofaSeats = cinema.SofaEnabled}
+            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions, .DisplaySofaSeats = cinema.SofaEnabled, .IsGiftStore = cinema.IsGiftStore}
         End Function
 
         Friend Function ToSession(server As CinemaServer, session As SessionData) As Session
@@ -53,13 +53,19 @@ Namespace Global.StandIn
             Return New ConcessionItem With {.Id = item.Id, .Description = item.Description, .DescriptionAlt = item.DescriptionAlt,
                 .ExtendedDescription = item.ExtendedDescription, .ExtendedDescriptionAlt = item.ExtendedDescriptionAlt, .PriceInCents = item.PriceInCents,
                 .TabId = item.TabId, .TabName = Text(item.TabName, item.TabNameAlt), .ImageUri = item.Image, .RestrictToLoyalty = item.LoyaltyOnly,
-                .RecognitionId = item.RecognitionId}
+                .RecognitionId = item.RecognitionId, .IsElectronicallyDelivered = item.IsElectronic}
         End Function
 
         Friend Function ToConcession(concession As ConcessionRecord) As Concession
             Return New Concession With {.ItemId = concession.ItemId, .SessionId = concession.SessionId, .Quantity = concession.Quantity,
                 .PriceInCents = concession.PriceInCents, .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt,
                 .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
+        End Function
+
+        Friend Function ToGiftStoreConcession(concession As ConcessionRecord) As GiftStoreConcession
+            Return New GiftStoreConcession With {.ItemId = concession.ItemId, .Quantity = concession.Quantity, .PriceInCents = concession.PriceInCents,
+                .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt, .DeliveryCode = concession.DeliveryCode,
+                .IsGift = concession.IsGift, .IsElectronicallyDelivered = concession.IsElectronic}
         End Function
 
         ''' <summary>The stored order an order entity was read from: the completed one of its booking, else the user session's.</summary>
@@ -84,7 +90,8 @@ Namespace Global.StandIn
         Friend Function OrderTotalInCents(record As OrderRecord) As Integer
             Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
             Return tickets.Sum(Function(t) If(t.DiscountApplied, 0, t.PriceInCents) + t.BookingFeeInCents) + record.FreightInCents +
-                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) (c.Quantity - c.DiscountQuantity) * c.PriceInCents)
+                record.Sessions.SelectMany(Function(s) s.Concessions).Sum(Function(c) (c.Quantity - c.DiscountQuantity) * c.PriceInCents) +
+                record.GiftStoreConcessions.Sum(Function(c) c.Quantity * c.PriceInCents)
         End Function
 
         ''' <summary>
@@ -94,6 +101,7 @@ Namespace Global.StandIn
             Dim tickets = record.Sessions.SelectMany(Function(s) s.Tickets).ToList()
             order.UserSessionId = record.UserSessionId
             order.CinemaId = record.CinemaId
+            order.IsOnlineShopOrder = If(server.FindCinema(record.CinemaId)?.IsGiftStore, False)
             order.CurrentSessionId = If(record.CurrentSessionId = "", CType(Nothing, Integer?), CInt(record.CurrentSessionId))
             order.LastUpdatedTime = record.LastUpdated
             order.PaymentStarted = record.PaymentStarted

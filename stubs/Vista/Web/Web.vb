@@ -10,6 +10,17 @@ Namespace Web
         Public Property Kernel As IKernel
     End Module
 
+    Public Module JsonExtensions
+        ''' <summary>Reads JSON into a data contract; a JSON object is read into a dictionary by its names.</summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function FromJson(Of T)(json As String) As T
+            Dim serializer As New Runtime.Serialization.Json.DataContractJsonSerializer(GetType(T), New Runtime.Serialization.Json.DataContractJsonSerializerSettings With {.UseSimpleDictionaryFormat = True})
+            Using stream As New IO.MemoryStream(Text.Encoding.UTF8.GetBytes(json))
+                Return DirectCast(serializer.ReadObject(stream), T)
+            End Using
+        End Function
+    End Module
+
     Public Interface ILogger
         Sub LogMessage(message As String)
         Sub LogMessage(message As String, ex As Exception)

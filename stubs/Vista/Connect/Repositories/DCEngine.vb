@@ -215,6 +215,30 @@ Namespace Connect.Repositories.DCEngine
                 Dim sessionRecord = If(record Is Nothing, Nothing, record.Sessions.FirstOrDefault(Function(s) s.SessionId = orderSession.Id))
                 orderSession.Concessions = If(sessionRecord Is Nothing, New List(Of Concession), sessionRecord.Concessions.Select(AddressOf StandIn.ToConcession).ToList())
             Next
+            order.GiftStoreConcessions = If(record Is Nothing, New List(Of GiftStoreConcession), record.GiftStoreConcessions.Select(AddressOf StandIn.ToGiftStoreConcession).ToList())
+        End Sub
+
+        ''' <summary>
+        ''' Stores the order's gift-store items and the deliveries they go with, in place of the stored
+        ''' ones; a new order is created at its gift store. The order takes its new version and total.
+        ''' </summary>
+        Public Sub SaveGiftStoreConcessions(order As Order) Implements IOrderConcessionRepository.SaveGiftStoreConcessions
+            Dim server = StandIn.CinemaServer.Current
+            Dim record = If(server.GetOrder(order.UserSessionId), New StandIn.OrderRecord With {.UserSessionId = order.UserSessionId})
+            record.CinemaId = order.CinemaId
+            ' The gift store books the items as the sales server books tickets, under a booking number.
+            If Not record.BookingNumber.HasValue Then record.BookingNumber = server.NextBookingNumber()
+            record.GiftStoreConcessions = order.GiftStoreConcessions.Select(Function(c) New StandIn.ConcessionRecord With {.ItemId = c.ItemId, .Quantity = c.Quantity,
+                .PriceInCents = c.PriceInCents, .Description = c.Description, .DescriptionAlt = c.DescriptionAlt, .DeliveryCode = c.DeliveryCode, .IsGift = c.IsGift,
+                .IsElectronic = c.IsElectronicallyDelivered}).ToList()
+            record.Deliveries = order.Deliveries.Where(Function(d) order.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code)).
+                Select(Function(d) New StandIn.DeliveryRecord With {.Code = d.Code, .Name = d.DeliveryAddress.Name, .Email = d.DeliveryAddress.Email,
+                    .SenderName = d.BillingAddress.Name, .GiftMessage = d.GiftMessage, .Address1 = d.DeliveryAddress.Address1, .Address2 = d.DeliveryAddress.Address2,
+                    .Town = d.DeliveryAddress.Town, .Postcode = d.DeliveryAddress.Postcode, .Country = d.DeliveryAddress.Country}).ToList()
+            server.SaveOrder(record)
+            order.LastUpdatedTime = record.LastUpdated
+            order.TotalPrice = StandIn.OrderTotalInCents(record)
+            order.IsOnlineShopOrder = True
         End Sub
 
         ''' <summary>
@@ -237,7 +261,7 @@ Namespace Connect.Repositories.DCEngine
         Public Sub LoadDeliveriesForOrder(order As Order) Implements IOrderDeliveryRepository.LoadDeliveriesForOrder
             Dim record = StandIn.FindRecord(order)
             order.Deliveries = If(record Is Nothing, New List(Of OrderDelivery), record.Deliveries.Select(Function(d) New OrderDelivery With {.Code = d.Code,
-                .DeliveryAddress = New OrderDeliveryAddress With {.Name = d.Name, .Email = d.Email}, .BillingAddress = New OrderDeliveryAddress With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
+                .DeliveryAddress = New OrderDeliveryAddress With {.Name = d.Name, .Email = d.Email, .Address1 = d.Address1, .Address2 = d.Address2, .Town = d.Town, .Postcode = d.Postcode, .Country = d.Country}, .BillingAddress = New OrderDeliveryAddress With {.Name = d.SenderName}, .GiftMessage = d.GiftMessage}).ToList())
         End Sub
     End Class
 
@@ -390,7 +414,11 @@ Namespace Connect.Repositories.DCEngine
     End Class
 
     Public Class SiteGroupCinemaLinkRepository
-        Implements IGetAllRepository(Of SiteGroupCinemaLink), IReadOnlyRepository(Of SiteGroupCinemaLink)
+        Implements IGetAllRepository(Of SiteGroupCinemaLink), IReadOnlyRepository(Of SiteGroupCinemaLink), IListingRepository(Of SiteGroupCinemaLink)
+
+        Public Function GetAll() As IEnumerable(Of SiteGroupCinemaLink) Implements IListingRepository(Of SiteGroupCinemaLink).GetAll
+            Return StandIn.CinemaServer.Current.SiteGroups.SelectMany(Function(g) g.CinemaIds.Select(Function(c) New SiteGroupCinemaLink With {.SiteGroupId = g.Id, .CinemaId = c}))
+        End Function
 
         Public Function GetById(id As String) As SiteGroupCinemaLink Implements IReadOnlyRepository(Of SiteGroupCinemaLink).GetById
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
@@ -398,7 +426,11 @@ Namespace Connect.Repositories.DCEngine
     End Class
 
     Public Class SiteGroupRepository
-        Implements IGetAllRepository(Of SiteGroup)
+        Implements IGetAllRepository(Of SiteGroup), IListingRepository(Of SiteGroup)
+
+        Public Function GetAll() As IEnumerable(Of SiteGroup) Implements IListingRepository(Of SiteGroup).GetAll
+            Return StandIn.CinemaServer.Current.SiteGroups.Select(Function(g) New SiteGroup With {.ID = g.Id, .Name = g.Name})
+        End Function
     End Class
 
     Public Class TicketPriceFeeRepository
