@@ -45,7 +45,7 @@ Partial Public Class visLtyPurchaseRewardConfirmationKiosk
     Private _loyaltyPreferenceService As ILoyaltyPreferenceService
     Private _userLanguageService As IUserLanguageService
     Private _restLoyaltyService As IRestLoyaltyService
-    Private _logger As ILogger
+    Private _logger As Vista.Web.ILogger
 
     Private Sub Page_Init(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Init
         _loyaltyPointsSerice = Kernel.Get(Of LoyaltyPointsService)()
@@ -59,7 +59,7 @@ Partial Public Class visLtyPurchaseRewardConfirmationKiosk
         _formattingService = Kernel.Get(Of IFormattingService)()
         _userLanguageService = Kernel.Get(Of IUserLanguageService)()
         _restLoyaltyService = Kernel.Get(Of IRestLoyaltyService)()
-        _logger = Kernel.Get(Of ILogger)()
+        _logger = Kernel.Get(Of Vista.Web.ILogger)()
     End Sub
 
 #End Region

@@ -27,7 +27,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
     Private _loyaltyPointsService As LoyaltyPointsService
     Private _formattingService As IFormattingService
     Private _loyaltyCommunicationSettings As ILoyaltyCommunicationSettings
-    Private _logger As ILogger
+    Private _logger As Vista.Web.ILogger
     Private _ViewModel As norraNix.ViewModels.LoyaltyRewardShopViewModel
     Public Property ViewModel() As norraNix.ViewModels.LoyaltyRewardShopViewModel
         Get
@@ -96,7 +96,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
         _formattingService = DependencyModule.Kernel.[Get](Of IFormattingService)()
 
         _loyaltyCommunicationSettings = DependencyModule.Kernel.[Get](Of ILoyaltyCommunicationSettings)()
-        _logger = DependencyModule.Kernel.[Get](Of ILogger)()
+        _logger = DependencyModule.Kernel.[Get](Of Vista.Web.ILogger)()
         Try
             'Init public variables that are derived from config
             InitClassLevelVariables()
@@ -154,11 +154,11 @@ Partial Public Class visLtyPurchaseRewardsKiosk
             'OK the card number is valid - is the password correct??
             If mobjOrder.LoyaltyMemberData.Password <> mstrKioskMbrPass Then
                 mobjOrder.LoyaltyMemberData = Nothing
-                DisplayError(LoyaltyRewardShop.KioskInvalidCredentials)
+                DisplayError(InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.KioskInvalidCredentials)
                 Exit Sub
             End If
         Else
-            DisplayError(LoyaltyRewardShop.KioskInvalidCredentials)
+            DisplayError(InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.KioskInvalidCredentials)
             Exit Sub
         End If
 
@@ -169,12 +169,12 @@ Partial Public Class visLtyPurchaseRewardsKiosk
     Private Sub InitLang()
 
         If Not IsPostBack Then
-            lblHeader.Text = LoyaltyRewardShop.KioskTitle
-            lblDetails.Text = LoyaltyRewardShop.KioskBlurb
-            ibtnKioskCancel.Text = LoyaltyRewardShop.CancelButton
-            ibtnKioskErrorCancel.Text = LoyaltyRewardShop.CancelButton
-            ibtnKioskCancel.Text = LoyaltyRewardShop.CancelButton
-            ibtnKioskErrorCancel.Text = LoyaltyRewardShop.CancelButton
+            lblHeader.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.KioskTitle
+            lblDetails.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.KioskBlurb
+            ibtnKioskCancel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.CancelButton
+            ibtnKioskErrorCancel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.CancelButton
+            ibtnKioskCancel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.CancelButton
+            ibtnKioskErrorCancel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.CancelButton
 
         End If
     End Sub
@@ -363,9 +363,9 @@ Partial Public Class visLtyPurchaseRewardsKiosk
             rptRewardGroupButtons.DataBind()
 
 
-            lblTime.Text = LoyaltyRewardShop.TimeOfUpdate
+            lblTime.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.TimeOfUpdate
             lblTimeValue.Text = ViewModel.TimeOfUpdateFormatted
-            lblPointsBalance.Text = LoyaltyRewardShop.PointsBalance
+            lblPointsBalance.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.PointsBalance
             lblPointsBalanceValue.Text = ViewModel.CurrentBalanceFormatted
 
         Catch ex As Exception
@@ -373,7 +373,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
             blnUnexpectedError = True
         Finally
             If blnUnexpectedError Then
-                DisplayError(LoyaltyRewardShop.UnexpectedPageError)
+                DisplayError(InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.UnexpectedPageError)
             End If
 
             If Not dataset Is Nothing Then
@@ -530,13 +530,13 @@ Partial Public Class visLtyPurchaseRewardsKiosk
                 lblRewardMsg.Text = rewardMessage
 
                 Dim lblRewardPointsCostLabel As Label = CType(e.Item.FindControl("lblPointsCostLabel"), Label)
-                lblRewardPointsCostLabel.Text = LoyaltyRewardShop.PointsCost
+                lblRewardPointsCostLabel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.PointsCost
 
                 Dim lblRewardPointsCost As Label = CType(e.Item.FindControl("lblPointsCost"), Label)
                 lblRewardPointsCost.Text = _formattingService.FormatLtyPoints(Convert.ToDecimal(e.Item.DataItem("PointsCost")), Nothing, False)
 
                 Dim lblRewardExpiryLabel As Label = CType(e.Item.FindControl("lblExpiryLabel"), Label)
-                lblRewardExpiryLabel.Text = LoyaltyRewardShop.Expiry
+                lblRewardExpiryLabel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.Expiry
 
                 Dim lblRewardExpiryValue As Label = CType(e.Item.FindControl("lblExpiryValue"), Label)
 
@@ -547,17 +547,17 @@ Partial Public Class visLtyPurchaseRewardsKiosk
                 End If
 
                 If String.IsNullOrWhiteSpace(lblRewardExpiryValue.Text) Then
-                    lblRewardExpiryValue.Text = LoyaltyRewardShop.NotApplicable
+                    lblRewardExpiryValue.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.NotApplicable
                 End If
 
                 Dim lblQtyRemainingLabel As Label = CType(e.Item.FindControl("lblQtyRemainingLabel"), Label)
-                lblQtyRemainingLabel.Text = LoyaltyRewardShop.Remaining
+                lblQtyRemainingLabel.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.Remaining
 
                 Dim lblQtyRemainingValue As Label = CType(e.Item.FindControl("lblQtyRemaining"), Label)
 
                 Dim isUnlimited As Boolean = Convert.ToBoolean(e.Item.DataItem("UnlimitedReward"))
                 If (isUnlimited) Then
-                    lblQtyRemainingValue.Text = LoyaltyRewardShop.NotApplicable
+                    lblQtyRemainingValue.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.NotApplicable
                     lblQtyRemainingValue.Visible = True
                     lblQtyRemainingLabel.Visible = True
                 Else
@@ -633,7 +633,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
                 'Make the redeem button available if the member can afford the higher valued rewards
                 rewardRedeemBtn.Visible = CDec(e.Item.DataItem("PointsCost")) <= ViewModel.CurrentBalance
                 Dim RedeemImgUrl As String = ContentDelivery.TicketingSiteImage("Kiosk", language, "Redeem.gif")
-                rewardRedeemBtn.Text = LoyaltyRewardShop.RedeemButton
+                rewardRedeemBtn.Text = InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.RedeemButton
                 rewardRedeemBtn.Attributes.Add("onclick", "return OpenRedeemConfirmationWindow('" & rewardHiddenItemGroup.ClientID & "', '" & rewardHiddenItemClass.ClientID & "', '" & rewardHiddenItemCode.ClientID & "', '" & rewardHiddenItemName.ClientID & "', '" & rewardHiddenRecogId.ClientID & "', '" & rewardHiddenPointsRequired.ClientID & "', '" & rewardHiddenIsCollected.ClientID & "', '" & rewardHiddenLimitToComplexId.ClientID & "', '" & txtPickupNotes.ClientID & "', '" & txtPickupExpiry.ClientID & "', '" & lblQtyRemainingValue.ClientID & "', '" & mstrCurrentLang & "');")
 
             End If

@@ -40,6 +40,9 @@ Namespace Domain.Services
         ReadOnly Property LoyaltyDefaultClubId As String
         ReadOnly Property SendSMSDuringPayment As Boolean
         ReadOnly Property AppId As String
+        ReadOnly Property EnableLoyaltyRewardShop As Boolean
+        ReadOnly Property LoyaltyRewardShopExpiryVisibilityThreshold As Integer
+        ReadOnly Property LoyaltyRewardShopRemainingVisibilityThreshold As Integer
     End Interface
 
     Public Interface ISalesAvailabilitySecurityOverrideService
@@ -47,7 +50,7 @@ Namespace Domain.Services
     End Interface
 
     Public Interface ILoyaltyMemberCacheService
-        Function GetCurrentLoyaltyMember() As LoyaltyMember
+        Function GetCurrentLoyaltyMember() As Caching.LoyaltyMember
     End Interface
 
     Public Interface ILoyaltyMemberUserSessionCacheService
@@ -114,6 +117,33 @@ Namespace Domain.Services
             Dim value As Integer
             Return If(Integer.TryParse(Setting(name), value), value, defaultValue)
         End Function
+
+        Public ReadOnly Property EnableLoyaltyRewardShop As Boolean Implements IInternetTicketingConfigurationService.EnableLoyaltyRewardShop
+            Get
+                Return IsOn("EnableLoyaltyRewardShop")
+            End Get
+        End Property
+
+        ''' <summary>A reward's last day is shown when it is fewer days away than this (appSetting of the same name; 0: never).</summary>
+        Public ReadOnly Property LoyaltyRewardShopExpiryVisibilityThreshold As Integer Implements IInternetTicketingConfigurationService.LoyaltyRewardShopExpiryVisibilityThreshold
+            Get
+                Return Number("LoyaltyRewardShopExpiryVisibilityThreshold", 0)
+            End Get
+        End Property
+
+        ''' <summary>How many of a reward are left is shown from this many down (appSetting of the same name).</summary>
+        Public ReadOnly Property LoyaltyRewardShopRemainingVisibilityThreshold As Integer Implements IInternetTicketingConfigurationService.LoyaltyRewardShopRemainingVisibilityThreshold
+            Get
+                Return Number("LoyaltyRewardShopRemainingVisibilityThreshold", 0)
+            End Get
+        End Property
+
+        ''' <summary>The loyalty cinemas not offered for collecting rewards: appSetting LoyaltyCinemasToHide, ids separated by commas.</summary>
+        Public ReadOnly Property LoyaltyCinemasToHide As IEnumerable(Of String) Implements IClientApplicationConfigurationService.LoyaltyCinemasToHide
+            Get
+                Return Setting("LoyaltyCinemasToHide").Split({","c}, StringSplitOptions.RemoveEmptyEntries)
+            End Get
+        End Property
 
         ''' <summary>
         ''' How long an order may stay unpaid: appSetting OrderTimeLimitInSeconds, 15 minutes when it is missing.
@@ -478,9 +508,11 @@ Namespace Domain.Services
             _formsAuthentication = formsAuthentication
         End Sub
 
-        Public Function GetCurrentLoyaltyMember() As LoyaltyMember Implements ILoyaltyMemberCacheService.GetCurrentLoyaltyMember
+        Public Function GetCurrentLoyaltyMember() As Caching.LoyaltyMember Implements ILoyaltyMemberCacheService.GetCurrentLoyaltyMember
             Dim userSessionId = _userSessionService.GetUserSessionId()
-            Return _loyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId(_formsAuthentication.GetLoyaltyMemberContext(userSessionId))
+            Dim member = _loyaltyMemberSessionRepository.GetLoyaltyMemberFromUserSessionId(_formsAuthentication.GetLoyaltyMemberContext(userSessionId))
+            If member Is Nothing Then Return Nothing
+            Return New Caching.LoyaltyMember With {.CurrentMembershipId = member.MemberId, .CurrentClubId = member.CurrentClubId, .Username = member.Username}
         End Function
     End Class
 
@@ -492,6 +524,7 @@ Namespace Domain.Services
         Function ValidateCredentials(request As Requests.Authentication.ValidateCredentialsRequest) As Responses.Authentication.ValidateCredentialsResponse
         Sub SignIn(request As Requests.Authentication.SignInRequest)
         Sub SignOut(request As Requests.Authentication.SignOutRequest)
+        Sub RefreshLocalUser(member As LoyaltyMember, Optional expiry As Date? = Nothing)
     End Interface
 
     ''' <summary>
@@ -536,6 +569,66 @@ Namespace Domain.Services
             _loyaltyMemberSessionRepository.RemoveLoyaltyMemberFromUserSession(_userSessionService.GetUserSessionId())
             _formsAuthentication.SignOut()
         End Sub
+
+        ''' <summary>Keeps the member, as the loyalty server now describes them, on the visitor's user session until expiry (by default for the loyalty session timeout).</summary>
+        Public Sub RefreshLocalUser(member As LoyaltyMember, Optional expiry As Date? = Nothing) Implements IAuthenticationService.RefreshLocalUser
+            _loyaltyMemberSessionRepository.SetLoyaltyMemberForUserSession(_userSessionService.GetUserSessionId(), member, If(expiry, Date.Now.AddSeconds(_configurationService.LoyaltyTimeoutInSeconds)))
+        End Sub
+    End Class
+
+    ''' <summary>A member's points balances, the first of their balance list being the default one, formatted with appSetting LoyaltyPointsDecimals.</summary>
+    Public Class LoyaltyPointsService
+        Private ReadOnly _formattingService As IFormattingService
+
+        Public Sub New(formattingService As IFormattingService)
+            _formattingService = formattingService
+        End Sub
+
+        Private Function Format(points As Decimal) As String
+            Dim decimals As Integer
+            Integer.TryParse(ConfigurationManager.AppSettings("LoyaltyPointsDecimals"), decimals)
+            Return _formattingService.FormatLtyPoints(points, decimals)
+        End Function
+
+        Public Function GetDefaultBalanceType(member As LoyaltyMember) As BalanceType
+            Return If(member.BalanceList.Count > 0, DirectCast(member.BalanceList(0), BalanceType), Nothing)
+        End Function
+
+        Public Function GetDefaultPointsBalance(member As LoyaltyMember) As Decimal
+            Dim balance = GetDefaultBalanceType(member)
+            Return If(balance Is Nothing, 0D, CDec(balance.PointsRemaining))
+        End Function
+
+        Public Function GetDefaultPointsBalanceFormatted(member As LoyaltyMember) As String
+            Return Format(GetDefaultPointsBalance(member))
+        End Function
+
+        Public Function GetPointsBalances(member As LoyaltyMember) As List(Of ViewModels.LoyaltyPointsBalanceViewModel)
+            Return member.BalanceList.Cast(Of BalanceType)().Select(Function(b, i) New ViewModels.LoyaltyPointsBalanceViewModel With {
+                .Name = b.Name, .PointsRemainingFormatted = Format(CDec(b.PointsRemaining)), .IsDefault = i = 0}).ToList()
+        End Function
+    End Class
+
+End Namespace
+
+Namespace Domain.Caching
+
+    ''' <summary>The signed-in member as the site keeps them for the visitor's session.</summary>
+    Public Class LoyaltyMember
+        Public Property CurrentMembershipId As String
+        Public Property CurrentClubId As Integer
+        Public Property Username As String
+    End Class
+
+End Namespace
+
+Namespace Domain.ViewModels
+
+    ''' <summary>One of a member's points balances, as the reward shop's script shows it.</summary>
+    Public Class LoyaltyPointsBalanceViewModel
+        Public Property Name As String
+        Public Property PointsRemainingFormatted As String
+        Public Property IsDefault As Boolean
     End Class
 
 End Namespace

@@ -671,4 +671,175 @@ Namespace Infrastructure.Localisation
         End Property
     End Class
 
+    ''' <summary>
+    ''' Texts of section [LoyaltyRewardShop] in the language files.
+    ''' </summary>
+    Public Class LoyaltyRewardShop
+        Private Shared Function Text(key As String) As String
+            Return LanguageManager.GetText("LoyaltyRewardShop", key)
+        End Function
+
+        Public Shared ReadOnly Property KioskInvalidCredentials As String
+            Get
+                Return Text("KioskInvalidCredentials")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property KioskTitle As String
+            Get
+                Return Text("KioskTitle")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property KioskBlurb As String
+            Get
+                Return Text("KioskBlurb")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property CancelButton As String
+            Get
+                Return Text("CancelButton")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property TimeOfUpdate As String
+            Get
+                Return Text("TimeOfUpdate")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PointsBalance As String
+            Get
+                Return Text("PointsBalance")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property UnexpectedPageError As String
+            Get
+                Return Text("UnexpectedPageError")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PointsCost As String
+            Get
+                Return Text("PointsCost")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Expiry As String
+            Get
+                Return Text("Expiry")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property NotApplicable As String
+            Get
+                Return Text("NotApplicable")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Remaining As String
+            Get
+                Return Text("Remaining")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property RedeemButton As String
+            Get
+                Return Text("RedeemButton")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property UnexpectedError As String
+            Get
+                Return Text("UnexpectedError")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property UnavilableError As String
+            Get
+                Return Text("UnavilableError")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property RedemptionSuccessfulMessage As String
+            Get
+                Return Text("RedemptionSuccessfulMessage")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property InsufficientPointsError As String
+            Get
+                Return Text("InsufficientPointsError")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PickupDateMessage As String
+            Get
+                Return Text("PickupDateMessage")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PickupDateMessageSingular As String
+            Get
+                Return Text("PickupDateMessageSingular")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PickupLocationBlurb As String
+            Get
+                Return Text("PickupLocationBlurb")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ConfirmationTitle As String
+            Get
+                Return Text("ConfirmationTitle")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ConfirmationBlurb As String
+            Get
+                Return Text("ConfirmationBlurb")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property Item As String
+            Get
+                Return Text("Item")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ConfirmationPointsBalance As String
+            Get
+                Return Text("ConfirmationPointsBalance")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PickupLocation As String
+            Get
+                Return Text("PickupLocation")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property ConfirmButton As String
+            Get
+                Return Text("ConfirmButton")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property PickupLocationRequired As String
+            Get
+                Return Text("PickupLocationRequired")
+            End Get
+        End Property
+
+        Public Shared ReadOnly Property KioskBack As String
+            Get
+                Return Text("KioskBack")
+            End Get
+        End Property
+    End Class
+
 End Namespace

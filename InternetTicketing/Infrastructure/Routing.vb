@@ -180,4 +180,19 @@ Namespace Infrastructure.Routing
         End Function
     End Class
 
+    ''' <summary>
+    ''' Picture URLs: the site's own under Images/, and entities' pictures by kind from the content
+    ''' delivery network at appSetting ContentDeliveryUrl (width and height, when given, ask for that size).
+    ''' </summary>
+    Public Class ContentDelivery
+        Public Shared Function TicketingSiteImage(folder As String, languageFolder As String, fileName As String) As String
+            Return String.Join("/", {"Images", folder, languageFolder, fileName}.Where(Function(part) part <> ""))
+        End Function
+
+        Public Shared Function EntityImage(mediaType As Vista.Cdn.Client.CdnMediaType, name As String, width As Integer, height As Integer, keepAspectRatio As Boolean, version As Integer) As String
+            Dim url = ConfigurationManager.AppSettings("ContentDeliveryUrl") & mediaType.ToString() & "/" & HttpUtility.UrlPathEncode(name)
+            Return If(width > 0 OrElse height > 0, url & "?width=" & width & "&height=" & height, url)
+        End Function
+    End Class
+
 End Namespace

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
-Imports Calrevel.Connect.Loyalty
-Imports Calrevel.Loyalty.Interpreter
-Imports Calrevel.Loyalty.Interpreter.DataTypes
+Imports Vista.Connect.Loyalty
+Imports Vista.Loyalty.Interpreter
+Imports Vista.Loyalty.Interpreter.DataTypes
 
 Namespace ViewModels
     Public Class LoyaltyRewardShopViewModel

@@ -68,20 +68,25 @@ Namespace Connect.Email
                     message.Body = body
                     message.IsBodyHtml = True
                     message.BodyEncoding = Text.Encoding.UTF8
-                    Dim client As New SmtpClient()
-                    Dim settings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
-                    If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
-                        client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
-                        client.PickupDirectoryLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, settings.SpecifiedPickupDirectory.PickupDirectoryLocation)
-                        Directory.CreateDirectory(client.PickupDirectoryLocation)
-                    End If
-                    client.Send(message)
+                    NewSmtpClient().Send(message)
                 End Using
                 Return True
             Catch ex As Exception
                 StandIn.CinemaServer.Current.LogError(-1, ex.Message, "ConfirmationEmail", "", "Exception")
                 Return False
             End Try
+        End Function
+
+        ''' <summary>A client for the site's mail settings, whose pickup folder is relative to the site's folder.</summary>
+        Friend Shared Function NewSmtpClient() As SmtpClient
+            Dim client As New SmtpClient()
+            Dim settings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
+            If settings IsNot Nothing AndAlso settings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                client.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
+                client.PickupDirectoryLocation = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, settings.SpecifiedPickupDirectory.PickupDirectoryLocation)
+                Directory.CreateDirectory(client.PickupDirectoryLocation)
+            End If
+            Return client
         End Function
     End Class
 

@@ -33,6 +33,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IClientApplicationConfigurationService
+        ReadOnly Property LoyaltyCinemasToHide As IEnumerable(Of String)
         ReadOnly Property OrderTimeLimitInSeconds As Integer
         ReadOnly Property EnableManualSeatSelection As Boolean
         ReadOnly Property EnableSeatFirstOrdering As Boolean
@@ -94,7 +95,7 @@ Namespace Connect.Services
 
     Public Interface IFormattingService
         Function FormatCurrency(valueInCents As Long, includeCurrencySymbol As Boolean, culture As CultureInfo, alwaysShowDecimals As Boolean) As String
-        Function FormatLtyPoints(points As Decimal, decimalPlaces As Integer?) As String
+        Function FormatLtyPoints(points As Decimal, decimalPlaces As Integer?, Optional alwaysShowDecimals As Boolean = False) As String
         Function FormatTime(value As DateTime) As String
         Function FormatDate(value As DateTime) As String
     End Interface
@@ -127,9 +128,13 @@ Namespace Connect.Services
     End Interface
 
     Public Interface ILoyaltyPreferenceService
+        Function GetPreferredSiteList(cinemasToHide As IEnumerable(Of String)) As IEnumerable(Of Loyalty.LoyaltyCinema)
     End Interface
 
     Public Interface ILoyaltyRewardService
+        Function GetManualRewardsForMember(request As Requests.LoyaltyRewards.GetManualRewardsForMemberRequest) As Responses.LoyaltyRewards.GetManualRewardsForMemberResponse
+        Function GetManualReward(request As Requests.LoyaltyRewards.GetManualRewardRequest) As Responses.LoyaltyRewards.GetManualRewardResponse
+        Function PurchaseManualReward(request As Requests.LoyaltyRewards.PurchaseManualRewardRequest) As Responses.LoyaltyRewards.PurchaseManualRewardResponse
     End Interface
 
     Public Interface IMaxPaymentAttemptsService
@@ -296,6 +301,7 @@ Namespace Connect.Services
     End Interface
 
     Public Interface IRestLoyaltyService
+        Function GetMember(userSessionId As String) As Responses.GetMemberResponse
     End Interface
 
     Public Interface ISalesProfileService
@@ -687,8 +693,8 @@ Namespace Connect.Services
             Return If(includeCurrencySymbol, If(_configurationRepository.GetSystemSetting(Of String)("CurrencySymbol"), "") & amount, amount)
         End Function
 
-        Public Function FormatLtyPoints(points As Decimal, decimalPlaces As Integer?) As String Implements IFormattingService.FormatLtyPoints
-            Return points.ToString("N" & If(decimalPlaces, 0), CultureInfo.InvariantCulture)
+        Public Function FormatLtyPoints(points As Decimal, decimalPlaces As Integer?, Optional alwaysShowDecimals As Boolean = False) As String Implements IFormattingService.FormatLtyPoints
+            Return points.ToString("N" & If(decimalPlaces, If(alwaysShowDecimals, 2, 0)), CultureInfo.InvariantCulture)
         End Function
 
         Public Function FormatDate(value As DateTime) As String Implements IFormattingService.FormatDate

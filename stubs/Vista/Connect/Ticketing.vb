@@ -553,17 +553,6 @@ Namespace Connect
         Public Property PromotionActivationCode As String
     End Class
 
-    Public Module EntityExtensions
-        ''' <summary>
-        ''' The alternate-language value when asked for and not blank, else the primary one.
-        ''' </summary>
-        <Runtime.CompilerServices.Extension>
-        Public Function GetPropertyInCorrectLang(Of T)(entity As T, useAlternateLanguage As Boolean, primary As Func(Of T, String), alternate As Func(Of T, String)) As String
-            Dim alternateValue = If(useAlternateLanguage, alternate(entity), Nothing)
-            Return If(String.IsNullOrEmpty(alternateValue), primary(entity), alternateValue)
-        End Function
-    End Module
-
     Public Class Seat
         Public Property RowId As String
         Public Property SeatNumber As String

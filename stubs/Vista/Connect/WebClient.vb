@@ -604,6 +604,7 @@ Namespace Connect.WebClient
         Public Enum ValidateLoyaltyMemberMode
             vlmmLogin
             vlmmUpdate
+            Kiosk
         End Enum
 
         Public ReadOnly Property CustomerID As String
@@ -730,9 +731,20 @@ Namespace Connect.WebClient
 
         Public Property LoyaltyLocalTimeoutSecs As Integer
 
-        Public Function ValidateLoyaltyMember(mode As ValidateLoyaltyMemberMode, parameters As String(), ByRef errorText As String, viaSalesServer As Boolean, localSettings As String,
+        ''' <summary>
+        ''' Looks the member up at the loyalty server by card number (parameters(0)), in the club
+        ''' parameters(1) when given, and keeps them on the order's user session for the loyalty
+        ''' session timeout; 0 with the member's index in defaultIndex, or -1 with no member.
+        ''' </summary>
+        Public Function ValidateLoyaltyMember(mode As ValidateLoyaltyMemberMode, parameters As String(), ByRef defaultIndex As Integer, viaSalesServer As Boolean, localSettings As String,
                                               isLogin As Boolean, loyaltySessionId As String, ByRef group As String) As Integer
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim server = CinemaServer.Current
+            Dim member = server.LoyaltyMembers.FirstOrDefault(Function(m) m.CardNumber = parameters(0) AndAlso (parameters.Length < 2 OrElse CStr(m.ClubId) = parameters(1)))
+            LoyaltyMemberData = server.ToLoyaltyMember(member)
+            defaultIndex = If(member Is Nothing, -1, 0)
+            If member Is Nothing Then Return -1
+            server.SetSessionMember(_record.UserSessionId, member.Id, Date.Now.AddSeconds(CInt(server.GetSetting("LoyaltySessionTimeout"))))
+            Return 0
         End Function
 
         ''' <summary>Keeps the gateway's error text for the payment error page (OrderWP_strErrorMessage/Alt).</summary>

@@ -48,6 +48,11 @@ Namespace Global.StandIn
         Public ReadOnly Property WalletCards As New List(Of WalletCardData)
         Public ReadOnly Property LoyaltyClubs As New List(Of Global.Vista.Connect.Loyalty.Club)
         Public ReadOnly Property LoyaltyMembers As New List(Of LoyaltyMemberData)
+        ''' <summary>The loyalty server's rewards, with their types, item classes and item groups.</summary>
+        Public ReadOnly Property Rewards As New List(Of Global.Vista.Connect.Loyalty.ManualReward)
+        Public ReadOnly Property RecognitionTypes As New List(Of Global.Vista.Loyalty.Interpreter.DataTypes.RecognitionType)
+        Public ReadOnly Property ItemClasses As New List(Of Global.Vista.Loyalty.Interpreter.DataTypes.ItemClass)
+        Public ReadOnly Property ItemGroups As New List(Of Global.Vista.Loyalty.Interpreter.DataTypes.ItemGroup)
         ''' <summary>The member signed in on each user session, with the end of their loyalty session.</summary>
         Private ReadOnly _memberSessions As New Dictionary(Of String, KeyValuePair(Of String, Date))
         ''' <summary>The mobile phones SMS tickets can be sent to, as make and model.</summary>
@@ -145,11 +150,34 @@ Namespace Global.StandIn
                 LoyaltyMembers.Add(New LoyaltyMemberData With {.Id = member.@id, .CardNumber = member.@card, .Email = member.@email, .Username = member.@username, .Password = member.@password,
                     .FirstName = member.@firstName, .LastName = member.@lastName, .ClubId = CInt(member.@club), .Points = CDec(member.@points)})
             Next
+            ReadRewards(data.<loyaltyRewards>.Single())
             For Each card In data.<walletCards>.<card>
                 WalletCards.Add(New WalletCardData With {.Token = card.@token, .MemberId = card.@member, .CardType = card.@type, .MaskedCardNumber = card.@number})
             Next
             For Each voucher In data.<vouchers>.<voucher>
                 Vouchers.Add(New VoucherData With {.Barcode = voucher.@barcode, .Pin = voucher.@pin, .TicketTypeCode = voucher.@ticket})
+            Next
+        End Sub
+
+        Private Sub ReadRewards(element As XElement)
+            For Each type In element.<type>
+                RecognitionTypes.Add(New Global.Vista.Loyalty.Interpreter.DataTypes.RecognitionType With {.Name = type.@name, .NameAlt = type.@nameAlt})
+            Next
+            For Each group In element.<group>
+                ItemGroups.Add(New Global.Vista.Loyalty.Interpreter.DataTypes.ItemGroup With {.Name = group.@name})
+            Next
+            For Each itemClass In element.<class>
+                ItemClasses.Add(New Global.Vista.Loyalty.Interpreter.DataTypes.ItemClass With {.Code = itemClass.@code, .Name = itemClass.@name, .NameAlt = itemClass.@nameAlt, .ItemGroupName = itemClass.@group})
+            Next
+            For Each reward In element.<reward>
+                Rewards.Add(New Global.Vista.Connect.Loyalty.ManualReward With {.Name = reward.@name, .NameAlt = reward.@nameAlt, .Description = reward.@description, .DescriptionAlt = reward.@descriptionAlt,
+                    .Recognition = New Global.Vista.Loyalty.Interpreter.DataTypes.Recognition With {.Id = CInt(reward.@id), .RecognitionTypeName = reward.@type,
+                        .Item = New Global.Vista.Loyalty.Interpreter.DataTypes.RecognitionItem With {.Code = reward.@item, .ItemClassCode = reward.@class},
+                        .PointsCost = CDec(reward.@points), .BalanceTypeId = CInt(If(reward.@balanceType, "1")), .DisplayRecognition = reward.@display <> "N",
+                        .TotalAvailable = If(reward.@quantity Is Nothing, Global.Vista.Loyalty.Interpreter.DataTypes.Recognition.Unlimited, CInt(reward.@quantity)),
+                        .LatestAvailableDate = If(reward.@days Is Nothing, CType(Nothing, Date?), Date.Today.AddDays(CInt(reward.@days))), .ImageName = reward.@image,
+                        .IsCollected = reward.@collected = "Y", .DaysToCollect = If(reward.@daysToCollect Is Nothing, CType(Nothing, Integer?), CInt(reward.@daysToCollect)),
+                        .CollectionInstructions = reward.@instructions, .CollectionInstructionsAlt = reward.@instructionsAlt}})
             Next
         End Sub
 
@@ -406,9 +434,9 @@ Namespace Global.StandIn
         Public Function ToLoyaltyMember(member As LoyaltyMemberData) As Global.Vista.Loyalty.Interpreter.LoyaltyMember
             If member Is Nothing Then Return Nothing
             SyncLock LoyaltyMembers
-                Return New Global.Vista.Loyalty.Interpreter.LoyaltyMember With {.MemberId = member.Id, .CardNumber = member.CardNumber, .Username = member.Username, .Email = member.Email,
+                Return New Global.Vista.Loyalty.Interpreter.LoyaltyMember With {.MemberId = member.Id, .CardNumber = member.CardNumber, .Username = member.Username, .Email = member.Email, .Password = member.Password,
                     .FirstName = member.FirstName, .LastName = member.LastName, .ClubID = member.ClubId, .CurrentClubId = member.ClubId,
-                    .BalanceList = New ArrayList From {New Global.Vista.Loyalty.Interpreter.BalanceType With {.Name = "Points", .PointsRemaining = member.Points}}}
+                    .BalanceList = New ArrayList From {New Global.Vista.Loyalty.Interpreter.BalanceType With {.BalanceTypeID = PointsBalanceTypeId, .Name = "Points", .PointsRemaining = member.Points}}}
             End SyncLock
         End Function
 
@@ -418,6 +446,40 @@ Namespace Global.StandIn
                 FindMember(memberId).Points -= points
             End SyncLock
         End Sub
+
+        ''' <summary>The balance type of the members' points.</summary>
+        Public Const PointsBalanceTypeId As Integer = 1
+
+        ''' <summary>The reward with that recognition id; Nothing when there is none.</summary>
+        Public Function FindReward(recognitionId As Integer) As Global.Vista.Connect.Loyalty.ManualReward
+            Return Rewards.FirstOrDefault(Function(r) r.Recognition.Id = recognitionId)
+        End Function
+
+        ''' <summary>Answers to a reward purchase.</summary>
+        Public Enum RewardPurchase
+            Bought
+            NotFound
+            NoLongerAvailable
+            InsufficientPoints
+        End Enum
+
+        ''' <summary>
+        ''' Sells the member that many of the reward: the points leave their balance (a reward paid in
+        ''' another balance type than theirs is beyond it) and, unless unlimited, the reward's quantity falls.
+        ''' </summary>
+        Public Function BuyReward(memberId As String, recognitionId As Integer, quantity As Integer) As RewardPurchase
+            SyncLock LoyaltyMembers
+                Dim reward = FindReward(recognitionId)
+                If reward Is Nothing Then Return RewardPurchase.NotFound
+                Dim recognition = reward.Recognition
+                If recognition.TotalAvailable < quantity OrElse recognition.LatestAvailableDate < Date.Now Then Return RewardPurchase.NoLongerAvailable
+                Dim member = FindMember(memberId)
+                If recognition.BalanceTypeId <> PointsBalanceTypeId OrElse member.Points < recognition.PointsCost * quantity Then Return RewardPurchase.InsufficientPoints
+                member.Points -= recognition.PointsCost * quantity
+                If Not recognition.IsUnlimitedReward() Then recognition.TotalAvailable -= quantity
+                Return RewardPurchase.Bought
+            End SyncLock
+        End Function
 
         ''' <summary>Signs the member in on the user session until the expiry, or signs the session's member out when memberId is Nothing.</summary>
         Public Sub SetSessionMember(userSessionId As String, memberId As String, expiry As Date)

@@ -55,4 +55,15 @@ Namespace Web.Language
         End Function
     End Class
 
+    Public Module EntityExtensions
+        ''' <summary>
+        ''' The alternate-language value when asked for and not blank, else the primary one.
+        ''' </summary>
+        <Runtime.CompilerServices.Extension>
+        Public Function GetPropertyInCorrectLang(Of T)(entity As T, useAlternateLanguage As Boolean, primary As Func(Of T, String), alternate As Func(Of T, String)) As String
+            Dim alternateValue = If(useAlternateLanguage, alternate(entity), Nothing)
+            Return If(String.IsNullOrEmpty(alternateValue), primary(entity), alternateValue)
+        End Function
+    End Module
+
 End Namespace

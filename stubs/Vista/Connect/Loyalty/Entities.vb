@@ -20,7 +20,20 @@ Namespace Connect.Loyalty
     Public Class MembershipProgram
     End Class
 
+    ''' <summary>A cinema of the loyalty programme, where rewards may be collected.</summary>
     Public Class LoyaltyCinema
+        Public Property ID As String
+        Public Property Name As String
+        Public Property NameAlt As String
+    End Class
+
+    ''' <summary>A reward a member may buy with points, with its names.</summary>
+    Public Class ManualReward
+        Public Property Recognition As Vista.Loyalty.Interpreter.DataTypes.Recognition
+        Public Property Name As String
+        Public Property NameAlt As String
+        Public Property Description As String
+        Public Property DescriptionAlt As String
     End Class
 
     ''' <summary>

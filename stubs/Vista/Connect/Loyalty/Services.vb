@@ -46,10 +46,56 @@ Namespace Connect.Loyalty.Services
 
     Public Class LoyaltyPreferenceService
         Implements ILoyaltyPreferenceService
+
+        ''' <summary>The cinemas of the loyalty programme (all the stand-in's cinemas) but those hidden.</summary>
+        Public Function GetPreferredSiteList(cinemasToHide As IEnumerable(Of String)) As IEnumerable(Of LoyaltyCinema) Implements ILoyaltyPreferenceService.GetPreferredSiteList
+            Return StandIn.CinemaServer.Current.Cinemas.Where(Function(c) Not cinemasToHide.Contains(c.Id)).
+                Select(Function(c) New LoyaltyCinema With {.ID = c.Id, .Name = c.Name, .NameAlt = c.NameAlt}).ToList()
+        End Function
     End Class
 
+    ''' <summary>The loyalty server's rewards: the catalogue, and buying a reward with points, which sends the member the reward e-mail.</summary>
     Public Class LoyaltyRewardService
         Implements ILoyaltyRewardService
+
+        Public Function GetManualRewardsForMember(request As Requests.LoyaltyRewards.GetManualRewardsForMemberRequest) As Responses.LoyaltyRewards.GetManualRewardsForMemberResponse Implements ILoyaltyRewardService.GetManualRewardsForMember
+            Dim server = StandIn.CinemaServer.Current
+            Return New Responses.LoyaltyRewards.GetManualRewardsForMemberResponse With {.RecognitionTypes = server.RecognitionTypes, .ItemClasses = server.ItemClasses,
+                .ItemGroups = server.ItemGroups, .Rewards = server.Rewards}
+        End Function
+
+        Public Function GetManualReward(request As Requests.LoyaltyRewards.GetManualRewardRequest) As Responses.LoyaltyRewards.GetManualRewardResponse Implements ILoyaltyRewardService.GetManualReward
+            Return New Responses.LoyaltyRewards.GetManualRewardResponse With {.Reward = StandIn.CinemaServer.Current.FindReward(request.RecognitionId)}
+        End Function
+
+        Public Function PurchaseManualReward(request As Requests.LoyaltyRewards.PurchaseManualRewardRequest) As Responses.LoyaltyRewards.PurchaseManualRewardResponse Implements ILoyaltyRewardService.PurchaseManualReward
+            Dim server = StandIn.CinemaServer.Current
+            Dim outcome = server.BuyReward(request.MembershipId, request.RecognitionId, request.Quantity)
+            Dim response As New Responses.LoyaltyRewards.PurchaseManualRewardResponse With {.PurchaseSuccessful = outcome = StandIn.CinemaServer.RewardPurchase.Bought,
+                .InsufficientPoints = outcome = StandIn.CinemaServer.RewardPurchase.InsufficientPoints, .RecognitionNoLongerAvailable = outcome = StandIn.CinemaServer.RewardPurchase.NoLongerAvailable,
+                .RecognitionNotFound = outcome = StandIn.CinemaServer.RewardPurchase.NotFound, .UpdatedMember = server.ToLoyaltyMember(server.FindMember(request.MembershipId))}
+            If response.PurchaseSuccessful Then
+                response.UpdatedReward = server.FindReward(request.RecognitionId)
+                SendRewardEmail(response.UpdatedMember, response.UpdatedReward, request)
+            End If
+            Return response
+        End Function
+
+        ''' <summary>The reward e-mail (texts of section LoyaltyRewardEmail): the reward, its points, where to collect it and the collection notes.</summary>
+        Private Shared Sub SendRewardEmail(member As Vista.Loyalty.Interpreter.LoyaltyMember, reward As ManualReward, request As Requests.LoyaltyRewards.PurchaseManualRewardRequest)
+            Dim alt = request.EmailData.IsAltLang
+            Dim cinema = StandIn.CinemaServer.Current.Cinemas.FirstOrDefault(Function(c) request.LoyaltyCinemaId.HasValue AndAlso CInt(c.Id) = request.LoyaltyCinemaId.Value)
+            Dim phrase = Function(key As String) Vista.Web.Language.LanguageManager.GetText("LoyaltyRewardEmail", key)
+            Dim lines = {String.Format(phrase("Body"), member.FirstName, If(alt, reward.NameAlt, reward.Name), reward.Recognition.PointsCost * request.Quantity),
+                If(cinema Is Nothing, Nothing, String.Format(phrase("Pickup"), If(alt, cinema.NameAlt, cinema.Name))),
+                If(alt, reward.Recognition.CollectionInstructionsAlt, reward.Recognition.CollectionInstructions), request.EmailData.AdditionalCollectionInstructions}
+            Using message As New Net.Mail.MailMessage(New Net.Mail.MailAddress(ConfigurationManager.AppSettings("EmailFromAddress"), ConfigurationManager.AppSettings("EmailDisplayName")), New Net.Mail.MailAddress(member.Email))
+                message.Subject = String.Format(phrase("Subject"), If(alt, reward.NameAlt, reward.Name))
+                message.Body = String.Join(vbCrLf & vbCrLf, lines.Where(Function(l) Not String.IsNullOrEmpty(l)))
+                message.BodyEncoding = Text.Encoding.UTF8
+                Email.ConfirmationEmail.NewSmtpClient().Send(message)
+            End Using
+        End Sub
     End Class
 
     Public Class MembershipProgramService
