@@ -57,11 +57,11 @@ Namespace Connect.Email
 
     ''' <summary>Sends the site's e-mails through its mail settings (a pickup folder here).</summary>
     Friend Module Mailer
-        Public Sub Send(toAddress As String, subject As String, body As String)
+        Public Sub Send(toAddress As String, subject As String, body As String, Optional isHtml As Boolean = True)
             Using message As New MailMessage(New MailAddress(ConfigurationManager.AppSettings("EmailFromAddress"), ConfigurationManager.AppSettings("EmailDisplayName")), New MailAddress(toAddress))
                 message.Subject = subject
                 message.Body = body
-                message.IsBodyHtml = True
+                message.IsBodyHtml = isHtml
                 message.BodyEncoding = Text.Encoding.UTF8
                 Dim client As New SmtpClient()
                 Dim settings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
