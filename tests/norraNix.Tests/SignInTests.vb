@@ -30,4 +30,13 @@ Public Class SignInTests
         Assert.Contains("The e-mail address or password is not right.", SignIn(NewClient(), "", "").Content.ReadAsStringAsync().Result)
     End Sub
 
+    <Fact>
+    Public Sub ASignedInMemberIsWelcomedAndKeptSignedInOnTheExternalPaymentsConfirmPage()
+        Dim visitor = NewClient()
+        SignIn(visitor, "ann@club.example", "popcorn")
+        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=1")
+        Dim page = GetPage(visitor, "visWebPaymentConfirm.aspx?visPayerID=PAYER1&visAuthID=AUTH1&visCardType=EXTERNAL&visUserID=" & UserSessionId(visitor))
+        Assert.Matches("Welcome\s+Ann", Text.RegularExpressions.Regex.Replace(page, "<[^>]+>", " "))
+    End Sub
+
 End Class

@@ -844,8 +844,11 @@ Namespace Connect.WebClient
             Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
         End Function
 
+        ''' <summary>Keeps the order's signed-in member signed in for timeoutSeconds more.</summary>
         Public Sub RefreshBrowserSession(loyaltySessionId As String, timeoutSeconds As Integer, absoluteTimeoutSeconds As Integer, ByRef message As String)
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim member = CinemaServer.Current.GetSessionMember(_record.UserSessionId)
+            If member IsNot Nothing Then CinemaServer.Current.SetSessionMember(_record.UserSessionId, member.Id, Date.Now.AddSeconds(timeoutSeconds))
+            message = "OK"
         End Sub
 
         ''' <summary>Payment may start again from the beginning.</summary>
