@@ -47,9 +47,9 @@ Namespace Connect.Loyalty.Services
     Public Class LoyaltyPreferenceService
         Implements ILoyaltyPreferenceService
 
-        ''' <summary>The cinemas of the loyalty programme (all the stand-in's cinemas) but those hidden.</summary>
+        ''' <summary>The cinemas of the loyalty programme (the stand-in's cinemas but its online gift store) but those hidden.</summary>
         Public Function GetPreferredSiteList(cinemasToHide As IEnumerable(Of String)) As IEnumerable(Of LoyaltyCinema) Implements ILoyaltyPreferenceService.GetPreferredSiteList
-            Return StandIn.CinemaServer.Current.Cinemas.Where(Function(c) Not cinemasToHide.Contains(c.Id)).
+            Return StandIn.CinemaServer.Current.Cinemas.Where(Function(c) Not c.IsGiftStore AndAlso Not cinemasToHide.Contains(c.Id)).
                 Select(Function(c) New LoyaltyCinema With {.ID = c.Id, .Name = c.Name, .NameAlt = c.NameAlt}).ToList()
         End Function
     End Class
