@@ -697,8 +697,7 @@ Partial Public Class visSelectConcessions
     Private Function LoadConcessionsForDisplay(items As List(Of ConcessionItem)) As Boolean
         If Not items.Any() Then Return False
 
-        Dim maxQuantity As Integer
-        If Not Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
+        Dim maxQuantity = InternetTicketingConfigurationService.MaxConcessionItemQuantity
         Dim ordered = _order.CurrentSession.Concessions
 
         For Each concession In items

@@ -152,8 +152,7 @@ Partial Public Class visShop
     ''' holds for the customer.
     ''' </summary>
     Private Sub LoadCatalogForDisplay()
-        Dim maxQuantity As Integer
-        If Not Integer.TryParse(System.Configuration.ConfigurationManager.AppSettings("MaxConcessionItemQuantity"), maxQuantity) Then maxQuantity = Integer.MaxValue
+        Dim maxQuantity = _clientConfigurationService.MaxConcessionItemQuantity
         Dim ordered = GetOrderConcessions()
 
         For Each concession In _concessionItems

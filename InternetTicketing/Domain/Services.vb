@@ -13,6 +13,7 @@ Namespace Domain.Services
         ReadOnly Property EnableSeatFirstOrdering As Boolean
         ReadOnly Property AllowMultiSessionOrders As Boolean
         ReadOnly Property MaxTicketsPerOrder As Integer
+        ReadOnly Property MaxConcessionItemQuantity As Integer
         ReadOnly Property AllowOnlineVoucherRedemption As Boolean
         ReadOnly Property AllowPromotionCodes As Boolean
         ReadOnly Property RequireLoginForTicketPurchase As Boolean
@@ -193,6 +194,13 @@ Namespace Domain.Services
         Public ReadOnly Property MaxTicketsPerOrder As Integer Implements IInternetTicketingConfigurationService.MaxTicketsPerOrder
             Get
                 Return Number("MaxTicketsPerOrder", 10)
+            End Get
+        End Property
+
+        ''' <summary>The most of one concession item an order may hold: appSetting MaxConcessionItemQuantity, no limit when it is missing.</summary>
+        Public ReadOnly Property MaxConcessionItemQuantity As Integer Implements IInternetTicketingConfigurationService.MaxConcessionItemQuantity
+            Get
+                Return Number("MaxConcessionItemQuantity", Integer.MaxValue)
             End Get
         End Property
 

@@ -34,21 +34,21 @@ Namespace Connect.Email
             Dim isPrimary = Not Web.Language.LanguageManager.UseAltLang
             Dim template = Function(part As String) File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "Email", "GiftStoreConfirmation", part, If(isPrimary, "Lang1", "Lang2"), "visTemplate.html"))
             Dim money = Function(cents As Long) _formattingService.FormatCurrency(cents, True, Nothing, True)
-            Dim fill = Function(text As String, values As Dictionary(Of String, String)) values.Aggregate(text, Function(t, value) t.Replace(value.Key, value.Value))
+            Dim itemTemplate = template("Item")
             Dim items As New Text.StringBuilder()
             For Each item In record.GiftStoreConcessions
                 Dim delivery = record.Deliveries.First(Function(d) d.Code = item.DeliveryCode)
                 Dim description = HttpUtility.HtmlEncode(If(isPrimary, item.Description, item.DescriptionAlt) & If(item.IsGift, String.Format(" - {0} {1} <{2}>, {3}: {4}",
                     Web.Language.LanguageManager.GetText("Cart", "GiftFor"), delivery.Name, delivery.Email, delivery.SenderName, delivery.GiftMessage), ""))
-                items.Append(fill(template("Item"), New Dictionary(Of String, String) From {{"<ITEM_DESCRIPTION>", description}, {"<ITEM_QUANTITY>", CStr(item.Quantity)},
+                items.Append(Mailer.Fill(itemTemplate, New Dictionary(Of String, String) From {{"<ITEM_DESCRIPTION>", description}, {"<ITEM_QUANTITY>", CStr(item.Quantity)},
                     {"<ITEM_PRICE>", money(item.PriceInCents)}, {"<ITEM_SUBTOTAL>", money(CLng(item.Quantity) * item.PriceInCents)}}))
             Next
             Dim posted = record.Deliveries.FirstOrDefault(Function(d) record.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code AndAlso Not c.IsElectronic))
             Dim method = StandIn.CinemaServer.Current.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
-            Dim body = fill(template("Main"), New Dictionary(Of String, String) From {
+            Dim body = Mailer.Fill(template("Main"), New Dictionary(Of String, String) From {
                 {"<ORDER_NAME>", HttpUtility.HtmlEncode(record.CustomerName)}, {"<BOOKING_NUMBER>", CStr(record.BookingNumber)}, {"<ORDER_ITEMS>", items.ToString()},
                 {"<ORDER_DELIVERY>", If(method Is Nothing, "", If(isPrimary, method.Description, method.DescriptionAlt))}, {"<ORDER_FREIGHT>", money(record.FreightInCents)},
-                {"<ORDER_DELIVERY_INFORMATION>", If(posted Is Nothing, "", fill(template(Path.Combine("DeliveryInfo", "Standard")), New Dictionary(Of String, String) From {{"<ORDER_SHIPPING>",
+                {"<ORDER_DELIVERY_INFORMATION>", If(posted Is Nothing, "", Mailer.Fill(template(Path.Combine("DeliveryInfo", "Standard")), New Dictionary(Of String, String) From {{"<ORDER_SHIPPING>",
                     String.Join("<br />", {posted.Name, posted.Address1, posted.Address2, posted.Postcode & " " & posted.Town, posted.Country}.Where(Function(line) Not String.IsNullOrWhiteSpace(line)).Select(AddressOf HttpUtility.HtmlEncode))}}))},
                 {"<ORDER_TOTAL>", money(StandIn.OrderTotalInCents(record))}})
             Mailer.Send(record.CustomerEmail, Web.Language.LanguageManager.GetText("visShopConfirmation", "txtEmail_Subject"), body)
@@ -57,6 +57,11 @@ Namespace Connect.Email
 
     ''' <summary>Sends the site's e-mails through its mail settings (a pickup folder here).</summary>
     Friend Module Mailer
+        ''' <summary>The template with each of its tokens replaced by its value.</summary>
+        Public Function Fill(template As String, values As Dictionary(Of String, String)) As String
+            Return values.Aggregate(template, Function(text, value) text.Replace(value.Key, value.Value))
+        End Function
+
         Public Sub Send(toAddress As String, subject As String, body As String, Optional isHtml As Boolean = True)
             Using message As New MailMessage(New MailAddress(ConfigurationManager.AppSettings("EmailFromAddress"), ConfigurationManager.AppSettings("EmailDisplayName")), New MailAddress(toAddress))
                 message.Subject = subject
@@ -113,7 +118,7 @@ Namespace Connect.Email
                     {"<SESS_DATE>", _formattingService.FormatDate(orderSession.Session.Showtime)}, {"<SESS_TIME>", _formattingService.FormatTime(orderSession.Session.Showtime)},
                     {"<SESS_BOOKING>", CStr(_order.BookingNumber)}, {"<SESS_TICKETDETAIL>", tickets}, {"<SESS_CONCDETAIL>", concessions}, {"<SESS_TOTAL>", money(_order.TotalPrice)},
                     {"<EML_DISPLAY_NAME>", HttpUtility.HtmlEncode(ConfigurationManager.AppSettings("EmailDisplayName"))}}
-                Dim body = values.Aggregate(template, Function(text, value) text.Replace(value.Key, value.Value))
+                Dim body = Mailer.Fill(template, values)
                 Dim subject = String.Format(Vista.Web.Language.LanguageManager.GetText("visConfirmation", "txtEmail_Subject"), _order.BookingNumber)
                 Mailer.Send(_order.CustomerEmail, subject, body)
                 Return True

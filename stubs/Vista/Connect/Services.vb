@@ -458,6 +458,12 @@ Namespace Connect.Services
     Public Class CinemaService
         Implements ICinemaService
 
+        Private ReadOnly _configurationService As IConfigurationService
+
+        Public Sub New(configurationService As IConfigurationService)
+            _configurationService = configurationService
+        End Sub
+
         ''' <summary>Print-at-home tickets, as appSetting PrintAtHome allows them: ALL, or a list of cinema ids.</summary>
         Public Function IsCinemaPrintAtHomeAllowed(cinema As Cinema) As Boolean Implements ICinemaService.IsCinemaPrintAtHomeAllowed
             Dim allowed = If(ConfigurationManager.AppSettings("PrintAtHome"), "")
@@ -480,7 +486,7 @@ Namespace Connect.Services
         ''' <summary>The cinemas' online gift store, or Nothing when the gift stores are not shown.</summary>
         Public Function GetGiftStore() As Cinema Implements ICinemaService.GetGiftStore
             Dim giftStore = StandIn.CinemaServer.Current.Cinemas.FirstOrDefault(Function(c) c.IsGiftStore)
-            Return If(giftStore Is Nothing OrElse Not New ConfigurationService(New Repositories.DCEngine.ConfigurationRepository()).DisplayGiftStores, Nothing, StandIn.ToCinema(giftStore))
+            Return If(giftStore Is Nothing OrElse Not _configurationService.DisplayGiftStores, Nothing, StandIn.ToCinema(giftStore))
         End Function
     End Class
 
@@ -794,16 +800,7 @@ Namespace Connect.Services
         Public Sub UpdateDeliveryDetails(order As Order, delivery As OrderDelivery) Implements IOrderConcessionService.UpdateDeliveryDetails
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)
-            Dim stored = record.Deliveries.Single(Function(d) d.Code = delivery.Code)
-            stored.Name = delivery.DeliveryAddress.Name
-            stored.Email = delivery.DeliveryAddress.Email
-            stored.SenderName = delivery.BillingAddress.Name
-            stored.GiftMessage = delivery.GiftMessage
-            stored.Address1 = delivery.DeliveryAddress.Address1
-            stored.Address2 = delivery.DeliveryAddress.Address2
-            stored.Town = delivery.DeliveryAddress.Town
-            stored.Postcode = delivery.DeliveryAddress.Postcode
-            stored.Country = delivery.DeliveryAddress.Country
+            record.Deliveries(record.Deliveries.FindIndex(Function(d) d.Code = delivery.Code)) = StandIn.ToDeliveryRecord(delivery)
             server.SaveOrder(record, isChange:=False)
         End Sub
 

@@ -62,6 +62,13 @@ Namespace Global.StandIn
                 .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
         End Function
 
+        ''' <summary>A delivery as the order database stores it: recipient, sender, message and postal address.</summary>
+        Friend Function ToDeliveryRecord(delivery As OrderDelivery) As DeliveryRecord
+            Dim address = delivery.DeliveryAddress
+            Return New DeliveryRecord With {.Code = delivery.Code, .Name = address.Name, .Email = address.Email, .SenderName = delivery.BillingAddress.Name,
+                .GiftMessage = delivery.GiftMessage, .Address1 = address.Address1, .Address2 = address.Address2, .Town = address.Town, .Postcode = address.Postcode, .Country = address.Country}
+        End Function
+
         Friend Function ToGiftStoreConcession(concession As ConcessionRecord) As GiftStoreConcession
             Return New GiftStoreConcession With {.ItemId = concession.ItemId, .Quantity = concession.Quantity, .PriceInCents = concession.PriceInCents,
                 .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt, .DeliveryCode = concession.DeliveryCode,

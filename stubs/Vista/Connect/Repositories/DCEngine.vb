@@ -231,10 +231,7 @@ Namespace Connect.Repositories.DCEngine
             record.GiftStoreConcessions = order.GiftStoreConcessions.Select(Function(c) New StandIn.ConcessionRecord With {.ItemId = c.ItemId, .Quantity = c.Quantity,
                 .PriceInCents = c.PriceInCents, .Description = c.Description, .DescriptionAlt = c.DescriptionAlt, .DeliveryCode = c.DeliveryCode, .IsGift = c.IsGift,
                 .IsElectronic = c.IsElectronicallyDelivered}).ToList()
-            record.Deliveries = order.Deliveries.Where(Function(d) order.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code)).
-                Select(Function(d) New StandIn.DeliveryRecord With {.Code = d.Code, .Name = d.DeliveryAddress.Name, .Email = d.DeliveryAddress.Email,
-                    .SenderName = d.BillingAddress.Name, .GiftMessage = d.GiftMessage, .Address1 = d.DeliveryAddress.Address1, .Address2 = d.DeliveryAddress.Address2,
-                    .Town = d.DeliveryAddress.Town, .Postcode = d.DeliveryAddress.Postcode, .Country = d.DeliveryAddress.Country}).ToList()
+            record.Deliveries = order.Deliveries.Where(Function(d) order.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code)).Select(AddressOf StandIn.ToDeliveryRecord).ToList()
             server.SaveOrder(record)
             order.LastUpdatedTime = record.LastUpdated
             order.TotalPrice = StandIn.OrderTotalInCents(record)
