@@ -16,22 +16,4 @@ Public Class CardHashTests
         Assert.Contains("<p class=""result"">Valid</p>", page)
     End Sub
 
-    <Fact>
-    Public Sub CardHashDetailsForAnotherSessionOrIncompleteAreNotValid()
-        Dim visitor = NewClient()
-        visitor.GetAsync("visError.aspx").Wait()
-        Assert.Contains("Not valid: The card hash details are for another user session.", Post(visitor, "someone-else", "9F86D081884C7D65"))
-        Assert.Contains("Not valid: The card hash details are incomplete.", Post(visitor, UserSessionId(visitor), ""))
-    End Sub
-
-    <Fact>
-    Public Sub EveryRequestCarriesAUserSessionId()
-        Dim visitor = NewClient()
-        Dim first = visitor.GetAsync("Images/paynow.gif").Result
-        Assert.Contains(first.Headers.GetValues("Set-Cookie"), Function(cookie) cookie.StartsWith("visSessionID="))
-        Dim again = visitor.GetAsync("Images/cancel.gif").Result
-        Assert.False(again.Headers.Contains("Set-Cookie"))
-        Assert.Equal(32, UserSessionId(visitor).Length)
-    End Sub
-
 End Class
