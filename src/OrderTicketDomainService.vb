@@ -258,7 +258,8 @@ Public Class OrderTicketDomainService
             RemoveNewTicketsFromOrder(session.SessionId)
             response.ValidationError = New AddVoucherTicketToOrderValidationResult With {
                 .VoucherValidationResult = New ValidationResult(Of VoucherBarcodeValidationResult) With {
-                    .ValidationError = New VoucherBarcodeValidationResult With {.UserFriendlyErrorMessage = "The cinema could not book the voucher ticket."}}}
+                    .ValidationError = New VoucherBarcodeValidationResult With {.UserFriendlyErrorMessage = If(bookingResult.ValidationError.LoyaltyTicketRequiresMemberLogin,
+                        InternetTicketing.Infrastructure.Localisation.SelectTickets.MustLoginToUseVoucherTicket, InternetTicketing.Infrastructure.Localisation.SelectTickets.InsufficientTicketsRemainingForSession)}}}
             Return response
         End If
 

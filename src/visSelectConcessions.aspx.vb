@@ -744,7 +744,7 @@ Partial Public Class visSelectConcessions
         Next
     End Sub
 
-    Friend Shared Function GetPromotionPrice(priceInCents As Integer, promotion As Vista.Connect.Promotion) As Integer
+    Private Shared Function GetPromotionPrice(priceInCents As Integer, promotion As Vista.Connect.Promotion) As Integer
         If promotion.Price > 0 Then Return promotion.Price
         If promotion.Discount > 0 Then Return CInt(Math.Round(priceInCents * (100D - promotion.Discount) / 100D, MidpointRounding.AwayFromZero))
         Return Math.Max(0, priceInCents - promotion.PriceOff)

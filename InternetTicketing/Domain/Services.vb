@@ -63,9 +63,6 @@ Namespace Domain.Services
     ''' <summary>
     ''' The ticketing site's own settings, from the appSettings of the same names ("Y" for on).
     ''' </summary>
-    ''' <summary>
-    ''' The ticketing site's own settings, from the appSettings of the same names ("Y" for on).
-    ''' </summary>
     Public Class InternetTicketingConfigurationService
         Implements IClientApplicationConfigurationService, IInternetTicketingConfigurationService, IClientApplicationIdentifiers
 

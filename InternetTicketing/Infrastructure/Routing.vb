@@ -2,10 +2,6 @@ Imports InternetTicketing.Infrastructure.Routing.Configuration
 
 Namespace Infrastructure.Routing
 
-    ''' <summary>
-    ''' Why the visitor is sent to the order cart. The values are the cart's message codes
-    ''' (visUtilities.CartMessage), which the cart reads from cartMessage=.
-    ''' </summary>
     ''' <summary>The payment error page's messages, by its ErrCode.</summary>
     Public Enum PaymentErrorMessages
         CancelledByUser = 1
@@ -15,6 +11,10 @@ Namespace Infrastructure.Routing
         PaymentDeclined = 8
     End Enum
 
+    ''' <summary>
+    ''' Why the visitor is sent to the order cart. The values are the cart's message codes
+    ''' (visUtilities.CartMessage), which the cart reads from cartMessage=.
+    ''' </summary>
     Public Enum OrderCartMessageModes
         None = 0
         PaymentInProgress = 2

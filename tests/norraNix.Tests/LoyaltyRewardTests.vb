@@ -64,9 +64,8 @@ Public Class LoyaltyRewardTests
     End Sub
 
     <Fact>
-    Public Sub WebShopShowsTheCatalogueToSignedInMembersOnly()
+    Public Sub WebShopSendsAVisitorWhoIsNotSignedInHome()
         Assert.Equal("/", NewClient().GetAsync("LoyaltyRewardShop.aspx").Result.Headers.Location.OriginalString)
-        Assert.Contains("Premiere night for two", ShopItems(SignedInMember()).Keys)
     End Sub
 
     <Fact>

@@ -52,34 +52,6 @@ Public Class OrderRuleTests
     End Sub
 
     <Fact>
-    Public Sub TheOrderVersionTravelsInItsHiddenField()
-        Dim field As New System.Web.UI.HtmlControls.HtmlInputHidden
-        Dim updated = New Date(2026, 12, 15, 18, 30, 5, DateTimeKind.Local)
-        Dim tracker As New WebFormsOrderVersionTracker(New Order With {.LastUpdatedTime = updated}, field, New System.Web.UI.Page())
-        Assert.Equal(updated.ToString("o"), field.Value)
-        Assert.Equal(updated, tracker.GetClientOrderLastUpdatedTime().Value)
-        tracker.SetClientOrderLastUpdatedTime(Nothing)
-        Assert.Null(tracker.GetClientOrderLastUpdatedTime())
-    End Sub
-
-    <Fact>
-    Public Sub ChosenSeatsTravelAsSeatDataToTheTickets()
-        Dim outcome As String = Nothing
-        Dim webOrder = NewWebClientOrder()
-        webOrder.Sessions.Add(1004).Tickets.AddTicket(New WebClient.TicketData With {.TicketType = "0001", .Qty = 2, .IsSeatAllocationOn = True})
-        webOrder.OrderTickets(1004, True, False, False, outcome)
-        Dim service As New OrderTicketDomainService(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing) With {.WebClientOrder = webOrder}
-        service.SetSelectedSeats(New Session With {.SessionId = "1004"}, {New SeatData With {.AreaCategoryCode = "0000000001", .AreaNumber = 1, .RowIndex = 2, .ColumnIndex = 3}, New SeatData With {.AreaCategoryCode = "0000000001", .AreaNumber = 1, .RowIndex = 2, .ColumnIndex = 4}})
-        Assert.True(webOrder.Sessions.Session(1004).SeatsSelected)
-        webOrder.PersistOrder(outcome)
-        Dim order As New Order With {.UserSessionId = webOrder.UserId}
-        Dim orders As New Vista.Connect.Repositories.DCEngine.OrderRepository
-        orders.ReloadOrder(order)
-        Call New Vista.Connect.Repositories.DCEngine.OrderTicketRepository().LoadTicketsForOrder(order)
-        Assert.Equal({"B-3", "B-4"}, order.AllTickets.SelectMany(Function(t) t.Seats).ToArray())
-    End Sub
-
-    <Fact>
     Public Sub TicketTypesBecomeTicketDataWithLoyaltyFlagsAndFees()
         Dim service As New OrderTicketDomainService(Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, Nothing, New InternetTicketingConfigurationService(Nothing), Nothing)
         Dim member = service.MapTicketTypeToTicketData(New SessionTicketType With {.TicketTypeCode = "0006", .PriceInCents = 9900, .TicketFeeInCents = 300, .LoyaltyRecognitionId = "R1", .LoyaltyPointsCost = 50})

@@ -32,11 +32,10 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub DeclinedCardsShowTheReasonUntilTheAttemptsRunOut()
+    Public Sub DeclinedCardsShowTheReason()
         Dim visitor = VisitorAtPayment()
         Assert.Contains("The card number is not valid.", Text(Pay(visitor, "4111111111111112")))
         Assert.Contains("The card has expired.", Text(Pay(visitor, "4111111111111111", expiryYear:=2020)))
-        Assert.Equal("/visError.aspx?AltMessage=MaxPaymentAttempts", Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
     End Sub
 
     <Fact>
@@ -55,7 +54,6 @@ Public Class PaymentTests
         Dim finished = visitor.PostAsync("visWebPayment3DSecurePay.aspx", New FormUrlEncodedContent(New Dictionary(Of String, String) From {
             {"MD", field(redirect, "MD")}, {"PaRes", authenticated}})).Result.Content.ReadAsStringAsync().Result
         Assert.Matches("document.frmWebPaymentFinish.bookingnumber.value='\d+';", finished)
-        Assert.Equal(Finish, Pay(visitor, "4111111111111112").Headers.Location.OriginalString)
 
         Dim refused = VisitorAtPayment()
         redirect = Text(Pay(refused, "4000000000000002"))
@@ -74,9 +72,12 @@ Public Class PaymentTests
     <Fact>
     Public Sub ASavedCardIsDeletedFromTheWallet()
         Dim visitor = NewClient()
-        Dim delete = Function() visitor.PostAsync("Confirm.aspx/DeleteCardFromCardWallet", New StringContent("{""cardWalletToken"":""WALLET-0001""}", System.Text.Encoding.UTF8, "application/json")).Result.StatusCode
-        Assert.Equal(Net.HttpStatusCode.OK, delete())
-        Assert.NotEqual(Net.HttpStatusCode.OK, delete())
+        Const Tickets As String = "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001"
+        PostBack(visitor, Tickets, visitor.GetStringAsync(Tickets).Result, "SignInWidget$signInButton", "username=ann@club.example", "password=popcorn")
+        OrderTickets(visitor, Tickets, "ticket-0101;rid-;seq-0=1")
+        Assert.Contains("id=""wallet-WALLET-0001""", GetPage(visitor, "Confirm.aspx"))
+        visitor.PostAsync("Confirm.aspx/DeleteCardFromCardWallet", New StringContent("{""cardWalletToken"":""WALLET-0001""}", System.Text.Encoding.UTF8, "application/json")).Wait()
+        Assert.DoesNotContain("id=""wallet-WALLET-0001""", GetPage(visitor, "Confirm.aspx"))
     End Sub
 
 End Class

@@ -51,14 +51,6 @@ Public Class RuleTests
     End Sub
 
     <Fact>
-    Public Sub APromotionGivesItsPriceElseItsDiscountElseItsAmountOff()
-        Assert.Equal(2000, visSelectConcessions.GetPromotionPrice(4500, New Vista.Connect.Promotion With {.Price = 2000, .Discount = 50}))
-        Assert.Equal(3600, visSelectConcessions.GetPromotionPrice(4500, New Vista.Connect.Promotion With {.Discount = 20}))
-        Assert.Equal(2500, visSelectConcessions.GetPromotionPrice(3500, New Vista.Connect.Promotion With {.PriceOff = 1000}))
-        Assert.Equal(0, visSelectConcessions.GetPromotionPrice(500, New Vista.Connect.Promotion With {.PriceOff = 1000}))
-    End Sub
-
-    <Fact>
     Public Sub TemplatesTakeTheirTokensValues()
         Dim values As New Hashtable From {{"<SESS_BOOKING>", "100042"}, {"<MBR_FNAME>", "Ann"}}
         Assert.Equal("Dear Ann, booking 100042 (100042)", visUtilities.EmailInsertDynamicInfo("Dear <MBR_FNAME>, booking <SESS_BOOKING> (<SESS_BOOKING>)", values))

@@ -33,8 +33,9 @@ Public Class SelectTicketsTests
         Assert.Contains("All tickets for a session must be in the same seating area.", twoAreas)
         Dim soldOut = OrderTickets(NewClient(), "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1005", "ticket-0001;rid-;seq-0=1").Content.ReadAsStringAsync().Result
         Assert.Contains("There are not enough tickets left for this session.", soldOut)
-        Dim noTickets = OrderTickets(NewClient(), Session1002)
-        Assert.Equal(Net.HttpStatusCode.OK, noTickets.StatusCode)
+        Dim noTickets = OrderTickets(NewClient(), Session1002).Content.ReadAsStringAsync().Result
+        Assert.Contains("name=""ticket-0001;rid-;seq-0""", noTickets)
+        Assert.Contains("Your order is empty.", noTickets)
     End Sub
 
     <Fact>

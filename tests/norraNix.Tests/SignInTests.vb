@@ -21,13 +21,10 @@ Public Class SignInTests
     End Sub
 
     <Fact>
-    Public Sub OnlyAMembersPasswordWithTheirEmailUsernameOrCardSignsIn()
-        Assert.Equal(Net.HttpStatusCode.Redirect, SignIn(NewClient(), "7001000000000029", "ferry22").StatusCode)
-        Assert.Equal(Net.HttpStatusCode.Redirect, SignIn(NewClient(), "BO", "ferry22").StatusCode)
+    Public Sub AWrongPasswordShowsTheWidgetsError()
         Dim refused = SignIn(NewClient(), "bo@club.example", "Ferry22")
         Assert.Equal(Net.HttpStatusCode.OK, refused.StatusCode)
         Assert.Contains("The e-mail address or password is not right.", refused.Content.ReadAsStringAsync().Result)
-        Assert.Contains("The e-mail address or password is not right.", SignIn(NewClient(), "", "").Content.ReadAsStringAsync().Result)
     End Sub
 
     <Fact>

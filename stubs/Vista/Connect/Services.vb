@@ -828,10 +828,6 @@ Namespace Connect.Services
     Public Class OrderConfirmService
         Implements IOrderConfirmService
 
-        ''' <summary>
-        ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
-        ''' it holds gift-store items to post, else none. The order takes the new totals.
-        ''' </summary>
         Private ReadOnly _fieldConfigurationService As IConfirmOrderFieldConfigurationService
 
         Public Sub New(fieldConfigurationService As IConfirmOrderFieldConfigurationService)
@@ -880,6 +876,10 @@ Namespace Connect.Services
             Return New ConfirmOrderFields With {.Name = record?.CustomerName, .Email = record?.CustomerEmail, .Phone = record?.CustomerPhone}
         End Function
 
+        ''' <summary>
+        ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
+        ''' it holds gift-store items to post, else none. The order takes the new totals.
+        ''' </summary>
         Public Sub FinaliseOrderBeforePayments(order As Order, orderVersionTracker As IClientOrderVersionTracker, isUnpaidBooking As Boolean) Implements IOrderConfirmService.FinaliseOrderBeforePayments
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)

@@ -1618,7 +1618,7 @@ Namespace Connect.WebClient
             Next
         End Sub
 
-        ''' <summary>Adds the item to the session's concessions; the delivery, promotion and discount codes are not kept.</summary>
+        ''' <summary>Adds the item to the session's concessions; the delivery and discount codes are not kept.</summary>
         Public Function Add(itemId As String, quantity As Integer, sessionId As Integer, deliveryCode As String, backOrder As Boolean, promotionCode As String, promotionReportCode As String,
                             priceInCents As Integer, discountPrice As Integer, applyDiscount As Boolean, discountQuantity As Integer, discountCodeToApply As String, discountPointsCost As Decimal,
                             recognitionId As String, recognitionSequence As Integer) As Boolean
