@@ -509,12 +509,24 @@ Namespace Connect.Services
     Public Class ConcessionPromotionService
         Implements IConcessionPromotionService
 
+        ''' <summary>
+        ''' Prices the order's concessions (but rewards and those of a promotion code) for its member:
+        ''' at their club's member price where the item has one, else (and with no member) at the item's price.
+        ''' </summary>
         Public Sub ApplyPromotionsToOrderConcessions(order As Order) Implements IConcessionPromotionService.ApplyPromotionsToOrderConcessions
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim server = StandIn.CinemaServer.Current
+            For Each concession In order.AllConcessions.Where(Function(c) Not c.RecognitionId.HasValue AndAlso String.IsNullOrEmpty(c.PromotionCode))
+                Dim item = server.ConcessionItems.First(Function(i) i.CinemaId = order.CinemaId AndAlso i.Id = concession.ItemId)
+                concession.PriceInCents = If(If(order.LoyaltyMember Is Nothing, Nothing, server.GetMemberPrice(order.LoyaltyMember.ClubID, item.Id, item.PriceInCents)), item.PriceInCents)
+            Next
         End Sub
 
+        ''' <summary>The loyalty promotions: each item (but rewards) with a member price of the member's club gets it as its promotion price.</summary>
         Public Sub ApplyPromotionsToConcessions(items As List(Of ConcessionItem), member As LoyaltyMember, cinemaId As String, sessionId As String) Implements IConcessionPromotionService.ApplyPromotionsToConcessions
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            For Each item In items.Where(Function(i) Not i.IsRecognition)
+                Dim price = StandIn.CinemaServer.Current.GetMemberPrice(member.ClubID, item.Id, item.PriceInCents)
+                If price.HasValue Then item.PromotionPriceInCents = price
+            Next
         End Sub
     End Class
 
@@ -772,8 +784,13 @@ Namespace Connect.Services
     Public Class OrderConcessionService
         Implements IOrderConcessionService
 
+        ''' <summary>Stores the concessions of each of the order's sessions, as the order holds them now, with the web-client order.</summary>
         Public Sub SaveAllConcessionsAddedToOrder(order As Order, webOrder As WebClient.Order) Implements IOrderConcessionService.SaveAllConcessionsAddedToOrder
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            For Each sessionRecord In webOrder.Record.Sessions
+                Dim orderSession = order.Sessions.FirstOrDefault(Function(s) s.Id = sessionRecord.SessionId)
+                If orderSession IsNot Nothing Then sessionRecord.Concessions = orderSession.Concessions.Select(Function(c) StandIn.ToConcessionRecord(c, sessionRecord.SessionId)).ToList()
+            Next
+            webOrder.PersistOrder("")
         End Sub
 
         ''' <summary>
@@ -843,7 +860,9 @@ Namespace Connect.Services
         ''' card number must belong to a member.
         ''' </summary>
         Public Function Validate(order As Order, fields As ConfirmOrderFields) As ValidationResult(Of OrderConfirmValidationResult) Implements IOrderConfirmService.Validate
-            If fields.IsLoyaltyMember Then Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            If fields.IsLoyaltyMember AndAlso Not StandIn.CinemaServer.Current.LoyaltyMembers.Any(Function(m) m.CardNumber = fields.LoyaltyCardNumber) Then
+                Return New ValidationResult(Of OrderConfirmValidationResult) With {.ValidationError = New OrderConfirmValidationResult With {.LoyaltyMembershipNotFoundForCardNumber = True}}
+            End If
             Dim metadata = _fieldConfigurationService.GetConfirmOrderFieldsMetadata(order.LoyaltyMember)
             Dim values As New Dictionary(Of String, Boolean) From {{"Name", Not String.IsNullOrWhiteSpace(fields.Name)}, {"Email", Not String.IsNullOrWhiteSpace(fields.Email)},
                 {"Phone", Not String.IsNullOrWhiteSpace(fields.Phone)}, {"AgreeToTerms", fields.AgreeToTerms}}

@@ -10,6 +10,8 @@ Namespace Connect
         Public Property DisplaySofaSeats As Boolean
         ''' <summary>A gift store sells items and gifts only, with no sessions.</summary>
         Public Property IsGiftStore As Boolean
+        ''' <summary>The cinema's sales server is open for online sales.</summary>
+        Public Property IsOnlineSalesAvailable As Boolean
 
         Public Function GetDisplayName() As Translation
             Return Name

@@ -3,8 +3,10 @@
 Namespace Connect.Utilities
 
     Public Class WebClientUtilities
+        ''' <summary>The web-client order of the order's user session, as the order database holds it.</summary>
         Public Function GetWebClientOrderFromConnectOrder(order As Order, keepOrderLocked As Boolean) As WebClient.Order
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim outcome As String = Nothing
+            Return New WebClient.Order(order.UserSessionId, "", outcome, "", "", keepOrderLocked)
         End Function
     End Class
 

@@ -398,8 +398,9 @@ Namespace Connect.WebClient
                 New Object() {payment.BankService, payment.LinkPage, payment.TwoPhase, payment.InputFields, payment.OutputFields, payment.ReturnFields})
         End Function
 
+        ''' <summary>Keeps the member's account activation at the loyalty server: whether it is activated, and its activation code.</summary>
         Public Sub CreateLoyaltyMemberActivation(memberId As String, isActivated As Boolean, activationCode As String, email As String)
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            CinemaServer.Current.SetMemberActivation(memberId, isActivated, activationCode)
         End Sub
 
         Public Sub Dispose() Implements IDisposable.Dispose
@@ -725,7 +726,7 @@ Namespace Connect.WebClient
         ''' <summary>The order buys a loyalty membership.</summary>
         Public ReadOnly Property IsLoyaltyMembershipPurchase As Boolean
             Get
-                Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+                Return CinemaServer.Current.IsMembershipPurchase(_record)
             End Get
         End Property
 
@@ -839,9 +840,18 @@ Namespace Connect.WebClient
         ''' <summary>The loyalty members the last LoyaltyMemberSearch found.</summary>
         Public Property LoyaltyMemberList As List(Of LoyaltyMember)
 
+        ''' <summary>
+        ''' Looks up the members at the loyalty server that match every search value given (names and
+        ''' e-mail address without regard to case) into LoyaltyMemberList; their number, message "OK".
+        ''' </summary>
         Public Function LoyaltyMemberSearch(cardNumber As String, firstName As String, lastName As String, email As String, viaSalesServer As Boolean, localSettings As String,
                                             ByRef message As String) As Integer
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Dim matches = Function(given As String, value As String) String.IsNullOrEmpty(given) OrElse String.Equals(given, value, StringComparison.OrdinalIgnoreCase)
+            Dim server = CinemaServer.Current
+            LoyaltyMemberList = server.LoyaltyMembers.Where(Function(m) matches(cardNumber, m.CardNumber) AndAlso matches(firstName, m.FirstName) AndAlso matches(lastName, m.LastName) AndAlso
+                matches(email, m.Email)).Select(AddressOf server.ToLoyaltyMember).ToList()
+            message = "OK"
+            Return LoyaltyMemberList.Count
         End Function
 
         ''' <summary>Keeps the order's signed-in member signed in for timeoutSeconds more.</summary>
@@ -977,8 +987,10 @@ Namespace Connect.WebClient
         ''' <summary>The signed-in loyalty member the order is for, if any.</summary>
         Public Property LoyaltyMemberData As LoyaltyMember
 
+        ''' <summary>The loyalty server's reference data: the clubs' loyalty programmes with their renewal items; error code 0.</summary>
         Public Function LoadLoyaltyMemberReferenceData(ByRef errorCode As Integer, fallbackToSite As Boolean, localMode As String, ByRef errorMessage As String, member As Object) As LoyaltyReferenceData
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            errorCode = 0
+            Return New LoyaltyReferenceData With {.Programs = CinemaServer.Current.LoyaltyPrograms.Select(Function(p) New LoyaltyProgram With {.RenewItemId = p.RenewItemId}).ToList()}
         End Function
     End Class
 

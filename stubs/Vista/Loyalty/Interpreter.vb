@@ -48,6 +48,8 @@ Namespace Loyalty.Interpreter
         Public Property City As String
         Public Property State As String
         Public Property ZipCode As String
+        ''' <summary>The member has not yet activated their account.</summary>
+        Public Property RequiresActivation As Boolean
 
         Public ReadOnly Property FullName As String
             Get

@@ -49,6 +49,7 @@ Namespace Global.StandIn
         Public ReadOnly Property LoyaltyClubs As New List(Of Global.Vista.Connect.Loyalty.Club)
         Public ReadOnly Property SiteGroups As New List(Of SiteGroupData)
         Public ReadOnly Property LoyaltyMembers As New List(Of LoyaltyMemberData)
+        Public ReadOnly Property LoyaltyPrograms As New List(Of LoyaltyProgramData)
         ''' <summary>The loyalty server's rewards, with their types, item classes and item groups.</summary>
         Public ReadOnly Property Rewards As New List(Of Global.Vista.Connect.Loyalty.ManualReward)
         Public ReadOnly Property RecognitionTypes As New List(Of Global.Vista.Loyalty.Interpreter.DataTypes.RecognitionType)
@@ -118,6 +119,16 @@ Namespace Global.StandIn
                 Next
                 Promotions.Add(promotionData)
             Next
+            For Each program In data.<loyaltyPrograms>.<program>
+                Dim programData As New LoyaltyProgramData With {.ClubId = CInt(program.@club), .JoinItemId = program.@joinItem, .RenewItemId = program.@renewItem}
+                For Each item In program.<item>
+                    programData.MemberPrices.Add(New PromotionItemData With {.ItemId = item.@id,
+                        .PriceInCents = If(item.@price Is Nothing, CType(Nothing, Integer?), CInt(item.@price)),
+                        .DiscountPercent = If(item.@discount Is Nothing, CType(Nothing, Decimal?), CDec(item.@discount)),
+                        .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))})
+                Next
+                LoyaltyPrograms.Add(programData)
+            Next
             For Each element In data.<memberProviders>.<provider>
                 Dim providerData As New MemberProviderData With {.Name = element.@name, .CardPattern = element.@cardPattern, .MaxPerSession = CInt(element.@maxPerSession),
                     .PriceInCents = CInt(element.@price), .RefusedMessage = element.@refusedMessage, .LimitMessage = element.@limitMessage}
@@ -152,7 +163,7 @@ Namespace Global.StandIn
             Next
             For Each member In data.<loyaltyMembers>.<member>
                 LoyaltyMembers.Add(New LoyaltyMemberData With {.Id = member.@id, .CardNumber = member.@card, .Email = member.@email, .Username = member.@username, .Password = member.@password,
-                    .FirstName = member.@firstName, .LastName = member.@lastName, .ClubId = CInt(member.@club), .Points = CDec(member.@points)})
+                    .FirstName = member.@firstName, .LastName = member.@lastName, .ClubId = CInt(member.@club), .Points = CDec(member.@points), .Activated = member.@activated <> "N"})
             Next
             ReadRewards(data.<loyaltyRewards>.Single())
             For Each card In data.<walletCards>.<card>
@@ -440,10 +451,36 @@ Namespace Global.StandIn
             If member Is Nothing Then Return Nothing
             SyncLock LoyaltyMembers
                 Return New Global.Vista.Loyalty.Interpreter.LoyaltyMember With {.MemberId = member.Id, .CardNumber = member.CardNumber, .Username = member.Username, .Email = member.Email, .Password = member.Password,
-                    .FirstName = member.FirstName, .LastName = member.LastName, .ClubID = member.ClubId, .CurrentClubId = member.ClubId,
+                    .FirstName = member.FirstName, .LastName = member.LastName, .ClubID = member.ClubId, .CurrentClubId = member.ClubId, .RequiresActivation = Not member.Activated,
                     .BalanceList = New ArrayList From {New Global.Vista.Loyalty.Interpreter.BalanceType With {.BalanceTypeID = PointsBalanceTypeId, .Name = "Points", .PointsRemaining = member.Points}}}
             End SyncLock
         End Function
+
+        ''' <summary>
+        ''' The member price of the item for members of the club, from the club's loyalty programme: its
+        ''' price, else its percentage discount, else its amount off; Nothing when it has none.
+        ''' </summary>
+        Public Function GetMemberPrice(clubId As Integer, itemId As String, priceInCents As Integer) As Integer?
+            Dim price = LoyaltyPrograms.Where(Function(p) p.ClubId = clubId).SelectMany(Function(p) p.MemberPrices).FirstOrDefault(Function(i) i.ItemId = itemId)
+            If price Is Nothing Then Return Nothing
+            If price.PriceInCents.HasValue Then Return price.PriceInCents.Value
+            If price.DiscountPercent.HasValue Then Return CInt(Math.Round(priceInCents * (100D - price.DiscountPercent.Value) / 100D, MidpointRounding.AwayFromZero))
+            Return Math.Max(0, priceInCents - If(price.PriceOffInCents, 0))
+        End Function
+
+        ''' <summary>The order buys a loyalty membership: it holds the join item of a club's loyalty programme.</summary>
+        Public Function IsMembershipPurchase(order As OrderRecord) As Boolean
+            Return order.Sessions.SelectMany(Function(s) s.Concessions).Concat(order.GiftStoreConcessions).Any(Function(c) LoyaltyPrograms.Any(Function(p) p.JoinItemId = c.ItemId))
+        End Function
+
+        ''' <summary>Keeps whether the member's account is activated, and the activation code sent to them.</summary>
+        Public Sub SetMemberActivation(memberId As String, activated As Boolean, activationCode As String)
+            SyncLock LoyaltyMembers
+                Dim member = FindMember(memberId)
+                member.Activated = activated
+                member.ActivationCode = activationCode
+            End SyncLock
+        End Sub
 
         ''' <summary>Takes the points from the member's balance.</summary>
         Public Sub UsePoints(memberId As String, points As Decimal)

@@ -15,7 +15,7 @@ Namespace Global.StandIn
         ''' <summary>The country code SMS numbers start with, and how many leading digits of a local number to drop.</summary>
         Public Property PhoneCountryCode As String
         Public Property RemovePhoneLeadingDigits As Integer
-        ''' <summary>Open, ClosedBackendSystem or ClosedWebSite.</summary>
+        ''' <summary>Open, or ClosedBackendSystem when its sales server takes no online sales.</summary>
         Public Property Status As String
         Public ReadOnly Property Screens As New List(Of ScreenData)
     End Class
@@ -255,6 +255,17 @@ Namespace Global.StandIn
         Public Property LastName As String
         Public Property ClubId As Integer
         Public Property Points As Decimal
+        ''' <summary>The member has activated their account; else ActivationCode is the code sent to them, once one is.</summary>
+        Public Property Activated As Boolean
+        Public Property ActivationCode As String
+    End Class
+
+    ''' <summary>A club's loyalty programme: the items that buy and renew a membership, and its members' item prices.</summary>
+    Public Class LoyaltyProgramData
+        Public Property ClubId As Integer
+        Public Property JoinItemId As String
+        Public Property RenewItemId As String
+        Public ReadOnly Property MemberPrices As New List(Of PromotionItemData)
     End Class
 
     ''' <summary>A card saved in a loyalty member's wallet.</summary>

@@ -10,7 +10,8 @@ Namespace Global.StandIn
         End Function
 
         Friend Function ToCinema(cinema As CinemaData) As Cinema
-            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions, .DisplaySofaSeats = cinema.SofaEnabled, .IsGiftStore = cinema.IsGiftStore}
+            Return New Cinema With {.ID = cinema.Id, .Name = Text(cinema.Name, cinema.NameAlt), .HasConcessions = cinema.HasConcessions, .DisplaySofaSeats = cinema.SofaEnabled, .IsGiftStore = cinema.IsGiftStore,
+                .IsOnlineSalesAvailable = cinema.Status = "Open"}
         End Function
 
         Friend Function ToSession(server As CinemaServer, session As SessionData) As Session
@@ -101,6 +102,12 @@ Namespace Global.StandIn
                 record.GiftStoreConcessions.Sum(Function(c) c.Quantity * c.PriceInCents)
         End Function
 
+        ''' <summary>A session's concession as the order database stores it.</summary>
+        Friend Function ToConcessionRecord(concession As Concession, sessionId As Integer) As ConcessionRecord
+            Return New ConcessionRecord With {.ItemId = concession.ItemId, .SessionId = sessionId, .Quantity = concession.Quantity, .PriceInCents = concession.PriceInCents,
+                .Description = concession.Description, .DescriptionAlt = concession.DescriptionAlt, .RecognitionId = concession.RecognitionId, .PromotionCode = concession.PromotionCode}
+        End Function
+
         ''' <summary>
         ''' Fills an order entity from the stored order: its sessions (tickets are loaded apart) and totals.
         ''' </summary>
@@ -109,6 +116,7 @@ Namespace Global.StandIn
             order.UserSessionId = record.UserSessionId
             order.CinemaId = record.CinemaId
             order.IsOnlineShopOrder = If(server.FindCinema(record.CinemaId)?.IsGiftStore, False)
+            order.IsLoyaltyActivationPurchase = server.IsMembershipPurchase(record)
             order.CurrentSessionId = If(record.CurrentSessionId = "", CType(Nothing, Integer?), CInt(record.CurrentSessionId))
             order.LastUpdatedTime = record.LastUpdated
             order.PaymentStarted = record.PaymentStarted

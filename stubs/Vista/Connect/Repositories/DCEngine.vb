@@ -245,9 +245,7 @@ Namespace Connect.Repositories.DCEngine
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)
             Dim sessionRecord = record.Sessions.First(Function(s) s.SessionId = sessionId)
-            sessionRecord.Concessions = order.Sessions.First(Function(s) s.Id = sessionId).Concessions.
-                Select(Function(c) New StandIn.ConcessionRecord With {.ItemId = c.ItemId, .SessionId = sessionId, .Quantity = c.Quantity, .PriceInCents = c.PriceInCents,
-                    .Description = c.Description, .DescriptionAlt = c.DescriptionAlt, .RecognitionId = c.RecognitionId, .PromotionCode = c.PromotionCode}).ToList()
+            sessionRecord.Concessions = order.Sessions.First(Function(s) s.Id = sessionId).Concessions.Select(Function(c) StandIn.ToConcessionRecord(c, sessionId)).ToList()
             server.SaveOrder(record)
         End Sub
     End Class
@@ -417,8 +415,9 @@ Namespace Connect.Repositories.DCEngine
             Return StandIn.CinemaServer.Current.SiteGroups.SelectMany(Function(g) g.CinemaIds.Select(Function(c) New SiteGroupCinemaLink With {.SiteGroupId = g.Id, .CinemaId = c}))
         End Function
 
+        ''' <summary>The link named "site group id|cinema id"; Nothing when the site group holds no such cinema.</summary>
         Public Function GetById(id As String) As SiteGroupCinemaLink Implements IReadOnlyRepository(Of SiteGroupCinemaLink).GetById
-            Throw New NotImplementedException("Loyalty sign-in, the master page, and paying with points (visPayWithPoints.aspx)")
+            Return GetAll().FirstOrDefault(Function(l) l.SiteGroupId & "|" & l.CinemaId = id)
         End Function
     End Class
 
