@@ -371,7 +371,7 @@ Namespace Domain.Services
         Public Function GetSalesAvailablityStatus(cinema As Cinema) As SalesAvailabilityStatus Implements ISalesAvailabilityService.GetSalesAvailablityStatus
             If _securityOverrideService.IsAdminAccess() Then Return SalesAvailabilityStatus.Open
             If ConfigurationManager.AppSettings("OnlineSalesClosed") = "Y" Then Return SalesAvailabilityStatus.ClosedWebSite
-            Return DirectCast([Enum].Parse(GetType(SalesAvailabilityStatus), StandIn.CinemaServer.Current.FindCinema(cinema.ID).Status), SalesAvailabilityStatus)
+            Return If(cinema.IsOnlineSalesAvailable, SalesAvailabilityStatus.Open, SalesAvailabilityStatus.ClosedBackendSystem)
         End Function
     End Class
 
@@ -429,9 +429,18 @@ Namespace Domain.Services
             Return order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered)
         End Function
 
-        ''' <summary>The orders here buy tickets and items, paid for in money.</summary>
+        ''' <summary>
+        ''' For a signed-in member's order: Registration when it buys a loyalty membership, BasketLoyalty
+        ''' when it holds the renewal item of a loyalty programme (the loyalty server's reference data);
+        ''' else Standard.
+        ''' </summary>
         Public Function GetOrderPurchaseType(order As Order) As OrderPurchaseType Implements IOrderService.GetOrderPurchaseType
-            Return OrderPurchaseType.Standard
+            If Not order.HasLoggedInAsLoyaltyMember Then Return OrderPurchaseType.Standard
+            If order.IsLoyaltyActivationPurchase Then Return OrderPurchaseType.Registration
+            Dim outcome As String = Nothing
+            Dim renewItemIds = New WebClient.Order(order.UserSessionId, "", outcome, "", "", False).LoadLoyaltyMemberReferenceData(0, False, "", outcome, Nothing).Programs.Select(Function(p) p.RenewItemId)
+            Dim itemIds = order.AllConcessions.Select(Function(c) c.ItemId).Concat(order.GiftStoreConcessions.Select(Function(c) c.ItemId))
+            Return If(itemIds.Any(Function(id) renewItemIds.Contains(id)), OrderPurchaseType.BasketLoyalty, OrderPurchaseType.Standard)
         End Function
 
         ''' <summary>
@@ -576,7 +585,7 @@ Namespace Domain.Services
             If member Is Nothing Then
                 Return New Responses.Authentication.ValidateCredentialsResponse With {.LocalisedErrorMessage = Infrastructure.Localisation.LoyaltySignIn.SignInFailed}
             End If
-            Return New Responses.Authentication.ValidateCredentialsResponse With {.ValidationSuccessful = True, .ValidatedMember = member,
+            Return New Responses.Authentication.ValidateCredentialsResponse With {.ValidationSuccessful = True, .ValidatedMember = member, .AccountRequiresActivation = member.RequiresActivation,
                 .ValidatedMemberSessionExpiryDate = Date.Now.AddSeconds(_configurationService.LoyaltyTimeoutInSeconds)}
         End Function
 

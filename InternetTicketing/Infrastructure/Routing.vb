@@ -82,10 +82,10 @@ Namespace Infrastructure.Routing
             Return Pages.LoyaltyActivationRequiredUrl
         End Function
 
-        ''' <summary>The loyalty member's home page; after a purchase when afterPurchase.</summary>
-        Public Shared Function GetLoyaltyHomePageUrl(isAlternateLanguage As Boolean, afterPurchase As Boolean) As String
+        ''' <summary>The loyalty member's home page; after a purchase when afterPurchase, of a membership when isMembershipPurchase.</summary>
+        Public Shared Function GetLoyaltyHomePageUrl(isMembershipPurchase As Boolean, afterPurchase As Boolean) As String
             Dim url = If(afterPurchase, AddQuery(Pages.LoyaltyHomeUrl, "purchased", "Y"), Pages.LoyaltyHomeUrl)
-            Return WithLanguage(url, Not isAlternateLanguage)
+            Return If(isMembershipPurchase, AddQuery(url, "membership", "Y"), url)
         End Function
 
         Public Shared Function GetLoyaltyClubsUrl() As String
