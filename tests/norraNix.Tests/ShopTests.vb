@@ -38,6 +38,23 @@ Public Class ShopTests
     End Sub
 
     <Fact>
+    Public Sub AMembersMembershipPurchaseGoesOnToTheLoyaltyPages()
+        Dim finish = Function(login As String, password As String, item As String) As String
+                         Dim visitor = NewClient()
+                         Dim tickets = "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1002"
+                         PostBack(visitor, tickets, visitor.GetStringAsync(tickets).Result, "SignInWidget$signInButton", "username=" & login, "password=" & password)
+                         Order(visitor, item)
+                         Site.Confirm(visitor, "name=Member", "email=member@example.org", "terms-conditions-agree=on")
+                         Pay(visitor, "4111111111111111")
+                         Return visitor.GetAsync("visWebPaymentFinish.aspx?visWebPay=Y").Result.Headers.Location.OriginalString
+                     End Function
+        ' The loyalty pages are the browsing site's home page here; an account not yet activated goes to its activation page.
+        Assert.Equal("/", finish("dee@club.example", "join2027", "item-G010=1"))
+        Assert.Equal("/?purchased=Y&membership=Y", finish("ann@club.example", "popcorn", "item-G010=1"))
+        Assert.Equal("/?purchased=Y", finish("bo@club.example", "ferry22", "item-G011=1"))
+    End Sub
+
+    <Fact>
     Public Sub TheShopRefusesTooManyTooDearOrUnknownItems()
         Dim visitor = NewClient()
         ' The gift dialog asks for the recipient's name and e-mail address before it adds a gift.
