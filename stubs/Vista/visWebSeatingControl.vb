@@ -126,7 +126,7 @@ Namespace Global.visWebSeatingControl
             "  if (on) { var inCategory = category.querySelectorAll('.seat.chosen').length; " &
             "    if (inCategory + members.length > limit(category)) { plan.querySelector('.seat-plan-message').textContent = plan.getAttribute('data-count-message'); return; } } " &
             "  members.forEach(function (s) { s.classList.toggle('chosen', on); }); plan.querySelector('.seat-plan-message').textContent = ''; write(); }); " &
-            "write();"
+            "if (document.readyState === 'loading') document.addEventListener('DOMContentLoaded', write); else write();"
     End Class
 
 End Namespace
