@@ -104,10 +104,17 @@
         }
         function addMemberTicket(button) {
             var ticket = memberTicket(button), message = document.getElementById('memberTicketMessage');
+            message.textContent = ticket.MemberCardNumber ? '' : message.getAttribute('data-card-required');
+            if (!ticket.MemberCardNumber || !button.closest('tr').querySelector('.member-quantity').reportValidity()) return;
             postOrder('GetMemberTicketApproval', ticket, function (approval) {
                 if (!approval || !approval.IsApproved) { message.textContent = (approval && approval.MemberProviderMessage) || ''; return; }
-                postOrder('AddMemberTicket', ticket, function () { window.location.reload(); });
+                // A partial approval's message is shown again after the reload.
+                postOrder('AddMemberTicket', ticket, function () { sessionStorage.setItem('memberTicketMessage', approval.IsPartialApproval ? approval.MemberProviderMessage : ''); window.location.reload(); });
             });
+        }
+        if (document.getElementById('memberTicketMessage')) {
+            document.getElementById('memberTicketMessage').textContent = sessionStorage.getItem('memberTicketMessage') || '';
+            sessionStorage.removeItem('memberTicketMessage');
         }
         function removeMemberTicket(button) {
             postOrder('RemoveMemberTicket', memberTicket(button), function () { window.location.reload(); });

@@ -8,7 +8,7 @@
             <td><%: IsPrimaryLanguage ? ticketType.Description : ticketType.DescriptionAlt %></td>
             <td><%: Formatter.FormatCurrency(ticketType.PriceInCents, true, null, true) %></td>
             <td><input type="text" class="member-card" value="<%: GetDefaultCardNumberForTicketType(ticketType, ordered) %>" /></td>
-            <td><input type="number" class="member-quantity" min="1" value="1" />
+            <td><input type="number" class="member-quantity" min="1" value="1" required />
                 <button type="button" onclick="addMemberTicket(this)"><%: LanguageManager.GetText("visSelectTickets", "AddMemberTicket") %></button></td>
             <td><%= ordered == null ? 0 : ordered.Quantity %>
                 <% if (ordered != null) { %>(<%: Formatter.FormatCurrency(GetTicketPriceInCents(ordered), true, null, true) %>)
@@ -16,5 +16,5 @@
         </tr>
         <% } %>
     </table>
-    <p id="memberTicketMessage" class="error"></p>
+    <p id="memberTicketMessage" class="error" data-card-required="<%: InternetTicketing.Infrastructure.Localisation.SelectTickets.ThirdPartyMemberTicketCardNumberRequired %>"></p>
 </fieldset>

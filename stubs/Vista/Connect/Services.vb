@@ -1095,10 +1095,13 @@ Namespace Connect.Services
         ''' <summary>
         ''' The tickets replace the order's tickets of the session: there must be some, with the
         ''' order's other sessions they may not exceed the maximum per order, and for allocated
-        ''' seating they must all sit in one area.
+        ''' seating they must all sit in one area; a member card ticket needs its card number.
         ''' </summary>
         Public Function ValidateAddTicketsToOrder(tickets As List(Of WebClient.TicketData), session As Session, webOrder As WebClient.Order, cinema As Cinema, loyaltyMemberContext As ILoyaltyMemberContext) As ValidationResult(Of AddTicketsToOrderValidationResult) Implements IOrderTicketsValidationService.ValidateAddTicketsToOrder
             If tickets.Sum(Function(t) t.Qty) = 0 Then Return Invalid(New AddTicketsToOrderValidationResult)
+            If tickets.Any(Function(t) Not String.IsNullOrEmpty(t.MMCProviderName) AndAlso String.IsNullOrEmpty(t.MemberTicketCardNumber) AndAlso String.IsNullOrEmpty(t.MemberTicketCardNumberHash)) Then
+                Return Invalid(New AddTicketsToOrderValidationResult With {.ThirdPartyMemberTicketValidation = New ValidateThirdPartyMemberTicketsResult With {.CardNumberRequired = True}})
+            End If
             Dim otherSessionsQuantity = webOrder.AllTickets.Where(Function(t) CStr(t.SessionId) <> session.SessionId).Count()
             Dim maximum = _orderLimitSettings.MaxTicketsPerOrder
             If otherSessionsQuantity + tickets.Sum(Function(t) t.Qty) > maximum Then
