@@ -1093,7 +1093,7 @@ Namespace Connect.WebClient
             For Each area In server.GetScreen(session).Areas
                 Dim category As visSeatingData.AreaCategory = Nothing
                 If Not theatre.AreaCategories.TryGetValue(area.CategoryCode, category) Then
-                    category = New visSeatingData.AreaCategory With {.AreaCategoryCode = area.CategoryCode, .Name = area.Name,
+                    category = New visSeatingData.AreaCategory With {.AreaCategoryCode = area.CategoryCode, .Name = If(Web.Language.LanguageManager.UseAltLang, area.NameAlt, area.Name),
                         .SeatsToAllocate = _record.Tickets.Where(Function(t) t.IsAllocatable AndAlso t.AreaCategoryCode = area.CategoryCode).Sum(Function(t) t.SeatCount)}
                     theatre.AreaCategories.Add(area.CategoryCode, category)
                 End If
