@@ -11,9 +11,9 @@
                     <p><asp:Label ID="lblMovie" runat="server" /><br />
                         <asp:Label ID="lblScreen" runat="server" /><br />
                         <asp:Label ID="lblShowtime" runat="server" /></p>
-                    <p><asp:ImageButton ID="ibtnModifyTickets" runat="server" />
-                        <asp:ImageButton ID="ibtnModifyConcs" runat="server" />
-                        <asp:ImageButton ID="ibtnDelete" runat="server" /></p>
+                    <p><asp:ImageButton ID="ibtnModifyTickets" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "ChangeTickets.gif" %>' />
+                        <asp:ImageButton ID="ibtnModifyConcs" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "SelectConcessions.gif" %>' />
+                        <asp:ImageButton ID="ibtnDelete" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "cancel.gif" %>' /></p>
                     <asp:Repeater ID="rptItemList" runat="server">
                         <HeaderTemplate><table class="cart-items"></HeaderTemplate>
                         <ItemTemplate>
