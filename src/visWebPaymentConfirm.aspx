@@ -13,7 +13,7 @@
         <uc:OrderSummary ID="visOrderSummary" runat="server" />
         <asp:Table ID="tblError" runat="server" CssClass="ErrorTable" />
         <p><asp:Label ID="lblAbovePayDetail" runat="server" /></p>
-        <asp:Table ID="tblExtraCardDetails" runat="server" CssClass="PaymentDetailsTable" />
+        <asp:Table ID="tblExtraCardDetails" runat="server" CssClass="PaymentDetailsTable" EnableViewState="false" />
         <asp:Image ID="imgProcessing" runat="server" ImageUrl="~/Processing.gif" style="display:none" />
         <p><asp:Label ID="lblPaymentWarning" runat="server" /></p>
         <p><asp:Label ID="lblVerify" runat="server" /></p>
