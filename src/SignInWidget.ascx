@@ -8,7 +8,7 @@
             <ul id="signInErrorsList" runat="server" visible="false"><li><asp:Label ID="signInError" runat="server" /></li></ul>
             <label><%: Model.Fields["Username"].LabelText %> <input name="username" type="<%= Model.Fields["Username"].IsEmail ? "email" : "text" %>" value="<%: Model.Username %>" /></label>
             <label><%: Model.Fields["Password"].LabelText %> <input name="password" type="password" /></label>
-            <asp:Button ID="signInButton" runat="server" />
+            <asp:Button ID="signInButton" runat="server" formnovalidate="formnovalidate" />
             <asp:HyperLink ID="forgotPasswordLink" runat="server" />
             <asp:HyperLink ID="signUpLink" runat="server" />
         </div>
