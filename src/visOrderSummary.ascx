@@ -13,7 +13,7 @@
                         <asp:Label ID="lblShowtime" runat="server" /></p>
                     <p><asp:ImageButton ID="ibtnModifyTickets" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "ChangeTickets.gif" %>' />
                         <asp:ImageButton ID="ibtnModifyConcs" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "SelectConcessions.gif" %>' />
-                        <asp:ImageButton ID="ibtnDelete" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "cancel.gif" %>' /></p>
+                        <asp:ImageButton ID="ibtnDelete" runat="server" ImageUrl='<%# "../images/" + (CurrentLanguage == "2" ? "Lang2/" : "") + "RemoveShow.gif" %>' /></p>
                     <asp:Repeater ID="rptItemList" runat="server">
                         <HeaderTemplate><table class="cart-items"></HeaderTemplate>
                         <ItemTemplate>
