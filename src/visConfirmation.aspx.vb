@@ -242,7 +242,7 @@ Partial Public Class visConfirmation
         SessionsSortOrder = _cartDisplaySettings.BasketSessionsSortOrder
 
         HasSentEmailConfirmation = txtEmailSent.Value = "Y"
-        HasEmailConfirmationFailed = Not HasSentEmailConfirmation AndAlso _configurationService.SendBookingConfirmationEmails
+        HasEmailConfirmationFailed = Request("txtEmailSent") = "N" AndAlso _configurationService.SendBookingConfirmationEmails
         HasSentSmsConfirmation = txtSMSSuccess.Value = "Success" OrElse txtSMSSuccess.Value = "Y"
         HasSmsConfirmationFailed = txtSMSSuccess.Value = "Fail" OrElse txtSMSSuccess.Value = "N"
 

@@ -72,6 +72,22 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
+    Public Sub ASavedCardPaysTheOrderAndTheBookingIsConfirmedByEmail()
+        Const Tickets As String = "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001"
+        Dim email = Guid.NewGuid().ToString("N") & "@example.org"
+        Dim visitor = NewClient()
+        PostBack(visitor, Tickets, visitor.GetStringAsync(Tickets).Result, "SignInWidget$signInButton", "username=bo@club.example", "password=ferry22")
+        OrderTickets(visitor, Tickets, "ticket-0101;rid-;seq-0=1")
+        Dim paid = Confirm(visitor, "name=Bo", "email=" & email, "terms-conditions-agree=on", "payment-method=card-wallet", "card-in-wallet=WALLET-0002")
+        Dim confirmation = Text(visitor.GetAsync(paid.Headers.Location.OriginalString).Result)
+        Dim bookingNumber = Regex.Match(confirmation, "Booking number: <strong>(\d+)</strong>").Groups(1).Value
+        Assert.NotEqual("", bookingNumber)
+        Assert.DoesNotContain("could not be sent", confirmation)
+        Dim mail = IO.Directory.GetFiles(IO.Path.Combine(SiteFolder, "App_Data", "Mail")).Select(AddressOf IO.File.ReadAllText).Single(Function(m) m.Contains("To: " & email))
+        Assert.Contains("Subject: Your norraNix booking " & bookingNumber, mail)
+    End Sub
+
+    <Fact>
     Public Sub ASavedCardIsDeletedFromTheWallet()
         Dim visitor = NewClient()
         Dim delete = Function() visitor.PostAsync("Confirm.aspx/DeleteCardFromCardWallet", New StringContent("{""cardWalletToken"":""WALLET-0001""}", System.Text.Encoding.UTF8, "application/json")).Result.StatusCode

@@ -929,9 +929,13 @@ Namespace Connect.Services
         Implements IOrderPaymentService
 
         Private ReadOnly _paymentFieldConfigurationService As IPaymentFieldConfigurationService
+        Private ReadOnly _configurationService As IConfigurationService
+        Private ReadOnly _formattingService As IFormattingService
 
-        Public Sub New(paymentFieldConfigurationService As IPaymentFieldConfigurationService)
+        Public Sub New(paymentFieldConfigurationService As IPaymentFieldConfigurationService, configurationService As IConfigurationService, formattingService As IFormattingService)
             _paymentFieldConfigurationService = paymentFieldConfigurationService
+            _configurationService = configurationService
+            _formattingService = formattingService
         End Sub
 
         Public Function CanSaveCardToWalletForOrder(order As Order) As Boolean Implements IOrderPaymentService.CanSaveCardToWalletForOrder
@@ -1003,7 +1007,8 @@ Namespace Connect.Services
 
         ''' <summary>
         ''' Completes an order that needs no payment page: one with nothing to pay, or paid with a
-        ''' wallet card. The order is booked and gets its booking number.
+        ''' wallet card. The order is booked and gets its booking number; its customer gets the booking
+        ''' confirmation e-mail, as when a paid order is completed.
         ''' </summary>
         Public Function CompleteOrderWithNonRedirectPayment(order As Order, cinema As Cinema, fields As ConfirmOrderFields, orderVersionTracker As IClientOrderVersionTracker, isPrimaryLanguage As Boolean) As OrderPaymentResult Implements IOrderPaymentService.CompleteOrderWithNonRedirectPayment
             Dim server = StandIn.CinemaServer.Current
@@ -1012,6 +1017,12 @@ Namespace Connect.Services
                 server.RecordPayment(order.UserSessionId, order.TotalPrice, fields.CardWalletToPayWith.CardType, fields.CardWalletToPayWith.MaskedCardNumber)
             End If
             order.BookingNumber = server.CompleteOrder(order.UserSessionId)
+            If _configurationService.SendBookingConfirmationEmails Then
+                Dim committed = New Repositories.DCEngine.OrderRepository().GetOrderHistory(order.CinemaId, order.BookingNumber.Value)
+                Call New Repositories.DCEngine.OrderTicketRepository().LoadTicketsForOrder(committed)
+                Call New Repositories.DCEngine.OrderConcessionRepository().LoadConcessionsForOrder(committed)
+                Call New Email.ConfirmationEmail(committed, _formattingService, isPrimaryLanguage).SendConfirmationEmail(Nothing, Nothing, False, False, Nothing)
+            End If
             Return New OrderPaymentResult With {.IsSuccessful = True}
         End Function
     End Class
