@@ -36,7 +36,7 @@
             <% if (Order.IsOnlineShopOrder) { %>
             <ul class="confirmation-gift-store">
                 <% foreach (var item in Order.GiftStoreConcessions) { var delivery = Order.Deliveries.FirstOrDefault(d => d.Code == item.DeliveryCode); %>
-                <li><%= item.Quantity %> x <%: item.GetDisplayDescription().GetTranslation(primary) %> <%: FormattingService.FormatCurrency((long)item.Quantity * item.PriceInCents, true, null, true) %><% if (item.IsGift && delivery != null) { %>
+                <li><%= item.Quantity %> x <%: item.GetDisplayDescription().GetTranslation(primary) %> <%: FormattingService.FormatCurrency((long)item.Quantity * item.PriceInCents, true, null, true) %> <span class="delivery-method"><%: GetDeliveryMethodNameForConcession(item) %></span><% if (item.IsGift && delivery != null) { %>
                     <span class="gift"><%: LanguageManager.GetText("Cart", "GiftFor") %> <%: delivery.DeliveryAddress.Name %> &lt;<%: delivery.DeliveryAddress.Email %>&gt;</span><% } %></li>
                 <% } %>
             </ul>

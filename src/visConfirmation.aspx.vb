@@ -53,6 +53,8 @@ Partial Public Class visConfirmation
 
     Private ReadOnly _cinemaOperatorRepository As ICinemaOperatorRepository = DependencyModule.Kernel.Get(Of ICinemaOperatorRepository)
 
+    Private ReadOnly _deliveryMethodRepository As IDeliveryMethodRepository = DependencyModule.Kernel.Get(Of IDeliveryMethodRepository)
+
     Private ReadOnly _browsingCallbackService As BrowsingCallbackService = DependencyModule.Kernel.Get(Of BrowsingCallbackService)
 
 #End Region
@@ -259,7 +261,14 @@ Partial Public Class visConfirmation
         HasShippedItems = Order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered)
         HasElectronicallyDeliveredItems = Order.GiftStoreConcessions.Any(Function(c) c.IsElectronicallyDelivered)
         CinemaOperators = _cinemaOperatorRepository.GetByCinema(Order.CinemaId)
+        ' Each delivery's items go by the order's delivery method, those sent by e-mail by the electronic one.
+        Dim deliveryMethods = _deliveryMethodRepository.GetAll()
         _deliveryMethodsForConcessions = New Dictionary(Of Vista.Connect.Concession, DeliveryMethod)
+        For Each delivery In Order.Deliveries
+            For Each item In Order.GiftStoreConcessions.Where(Function(c) c.DeliveryCode = delivery.Code)
+                _deliveryMethodsForConcessions.Add(item, deliveryMethods.First(Function(m) If(item.IsElectronicallyDelivered, m.IsElectronic, m.Code = Order.DeliveryMethodCode)))
+            Next
+        Next
     End Sub
 
     Private Sub LoadLoyaltyPointsBalance()

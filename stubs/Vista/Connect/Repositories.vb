@@ -53,6 +53,7 @@ Namespace Connect.Repositories
     End Interface
 
     Public Interface IDeliveryMethodRepository
+        Function GetAll() As IEnumerable(Of DeliveryMethod)
     End Interface
 
     Public Interface IEntityLanguageRepository

@@ -584,6 +584,8 @@ Namespace Connect
     Public Class DeliveryMethod
         Public Property Code As String
         Public Property Name As Translation
+        ''' <summary>Items go by e-mail, not by post.</summary>
+        Public Property IsElectronic As Boolean
 
         Public Function GetDisplayName() As Translation
             Return Name

@@ -115,6 +115,12 @@ Namespace Connect.Repositories.DCEngine
 
     Public Class DeliveryMethodRepository
         Implements IDeliveryMethodRepository
+
+        ''' <summary>The ways the cinemas deliver gift-store items.</summary>
+        Public Function GetAll() As IEnumerable(Of DeliveryMethod) Implements IDeliveryMethodRepository.GetAll
+            Return StandIn.CinemaServer.Current.DeliveryMethods.Select(Function(m) New DeliveryMethod With {.Code = m.Code, .IsElectronic = m.IsElectronic,
+                .Name = New Translation With {.Primary = m.Description, .Alternate = m.DescriptionAlt}}).ToList()
+        End Function
     End Class
 
     Public Class EntityLanguageRepository
