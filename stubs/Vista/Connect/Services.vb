@@ -830,7 +830,7 @@ Namespace Connect.Services
 
         ''' <summary>
         ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
-        ''' it holds gift-store items to post, else none. The order takes the new totals.
+        ''' it holds gift-store items to post, else none. The order takes its stored items and the new totals.
         ''' </summary>
         Private ReadOnly _fieldConfigurationService As IConfirmOrderFieldConfigurationService
 
@@ -884,8 +884,9 @@ Namespace Connect.Services
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)
             Dim method = server.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
-            record.FreightInCents = If(method IsNot Nothing AndAlso order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered), method.FeeInCents, 0)
+            record.FreightInCents = If(method IsNot Nothing AndAlso record.GiftStoreConcessions.Any(Function(c) Not c.IsElectronic), method.FeeInCents, 0)
             server.SaveOrder(record)
+            order.GiftStoreConcessions = record.GiftStoreConcessions.Select(AddressOf StandIn.ToGiftStoreConcession).ToList()
             order.FreightValueInCents = record.FreightInCents
             order.TotalPrice = StandIn.OrderTotalInCents(record)
             order.LastUpdatedTime = record.LastUpdated
