@@ -186,9 +186,14 @@ Namespace Connect.WebClient
                 server.GetScreen(session).Name, session.Showtime})
         End Function
 
-        ''' <summary>WebPay_strCardDetailsInVista and WebPay_strResultPages: the pages a web payment may return from.</summary>
+        ''' <summary>
+        ''' WebPay_strCardDetailsInVista and WebPay_strResultPages of the card type's bank service: the
+        ''' pages a web payment may return from; no row for a bank service the gateway does not run.
+        ''' </summary>
         Public Function GetPayTypeServiceSettings(cardType As String, bankService As String, cinemaId As String, clientId As String) As DataSet
-            Return Table({"WebPay_strCardDetailsInVista", "WebPay_strResultPages"}, New Object() {"Y", "visWebPayment.aspx;visWebPayment3DSecurePay.aspx"})
+            Dim payment = CinemaServer.Current.Payment
+            Dim columns = {"WebPay_strCardDetailsInVista", "WebPay_strResultPages"}
+            Return If(bankService = payment.BankService, Table(columns, New Object() {payment.CardDetailsInVista, payment.ResultPages}), Table(columns))
         End Function
 
         Public Function GetOrderHistoryEmailSent(cinemaId As String, transactionNumber As Integer) As Boolean

@@ -140,6 +140,8 @@ Namespace Global.StandIn
                 Me.Payment.ThreeDSecurePrefixes.AddRange(Split(element.@threeDSecurePrefixes))
                 Me.Payment.IssuerUrl = element.@issuerUrl
                 Me.Payment.LinkPage = element.@linkPage
+                Me.Payment.CardDetailsInVista = element.@cardDetailsInVista
+                Me.Payment.ResultPages = element.@resultPages
             Next
             For Each phone In data.<mobilePhones>.<phone>
                 MobilePhones.Add(New KeyValuePair(Of String, String)(phone.@make, phone.@model))

@@ -242,6 +242,9 @@ Namespace Global.StandIn
         Public Property IssuerUrl As String
         ''' <summary>The gateway's page that takes a payment the buyer authorised at the gateway.</summary>
         Public Property LinkPage As String
+        ''' <summary>Whether the card details are kept at the cinema, and the pages a web payment may return from.</summary>
+        Public Property CardDetailsInVista As String
+        Public Property ResultPages As String
     End Class
 
     ''' <summary>A member of a loyalty club, with their sign-in details and points balance.</summary>
