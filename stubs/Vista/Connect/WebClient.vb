@@ -561,7 +561,7 @@ Namespace Connect.WebClient
         ''' </summary>
         Public Shared Function GetLoyaltyBrowserSession(userId As String, appId As String, connectString As String, ByRef message As String) As String
             message = "OK"
-            Return ""
+            Return CinemaServer.Current.GetLoyaltySessionId(userId)
         End Function
 
         Public ReadOnly Property Sessions As New Sessions(Me)

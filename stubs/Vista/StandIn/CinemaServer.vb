@@ -56,6 +56,8 @@ Namespace Global.StandIn
         Public ReadOnly Property ItemGroups As New List(Of Global.Vista.Loyalty.Interpreter.DataTypes.ItemGroup)
         ''' <summary>The member signed in on each user session, with the end of their loyalty session.</summary>
         Private ReadOnly _memberSessions As New Dictionary(Of String, KeyValuePair(Of String, Date))
+        ''' <summary>The id of each user session's loyalty session, given when its member signs in.</summary>
+        Private ReadOnly _loyaltySessionIds As New Dictionary(Of String, String)
         ''' <summary>The mobile phones SMS tickets can be sent to, as make and model.</summary>
         Public ReadOnly Property MobilePhones As New List(Of KeyValuePair(Of String, String))
         ''' <summary>3-D Secure authentications under way: the order's user session and amount, by request id.</summary>
@@ -491,9 +493,18 @@ Namespace Global.StandIn
         ''' <summary>Signs the member in on the user session until the expiry, or signs the session's member out when memberId is Nothing.</summary>
         Public Sub SetSessionMember(userSessionId As String, memberId As String, expiry As Date)
             SyncLock _memberSessions
+                Dim current As KeyValuePair(Of String, Date)
+                If memberId IsNot Nothing AndAlso Not (_memberSessions.TryGetValue(userSessionId, current) AndAlso current.Key = memberId) Then _loyaltySessionIds(userSessionId) = Guid.NewGuid().ToString("N")
                 If memberId Is Nothing Then _memberSessions.Remove(userSessionId) Else _memberSessions(userSessionId) = New KeyValuePair(Of String, Date)(memberId, expiry)
             End SyncLock
         End Sub
+
+        ''' <summary>The loyalty session of the member signed in on the user session, while it lasts; "" without one.</summary>
+        Public Function GetLoyaltySessionId(userSessionId As String) As String
+            SyncLock _memberSessions
+                Return If(GetSessionMember(userSessionId) Is Nothing, "", _loyaltySessionIds(userSessionId))
+            End SyncLock
+        End Function
 
         ''' <summary>The member signed in on the user session, while their loyalty session lasts.</summary>
         Public Function GetSessionMember(userSessionId As String) As LoyaltyMemberData
