@@ -393,7 +393,7 @@ Namespace Global.StandIn
             For Each orderSession In record.Sessions
                 Dim session = FindSession(orderSession.SessionId)
                 Dim film = FindFilm(session.FilmId)
-                Dim shown = String.Format("Film={0}~FilmAlt={1}~SessionTime={2:yyyy-MM-dd HH:mm}~Screen={3}", film.Title, film.TitleAlt, session.Showtime, GetScreen(session).Name)
+                Dim shown = String.Format("Film={0}~FilmAlt={1}~SessionTime={2:yyyy-MM-dd HH:mm}~Screen={3}~ScreenAlt={4}", film.Title, film.TitleAlt, session.Showtime, GetScreen(session).Name, GetScreen(session).NameAlt)
                 sections.AddRange(orderSession.Tickets.Select(Function(t) String.Concat(shown, "~TicketType=", t.Description, "~TicketTypeAlt=", t.DescriptionAlt, "~Price=", money(t.PriceInCents),
                     String.Concat(t.Seats.Select(Function(s) "~Seat=" & SeatName(s))))))
                 If includeVouchers Then
