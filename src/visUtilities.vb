@@ -776,6 +776,12 @@ Public Class visUtilities
 
         Try
             objMailClient = New SmtpClient(GetConfigurationService.SmtpServer)
+            ' Mono's SmtpClient does not take the mail settings' pickup folder, which is a folder of the site's.
+            Dim smtpSettings = DirectCast(ConfigurationManager.GetSection("system.net/mailSettings/smtp"), Net.Configuration.SmtpSection)
+            If smtpSettings IsNot Nothing AndAlso smtpSettings.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory Then
+                objMailClient.DeliveryMethod = SmtpDeliveryMethod.SpecifiedPickupDirectory
+                objMailClient.PickupDirectoryLocation = IO.Directory.CreateDirectory(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, smtpSettings.SpecifiedPickupDirectory.PickupDirectoryLocation)).FullName
+            End If
             objMailMessage = New MailMessage(EmailFromAddress, EmailToAddress, EmailSubject, EmailBody)
             objMailMessage.IsBodyHtml = True
             objMailMessage.BodyEncoding = System.Text.Encoding.UTF8
