@@ -194,6 +194,7 @@ Public Class InternetTicketingDependencyModule
     Bind(GetType(IOrderPaymentService)).To(GetType(OrderPaymentService))
     Bind(GetType(IOrderConfirmService)).To(GetType(OrderConfirmService))
     Bind(GetType(IOrderEmailService)).To(GetType(OrderEmailService))
+    Bind(Of Vista.Payments.Web.GiftStoreConfirmationEmailSender)().ToConstant(New Vista.Payments.Web.GiftStoreConfirmationEmailSender(AddressOf visPaymentFinishCommon.SendGiftStoreConfirmationEmail))
     Bind(GetType(IOrderLoyaltyService)).To(GetType(OrderLoyaltyService))
     Bind(GetType(ISiteGroupService)).To(GetType(SiteGroupService))
     Bind(GetType(IMaxPaymentAttemptsService)).To(GetType(MaxPaymentAttemptsService))

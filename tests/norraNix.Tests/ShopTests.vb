@@ -33,7 +33,7 @@ Public Class ShopTests
         Dim mail = IO.Directory.GetFiles(IO.Path.Combine(SiteFolder, "App_Data", "Mail")).Select(AddressOf IO.File.ReadAllText).Single(Function(m) m.Contains("To: " & email))
         Dim body = Net.WebUtility.HtmlDecode(Text.Encoding.UTF8.GetString(Convert.FromBase64String(mail.Substring(mail.IndexOf(vbCrLf & vbCrLf)).Trim())))
         Assert.Contains("Your order number is <strong>" & bookingNumber & "</strong>", body)
-        Assert.Contains("1 x Cinema night for two - A gift for Eva <eva@example.org>, Ann: Happy birthday", body)
+        Assert.Contains("<td>1 x Cinema night for two</td><td>kr 320.00</td>", body)
         Assert.Contains("Storgatan 1<br />90325 Umeå<br />Sweden", body)
     End Sub
 

@@ -1,6 +1,7 @@
 ' Stand-in for the maker's Vista.Connect.Email library (not available here): only the types and members this site uses.
 ' The booking confirmation e-mail is the site's Confirmation template (Templates/Email/Confirmation/Lang1|Lang2/
-' visTemplate.html) with the booking's values in its tokens, sent through the site's mail settings.
+' visTemplate.html) with the booking's values in its tokens, sent through the site's mail settings. A gift-store
+' order's confirmation is the site's own e-mail, which the site hands over.
 Imports System.Net.Mail
 Imports Vista.Connect.Configuration
 Imports Vista.Connect.Configuration.Cinema
@@ -16,44 +17,67 @@ Namespace Connect.Email
     End Interface
 
     ''' <summary>
-    ''' Sends a gift-store order's confirmation to its customer: the site's GiftStoreConfirmation templates
-    ''' (Main, an Item row per item and, for posted items, the Standard delivery information) with the
-    ''' order's values; a gift's row names its recipient and message.
+    ''' Sends a gift-store order's confirmation to its customer with the site's own gift-store
+    ''' confirmation e-mail, which the site hands over as a GiftStoreConfirmationEmailSender.
     ''' </summary>
     Public Class OrderEmailService
         Implements IOrderEmailService
 
-        Private ReadOnly _formattingService As IFormattingService
+        Private ReadOnly _sendGiftStoreConfirmationEmail As Payments.Web.GiftStoreConfirmationEmailSender
 
-        Public Sub New(formattingService As IFormattingService)
-            _formattingService = formattingService
+        Public Sub New(sendGiftStoreConfirmationEmail As Payments.Web.GiftStoreConfirmationEmailSender)
+            _sendGiftStoreConfirmationEmail = sendGiftStoreConfirmationEmail
         End Sub
 
         Public Sub SendConfirmationEmail(order As Order, isResend As Boolean) Implements IOrderEmailService.SendConfirmationEmail
-            Dim record = StandIn.FindRecord(order)
-            Dim isPrimary = Not Web.Language.LanguageManager.UseAltLang
-            Dim template = Function(part As String) File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Templates", "Email", "GiftStoreConfirmation", part, If(isPrimary, "Lang1", "Lang2"), "visTemplate.html"))
-            Dim money = Function(cents As Long) _formattingService.FormatCurrency(cents, True, Nothing, True)
-            Dim itemTemplate = template("Item")
-            Dim items As New Text.StringBuilder()
+            GiftStoreConfirmation.Send(_sendGiftStoreConfirmationEmail, StandIn.FindRecord(order), Web.Language.LanguageManager.GetText("visShopConfirmation", "txtEmail_Subject"),
+                                       Not Web.Language.LanguageManager.UseAltLang)
+        End Sub
+    End Class
+
+    ''' <summary>
+    ''' A gift-store order's confirmation through the site's callback, with the e-mail settings and
+    ''' the order's confirmation fields: customer, booking number, delivery method and fee, the
+    ''' address its posted items go to, a row per item (Item_strItemDescription/Alt, OrderIH_intQty,
+    ''' OrderIH_intPriceInCents) and the total. The callback takes the site's own types for the
+    ''' settings and the fields, which this library cannot name; they are made by name from the
+    ''' callback's assembly.
+    ''' </summary>
+    Friend Module GiftStoreConfirmation
+        Public Function Send(callback As Payments.Web.GiftStoreConfirmationEmailSender, record As StandIn.OrderRecord, subject As String, isPrimary As Boolean) As EmailResult
+            Dim siteObject = Function(typeName As String) Activator.CreateInstance(callback.Method.Module.Assembly.GetTypes().First(Function(t) t.Name = typeName))
+            Dim settings As Object = siteObject("EmailSettings")
+            settings.ToAddress = record.CustomerEmail
+            settings.FromAddress = ConfigurationManager.AppSettings("EmailFromAddress")
+            settings.Name = ConfigurationManager.AppSettings("EmailDisplayName")
+            settings.Subject = subject
+            Dim items As New DataSet
+            Dim rows = items.Tables.Add("Table")
+            rows.Columns.Add("Item_strItemDescription")
+            rows.Columns.Add("Item_strItemDescriptionAlt")
+            rows.Columns.Add("OrderIH_intQty", GetType(Integer))
+            rows.Columns.Add("OrderIH_intPriceInCents", GetType(Integer))
             For Each item In record.GiftStoreConcessions
-                Dim delivery = record.Deliveries.First(Function(d) d.Code = item.DeliveryCode)
-                Dim description = HttpUtility.HtmlEncode(If(isPrimary, item.Description, item.DescriptionAlt) & If(item.IsGift, String.Format(" - {0} {1} <{2}>, {3}: {4}",
-                    Web.Language.LanguageManager.GetText("Cart", "GiftFor"), delivery.Name, delivery.Email, delivery.SenderName, delivery.GiftMessage), ""))
-                items.Append(Mailer.Fill(itemTemplate, New Dictionary(Of String, String) From {{"<ITEM_DESCRIPTION>", description}, {"<ITEM_QUANTITY>", CStr(item.Quantity)},
-                    {"<ITEM_PRICE>", money(item.PriceInCents)}, {"<ITEM_SUBTOTAL>", money(CLng(item.Quantity) * item.PriceInCents)}}))
+                rows.Rows.Add(item.Description, item.DescriptionAlt, item.Quantity, item.PriceInCents)
             Next
             Dim posted = record.Deliveries.FirstOrDefault(Function(d) record.GiftStoreConcessions.Any(Function(c) c.DeliveryCode = d.Code AndAlso Not c.IsElectronic))
             Dim method = StandIn.CinemaServer.Current.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
-            Dim body = Mailer.Fill(template("Main"), New Dictionary(Of String, String) From {
-                {"<ORDER_NAME>", HttpUtility.HtmlEncode(record.CustomerName)}, {"<BOOKING_NUMBER>", CStr(record.BookingNumber)}, {"<ORDER_ITEMS>", items.ToString()},
-                {"<ORDER_DELIVERY>", If(method Is Nothing, "", If(isPrimary, method.Description, method.DescriptionAlt))}, {"<ORDER_FREIGHT>", money(record.FreightInCents)},
-                {"<ORDER_DELIVERY_INFORMATION>", If(posted Is Nothing, "", Mailer.Fill(template(Path.Combine("DeliveryInfo", "Standard")), New Dictionary(Of String, String) From {{"<ORDER_SHIPPING>",
-                    String.Join("<br />", {posted.Name, posted.Address1, posted.Address2, posted.Postcode & " " & posted.Town, posted.Country}.Where(Function(line) Not String.IsNullOrWhiteSpace(line)).Select(AddressOf HttpUtility.HtmlEncode))}}))},
-                {"<ORDER_TOTAL>", money(StandIn.OrderTotalInCents(record))}})
-            Mailer.Send(record.CustomerEmail, Web.Language.LanguageManager.GetText("visShopConfirmation", "txtEmail_Subject"), body)
-        End Sub
-    End Class
+            Dim fields As Object = siteObject("GiftStoreConfirmationFields")
+            fields.CustomerName = record.CustomerName
+            fields.OrderNumber = record.BookingNumber.Value
+            fields.BookingNumber = record.BookingNumber.Value
+            fields.BillingPhone = record.CustomerPhone
+            fields.Delivery = If(method Is Nothing, "", If(isPrimary, method.Description, method.DescriptionAlt))
+            Dim cinema = StandIn.CinemaServer.Current.FindCinema(record.CinemaId)
+            fields.Cinema = If(isPrimary, cinema.Name, cinema.NameAlt)
+            fields.ShippingAddress = If(posted Is Nothing, "", String.Join("<br />", {posted.Name, posted.Address1, posted.Address2, posted.Postcode & " " & posted.Town, posted.Country}.
+                Where(Function(line) Not String.IsNullOrWhiteSpace(line)).Select(AddressOf HttpUtility.HtmlEncode)))
+            fields.Items = items
+            fields.Freight = record.FreightInCents
+            fields.Total = StandIn.OrderTotalInCents(record)
+            Return callback(settings, fields, If(isPrimary, "1", "2"))
+        End Function
+    End Module
 
     ''' <summary>Sends the site's e-mails through its mail settings (a pickup folder here).</summary>
     Friend Module Mailer

@@ -33,7 +33,7 @@ Namespace Payments.Web
     ''' <summary>
     ''' Completes an order paid at the external gateway: the token must be the reference of a payment
     ''' the gateway took for the user session's order, which then covers it; the order is committed
-    ''' and its confirmation e-mail sent.
+    ''' and its confirmation e-mail sent (a gift-store order's through the site's callback).
     ''' </summary>
     Public Class PaymentFinishService
         Private ReadOnly _configurationService As IConfigurationService
@@ -72,7 +72,10 @@ Namespace Payments.Web
             End If
             result.PaymentSucceeded = True
             result.VistaBookingNumber = legacyOrder.VistaBookingNumber
-            If _configurationService.SendBookingConfirmationEmails Then
+            If _configurationService.SendBookingConfirmationEmails AndAlso order.IsOnlineShopOrder Then
+                result.ConfirmationEmailSent = GiftStoreConfirmation.Send(SendGiftStoreConfirmationEmailFunc, StandIn.CinemaServer.Current.GetOrderHistory(order.CinemaId, result.VistaBookingNumber),
+                                                                          OnlineShopConfirmationEmailSubject, IsPrimaryLang) = EmailResult.SUCCESS
+            ElseIf _configurationService.SendBookingConfirmationEmails Then
                 Dim committed = _orderRepository.GetOrderHistory(order.CinemaId, result.VistaBookingNumber)
                 result.ConfirmationEmailSent = New ConfirmationEmail(committed, _formattingService, IsPrimaryLang).SendConfirmationEmail(Nothing, Nothing, False, False, Nothing)
             End If
