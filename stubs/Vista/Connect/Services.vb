@@ -897,14 +897,15 @@ Namespace Connect.Services
 
         ''' <summary>
         ''' Settles the order's totals before it is paid: the delivery fee of its delivery method when
-        ''' it holds gift-store items to post, else none. The order takes the new totals.
+        ''' it holds gift-store items to post, else none. The order takes its stored items and the new totals.
         ''' </summary>
         Public Sub FinaliseOrderBeforePayments(order As Order, orderVersionTracker As IClientOrderVersionTracker, isUnpaidBooking As Boolean) Implements IOrderConfirmService.FinaliseOrderBeforePayments
             Dim server = StandIn.CinemaServer.Current
             Dim record = server.GetOrder(order.UserSessionId)
             Dim method = server.DeliveryMethods.FirstOrDefault(Function(m) m.Code = record.DeliveryMethodCode)
-            record.FreightInCents = If(method IsNot Nothing AndAlso order.GiftStoreConcessions.Any(Function(c) Not c.IsElectronicallyDelivered), method.FeeInCents, 0)
+            record.FreightInCents = If(method IsNot Nothing AndAlso record.GiftStoreConcessions.Any(Function(c) Not c.IsElectronic), method.FeeInCents, 0)
             server.SaveOrder(record)
+            order.GiftStoreConcessions = record.GiftStoreConcessions.Select(AddressOf StandIn.ToGiftStoreConcession).ToList()
             order.FreightValueInCents = record.FreightInCents
             order.TotalPrice = StandIn.OrderTotalInCents(record)
             order.LastUpdatedTime = record.LastUpdated
@@ -948,9 +949,13 @@ Namespace Connect.Services
         Implements IOrderPaymentService
 
         Private ReadOnly _paymentFieldConfigurationService As IPaymentFieldConfigurationService
+        Private ReadOnly _configurationService As IConfigurationService
+        Private ReadOnly _formattingService As IFormattingService
 
-        Public Sub New(paymentFieldConfigurationService As IPaymentFieldConfigurationService)
+        Public Sub New(paymentFieldConfigurationService As IPaymentFieldConfigurationService, configurationService As IConfigurationService, formattingService As IFormattingService)
             _paymentFieldConfigurationService = paymentFieldConfigurationService
+            _configurationService = configurationService
+            _formattingService = formattingService
         End Sub
 
         Public Function CanSaveCardToWalletForOrder(order As Order) As Boolean Implements IOrderPaymentService.CanSaveCardToWalletForOrder
@@ -1022,7 +1027,8 @@ Namespace Connect.Services
 
         ''' <summary>
         ''' Completes an order that needs no payment page: one with nothing to pay, or paid with a
-        ''' wallet card. The order is booked and gets its booking number.
+        ''' wallet card. The order is booked and gets its booking number; its customer gets the booking
+        ''' confirmation e-mail, as when a paid order is completed.
         ''' </summary>
         Public Function CompleteOrderWithNonRedirectPayment(order As Order, cinema As Cinema, fields As ConfirmOrderFields, orderVersionTracker As IClientOrderVersionTracker, isPrimaryLanguage As Boolean) As OrderPaymentResult Implements IOrderPaymentService.CompleteOrderWithNonRedirectPayment
             Dim server = StandIn.CinemaServer.Current
@@ -1031,6 +1037,12 @@ Namespace Connect.Services
                 server.RecordPayment(order.UserSessionId, order.TotalPrice, fields.CardWalletToPayWith.CardType, fields.CardWalletToPayWith.MaskedCardNumber)
             End If
             order.BookingNumber = server.CompleteOrder(order.UserSessionId)
+            If _configurationService.SendBookingConfirmationEmails Then
+                Dim committed = New Repositories.DCEngine.OrderRepository().GetOrderHistory(order.CinemaId, order.BookingNumber.Value)
+                Call New Repositories.DCEngine.OrderTicketRepository().LoadTicketsForOrder(committed)
+                Call New Repositories.DCEngine.OrderConcessionRepository().LoadConcessionsForOrder(committed)
+                Call New Email.ConfirmationEmail(committed, _formattingService, isPrimaryLanguage).SendConfirmationEmail(Nothing, Nothing, False, False, Nothing)
+            End If
             Return New OrderPaymentResult With {.IsSuccessful = True}
         End Function
     End Class
