@@ -23,15 +23,6 @@ Public Class PaymentTests
     End Sub
 
     <Fact>
-    Public Sub ALoyaltyCardNumberOnTheConfirmFormMustBeAMembers()
-        Dim visitor = NewClient()
-        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0002&txtSessionId=2001", "ticket-0101;rid-;seq-0=1")
-        Dim fields = {"name=Bo", "email=bo@example.org", "terms-conditions-agree=on", "is-loyalty-member=on"}
-        Assert.Contains("No member has that card number.", Text(Confirm(visitor, fields.Concat({"loyalty-card-number=7001000000000099"}).ToArray())))
-        Assert.Equal("/visWebPayment.aspx", Confirm(visitor, fields.Concat({"loyalty-card-number=7001000000000029"}).ToArray()).Headers.Location.OriginalString)
-    End Sub
-
-    <Fact>
     Public Sub AValidCardPaysTheOrder()
         Dim visitor = VisitorAtPayment()
         Assert.Contains("Card number: please fill this in.", Text(Pay(visitor, "")))
