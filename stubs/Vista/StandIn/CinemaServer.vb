@@ -111,23 +111,22 @@ Namespace Global.StandIn
                     ConcessionItems.Add(concession)
                 Next
             Next
+            ' A promotion's or a loyalty programme's price of an item: its price, discount or amount off.
+            Dim itemPrice = Function(item As XElement) New PromotionItemData With {.ItemId = item.@id,
+                .PriceInCents = If(item.@price Is Nothing, CType(Nothing, Integer?), CInt(item.@price)),
+                .DiscountPercent = If(item.@discount Is Nothing, CType(Nothing, Decimal?), CDec(item.@discount)),
+                .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))}
             For Each promotion In data.<promotions>.<promotion>
                 Dim promotionData As New PromotionData With {.Code = promotion.@code, .CinemaId = promotion.@cinema, .ReportCode = promotion.@reportCode}
                 For Each item In promotion.<item>
-                    promotionData.Items.Add(New PromotionItemData With {.ItemId = item.@id,
-                        .PriceInCents = If(item.@price Is Nothing, CType(Nothing, Integer?), CInt(item.@price)),
-                        .DiscountPercent = If(item.@discount Is Nothing, CType(Nothing, Decimal?), CDec(item.@discount)),
-                        .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))})
+                    promotionData.Items.Add(itemPrice(item))
                 Next
                 Promotions.Add(promotionData)
             Next
             For Each program In data.<loyaltyPrograms>.<program>
                 Dim programData As New LoyaltyProgramData With {.ClubId = CInt(program.@club), .JoinItemId = program.@joinItem, .RenewItemId = program.@renewItem}
                 For Each item In program.<item>
-                    programData.MemberPrices.Add(New PromotionItemData With {.ItemId = item.@id,
-                        .PriceInCents = If(item.@price Is Nothing, CType(Nothing, Integer?), CInt(item.@price)),
-                        .DiscountPercent = If(item.@discount Is Nothing, CType(Nothing, Decimal?), CDec(item.@discount)),
-                        .PriceOffInCents = If(item.@priceOff Is Nothing, CType(Nothing, Integer?), CInt(item.@priceOff))})
+                    programData.MemberPrices.Add(itemPrice(item))
                 Next
                 LoyaltyPrograms.Add(programData)
             Next
