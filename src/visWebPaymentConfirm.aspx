@@ -82,6 +82,8 @@
         function SaveLoyaltyCheckboxState() {
             document.getElementById('txtLoyaltyMemberChecked').value = document.getElementById('chkLoyalty').checked;
         }
+        // The box's own onclick only posts back (Mono renders no wrapper for its other attributes): save its state first.
+        if (document.getElementById('chkLoyalty')) document.getElementById('chkLoyalty').addEventListener('click', SaveLoyaltyCheckboxState);
         function SaveMobileMakeSelected() {
             document.getElementById('txtSelectedMobileMake').value = document.getElementById('dropMobileMake').value;
         }
