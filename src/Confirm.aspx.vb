@@ -404,6 +404,10 @@ Public Class Confirm
         Else
             Dim selectedPaymentMethod As String = Request.Form("payment-method")
 
+            If selectedPaymentMethod Is Nothing Then
+                Exit Sub
+            End If
+
             If selectedPaymentMethod.Equals("vista-card-capture", StringComparison.OrdinalIgnoreCase) Then
                 fields.IsVistaHostedPayment = True
             ElseIf selectedPaymentMethod.Equals("pay-on-pickup", StringComparison.OrdinalIgnoreCase) Then
