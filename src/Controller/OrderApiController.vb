@@ -231,12 +231,12 @@ Public Class OrderApiController
     Dim membershipValidatedResponse = _thirdPartyMemberTicketValidationService.ValidateThirdPartyMemberTicket(validateRequest)
 
     ' In IncludedSeparateLine mode the fee is shown on its own line, so it is taken out of the
-    ' approved price. Only the first approval is adjusted, and the fee is subtracted once. For
-    ' example, an approved 1500 with a 150 fee returns 1350.
+    ' approved price. Only the first approval is adjusted, and the fee is subtracted once per
+    ' approved ticket. For example, an approved 1500 for 1 ticket with a 150 fee returns 1350.
     If _configurationService.TicketFeeDisplayMode = ETicketFeeDisplayMode.IncludedSeparateLine Then
       If membershipValidatedResponse.MemberTicketApprovals IsNot Nothing AndAlso membershipValidatedResponse.MemberTicketApprovals.Any() Then
         With membershipValidatedResponse.MemberTicketApprovals.FirstOrDefault()
-          .ApprovedPriceInCents = .ApprovedPriceInCents - ticketFeeInCents
+          .ApprovedPriceInCents = .ApprovedPriceInCents - ticketFeeInCents * .ApprovedQty
         End With
       End If
 

@@ -84,6 +84,7 @@ Public Class CartTests
         Dim approval = PostJson(visitor, "Api/Order/GetMemberTicketApproval/", ticket("SU424242", "3"))
         Assert.Contains("""IsPartialApproval"":true", approval)
         Assert.Contains("""ApprovedQty"":2", approval)
+        Assert.Contains("""ApprovedPriceInCents"":14000", approval)
         Dim badQuantity = visitor.PostAsync("Api/Order/GetMemberTicketApproval/", New StringContent(ticket("SU424242", "0"), Text.Encoding.UTF8, "application/json")).Result
         Assert.Equal("/visError.aspx", badQuantity.Headers.Location.OriginalString)
 

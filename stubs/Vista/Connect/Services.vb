@@ -1102,7 +1102,7 @@ Namespace Connect.Services
                     response.IsPartialApproval = True
                     response.MemberProviderMessage = String.Format(provider.LimitMessage, provider.MaxPerSession)
                 End If
-                response.MemberTicketApprovals.Add(New ThirdPartyMemberTickets.MemberTicketApproval With {.TicketTypeCode = ticket.TicketTypeCode, .ApprovedQty = approved, .ApprovedPriceInCents = provider.PriceInCents})
+                response.MemberTicketApprovals.Add(New ThirdPartyMemberTickets.MemberTicketApproval With {.TicketTypeCode = ticket.TicketTypeCode, .ApprovedQty = approved, .ApprovedPriceInCents = provider.PriceInCents * approved})
             Next
             Return response
         End Function

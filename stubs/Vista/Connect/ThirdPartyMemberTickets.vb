@@ -18,7 +18,7 @@ Namespace Connect.ThirdPartyMemberTickets
 
         Public Function MapMemberTicketToTicketData(memberTicket As MemberTicket, ticketType As SessionTicketType, approval As MemberTicketApproval, salesChannel As String) As IEnumerable(Of WebClient.TicketData) Implements IThirdPartyMemberTicketService.MapMemberTicketToTicketData
             Return {New WebClient.TicketData With {.TicketType = ticketType.TicketTypeCode, .Qty = approval.ApprovedQty,
-                .TicketDescription = ticketType.Description, .TicketDescriptionAlt = ticketType.DescriptionAlt, .TicketPriceCents = approval.ApprovedPriceInCents,
+                .TicketDescription = ticketType.Description, .TicketDescriptionAlt = ticketType.DescriptionAlt, .TicketPriceCents = approval.ApprovedPriceInCents \ approval.ApprovedQty,
                 .TotalTicketFeeInCents = ticketType.GetTotalTicketFeeAmountInCents(salesChannel), .AreaCategorySequenceNumber = ticketType.AreaCategorySequence,
                 .IsSeatAllocationOn = ticketType.IsAllocatableSeating, .MMCProviderName = memberTicket.MemberProviderName, .MemberTicketCardNumber = memberTicket.MemberCardNumber}}
         End Function
@@ -44,7 +44,7 @@ Namespace Connect.ThirdPartyMemberTickets
         Public Property TicketQuantity As Integer
     End Class
 
-    ''' <summary>How many tickets of a type the provider approves, at what price each.</summary>
+    ''' <summary>How many tickets of a type the provider approves, and what they cost together.</summary>
     Public Class MemberTicketApproval
         Public Property TicketTypeCode As String
         Public Property ApprovedQty As Integer
