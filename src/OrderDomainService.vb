@@ -27,6 +27,8 @@ Public Class OrderDomainService
             _logger.LogTrace("IT.OrderDomainService", "CancelOrder", String.Format("User initiated cancel of order {0}", webClientOrder.UserId))
         Else
             _logger.LogTrace("IT.OrderDomainService", "CancelOrder", "User initiated cancel of null order")
+            order = Nothing
+            Exit Sub
         End If
 
         Dim outcome As String = Nothing
@@ -93,6 +95,7 @@ Public Class OrderDomainService
                 ' Removing the last session cancels the whole order and reports OrderExpired.
                 If webClientOrder.Sessions.Count = 0 Then ' We've just removed the last session, so cancel the order.
                     CancelOrder(webClientOrder, order)
+                    orderHasChanged = False
                     sessionRemovalStatus = ExpiredSessionRemovalStatus.OrderExpired
                 Else
                     orderHasChanged = True
