@@ -108,8 +108,8 @@ Public MustInherit Class OrderPage
         Dim orderResponse = New norraNix.AjaxResponses.OrderUpdateAjaxResponse(Of T)() With {
               .response = ajaxResponse,
               .updatedOrderValues = New UpdatedOrderValues() With {
-                .bookingFeeInCents = order.BookingFeeInCents,
-                .orderTotalInCents = order.TotalPrice,
+                .bookingFeeInCents = If(order IsNot Nothing, order.BookingFeeInCents, Nothing),
+                .orderTotalInCents = If(order IsNot Nothing, order.TotalPrice, Nothing),
                 .lastUpdatedTime = If(order IsNot Nothing, norraNix.WebFormsOrderVersionTracker.SerializeDate(order.LastUpdatedTime), Nothing)
               }
         }
