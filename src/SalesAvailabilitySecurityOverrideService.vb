@@ -11,6 +11,6 @@ Public Class SalesAvailabilitySecurityOverrideService
 		End Sub
 
 		Public Function IsAdminAccess() As Boolean Implements ISalesAvailabilitySecurityOverrideService.IsAdminAccess
-			Return _request("AdminWayAround") = "Y"
+			Return _request.IsLocal AndAlso _request("AdminWayAround") = "Y"
 		End Function
 	End Class
