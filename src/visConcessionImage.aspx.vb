@@ -65,14 +65,13 @@ Partial Public Class visConcessionImage
     Private Sub LoadText()
 
         Dim dsData As DataSet
-        Dim objDS As Vista.Connect.WebClient.DataServices
+        Dim objDS As Vista.Connect.WebClient.DataServices = Nothing
         Dim strError As String = Nothing
 
         Try
             objDS = visUtilities.GetDataServices()
             If mstrCinemaID <> "" And mstrItemID <> "" Then
                 dsData = objDS.GetConcessionItemDetail(mstrCinemaID, mstrItemID, visConfigSettings.VistaClientID, strError)
-                objDS.Dispose()
                 If dsData.Tables.Count > 0 Then
                     If dsData.Tables(0).Rows.Count > 0 Then
                         If mstrCurrentLang = "2" Then
@@ -89,6 +88,11 @@ Partial Public Class visConcessionImage
             End If
 
         Catch ex As Exception
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString, className & " - LoadText", visUtilities.GetDBAppId())
+        Finally
+            If objDS IsNot Nothing Then
+                objDS.Dispose()
+            End If
         End Try
 
     End Sub
