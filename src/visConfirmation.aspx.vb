@@ -202,7 +202,7 @@ Partial Public Class visConfirmation
 
 #Region "Helper Methods"
     Private Sub LoadPageRequestValues()
-        If String.IsNullOrEmpty(Request("cinemaid")) AndAlso String.IsNullOrEmpty(Request("bookingnumber")) Then
+        If String.IsNullOrEmpty(Request("cinemaid")) OrElse String.IsNullOrEmpty(Request("bookingnumber")) Then
             Throw New Exception("Missing request fields to identify the order.")
         End If
         Me.txtCinemaID.Value = Request("cinemaid")
