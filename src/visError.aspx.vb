@@ -97,7 +97,7 @@ Public Class visError
                         lblError.InnerText = Global.InternetTicketing.Infrastructure.Localisation.ErrorPage.ConnectorCommError
                         ' The <CONTACT> token in the localised text is replaced with the Contact
                         ' query-string value.
-                        If lblError.InnerText.IndexOf("<CONTACT>") > 0 Then
+                        If lblError.InnerText.IndexOf("<CONTACT>") >= 0 Then
                             ' replace the token with the contact details
                             lblError.InnerText = lblError.InnerText.Replace("<CONTACT>", Nz(Request.QueryString("Contact"), ""))
                         End If
