@@ -134,6 +134,11 @@ Partial Public Class visLtyPurchaseRewardsKiosk
             mbrNos(1) = visConfigSettings.LoyaltyDefaultClubID
         End If
 
+        If mobjOrder Is Nothing Then
+            DisplayError(InternetTicketing.Infrastructure.Localisation.LoyaltyRewardShop.UnexpectedPageError)
+            Exit Sub
+        End If
+
         mobjOrder.ClientClass = ConfigurationManager.AppSettings("ClientClass")
         Dim defaultLoyaltyMemberIndex As Integer
         mobjOrder.ValidateLoyaltyMember(Vista.Connect.WebClient.Order.ValidateLoyaltyMemberMode.Kiosk,
@@ -436,7 +441,8 @@ Partial Public Class visLtyPurchaseRewardsKiosk
 
 
         Catch ex As Exception
-
+            _logger.LogMessage("Failed to bind reward group")
+            _logger.LogException(ex)
         End Try
     End Sub
 
@@ -462,7 +468,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
                     mlkbRewardGroup.ID = "ibtnRewardGroup_" & e.Item.DataItem("RecogType").ToString
 
                     mlkbRewardGroup.Text = e.Item.DataItem("RecogType").ToString
-                    mlkbRewardGroup.Attributes.Add("onclick", "return ItemGroupClicked('" & TableID & "', '" & strRecogType & "');")
+                    mlkbRewardGroup.Attributes.Add("onclick", "return ItemGroupClicked('" & TableID & "', '" & HttpUtility.JavaScriptStringEncode(strRecogType) & "');")
 
                     mlkbRewardGroup.Visible = True
                     divRewardGroupButtons.Controls.Add(mlkbRewardGroup)
