@@ -147,6 +147,7 @@ Public Class visOrderInProgress
                 Return
             End If
         Catch
+            mblnErr = True
         End Try
     End Sub
 
@@ -168,7 +169,7 @@ Public Class visOrderInProgress
         For Each strKey As String In Request.QueryString.Keys
             strCommand.Append(strKey)
             strCommand.Append("=")
-            strCommand.Append(Request.QueryString.GetValues(strKey).GetValue(0))
+            strCommand.Append(Server.UrlEncode(CStr(Request.QueryString.GetValues(strKey).GetValue(0))))
             strCommand.Append("&")
         Next
         ' Drops the trailing "&". With no query keys it drops the lone "?" instead, giving an
