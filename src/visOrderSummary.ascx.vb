@@ -629,9 +629,9 @@ Partial Public Class visOrderSummary
                 ' OrderI_intPriceInCents with no points, and DiscountQty is charged at
                 ' DiscountPrice and DiscountPointsCost. For example, 5 ordered with 2 discounted
                 ' give a row of 3 and a row of 2.
-                If oC.OrderI_intQty - oC.DiscountQty > 0 Then
+                If oC.OrderI_intQty - If(oC.ApplyDiscount, oC.DiscountQty, 0) > 0 Then
                     Row = dt.NewRow()
-                    Dim iTempQty As Integer = oC.OrderI_intQty - oC.DiscountQty
+                    Dim iTempQty As Integer = oC.OrderI_intQty - If(oC.ApplyDiscount, oC.DiscountQty, 0)
                     If CurrentLanguage = "2" Then
                         Row("ItemDescription") = iTempQty & " " & oC.Item_strItemDescriptionAlt
                     Else
@@ -644,8 +644,8 @@ Partial Public Class visOrderSummary
                     dt.Rows.Add(Row)
                 End If
 
-                ' The discounted units get a row only when ApplyDiscount is set. When DiscountQty
-                ' is above 0 without ApplyDiscount, those units appear in neither row.
+                ' The discounted units get a row only when ApplyDiscount is set. Without
+                ' ApplyDiscount, every unit is in the first row at OrderI_intPriceInCents.
                 If oC.ApplyDiscount And oC.DiscountQty > 0 Then
                     Row = dt.NewRow()
                     Dim iTempQty As Integer = oC.DiscountQty
@@ -734,9 +734,7 @@ Partial Public Class visOrderSummary
                 ibtnDelete.Attributes.Add("SessionId", rowView("SessionId"))
                 ' Holds the client ID of this session's row container.
                 ibtnDelete.Attributes.Add("RowId", htmlSessionRow.ClientID)
-                ibtnDelete.Attributes.Add("onclick", "document.getElementById('txtOrderModified').value = 'Y';")
-
-                ibtnDelete.Attributes.Add("onclick", "DisableFormImageButtons();" & Me.Parent.Page.ClientScript.GetPostBackEventReference(ibtnDelete, Nothing) & ";")
+                ibtnDelete.Attributes.Add("onclick", "document.getElementById('txtOrderModified').value = 'Y';" & "DisableFormImageButtons();" & Me.Parent.Page.ClientScript.GetPostBackEventReference(ibtnDelete, Nothing) & ";")
                 AddHandler ibtnDelete.Click, AddressOf ibtnDelete_Click
 
                 ' Mono keeps looking controls up under the IDs they had at the first FindControl;

@@ -46,6 +46,7 @@
         <input type="hidden" id="txtCinEmailFromAddress" runat="server" />
         <input type="hidden" id="txtCinEmailCopyAddress" runat="server" />
         <input type="hidden" id="txtDateOrderChanged" runat="server" />
+        <input type="hidden" id="txtOrderModified" name="txtOrderModified" value="N" />
         <input type="hidden" id="txtCancelClick" runat="server" />
         <input type="hidden" id="txtSelectedMobileMake" runat="server" />
         <input type="hidden" id="txtLoyaltyMemberChecked" runat="server" />
