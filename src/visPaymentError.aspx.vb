@@ -48,6 +48,7 @@ Partial Class visPaymentError
             ' request.
             If Not IsPostBack AndAlso _maxPaymentAttemptsService.IsMaxPaymentAttemptsExceeded(_webClientOrder.UserId) Then
                 CancelOrder()
+                InitClassLevelVariables()
                 RedirectToExceedErrorPage()
                 Return
             End If
@@ -254,8 +255,6 @@ Partial Class visPaymentError
             strAttributeCode = strTicketTypeCodes(2)
 
             objDS = objWebClient.GetTicketTypeDetail(strTicketType, CInt(strPriceCode), strAttributeCode, strStatus)
-            'Close the connection to the web service
-            objWebClient.Dispose()
 
             If objDS Is Nothing Then
                 ticketName = ""
@@ -275,6 +274,9 @@ Partial Class visPaymentError
             End If
         Catch
             Return ""
+        Finally
+            'Close the connection to the web service
+            objWebClient.Dispose()
         End Try
 
     End Function

@@ -54,7 +54,7 @@ Public Class FinishTests
         For attempt = 1 To 3
             Pay(declined, "4111111111111112")
         Next
-        Assert.StartsWith("/visError.aspx?AltMessage=MaxPaymentAttempts", declined.GetAsync(ErrorPage).Result.Headers.Location.OriginalString)
+        Assert.Equal("/visError.aspx?AltMessage=MaxPaymentAttempts&visLang=1", declined.GetAsync(ErrorPage).Result.Headers.Location.OriginalString)
     End Sub
 
     <Fact>
