@@ -238,6 +238,7 @@ Public Class visPaymentFinishCommon
                                 sTicketList = sTicketList & "|" & iAdultTickets & "|" & sTicketInfo & "|" _
                                     & visUtilities.FormatCcy(iAdultTickets * iSeatCount) & "|" & sSeatList
                             End If
+                            oOrderItems = New List(Of OrderedSeat)
                             If oCurrentSession.AllocatedSeating Then
                                 Dim sSeatData As String = ""
                                 Dim sSeatRowCode As String = ""
@@ -314,7 +315,7 @@ Public Class visPaymentFinishCommon
                     sbTicketOut.Append("|")
                     sbTicketOut.Append(visUtilities.FormatCcy(iAdultTickets * iSeatCount))
                     sbTicketOut.Append("|")
-                    sbTicketOut.Append((sSeatList & "|"))
+                    sbTicketOut.Append((visUtilities.ReadText("visPayment", CurrentLanguage, "lblTicketSeatsList", "") & " " & sSeatList).Trim & "|")
 
                     If lBookingFee > 0 Then
                         sbTicketOut.Append("|" & sBookingFee & "|" & visUtilities.FormatCcy(lBookingFee) & "||")
