@@ -54,6 +54,7 @@ Public Class visPost
 
     Private Sub Page_Init(sender As System.Object, e As System.EventArgs) Handles MyBase.Init
         InitializeComponent()
+        InitClassLevelVariables()
         PageTitle.Text = ReadText("visCommon", mstrCurrentLang, "WebSiteTitle", "")
 
     End Sub
