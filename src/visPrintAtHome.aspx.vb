@@ -92,6 +92,7 @@ Public Class visPrintAtHome
             If blnValidated Then
                 objDocument.DrawToWeb()
             Else
+                strError = "No PDF document was created for the current session."
                 ClientErrorMgr(-1, strError, className & " - Page_Load", mstrConfigUtilAppID)
                 mblnUnexpectedErr = True
             End If
