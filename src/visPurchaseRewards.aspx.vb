@@ -329,9 +329,9 @@ Partial Public Class visPurchaseRewards
                             End If
 
                             If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
-                                Response.Redirect(ConfigurationManager.AppSettings("CartNewSessionURL") & "?visLang=" & mstrCurrentLang)
+                                redirectStr = ConfigurationManager.AppSettings("CartNewSessionURL") & "?visLang=" & mstrCurrentLang
                             Else
-                                Response.Redirect(ConfigurationManager.AppSettings("CartNewSessionURL"))
+                                redirectStr = ConfigurationManager.AppSettings("CartNewSessionURL")
                             End If
 
                             Exit Sub
@@ -340,9 +340,9 @@ Partial Public Class visPurchaseRewards
                 End If
 
                 If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
-                    Response.Redirect(ConfigurationManager.AppSettings("CartNewSessionURL") & "?visLang=" & mstrCurrentLang)
+                    redirectStr = ConfigurationManager.AppSettings("CartNewSessionURL") & "?visLang=" & mstrCurrentLang
                 Else
-                    Response.Redirect(ConfigurationManager.AppSettings("CartNewSessionURL"))
+                    redirectStr = ConfigurationManager.AppSettings("CartNewSessionURL")
                 End If
             Else
                 CancelOrder()
@@ -460,7 +460,8 @@ Partial Public Class visPurchaseRewards
         Dim Concession As Concession
         Dim deserializer As JavaScriptSerializer
         Dim RedeemableItems() As RedeemableItem
-        Dim DiscountedPrice, PointsUsed As Int64
+        Dim DiscountedPrice As Int64
+        Dim PointsUsed As Decimal
 
         strbJsonData.AppendLine("<script type=""text/javascript"">")
 

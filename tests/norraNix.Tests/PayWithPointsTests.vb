@@ -58,4 +58,15 @@ Public Class PayWithPointsTests
         Assert.Matches("var m_intPointsUsed = 0;", poorer.GetStringAsync(Page).Result)
     End Sub
 
+    <Fact>
+    Public Sub ChangingTheSessionTakesItOutOfTheOrder()
+        Dim visitor = MemberWithOrder("ann@club.example", "popcorn")
+        OrderTickets(visitor, "visSelectTickets.aspx?cinemacode=0001&txtSessionId=1002", "ticket-0001;rid-;seq-0=1")
+        Dim changed = PostBack(visitor, Page, visitor.GetStringAsync(Page).Result, "", "ibtnChangeSession.x=1", "ibtnChangeSession.y=1")
+        Assert.Equal("/?visLang=1", changed.Headers.Location.OriginalString)
+        Dim cart = GetPage(visitor, "OrderCart.aspx")
+        Assert.Contains("2 x Adult", cart)
+        Assert.DoesNotContain("1 x Adult", cart)
+    End Sub
+
 End Class
