@@ -480,6 +480,7 @@ Partial Public Class visSelectConcessions
         Try
             If Not _orderService.OrderConcessions(_order, _order.CurrentSessionId.Value) Then
                 LogError("OrderConcessions", "Could not save your order.")
+                Return False
             End If
 
             Return True
@@ -556,8 +557,11 @@ Partial Public Class visSelectConcessions
             ' This uses its own DataServices, disposed straight away, rather than the page's
             ' _dataServices.
             Dim dataServices As Vista.Connect.WebClient.DataServices = visUtilities.GetDataServices()
-            allowsLoyalty = dataServices.IsCinemaLoyaltyEnabled(mobjOrder.CinemaID)
-            dataServices.Dispose()
+            Try
+                allowsLoyalty = dataServices.IsCinemaLoyaltyEnabled(mobjOrder.CinemaID)
+            Finally
+                dataServices.Dispose()
+            End Try
 
             Cache.Insert(cacheKey, allowsLoyalty, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(30))
         End If
