@@ -543,8 +543,11 @@ Partial Public Class visSelectSeats
             bCinemaAllowsLoyalty = CBool(Cache(sCacheKey))
         Else ' Check and cache result for 30mins
             Dim dsData = visUtilities.GetDataServices
-            bCinemaAllowsLoyalty = dsData.IsCinemaLoyaltyEnabled(mobjOrder.CinemaID)
-            dsData.Dispose()
+            Try
+                bCinemaAllowsLoyalty = dsData.IsCinemaLoyaltyEnabled(mobjOrder.CinemaID)
+            Finally
+                dsData.Dispose()
+            End Try
             ' The expiry is sliding, so a cached value lives as long as it is read within every 30
             ' minutes. The cache is shared by all requests for that cinema id.
             Cache.Insert(sCacheKey, bCinemaAllowsLoyalty, Nothing, System.Web.Caching.Cache.NoAbsoluteExpiration, TimeSpan.FromMinutes(30))
@@ -801,12 +804,13 @@ Partial Public Class visSelectSeats
 
         ' This is true only when seats are both selected and ordered for this session.
         Dim isExpandGroupTicketArrangement = clientSession.SeatsSelected AndAlso clientSession.SeatsOrdered
-        _orderTicketDomainService.AddTicketsToOrder(New List(Of WebClient.TicketData) From {ticketData}, CInt(_session.SessionId), _cinema.ID, mobjOrder, isExpandGroupTicketArrangement)
 
         ' Reset any reservations from previous selections
         If clientSession.SeatsSelected AndAlso Not clientSession.SeatsOrdered Then
             ClearExisitngSeatReservationsForSession()
         End If
+
+        _orderTicketDomainService.AddTicketsToOrder(New List(Of WebClient.TicketData) From {ticketData}, CInt(_session.SessionId), _cinema.ID, mobjOrder, isExpandGroupTicketArrangement)
 
         ' If you are reserving a seat on the page then you must have a temporary transaction id
         If String.IsNullOrEmpty(mobjOrder.TransIdTemp) Then
