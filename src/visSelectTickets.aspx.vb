@@ -742,9 +742,9 @@ Partial Class visSelectTickets
         If Not _seatSelectionEnabled Then
             options.HideSeating = True
         Else
-            ' As written, seating is mandatory when seat selection is forced, or when the cinema
-            ' does not allow automatic seat allocation.
-            options.SeatingMandatory = Not (Not InternetTicketingConfigurationService.ForceSeatSelection AndAlso ' Don't make seating mandatory if its not being forced
+            ' Seating is mandatory only when seat selection is forced and the cinema does not
+            ' allow automatic seat allocation.
+            options.SeatingMandatory = Not (Not InternetTicketingConfigurationService.ForceSeatSelection OrElse ' Don't make seating mandatory if its not being forced
                 _cinemaService.CinemaAllowsAutomaticSeatAllocation(_cinema)) ' Don't make seating mandatory (even if seats are forced) if the cinema has enough seats in a row for the basket quantity
         End If
         BreadcrumbControl.Breadcrumb = New Breadcrumb(Breadcrumb.Step.Tickets, options)
@@ -1048,7 +1048,7 @@ Partial Class visSelectTickets
         End If
         txtCinemaId.EnableViewState = True
         txtSessionId.EnableViewState = True
-        If (Not String.IsNullOrEmpty(RequestCinemaId) OrElse Not String.IsNullOrEmpty(RequestSessionId)) Then
+        If Not String.IsNullOrEmpty(RequestCinemaId) Then
             txtCinemaId.Text = RequestCinemaId
             txtSessionId.Text = RequestSessionId
         ElseIf _order IsNot Nothing AndAlso _order.CinemaId <> "" Then

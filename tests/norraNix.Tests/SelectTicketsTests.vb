@@ -11,6 +11,7 @@ Public Class SelectTicketsTests
         Assert.Contains("1 x Child", page)
         Assert.Contains("Booking fee <span>kr 30.00", page)
         Assert.Contains("Total <span>kr 395.00", page)
+        Assert.Contains("2 x Adult", GetPage(client, "visSelectTickets.aspx?txtSessionId=1002"))
 
         OrderTickets(client, Session1002, "ticket-0003;rid-;seq-0=1")
         page = GetPage(client, Session1002)
