@@ -95,6 +95,7 @@ Partial Public Class visShop
     Private ReadOnly _logger As ILogger = DependencyModule.Kernel.Get(Of ILogger)()
 
     Private _hasValidationErrors As Boolean
+    Private _concessionsOrdered As Boolean
     Private _order As Vista.Connect.Order
     Private _orderVersionTracker As IClientOrderVersionTracker
     Private _giftStore As Vista.Connect.Cinema
@@ -223,9 +224,9 @@ Partial Public Class visShop
         Dim validationResult As ValidationResult(Of OrderErrors) = _orderValidationService.Validate(_order, _orderVersionTracker)
         If Not validationResult.IsValid Then
             Dim validationError As OrderErrors = validationResult.ValidationError
+            _hasValidationErrors = True
 
-            ' Only these two failures set the flag and produce a message. Any other invalid result
-            ' leaves the flag as it was.
+            ' Every invalid result sets the flag. Only these two failures produce a message.
             If validationError.MaxItemQuantityExceeded Then
                 PageData.ValidationErrors = String.Format(Localisation.Shop.ErrorMaxItem, validationError.MaxItemQuantity)
                 _hasValidationErrors = True
@@ -238,7 +239,8 @@ Partial Public Class visShop
 
         ' AndAlso means the order is never submitted once an error is flagged, including unknown
         ' item ids flagged in GetConcessionsFromPost.
-        Return Not _hasValidationErrors AndAlso _orderService.OrderGiftStoreConcessions(_order)
+        _concessionsOrdered = Not _hasValidationErrors AndAlso _orderService.OrderGiftStoreConcessions(_order)
+        Return _concessionsOrdered
     End Function
 
     Private Function LoadGiftStoreOrder() As Vista.Connect.Order
@@ -304,7 +306,7 @@ Partial Public Class visShop
     Private Sub btnShopCheckout_Click(sender As Object, e As EventArgs) Handles btnShopCheckout.ServerClick
         ' This handler runs after Page_Load, so the flag reflects the ordering attempt made in
         ' this same request.
-        If Not _hasValidationErrors Then
+        If _concessionsOrdered AndAlso Not _hasValidationErrors Then
             Response.Redirect(TicketingUrls.GetConfirmUrl(IsPrimaryLanguage))
         End If
     End Sub
