@@ -246,6 +246,7 @@ Public Class visTicketContents
             End If
 
         Catch ex As Exception
+            Vista.Connect.WebClient.DataServices.ClientErrorMgr(-1, ex.Message.ToString, className & " - GetTicketInfo", visUtilities.GetDBAppId())
         Finally
             ' Runs on every exit from the Try, including Return False, Exit Try and a swallowed
             ' exception, so the dataset and data service are always disposed.
