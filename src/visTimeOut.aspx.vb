@@ -35,11 +35,12 @@ Partial Class visTimeOut
                 CancelOrder()
             End If
 
-            SetButtonText()
-            TimeoutMessage = Timeout.TimeoutMessage
         Catch ex As Exception
             _logger.LogException(ex)
         End Try
+
+        SetButtonText()
+        TimeoutMessage = Timeout.TimeoutMessage
     End Sub
 
     Private Sub CancelOrder()
@@ -52,12 +53,12 @@ Partial Class visTimeOut
         Dim orderLastUpdatedTime = Me.OrderLastUpdatedTime()
 
         If _orderTimeoutService.IsOrderCancellableFromTimeout(inProgressOrder, orderLastUpdatedTime) Then
+            _orderCancellationService.CancelOrder(inProgressOrder.UserSessionId)
+        Else
             ' False lets the thread run on; CompleteRequest skips the later pipeline stages, but
             ' this Load handler still finishes, so the button text and message are still set.
             Response.Redirect(TicketingUrls.GetOrderCartUrl(OrderCartMessageModes.OrderTimedOut, IsPrimaryLanguage), False)
             Context.ApplicationInstance.CompleteRequest()
-        Else
-            _orderCancellationService.CancelOrder(inProgressOrder.UserSessionId)
         End If
     End Sub
 

@@ -1173,12 +1173,12 @@ Namespace Connect.Services
         Implements IOrderTimeoutService
 
         ''' <summary>
-        ''' True when the order has changed since the version the timed-out page showed (it has been
-        ''' worked on elsewhere and has its own time), so the cart shows it instead of it being
-        ''' cancelled; False without a version to compare.
+        ''' True unless the order has changed since the version the timed-out page showed (it has
+        ''' been worked on elsewhere and has its own time, so the cart shows it instead); True
+        ''' without a version to compare.
         ''' </summary>
         Public Function IsOrderCancellableFromTimeout(order As Order, orderLastUpdatedTime As Date?) As Boolean Implements IOrderTimeoutService.IsOrderCancellableFromTimeout
-            Return orderLastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.Value <> orderLastUpdatedTime.Value
+            Return Not (orderLastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.HasValue AndAlso order.LastUpdatedTime.Value <> orderLastUpdatedTime.Value)
         End Function
     End Class
 
