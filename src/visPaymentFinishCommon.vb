@@ -1662,6 +1662,7 @@ Public Class visPaymentFinishCommon
 
         'delete the pdf after email sent
         Try
+            tgtAttachments.ForEach(Sub(attachment) attachment.Dispose())
             ' In VB, Nothing compares equal to "", so no deletion is tried when no PDF name was
             ' set. Deletion errors are ignored and do not change the result.
             If tmpPDFName <> "" Then

@@ -818,6 +818,7 @@ Public Class visUtilities
 
             End If
         Finally
+            If objMailClient IsNot Nothing Then objMailClient.Dispose()
             SendMail = Success
 
         End Try
@@ -2817,6 +2818,7 @@ Public Class visUtilities
 
                         ' These four languages use a built-in CJK font instead of the truetypefont
                         ' file.
+                        IsDoubleByteText = False
                         Select Case UCase(TextAreaFontLanguage)
                             Case "SIMPLIFIED CHINESE"
                                 objPdfFont = ceTe.DynamicPDF.Font.SinoTypeSongLight
@@ -3151,7 +3153,7 @@ Public Class visUtilities
         Dim Value As String
 
         For Section = 0 To SalesData.Length - 1
-            Data = SalesData(Section).Split("=")
+            Data = SalesData(Section).Split(New Char() {"="c}, 2)
             For i = 0 To Data.Length - 1
 
                 If i = 0 Then
