@@ -222,7 +222,7 @@ Partial Public Class [Payment]
         orderMonitor.TimeLimit = _internetTicketingConfigurationService.OrderTimeLimitInSeconds
 
         countdownTimer.OrderTimeTracker = orderMonitor
-        countdownTimer.TimeoutUrl = TicketingUrls.GetTimeoutUrl(TimeoutPageModes.Timed, _userLanguageService.IsPrimaryLang(), _order.LastUpdatedTime.Value.ToString("o", CultureInfo.InvariantCulture))
+        countdownTimer.TimeoutUrl = TicketingUrls.GetTimeoutUrl(TimeoutPageModes.Timed, _userLanguageService.IsPrimaryLang(), _order.LastUpdatedTime.GetValueOrDefault().ToString("o", CultureInfo.InvariantCulture))
 
         countdownTimer.Visible = True
     End Sub
