@@ -332,8 +332,11 @@ Public Class visWebPayment3DSecurePay
             strVista3DSOutputFields = ""
             strVPCValue = ""
             '------------------------------------------------------------------------------------------------------------------------------
-            objWebParamsDS = objVistaDS.GetPayTypeBankService(mstrCardType, mstrCinemaID, strWebParamsMess)
-            objVistaDS.Dispose()
+            Try
+                objWebParamsDS = objVistaDS.GetPayTypeBankService(mstrCardType, mstrCinemaID, strWebParamsMess)
+            Finally
+                objVistaDS.Dispose()
+            End Try
 
             If objWebParamsDS Is Nothing Then
                 mblnError = True
