@@ -143,7 +143,7 @@ Public Class visWebPayment3DSecureWait
           If dsBankServices.Tables.Count > 0 Then
             If dsBankServices.Tables(0).Rows.Count > 0 Then
               objDR = dsBankServices.Tables(0).Rows(0)
-              If objDR("WebPay_strBankService") <> "" Or Not objDR("WebPay_strBankService") Is Nothing Then
+              If visUtilities.Nz(objDR("WebPay_strBankService"), "") <> "" Or Not objDR("WebPay_strBankService") Is Nothing Then
                 BankService = visUtilities.Nz(objDR("WebPay_strBankService"), "")
                 strError = visUtilities.Nz(objDR("WebPay_strVista3DSReturnFields"), "")
               End If
