@@ -1817,8 +1817,7 @@ Public Class visWebPaymentConfirm
                             'now retrieve the required bank
                             drBankService = ds.Tables(0).Rows(0)
 
-                            If drBankService("WebPay_strBankService") <> "" Or _
-                              drBankService("WebPay_strBankService") IsNot Nothing Then
+                            If CStr(Nz(drBankService("WebPay_strBankService"), "")) <> "" Then
 
                                 'Use this to update card payment object - 
                                 strPayBank = CStr(drBankService("WebPay_strBankService"))
