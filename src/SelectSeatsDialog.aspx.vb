@@ -205,7 +205,7 @@ Public Class SelectSeatsDialog
     ''' </summary>
     Private Function UpdateSeats() As Boolean
         'If the seat list has changed
-        If Not String.IsNullOrWhiteSpace(txtSeatInfo.Value) Then            ' this is so it is only run with one user if it is run on two tabs - possible fix for bug VB-9050
+        If Not String.IsNullOrWhiteSpace(txtSeatInfo.Value) Then            ' this is so it is only run with one user if it is run on two tabs
 
             Dim seats As String
             ' A trailing "|" is always appended before the value goes to SetSelectedSeats, so a
@@ -358,33 +358,31 @@ Public Class SelectSeatsDialog
         objSeatPlan.InvalidAreaSelectedMsg = Localisation.SelectSeats.ValidationInvalidArea
         objSeatPlan.PartiallySelectedSofaMsg = Localisation.SelectSeats.ValidationFillSofa
 
-        ' Settings for single gaps between seats - NCS-5410
+        ' Settings for single gaps between seats
         objSeatPlan.AllowSingleSeatBetweenSeats = InternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeats
         objSeatPlan.AllowSingleSeatBetweenSeatsMsg = Localisation.SelectSeats.ValidationSingleGap
         objSeatPlan.AllowSingleSeatGapFromAisle = InternetTicketingConfigurationService.AllowSeatGapBetweenChosenSeatsAndEndOfRow
         objSeatPlan.AllowSingleSeatGapFromAisleMsg = Localisation.SelectSeats.ValidationSingleGap
-        ' NCS-5410
         objSeatPlan.AllowSingleSeatGapFromSoldSeats = InternetTicketingConfigurationService.AllowSeatGapBetweenSoldAndChosenSeats
         objSeatPlan.AllowSingleSeatGapFromSoldSeatsMsg = Localisation.SelectSeats.ValidationSingleGapSold
 
         ' The setting is upper-cased before comparing, so "y" and "Y" both enable it.
         objSeatPlan.SpecialSeatsFollowLogic = Nz(System.Configuration.ConfigurationManager.AppSettings("specialSeatsFollowLogic"), "N").ToString.ToUpper = "Y"
 
-        ' Brought in from cinema - NCS-4734
+        ' Brought in from cinema
         objSeatPlan.ShowWheelchairSeats = Not _webSeatingSettings.DisplayWheelchairSeatsAsSold
         objSeatPlan.AllowWheelchairSeatPurchase = _webSeatingSettings.AllowWheelchairSeatPurchase
-        ' NCS-5482 - Inverting the setting so as to avoid confusion. The setting now says "Do we allow companion only purchases?",
+        ' Inverting the setting so as to avoid confusion. The setting now says "Do we allow companion only purchases?",
         ' whereas it used to say "Do wheelchairs have to have companions?". Hence more confusion as you can already NOT purchase
         ' a companion without purchasing a wheelchair.
         objSeatPlan.RequireWheelchairToPurchaseCompanionSeat = Not _webSeatingSettings.AllowPurchaseOfCompanionSeatWithoutWheelchairSeat
         objSeatPlan.RequireWheelchairToPurchaseCompanionSeatMsg = Localisation.SelectSeats.ValidationRequireWheelchairToBuyCompanionSeat
         objSeatPlan.WarnCompanionSeatsRemovedWithWheelchairMsg = Localisation.SelectSeats.WarnCompanionSeatsRemovedWithWheelchair
 
-        ' Warn When Purchasing CompanionSeat Without Wheelchair Seat - NCS-1808 NCS-5692
+        ' Warn When Purchasing CompanionSeat Without Wheelchair Seat
         objSeatPlan.WarnCompanionSeatWithoutWheelchairSeat = _webSeatingSettings.WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat
         objSeatPlan.WarnCompanionSeatWithoutWheelchairSeatMsg = Localisation.SelectSeats.WarnWhenPurchasingCompanionSeatWithoutWheelchairSeat
 
-        ' NCS-4656
         objSeatPlan.CreateLegacyCompanionSeats = _webSeatingSettings.CreateLegacyCompanionSeats
 
         objSeatPlan.MsgIncorrectNumOfSeatsSelected = Localisation.SelectSeats.ValidationNumberOfSeats
@@ -393,9 +391,7 @@ Public Class SelectSeatsDialog
         objSeatPlan.UnallocatedAreaSelected = Localisation.SelectSeats.ValidationUnallocatedArea
         objSeatPlan.SinglePartiallyFilledSofa = Localisation.SelectSeats.ValidationSinglePartiallyFilledSofa
 
-        ' NCS-5615
         objSeatPlan.AreaCategoryNames = New Dictionary(Of String, String)
-        ' NCS-5612 & NCS-5615
         objSeatPlan.ChangeAreaGeneric = Localisation.SelectSeats.ValidationChangeAreaGeneric
         objSeatPlan.ChangeAreaSpecific = Localisation.SelectSeats.ValidationChangeAreaSpecific
 
@@ -404,9 +400,7 @@ Public Class SelectSeatsDialog
         objSeatPlan.IncludeSeatName = InternetTicketingConfigurationService.IncludeSeatName
         objSeatPlan.IncludeRowDescription = InternetTicketingConfigurationService.IncludeRowDescription
 
-        ' NCS-6763
         objSeatPlan.ShowPlaceHolderSeatsStatus = _webSeatingSettings.ShowPlaceHolderSeatStatus
-        ' NCS-6734
         objSeatPlan.AllowPartSelectionUnusedSofas = InternetTicketingConfigurationService.AllowPartSeatSelectionForUnusedSofas
         objSeatPlan.AllowPartSelectionUsedSofas = InternetTicketingConfigurationService.AllowPartSeatSelectionForUsedSofas
 

@@ -1700,8 +1700,6 @@ Public Class visPaymentFinishCommon
 
         Dim rowSeatSeparator As String
 
-        'UP#3764 - VCM-990.
-        '
         'We need to be able to modify the rendering of the seat label that is displayed underneath
         'each ticket type i.e. 1 x Adult, Row M Seats 26 - 38. 
         'With this requirement, we want to be able to break the display of the row and seat details consistently with the rest of

@@ -208,7 +208,7 @@ Public Class visPost
     ''' </summary>
     Private Sub InitClassLevelVariables()
 
-        'CTIX-2117 - to get language from URL
+        'to get language from URL
         Try
             If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
 

@@ -138,7 +138,7 @@ Partial Public Class [Payment]
             Model.ValidationErrorMessage = PaymentUtilities.GetPaymentErrorTextFromResult(paymentResult)
             _logger.LogTrace("Payment.aspx", "Submit", String.Format("Payment failed for order {0} but retry attempts left - error {1}", _order.UserSessionId, Model.ValidationErrorMessage))
 
-            'TFS 10523 - update the error message based on the ErrorCode of the result, and also if payment is a duplicatepayment return a specific message for this.
+            'update the error message based on the ErrorCode of the result, and also if payment is a duplicatepayment return a specific message for this.
             'We can get a duplicate payment error if we allow retries for a payment that we have already attempted, but lost the wcf response to.
 
             SetPaymentNotSuccessfulMessage(paymentResult)
@@ -214,7 +214,7 @@ Partial Public Class [Payment]
     Private Sub SetupCountdownControl()
         If _order Is Nothing Then Return
 
-        'TFS 34621 - use last updated time instead of dateandtime when setting up the countdownTimer
+        'use last updated time instead of dateandtime when setting up the countdownTimer
         Dim orderMonitor As New OrderTimeTracker()
         If _order.LastUpdatedTime.HasValue Then
             orderMonitor.StartTime = _order.LastUpdatedTime.Value
