@@ -110,8 +110,8 @@ Public Class Confirm
     End Sub
 
     Private Sub EnsureOrderIsOkToEdit()
-        Dim expApi = _orderValidationService.Validate(_order, _orderVersionTracker)
-        Dim orderCartUrl = OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(expApi, IsPrimaryLanguage)
+        Dim validationResult = _orderValidationService.Validate(_order, _orderVersionTracker)
+        Dim orderCartUrl = OrderCartUrlHelper.GetOrderCartUrlFromOrderValidationResult(validationResult, IsPrimaryLanguage)
 
         If orderCartUrl IsNot Nothing Then
             Response.Redirect(orderCartUrl)

@@ -83,7 +83,7 @@ Public Class WebVPMClientUtility
         If Not String.IsNullOrEmpty(tempDisplayData) Then
             Try
                 Dim bankDisplayDataXml As New XmlDocument
-                Dim cmeDisplayDataBuilder As New StringBuilder
+                Dim displayDataBuilder As New StringBuilder
                 Dim rows As Integer = 0
                 Dim tempDate As DateTime
                 Dim isDate As Boolean
@@ -107,21 +107,21 @@ Public Class WebVPMClientUtility
                     ' The table opens before the first row and closes after the last, so no items
                     ' give an empty string.
                     If rows = 0 Then
-                        cmeDisplayDataBuilder.AppendFormat("<table class=""{0}"">", tableCSS)
+                        displayDataBuilder.AppendFormat("<table class=""{0}"">", tableCSS)
                     End If
-                    cmeDisplayDataBuilder.Append("<tr>")
-                    cmeDisplayDataBuilder.AppendFormat("<td class=""{0}"">{1}</td>", nameCSS, fieldName)
-                    cmeDisplayDataBuilder.AppendFormat("<td class=""{0}"">{1}</td>", valueCSS, fieldValue)
-                    cmeDisplayDataBuilder.Append("</tr>")
+                    displayDataBuilder.Append("<tr>")
+                    displayDataBuilder.AppendFormat("<td class=""{0}"">{1}</td>", nameCSS, fieldName)
+                    displayDataBuilder.AppendFormat("<td class=""{0}"">{1}</td>", valueCSS, fieldValue)
+                    displayDataBuilder.Append("</tr>")
                     rows = rows + 1
                     If rows = bankDisplayDataXml.DocumentElement.ChildNodes.Count Then
-                        cmeDisplayDataBuilder.Append("</table>")
+                        displayDataBuilder.Append("</table>")
                     End If
                 Next
 
-                result = cmeDisplayDataBuilder.ToString
+                result = displayDataBuilder.ToString
                 bankDisplayDataXml = Nothing
-                cmeDisplayDataBuilder = Nothing
+                displayDataBuilder = Nothing
             Catch ex As Exception
                 ' Any failure gives an empty string rather than a partial table.
                 result = String.Empty

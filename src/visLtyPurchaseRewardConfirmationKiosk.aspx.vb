@@ -352,8 +352,8 @@ Partial Public Class visLtyPurchaseRewardConfirmationKiosk
             End If
 
             If purchaseManualRewardResponse.PurchaseSuccessful Then
-                Dim lcYLM = _restLoyaltyService.GetMember(userSessionID).LoyaltyMember
-                    lblRemainingPointsValue.Text = _loyaltyPointsSerice.GetDefaultPointsBalanceFormatted(lcYLM)
+                Dim loyaltyMember = _restLoyaltyService.GetMember(userSessionID).LoyaltyMember
+                    lblRemainingPointsValue.Text = _loyaltyPointsSerice.GetDefaultPointsBalanceFormatted(loyaltyMember)
 
                     'trigger a client side event to update the parent window with the new points balance
                     'but only if this is the standard UI (it is handled before redirect with kiosk mode cookies)

@@ -544,14 +544,14 @@ Public Class visPaymentFinishCommon
 
         ''payment panel settings
         'get the default Cinema Op workstation name
-        Dim icrProvider As InternetTicketing.Domain.Services.InternetTicketingConfigurationService = DependencyModule.Kernel.Get(Of InternetTicketing.Domain.Services.InternetTicketingConfigurationService)()
+        Dim ticketingConfigService As InternetTicketing.Domain.Services.InternetTicketingConfigurationService = DependencyModule.Kernel.Get(Of InternetTicketing.Domain.Services.InternetTicketingConfigurationService)()
 
         Dim paymentConfig As ICinemaPaymentSettings = DependencyModule.Kernel.Get(Of ICinemaPaymentSettings)()
 
         Dim displayPrintAtHome As Boolean
         Dim printAtHomeCfg As IPrintAtHomeSettings = DependencyModule.Kernel.Get(Of IPrintAtHomeSettings)()
 
-        Dim sWorkStationName As String = icrProvider.WorkstationName
+        Dim sWorkStationName As String = ticketingConfigService.WorkstationName
         If sWorkStationName = "" Then
             ' An empty name defaults to "WEBSERVER". With AppendCinemaIdForPayments the cinema ID
             ' follows after a space, for example "WEBSERVER 12".

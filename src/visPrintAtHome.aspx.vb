@@ -80,8 +80,8 @@ Public Class visPrintAtHome
             Dim sessionId As String = GetUserSessionID(Context)
 
             ' PaH may soon depend on the language of the individual ticket
-            Dim ewVouchers As Boolean = _printAtHomeSettings.BookingPrintFormat = PrintFormat.SinglePdf
-            Dim printStreamData As PrintStream = _orderPrintStreamRepository.GetTicketVoucherPrintStreamForUserSessionId(sessionId, ewVouchers)
+            Dim includeVouchers As Boolean = _printAtHomeSettings.BookingPrintFormat = PrintFormat.SinglePdf
+            Dim printStreamData As PrintStream = _orderPrintStreamRepository.GetTicketVoucherPrintStreamForUserSessionId(sessionId, includeVouchers)
 
             Dim pdfGenerator As New PrintAtHomePdfGenerator(_logger)
             Dim objDocument As Document = pdfGenerator.CreatePdf(strImageRootPath, _userLanguageService.GetUserLanguageContext, printStreamData)

@@ -2587,7 +2587,7 @@ Public Class visUtilities
         ' Bookmark properties and collection of documents (if processing multiple
         '    documents from xml data.
         Dim PrintAtHomeOrders As New ArrayList
-        Dim SalesInfophares As Hashtable
+        Dim SalesInfo As Hashtable
         Dim DigitalSignature As String = ""
         Dim UserPassword As String = ""
 
@@ -2620,11 +2620,11 @@ Public Class visUtilities
             objDoc = New ceTe.DynamicPDF.Document()
 
             ' Add DB derived information to document attributes
-            SalesInfophares = PrintAtHomeOrders.Item(0)
+            SalesInfo = PrintAtHomeOrders.Item(0)
             ' Title and author come from pdfTitle and pdfAuthor in the first order only. In
             ' preview both are "".
-            pdfInsertSalesData(SalesInfophares, "pdfTitle", PDFTitle)
-            pdfInsertSalesData(SalesInfophares, "pdfAuthor", PDFAuthor)
+            pdfInsertSalesData(SalesInfo, "pdfTitle", PDFTitle)
+            pdfInsertSalesData(SalesInfo, "pdfAuthor", PDFAuthor)
 
 
             objDoc.Creator = "visPrintAtHome.aspx"
@@ -2663,9 +2663,9 @@ Public Class visUtilities
             ' Drill down to the page node
             objPageNodeList = objXDoc.SelectNodes("pdf/page")
 
-            ' SalesInfophares is reused here: it first held order 0 for the document properties,
+            ' SalesInfo is reused here: it first held order 0 for the document properties,
             ' and now holds each order in turn.
-            For Each SalesInfophares In PrintAtHomeOrders
+            For Each SalesInfo In PrintAtHomeOrders
 
                 For i = 0 To objPageNodeList.Count - 1
 
@@ -2699,7 +2699,7 @@ Public Class visUtilities
                         ImagePath = pdfGetXMLString(objElementNode.Attributes("path").Value)
                         ' When the sales data has a value for this image id, it replaces the
                         ' template path. Paths are relative to Path.
-                        pdfInsertSalesData(SalesInfophares, ImageId, ImagePath)
+                        pdfInsertSalesData(SalesInfo, ImageId, ImagePath)
                         ImageFullPath = Path & ImagePath
                         ImageX = pdfGetXMLSingle(objElementNode.Attributes("x").Value)
                         ImageY = pdfGetXMLSingle(objElementNode.Attributes("y").Value)
@@ -2746,7 +2746,7 @@ Public Class visUtilities
                         End Try
 
                         ' Insert passed value into template area if it has been overwritten
-                        pdfInsertSalesData(SalesInfophares, BarcodeId, BarcodeValue)
+                        pdfInsertSalesData(SalesInfo, BarcodeId, BarcodeValue)
 
                         ' Get placeholder node and create barcode object from same
                         objBarcode = New ceTe.DynamicPDF.PageElements.BarCoding.Code39(BarcodeValue, _
@@ -2836,7 +2836,7 @@ Public Class visUtilities
 
                         ' Insert passed value into template area if it has been overwritten - may have been done in call to this custom
                         ' routine from the host or previous call.
-                        pdfInsertSalesData(SalesInfophares, TextAreaId, TextAreaValue)
+                        pdfInsertSalesData(SalesInfo, TextAreaId, TextAreaValue)
 
                         Try
                             TextAreaDelimeter = pdfGetXMLString(objElementNode.Attributes("delimeter").Value)
