@@ -44,7 +44,7 @@ Public MustInherit Class OrderPage
     End Sub
 
     Private Sub Page_Load(sender As Object, e As EventArgs) Handles Me.Load
-        '109484-useSlidingExpiration cannot ignore the timeout if set to true, this is to renew the expiration
+        'useSlidingExpiration cannot ignore the timeout if set to true, this is to renew the expiration
         'The useSlidingExpiration flag is the ASP.Net authentication ticket's default behaviour to renew the
         'cookie expiry and validity as long as the page is being accessed before the authentication ticket is 
         'validated by request which happens at AcquireRequestState (page pre InIt event).
@@ -320,7 +320,7 @@ Public MustInherit Class OrderPage
 
     Private Sub UpdateLoyaltySessionExpiry()
         If FormsAuthentication.CurrentUser IsNot Nothing AndAlso FormsAuthentication.CurrentUser.Identity.IsAuthenticated Then
-            '109484-set expiry on each request
+            'set expiry on each request
             Dim timeOutinSeconds = InternetTicketingConfigurationService.LoyaltyTimeoutInSeconds
             Dim newExpiration = LoyaltyMemberRepository.UpdateLoyaltySessionExpiry(UserSessionService.GetUserSessionId(), timeOutinSeconds)
 

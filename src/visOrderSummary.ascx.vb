@@ -108,9 +108,6 @@ Partial Public Class visOrderSummary
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    ''' <remarks>
-    ''' <para>P2-580 Web Enhancement</para>
-    ''' </remarks>
     Public Property ShowTotals() As Boolean
         Get
             Return mblnShowTotals
@@ -125,9 +122,6 @@ Partial Public Class visOrderSummary
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    ''' <remarks>
-    ''' <para>P2-580 Web Enhancement</para>
-    ''' </remarks>
     Public Property ShowButtons() As Boolean
         Get
             Return mblnShowButtons
@@ -142,9 +136,6 @@ Partial Public Class visOrderSummary
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    ''' <remarks>
-    ''' <para>P2-580 Web Enhancement</para>
-    ''' </remarks>
     Public Property AllowEdit() As Boolean
         Get
             Return mblnAllowEdit
@@ -159,9 +150,6 @@ Partial Public Class visOrderSummary
     ''' </summary>
     ''' <value></value>
     ''' <returns></returns>
-    ''' <remarks>
-    ''' <para>P2-826</para>
-    ''' </remarks>
     Public Property PageMode() As String
         Get
             ' The page mode is held as an Integer but exposed as a String. It must be set to the

@@ -878,7 +878,7 @@ Partial Public Class visSelectSeats
         Dim hasOrderedSeats As Boolean = False
         Dim hasOrderedTickets As Boolean = False
 
-        '3.1.21.6 Find the summary object for the first session within it.
+        'Find the summary object for the first session within it.
         Dim SessionOrderSummary = _order.Sessions.FirstOrDefault(Function(os) os.Id = CInt(_session.SessionId))
         ' At most one of the two flags is set. Both need all seats selected, and they differ on
         ' whether any seat was ordered.

@@ -1753,7 +1753,7 @@ Public Class visWebPaymentConfirm
             objPD.PaymentWSCode = strWorkstation
             objPD.HonourForceUnpaidFlag = False
 
-            'Defect 4323 adding zipcode to payment details
+            'adding zipcode to payment details
             'Only pass the zip code if it is not blank 
             If Not mstrZipCode Is Nothing And Not mstrZipCode = "" Then objPD.PaymentExtraParams.Add("zip_code", mstrZipCode)
 
