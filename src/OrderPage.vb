@@ -266,9 +266,9 @@ Public MustInherit Class OrderPage
             Exit Sub
         End If
 
-        Dim errors As ExpiredSessionRemovalStatus = _orderDomainService.ResetOrderForNewSession(webClientOrder, order)
+        Dim removalStatus As ExpiredSessionRemovalStatus = _orderDomainService.ResetOrderForNewSession(webClientOrder, order)
 
-        Select Case errors
+        Select Case removalStatus
 
             Case ExpiredSessionRemovalStatus.SessionExpired
                 order = LoadInProgressOrder()

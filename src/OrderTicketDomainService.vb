@@ -196,14 +196,14 @@ Public Class OrderTicketDomainService
             .Where(Function(t) t.CurrentBarcode = voucherCode) _
             .ToList()
 
-        Dim canRemoveTickets As String = Nothing
+        Dim outcome As String = Nothing
 
-        Dim ReturnCode As Integer = WebClientOrder.RemoveTickets(vouchersToRemove, canRemoveTickets, True)
+        Dim ReturnCode As Integer = WebClientOrder.RemoveTickets(vouchersToRemove, outcome, True)
 
         ' Any non-zero return code counts as failure, because VB treats a non-zero Integer as
         ' True.
         If ReturnCode Then
-            Throw New Exception(String.Format("RemoveTickets failed with return code: {0}, and outcome: {1}.", ReturnCode, canRemoveTickets))
+            Throw New Exception(String.Format("RemoveTickets failed with return code: {0}, and outcome: {1}.", ReturnCode, outcome))
         End If
 
         _orderRepository.ReloadOrder(order)

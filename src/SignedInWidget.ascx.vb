@@ -61,8 +61,8 @@ Public Class SignedInWidget
         If _formsAuthentication.CurrentUser.IsAuthenticated Then
             Dim currentLoyaltyMember = _currentLoyaltyMemberCacheService.GetCurrentLoyaltyMember()
             ' Clubs are matched by comparing string IDs with the member's numeric club id as text.
-            Dim clubName = _loyaltyClubDataService.GetAllClubs().FirstOrDefault(Function(c) c.ID = currentLoyaltyMember.CurrentClubId.ToString())
-            Dim clubNameToDisplay As String = clubName.GetPropertyInCorrectLang(_userLangService.IsAltLang(), Function(mc) mc.Name, Function(mc) mc.NameAlt)
+            Dim club = _loyaltyClubDataService.GetAllClubs().FirstOrDefault(Function(c) c.ID = currentLoyaltyMember.CurrentClubId.ToString())
+            Dim clubNameToDisplay As String = club.GetPropertyInCorrectLang(_userLangService.IsAltLang(), Function(mc) mc.Name, Function(mc) mc.NameAlt)
             widgetBlurbLabel.Text = String.Format(InternetTicketing.Infrastructure.Localisation.LoyaltySignIn.SignedInMessage, "<em>" & clubNameToDisplay & "</em>")
             ' Only the label differs between the two branches; the text box shows the member's
             ' username in both.

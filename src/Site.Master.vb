@@ -63,8 +63,8 @@ Partial Public Class Site
         viewModel.PrimaryLanguageCultureInfo = _configurationService.PrimaryLanguageCultureInfo
         viewModel.IsAltLang = Me.IsAltLang
         viewModel.CurrentUser = _formsAuthentication.CurrentUser
-        PopulateNavigationMenu(viewModel)
         PopulateFooter(viewModel)
+        PopulateNavigationMenu(viewModel)
 
         Return viewModel
     End Function
@@ -72,7 +72,7 @@ Partial Public Class Site
     ''' <summary>
     ''' This sets the footer for the selected site group.
     ''' </summary>
-    Private Sub PopulateNavigationMenu(model As InternetTicketingViewModel)
+    Private Sub PopulateFooter(model As InternetTicketingViewModel)
         model.Footer = _navigationMenuService.GetFooter(_selectedSiteGroup)
     End Sub
 
@@ -80,7 +80,7 @@ Partial Public Class Site
     ''' This sets the navigation menu. The selected site group name is read from the cookies
     ''' directly.
     ''' </summary>
-    Private Sub PopulateFooter(model As InternetTicketingViewModel)
+    Private Sub PopulateNavigationMenu(model As InternetTicketingViewModel)
         model.NavigationMenu = _navigationMenuService.GetNavigationMenu(NavigationMenuOption.Online, _selectedSiteGroup, IsAltLang)
         model.NavigationMenu.SiteGroups = _siteGroups.ToDictionary(Function(sg) sg.Name, Function(sg) sg.ID)
         model.NavigationMenu.SelectedSiteGroup = InternetTicketing.Infrastructure.SiteGroupHelpers.GetSelectedSiteGroupName(Request.Cookies)

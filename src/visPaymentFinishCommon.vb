@@ -82,10 +82,10 @@ Public Class visPaymentFinishCommon
         Dim sSMS_CinemaName As String = ""
         Dim dtSessionDate As DateTime = Today
         Dim sSMS_BodyText As String = ""
-        Dim iSeatCount As Long = 0
+        Dim lTicketPriceInCents As Long = 0
         Dim sCurrentTkt As String = ""
         Dim iCount As Integer = 0
-        Dim iAdultTickets As Integer = 0
+        Dim iGroupTicketCount As Integer = 0
         Dim iAllTickets As Integer = 0
 
         Dim sTicketList As String = ""
@@ -155,16 +155,16 @@ Public Class visPaymentFinishCommon
                     ' that appears again after another type starts a new group.
                     If k = 0 Then
                         'first ticket being processed
-                        iAdultTickets = 1
+                        iGroupTicketCount = 1
                         sCurrentTkt = oCurrentTkt.TicketType
                         If CurrentLanguage = "2" Then
                             sTicketInfo = oCurrentTkt.AltDescription
                         Else
                             sTicketInfo = oCurrentTkt.Description
                         End If
-                        ' iSeatCount holds the group's unit price in cents, so iAdultTickets *
-                        ' iSeatCount is the line total. Example: 3 × 1250 gives 3750.
-                        iSeatCount = oCurrentTkt.TicketPriceinCents
+                        ' lTicketPriceInCents holds the group's unit price in cents, so iGroupTicketCount *
+                        ' lTicketPriceInCents is the line total. Example: 3 × 1250 gives 3750.
+                        lTicketPriceInCents = oCurrentTkt.TicketPriceinCents
 
                         oOrderItems = New List(Of OrderedSeat)
 
@@ -196,7 +196,7 @@ Public Class visPaymentFinishCommon
                         End If
 
                         If oCurrentTkt.TicketType = sCurrentTkt Then
-                            iAdultTickets += 1
+                            iGroupTicketCount += 1
                             If oCurrentSession.AllocatedSeating Then
                                 Dim sSeatData As String = ""
                                 Dim sSeatRowCode As String = ""
@@ -232,11 +232,11 @@ Public Class visPaymentFinishCommon
                             sSeatList = sSeatList.Trim()
 
                             If sTicketList = "" Then
-                                sTicketList = iAdultTickets & "|" & sTicketInfo & "|" _
-                                    & visUtilities.FormatCcy(iAdultTickets * iSeatCount) & "|" & sSeatList
+                                sTicketList = iGroupTicketCount & "|" & sTicketInfo & "|" _
+                                    & visUtilities.FormatCcy(iGroupTicketCount * lTicketPriceInCents) & "|" & sSeatList
                             Else
-                                sTicketList = sTicketList & "|" & iAdultTickets & "|" & sTicketInfo & "|" _
-                                    & visUtilities.FormatCcy(iAdultTickets * iSeatCount) & "|" & sSeatList
+                                sTicketList = sTicketList & "|" & iGroupTicketCount & "|" & sTicketInfo & "|" _
+                                    & visUtilities.FormatCcy(iGroupTicketCount * lTicketPriceInCents) & "|" & sSeatList
                             End If
                             oOrderItems = New List(Of OrderedSeat)
                             If oCurrentSession.AllocatedSeating Then
@@ -258,8 +258,8 @@ Public Class visPaymentFinishCommon
                             Else
                                 sTicketInfo = oCurrentTkt.Description
                             End If
-                            iSeatCount = oCurrentTkt.TicketPriceinCents
-                            iAdultTickets = 1
+                            lTicketPriceInCents = oCurrentTkt.TicketPriceinCents
+                            iGroupTicketCount = 1
 
                         End If
 
@@ -289,14 +289,14 @@ Public Class visPaymentFinishCommon
             'output values to the string builder
             Dim sbTicketOut As New Text.StringBuilder
             ' With no tickets nothing is written, including the booking fee.
-            If iAdultTickets > 0 Then
+            If iGroupTicketCount > 0 Then
                 If sTicketList = "" Then
                     'StringBuilder (= ticketList is empty)
-                    sbTicketOut.Append(CStr(iAdultTickets))
+                    sbTicketOut.Append(CStr(iGroupTicketCount))
                     sbTicketOut.Append("|")
                     sbTicketOut.Append(sTicketInfo)
                     sbTicketOut.Append("|")
-                    sbTicketOut.Append(visUtilities.FormatCcy(iAdultTickets * iSeatCount))
+                    sbTicketOut.Append(visUtilities.FormatCcy(iGroupTicketCount * lTicketPriceInCents))
                     sbTicketOut.Append("|")
                     ' The trailing "|" closes this group's seat field. A following booking-fee
                     ' block opens with another "|", and the empty field between them becomes the
@@ -309,11 +309,11 @@ Public Class visPaymentFinishCommon
                     End If
                 Else
                     'include session info
-                    sbTicketOut.Append(sTicketList & "|" & iAdultTickets)
+                    sbTicketOut.Append(sTicketList & "|" & iGroupTicketCount)
                     sbTicketOut.Append("|")
                     sbTicketOut.Append(sTicketInfo)
                     sbTicketOut.Append("|")
-                    sbTicketOut.Append(visUtilities.FormatCcy(iAdultTickets * iSeatCount))
+                    sbTicketOut.Append(visUtilities.FormatCcy(iGroupTicketCount * lTicketPriceInCents))
                     sbTicketOut.Append("|")
                     sbTicketOut.Append((visUtilities.ReadText("visPayment", CurrentLanguage, "lblTicketSeatsList", "") & " " & sSeatList).Trim & "|")
 
@@ -1016,7 +1016,7 @@ Public Class visPaymentFinishCommon
 
             Dim sbTicketDetails As New Text.StringBuilder
             Dim sbTicketItemList As New Text.StringBuilder
-            Dim sbCommentDetails As New Text.StringBuilder
+            Dim sbConcessionDetails As New Text.StringBuilder
             Dim hshDynamicData As Hashtable
             Dim sEmailBody As String = ""
             Dim TmpResult As String = ""
@@ -1025,7 +1025,7 @@ Public Class visPaymentFinishCommon
             Dim ticketInfoArray As String()
             Dim iPos As Integer
             Dim alreadySent As Boolean = False
-            Dim commentInfoArray As String()
+            Dim concessionInfoArray As String()
 
             'Get client
             client = visUtilities.GetDataServices()
@@ -1090,22 +1090,22 @@ Public Class visPaymentFinishCommon
             End Try
 
 
-            commentInfoArray = ConcessionInfo.Split("|"c)
+            concessionInfoArray = ConcessionInfo.Split("|"c)
             iPos = 0
             Try
                 ' ConcessionInfo is read three fields at a time: quantity, description and total.
                 ' An empty string splits into a single element, so the loop does not run.
-                While iPos < commentInfoArray.GetUpperBound(0)
+                While iPos < concessionInfoArray.GetUpperBound(0)
                     If iPos <> 0 Then
-                        sbCommentDetails.Append("<br /> ")
+                        sbConcessionDetails.Append("<br /> ")
 
                     End If
-                    sbCommentDetails.Append(commentInfoArray(iPos) & " x ")
+                    sbConcessionDetails.Append(concessionInfoArray(iPos) & " x ")
                     iPos += 1
-                    sbCommentDetails.Append(commentInfoArray(iPos))
+                    sbConcessionDetails.Append(concessionInfoArray(iPos))
 
                     iPos += 1
-                    sbCommentDetails.Append(" (" & commentInfoArray(iPos) & ")")
+                    sbConcessionDetails.Append(" (" & concessionInfoArray(iPos) & ")")
                     iPos += 1
                 End While
             Catch
@@ -1125,7 +1125,7 @@ Public Class visPaymentFinishCommon
             hshDynamicData.Add("<SESS_PICKUPCOMMENTS>", PickupComments)
             hshDynamicData.Add("<SESS_TICKETDETAIL>", sbTicketDetails.ToString())
             hshDynamicData.Add("<SESS_TICKETTBL>", sbTicketItemList.ToString())
-            hshDynamicData.Add("<SESS_CONCDETAIL>", sbCommentDetails.ToString())
+            hshDynamicData.Add("<SESS_CONCDETAIL>", sbConcessionDetails.ToString())
             hshDynamicData.Add("<SESS_TKTVOUCHERSUSED>", TicketVoucherList)
 
             hshDynamicData.Add("<EML_DISPLAY_NAME>", EmailDisplayName)
@@ -1243,7 +1243,7 @@ Public Class visPaymentFinishCommon
         Dim intLineTotal As Integer
         Dim sbEmailBody As New StringBuilder
         Dim strBookingId As String = ""
-        Dim intBookingNum As String
+        Dim strTransNumber As String
         Dim strCinemaId As String
         Dim sessionList As New List(Of String)
         Dim SessionTicketList As List(Of OrderedTicket)
@@ -1291,16 +1291,16 @@ Public Class visPaymentFinishCommon
 
             strCinemaId = CType(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_strCinemaId"), ""), String)
             strCinOp = CType(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("Cinema_strName"), ""), String)
-            ' intBookingNum holds the trans number and strBookingId the booking number. Below they
+            ' strTransNumber holds the trans number and strBookingId the booking number. Below they
             ' are passed as TransNumber and BookingNumber respectively.
-            intBookingNum = CType(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_intVistaTransNumber"), 0), String)
+            strTransNumber = CType(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_intVistaTransNumber"), 0), String)
             strBookingId = CType(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_intVistaBookingNumber"), 0), String)
 
             Dim dsHashTable As New Hashtable
             dsHashTable.Add("<NAME>", OrderName)
             dsHashTable.Add("<EMAIL>", EmailToAddress)
             dsHashTable.Add("<EML_DISPLAY_NAME>", EmailDisplayName)
-            dsHashTable.Add("<ORDER_BOOKING>", intBookingNum)
+            dsHashTable.Add("<ORDER_BOOKING>", strTransNumber)
             dsHashTable.Add("<ORDER_BOOKINGID>", visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_strVistaBookingId"), ""))
             dsHashTable.Add("<ORDER_CINEMA>", strCinOp)
             dsHashTable.Add("<ORDER_BOOKINGFEE>", visUtilities.FormatCcy(CLng(visUtilities.Nz(OrderHistory.Tables(0).Rows(0).Item("OrderH_intBFeeValueinCents"), 0))))
@@ -1538,7 +1538,7 @@ Public Class visPaymentFinishCommon
             'send emails and return appropriate value
             Return PerformEmailSend(EmailToAddress:=EmailToAddress, EmailFromAddress:=EmailFromAddress, EmailDisplayName:=EmailDisplayName _
                                     , EmailCopyAddress:=EmailCopyAddress, EmailBody:=sbEmailBody.ToString(), EmailSubject:=EmailSubject _
-                                    , EmailCopySubject:=EmailCopySubject, UserId:=UserId, BookingNumber:=strBookingId, TransNumber:=intBookingNum _
+                                    , EmailCopySubject:=EmailCopySubject, UserId:=UserId, BookingNumber:=strBookingId, TransNumber:=strTransNumber _
                                     , CinemaName:=strCinOp, CurrentLanguage:=CurrentLanguage _
                                     , SendWithTicket:=(EnablePrintAtHome = "Y" AndAlso visUtilities.GetConfigurationService().SendPrintAtHomeTicketWithEmail), BasePath:=BasePath, OutboxPath:=OutboxPath)
         Catch ex As Exception
@@ -1709,17 +1709,17 @@ Public Class visPaymentFinishCommon
 
         SessionTicketList = New List(Of OrderedTicket)
 
-        Dim htransactionID As String, TicketInfoOut As String
+        Dim orderHistoryId As String, lookupInfo As String
 
-        htransactionID = wst.GetOrderHistoryID(CinemaId, TransNumber, String.Empty, TicketInfoOut)
+        orderHistoryId = wst.GetOrderHistoryID(CinemaId, TransNumber, String.Empty, lookupInfo)
 
 
-        Dim dsTickets As DataSet = wst.GetOrderConfirmationTicketListByHID(htransactionID, TicketInfoOut)
+        Dim dsTickets As DataSet = wst.GetOrderConfirmationTicketListByHID(orderHistoryId, lookupInfo)
 
-        Dim dsInventory As DataSet = wst.GetOrderConfirmationInventoryByHID(htransactionID, TicketInfoOut)
+        Dim dsInventory As DataSet = wst.GetOrderConfirmationInventoryByHID(orderHistoryId, lookupInfo)
         Dim dvInventory As DataView
 
-        Dim dsSeats As DataSet = wst.GetOrderConfirmationSeatDataByHID(htransactionID, TicketInfoOut)
+        Dim dsSeats As DataSet = wst.GetOrderConfirmationSeatDataByHID(orderHistoryId, lookupInfo)
 
         ' All three datasets are fetched before the data service is disposed.
         wst.Dispose()
@@ -1786,9 +1786,9 @@ Public Class visPaymentFinishCommon
                     ' Package items are priced as full-price units at list price plus discounted
                     ' units at price less discount. Example: qty 3, discount qty 1, price 500,
                     ' discount 200 gives 2 × 500 + 1 × 300 = 1300, added to the ticket total.
-                    Dim packageQty = (CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intQty"), 0)) - CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountQty"), 0))) * CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intPriceInCents"), 0))
-                    Dim discountQty = CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountQty"), 0)) * (CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intPriceInCents"), 0)) - CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountInCents"), 0)))
-                    ThisTicket.TotalPrice += (packageQty + discountQty)
+                    Dim fullPriceAmount = (CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intQty"), 0)) - CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountQty"), 0))) * CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intPriceInCents"), 0))
+                    Dim discountedAmount = CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountQty"), 0)) * (CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intPriceInCents"), 0)) - CInt(visUtilities.Nz(rowInvHistory.Item("OrderIH_intDiscountInCents"), 0)))
+                    ThisTicket.TotalPrice += (fullPriceAmount + discountedAmount)
                 Next
 
                 dvInventory = Nothing

@@ -458,14 +458,14 @@ Partial Public Class visPurchaseRewards
         Dim strbJsonData As New StringBuilder
         Dim Ticket As Ticket
         Dim Concession As Concession
-        Dim deserializer As JavaScriptSerializer
+        Dim serializer As JavaScriptSerializer
         Dim RedeemableItems() As RedeemableItem
         Dim DiscountedPrice As Int64
         Dim PointsUsed As Decimal
 
         strbJsonData.AppendLine("<script type=""text/javascript"">")
 
-        deserializer = New JavaScriptSerializer()
+        serializer = New JavaScriptSerializer()
 
         If OrderItems IsNot Nothing AndAlso OrderItems.Count > 0 Then
             ReDim RedeemableItems(OrderItems.Count - 1)
@@ -533,7 +533,7 @@ Partial Public Class visPurchaseRewards
             Next
 
             ' Set the JSON Object for all order items
-            strbJsonData.AppendFormat("var m_orderItemsJsonString = '{0}';", deserializer.Serialize(RedeemableItems))
+            strbJsonData.AppendFormat("var m_orderItemsJsonString = '{0}';", serializer.Serialize(RedeemableItems))
             strbJsonData.AppendLine()
 
         End If
@@ -629,7 +629,7 @@ Partial Public Class visPurchaseRewards
     ''' to payment.
     ''' </summary>
     Private Function GetNextPageUrl() As String
-        Dim AllocatedSeating, seatsAllocatedOk As Boolean
+        Dim AllocatedSeating, removeFrames As Boolean
         Dim sessionObject As Session
         Dim ticketObject As Ticket
         Dim blnSeatSelectionNeeded As Boolean
@@ -657,7 +657,7 @@ Partial Public Class visPurchaseRewards
             'redirect to select seats page for the session
             NewURL = visUtilities.GetSelectSeatsURL(mstrCurrentLang)
         Else
-            NewURL = visUtilities.GetPaymentPageURL(Request.ServerVariables("HTTP_REFERER"), visConfigSettings.DualLanguageMode, mstrCurrentLang, seatsAllocatedOk)
+            NewURL = visUtilities.GetPaymentPageURL(Request.ServerVariables("HTTP_REFERER"), visConfigSettings.DualLanguageMode, mstrCurrentLang, removeFrames)
         End If
 
         Return NewURL

@@ -527,15 +527,15 @@ Partial Public Class visSelectConcessions
             New Dictionary(Of String, Object)
 
         If Not _AlreadyChecked.ContainsKey("MemberHasItemsInOrderToDiscount") Then
+            Dim ticketsInOrder As ArrayList = Nothing
             Dim concessionsInOrder As ArrayList = Nothing
-            Dim titlesInOrder As ArrayList = Nothing
             Dim DiscountPoints As Boolean
 
-            DiscountPoints = mobjOrder.ItemsAvailableForLtyPointsDiscountPayment(concessionsInOrder, titlesInOrder)
+            DiscountPoints = mobjOrder.ItemsAvailableForLtyPointsDiscountPayment(ticketsInOrder, concessionsInOrder)
 
             If DiscountPoints Then
-                If (concessionsInOrder IsNot Nothing AndAlso concessionsInOrder.Count > 0) OrElse
-                    (titlesInOrder IsNot Nothing AndAlso titlesInOrder.Count > 0) Then
+                If (ticketsInOrder IsNot Nothing AndAlso ticketsInOrder.Count > 0) OrElse
+                    (concessionsInOrder IsNot Nothing AndAlso concessionsInOrder.Count > 0) Then
                     _AlreadyChecked.Add("MemberHasItemsInOrderToDiscount", True)
                     Return True
                 End If
@@ -578,8 +578,8 @@ Partial Public Class visSelectConcessions
     Private Shared Function GetPromotionItems(ByVal order As Vista.Connect.WebClient.Order) As List(Of Vista.Connect.Promotion)
 
         ' must return list of PromoItems, not use session cache because filtering may remove items not eligible for present order  
-        Dim promoCode As New List(Of Vista.Connect.Promotion)
-        ' may get 2 rows because one promocode may be used in multiple HOs
+        Dim promotions As New List(Of Vista.Connect.Promotion)
+        ' may get 2 rows because one promotions may be used in multiple HOs
         ' may get additional rows because promotion can apply to session(s) that are not of interest to current order
 
         Dim db As Vista.Connect.WebClient.DataServices = Nothing
@@ -618,7 +618,7 @@ Partial Public Class visSelectConcessions
 
                     ' Only the first row for each ItemId is kept. For example, 3 rows for item "X"
                     ' from two operators yield one promotion for "X".
-                    promoCode = (From promotion In promotionItems Group By promotion.ItemId Into g = Group Select g.FirstOrDefault()).ToList()
+                    promotions = (From promotion In promotionItems Group By promotion.ItemId Into g = Group Select g.FirstOrDefault()).ToList()
 
                 End If
             End If
@@ -632,7 +632,7 @@ Partial Public Class visSelectConcessions
             End If
         End Try
 
-        Return promoCode
+        Return promotions
 
     End Function
 

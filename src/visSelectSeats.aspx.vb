@@ -230,14 +230,14 @@ Partial Public Class visSelectSeats
         ' rebuilt in ReserveSeats and OrderTickets.
         Dim sSeatData = txtSeatInfo.Value & "|"
         Dim intResult As Integer
-        Dim sScratchFileName As String
+        Dim sOutcome As String
 
         ' Zero means success; the codes below map other results to messages.
-        intResult = mobjOrder.SetSelectedSeats(CInt(mobjOrder.CurrentSessionID), sSeatData, sScratchFileName)
+        intResult = mobjOrder.SetSelectedSeats(CInt(mobjOrder.CurrentSessionID), sSeatData, sOutcome)
         If intResult = 0 AndAlso CheckAllSessionSeatsAllocated() Then
             ' The order is persisted only when the call succeeded and the session reports its
             ' seats selected.
-            If (Not mobjOrder.PersistOrder(sScratchFileName)) Then Throw New Exception("Error persisting order. Outcome: " & sScratchFileName)
+            If (Not mobjOrder.PersistOrder(sOutcome)) Then Throw New Exception("Error persisting order. Outcome: " & sOutcome)
             Return True
 
         Else
@@ -571,15 +571,15 @@ Partial Public Class visSelectSeats
 
     Private Sub InitSeatingControl()
         Dim objSession As WebClient.Session = mobjOrder.Sessions.Session(CInt(_session.SessionId))
-        Dim sensureAreaHasTicket As Boolean = InternetTicketingConfigurationService.OnlyDisplayAreasWithTickets
+        Dim ensureAreaHasTicket As Boolean = InternetTicketingConfigurationService.OnlyDisplayAreasWithTickets
 
         ' In seat-first mode no ticket has been chosen yet, so areas are not filtered by tickets.
-        If _isSeatFirstOrder Then sensureAreaHasTicket = False
+        If _isSeatFirstOrder Then ensureAreaHasTicket = False
         Try
             Dim initData As visSeatingData.Theatre = objSession.GetSeatingModel(New Vista.Connect.WebClient.Services.Requests.GetLayoutDataRequest(False,
                                                                                                                                                   True,
                                                                                                                                                   IncludePrioritySeats(),
-                                                                                                                                                  sensureAreaHasTicket,
+                                                                                                                                                  ensureAreaHasTicket,
                                                                                                                                                   InternetTicketingConfigurationService.IncludeSeatName,
                                                                                                                                                   _isSeatFirstOrder,
                                                                                                                                                   True))
@@ -885,8 +885,8 @@ Partial Public Class visSelectSeats
         If SessionOrderSummary.HasSelectedAllSeats AndAlso SessionOrderSummary.HasOrderedAnySeats Then hasOrderedSeats = True
         If SessionOrderSummary.HasSelectedAllSeats AndAlso Not SessionOrderSummary.HasOrderedAnySeats Then hasOrderedTickets = True
 
-        Dim sessionId As String = UserSessionService.GetUserSessionId()
-        Dim loyaltyMemberContext As Vista.Connect.Loyalty.ILoyaltyMemberContext = FormsAuthentication.GetLoyaltyMemberContext(sessionId)
+        Dim userSessionId As String = UserSessionService.GetUserSessionId()
+        Dim loyaltyMemberContext As Vista.Connect.Loyalty.ILoyaltyMemberContext = FormsAuthentication.GetLoyaltyMemberContext(userSessionId)
 
         ' Same as above, we are trying to persuade this order to proceed with new data
         Dim orderTicketsStatus = _orderTicketDomainService.OrderTickets(_order, New List(Of WebClient.TicketData) From {ticketData}, _session, loyaltyMemberContext, _orderVersionTracker, _cinema, hasOrderedSeats, hasOrderedTickets)

@@ -429,22 +429,22 @@ Partial Class visSelectTickets
                                                                Next
                                                                Return False
                                                            End Function)
-        Dim loyaltyTabIndex As Integer = 1
         Dim thirdPartyMemberTabIndex As Integer = 1
+        Dim voucherTabIndex As Integer = 1
         If CategoryTabs.Any(Function(t) t.Key = TicketCategories.Loyalty) Then
-            loyaltyTabIndex += 1
             thirdPartyMemberTabIndex += 1
+            voucherTabIndex += 1
         End If
         If HasThirdPartyMemberTickets Then
-            thirdPartyMemberTabIndex += 1
+            voucherTabIndex += 1
         End If
 
         If firstNonEmptyTab Is Nothing Then
             If HasThirdPartyMemberTickets AndAlso OrderedThirdPartyMemberTickets IsNot Nothing AndAlso OrderedThirdPartyMemberTickets.Any Then
-                Return loyaltyTabIndex
+                Return thirdPartyMemberTabIndex
             End If
             If HasOnlineVoucherIntegration AndAlso OrderedVouchersTickets IsNot Nothing AndAlso OrderedVouchersTickets.Any Then
-                Return thirdPartyMemberTabIndex
+                Return voucherTabIndex
             End If
             Return 0
         End If
@@ -892,10 +892,10 @@ Partial Class visSelectTickets
 
         Dim addTicketsResult = OrderTickets()
         If Not addTicketsResult.IsValid Then
-            Dim calendarResult = addTicketsResult.ValidationError.OrderTicketsAtCinemaResult
+            Dim orderTicketsAtCinemaResult = addTicketsResult.ValidationError.OrderTicketsAtCinemaResult
             ' When a dynamically priced ticket is no longer on sale, ticket types and similar
             ' sessions are reloaded. This lets the re-rendered page show the current offer.
-            If calendarResult IsNot Nothing AndAlso calendarResult.DynamicTicketUnavailableForSale Then
+            If orderTicketsAtCinemaResult IsNot Nothing AndAlso orderTicketsAtCinemaResult.DynamicTicketUnavailableForSale Then
                 LoadTickets()
                 LoadSimilarSessions(_session)
             End If

@@ -40,9 +40,9 @@ Partial Public Class visShop
         ''' consistent.
         ''' </summary>
         Public Overrides Function Equals(other As Object) As Boolean
-            Dim otherItem As Tab = TryCast(other, Tab)
+            Dim otherTab As Tab = TryCast(other, Tab)
 
-            If otherItem Is Nothing OrElse Me.Id <> otherItem.Id Then
+            If otherTab Is Nothing OrElse Me.Id <> otherTab.Id Then
                 Return False
             End If
 

@@ -66,7 +66,7 @@ Public Class visTicketContents
         Dim objItems As System.Collections.Hashtable
         Dim strTickName As String
         Dim strAltName As String
-        Dim strItemName As String
+        Dim strPackageLineType As String
         Dim strComboName As String
         Dim intQuantity As Integer
         Dim strResult As String
@@ -74,7 +74,7 @@ Public Class visTicketContents
         Dim strTickId As String
         Dim strSessId As String
         Dim strMode As String
-        Dim strImagePath As String
+        Dim strAltComboName As String
         Dim blnItemsExist As Boolean
         Dim blnTicketsExist As Boolean
 
@@ -112,24 +112,23 @@ Public Class visTicketContents
                     Return False
                 End If
 
-                ' strComboName and strImagePath are overwritten on each row, so the header uses
+                ' strComboName and strAltComboName are overwritten on each row, so the header uses
                 ' the values from the last row. With no rows both hashtables stay Nothing and
                 ' DisplayComboInfo skips the ticket and item sections.
                 For Each dr In ds.Tables(0).Rows
 
                     strComboName = CType(dr("PPack_strPackageDesc"), String)
 
-                    strItemName = CType(dr("PPack_strType"), String)
+                    strPackageLineType = CType(dr("PPack_strType"), String)
                     ' A DBNull in any column read in this loop makes CType throw
                     ' InvalidCastException. The Catch then drops the whole package and no rows are
                     ' rendered.
                     intQuantity = CType(dr("PPack_intQuantity"), Integer)
-                    ' Despite its name, this value is passed to DisplayComboInfo as AltName and
-                    ' becomes the package header text when the language is 2. It is never used as
-                    ' an image path.
-                    strImagePath = CType(dr("Price_strTicket_Type_Description_2"), String)
+                    ' This value is passed to DisplayComboInfo as AltName and becomes the package
+                    ' header text when the language is 2.
+                    strAltComboName = CType(dr("Price_strTicket_Type_Description_2"), String)
 
-                    If strItemName = "I" Then
+                    If strPackageLineType = "I" Then
 
                         ' Define the ITEM NAME
                         strTickName = CType(dr("Item_strItemDescription"), String)
@@ -153,7 +152,7 @@ Public Class visTicketContents
                             objItems(strTickName) = intQuantity
                         End If
 
-                    ElseIf strItemName = "T" Then
+                    ElseIf strPackageLineType = "T" Then
 
                         ' Define the TICKET NAME
                         strTickName = CType(dr("Price_strDescription"), String)
@@ -177,7 +176,7 @@ Public Class visTicketContents
                 Next
 
                 ' Display the combo
-                DisplayComboInfo(strComboName, strImagePath, objTickets, objItems)
+                DisplayComboInfo(strComboName, strAltComboName, objTickets, objItems)
 
             ElseIf strMode.Equals("barcode") Then
 

@@ -190,8 +190,8 @@ Partial Public Class [Payment]
     End Sub
 
     Private Sub OnCancelServerClick(sender As Object, e As EventArgs) Handles cancelOrder.ServerClick
-        Dim ts As String = Nothing
-        _orderDomainService.CancelOrder(visUtilities.GetOrder(_userSessionService.GetUserSessionId(), ts), _order)
+        Dim outcome As String = Nothing
+        _orderDomainService.CancelOrder(visUtilities.GetOrder(_userSessionService.GetUserSessionId(), outcome), _order)
         Response.Redirect("~/CancelUserSession.aspx")
     End Sub
 

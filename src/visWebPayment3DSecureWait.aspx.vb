@@ -100,8 +100,8 @@ Public Class visWebPayment3DSecureWait
     Dim dsBankServices As DataSet
     Dim strCardType As String = ""
     Dim strSessionID As String = ""
-    Dim strError As String = ""
-    Dim strAuthorisationDetails As String = ""
+    Dim strReturnFields As String = ""
+    Dim strMessage As String = ""
 
     Try
       strSessionID = visUtilities.Nz(Request.Item("MD"), "")
@@ -119,7 +119,7 @@ Public Class visWebPayment3DSecureWait
 
       If Not mobjOrder Is Nothing Then
 
-        objDS = mobjOrder.GetWebPaymentData(strSessionID, strAuthorisationDetails)
+        objDS = mobjOrder.GetWebPaymentData(strSessionID, strMessage)
 
         If objDS Is Nothing Then
           DataServices.ClientErrorMgr(-1, "No order data found for this user.", "visWebPaymentWait - GetReturnFieldNames", visUtilities.GetDBAppId)
@@ -134,7 +134,7 @@ Public Class visWebPayment3DSecureWait
           End If
         End If
 
-        dsBankServices = objData.GetPayTypeBankService(strCardType, mobjOrder.CinemaID, strAuthorisationDetails)
+        dsBankServices = objData.GetPayTypeBankService(strCardType, mobjOrder.CinemaID, strMessage)
 
         If dsBankServices Is Nothing Then
           DataServices.ClientErrorMgr(-1, "No bank service found for this card type.", "visWebPaymentWait - GetReturnFieldNames", visUtilities.GetDBAppId)
@@ -145,14 +145,14 @@ Public Class visWebPayment3DSecureWait
               objDR = dsBankServices.Tables(0).Rows(0)
               If visUtilities.Nz(objDR("WebPay_strBankService"), "") <> "" Or Not objDR("WebPay_strBankService") Is Nothing Then
                 BankService = visUtilities.Nz(objDR("WebPay_strBankService"), "")
-                strError = visUtilities.Nz(objDR("WebPay_strVista3DSReturnFields"), "")
+                strReturnFields = visUtilities.Nz(objDR("WebPay_strVista3DSReturnFields"), "")
               End If
             End If
           End If
         End If
 
       End If
-      Return strError
+      Return strReturnFields
 
     Catch ex As Exception
       DataServices.ClientErrorMgr(-1, ex.Message.ToString, "visWebPaymentWait - GetReturnFieldNames", visUtilities.GetDBAppId)
@@ -202,17 +202,17 @@ Public Class visWebPayment3DSecureWait
 
   Private Function GetUserIDFromCookie() As String
 
-    Dim strXMLInUse As String
+    Dim strUseCookies As String
 
     Try
 
-      strXMLInUse = ConfigurationManager.AppSettings.Item("UseCookies")
+      strUseCookies = ConfigurationManager.AppSettings.Item("UseCookies")
 
     Catch
-      strXMLInUse = "Y"
+      strUseCookies = "Y"
     End Try
 
-    If strXMLInUse <> "N" Then
+    If strUseCookies <> "N" Then
       If Not Me.Request.Cookies.Item("visSessionID") Is Nothing Then
         Dim MyCookie As HttpCookie
         MyCookie = Request.Cookies("visSessionID")

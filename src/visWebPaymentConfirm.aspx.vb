@@ -419,10 +419,10 @@ Public Class visWebPaymentConfirm
                                     Next
                                 End If
                             Next
-                            For Each cncsn As Integer In list
+                            For Each cancelledSessionId As Integer In list
                                 For intc As Integer = mobjOrder.Concessions.Count - 1 To 0 Step -1
                                     Dim conc As Concession = mobjOrder.Concessions.Item(intc)
-                                    If conc.SessionID = cncsn Then
+                                    If conc.SessionID = cancelledSessionId Then
                                         'The session has been cancelled, so remove its concessions
                                         mobjOrder.Concessions.RemoveAt(intc)
                                     End If
@@ -1613,7 +1613,7 @@ Public Class visWebPaymentConfirm
         Dim blnPreAuthError As Boolean
         Dim blnCardedError As Boolean
         Dim intRetVal As Integer = 0
-        Dim strSessionList As String
+        Dim strOrderUserID As String
         Dim strCardName As String
         Dim strSessionID As String
         Dim strUserID As String
@@ -1884,7 +1884,7 @@ Public Class visWebPaymentConfirm
                 Case Is = 0
                     'SUCCESSFUL cost out.
                     blnPaymentError = True
-                    strSessionList = mobjOrder.UserId
+                    strOrderUserID = mobjOrder.UserId
                     strTransNo = CStr(mobjOrder.VistaTransNumber)
                     strAuthID = CStr(Nz(visAuthID.Value, ""))
 
@@ -1898,7 +1898,7 @@ Public Class visWebPaymentConfirm
                             strRetMessage = strLinkPageRef & "?visLang=1"
                         End If
                         strRetMessage = strRetMessage & "&visBookingNo=" & mobjOrder.VistaBookingNumber & "&visTransactionNo=" & strTransNo & "&visCinemaID=" & mobjOrder.CinemaID & _
-                            "&visAmountCents=" & mobjOrder.OrderValueinCents & "&visUserID=" & strSessionList & "&visSessionID=" & strSessionID & "&visBankService=" & strPayBank & _
+                            "&visAmountCents=" & mobjOrder.OrderValueinCents & "&visUserID=" & strOrderUserID & "&visSessionID=" & strSessionID & "&visBankService=" & strPayBank & _
                             "&visPayerID=" & Nz(visPayerID.Value, "") & "&visAuthID=" & strAuthID
                     End If
 
@@ -2282,13 +2282,13 @@ Public Class visWebPaymentConfirm
     Private Function CancelOrder() As Boolean
 
         'Error handling
-        Dim blnOK As Boolean
+        Dim blnError As Boolean
         Dim blnResult As Boolean
         Try
             'We need to get the reference to the current order object
             If GetOrder() = False Then
                 Call DataServices.ClientErrorMgr(-1, "Could not get local order. Maybe a problem connecting to or querying VISTAIT.", "visWebPaymentConfirm - CancelOrder", mstrConfigUtilAppID)
-                blnOK = True
+                blnError = True
                 Exit Try
             End If
 
@@ -2299,7 +2299,7 @@ Public Class visWebPaymentConfirm
                     Call DataServices.ClientErrorMgr(-1, "Could not cancel the order at the cinema, so moving to ActiveTrans for cleanup when cinema is back online", "visWebPaymentConfirm - CancelOrder", mstrConfigUtilAppID)
                     If mobjOrder.MoveOrderForCancelling(strErrMsg) = False Then
                         Call DataServices.ClientErrorMgr(-1, "There was not only a problem cancelling your order (cinema may be unreachable) but there was also a problem moving your order for cancelling later on and deleting it. Technical personnel will be needed before this user can carry on with sales.", "visWebPaymentConfirm - CancelOrder", mstrConfigUtilAppID)
-                        blnOK = True
+                        blnError = True
                     End If
                 End If
 
@@ -2309,9 +2309,9 @@ Public Class visWebPaymentConfirm
 
         Catch ex As Exception
             Call DataServices.ClientErrorMgr(-1, ex.Message.ToString, "visWebPaymentConfirm - CancelOrder", mstrConfigUtilAppID)
-            blnOK = True
+            blnError = True
         Finally
-            If blnOK Then
+            If blnError Then
                 blnResult = False
             Else
                 blnResult = True

@@ -792,8 +792,8 @@ Partial Public Class visWebPaymentFinish
     Dim hshBalances As Hashtable
     Dim arrMemberParams() As String
     Dim dblPointsRemaining, dblPointsChange As Double
-    Dim strError, strBalancesRemaining, strGroup As String
-    Dim strXferStatus As String = String.Empty
+    Dim strError, strLoyaltyTimedOut, strGroup As String
+    Dim strBalanceName As String = String.Empty
     Dim htPaymentExtraParams As Hashtable = New Hashtable
 
     Try
@@ -811,9 +811,9 @@ Partial Public Class visWebPaymentFinish
           Try
             If mobjOrder.LoyaltyMemberData.BalanceList.Count > 0 Then
               For loopBalances = 0 To mobjOrder.LoyaltyMemberData.BalanceList.Count - 1
-                strXferStatus = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
+                strBalanceName = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
                 dblPointsRemaining = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).PointsRemaining
-                hshBalances.Add(strXferStatus, "|" + FormatNumber(dblPointsRemaining, mintPointsDecimals) + "|")
+                hshBalances.Add(strBalanceName, "|" + FormatNumber(dblPointsRemaining, mintPointsDecimals) + "|")
               Next
             End If
           Catch exBalances As Exception
@@ -856,9 +856,9 @@ Partial Public Class visWebPaymentFinish
 
                     If mobjOrder.LoyaltyMemberData.BalanceList.Count > 0 Then
                       For loopBalances = 0 To mobjOrder.LoyaltyMemberData.BalanceList.Count - 1
-                        strXferStatus = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
+                        strBalanceName = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
                         dblPointsRemaining = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).PointsRemaining
-                        hshBalances.Add(strXferStatus, "|" + FormatNumber(dblPointsRemaining, mintPointsDecimals) + "|")
+                        hshBalances.Add(strBalanceName, "|" + FormatNumber(dblPointsRemaining, mintPointsDecimals) + "|")
                       Next
                     End If
 
@@ -866,7 +866,7 @@ Partial Public Class visWebPaymentFinish
 
                 ElseIf vLoyaltyCallResult = LTY_LOCAL_TIMEOUT Then
 
-                  strBalancesRemaining = "Y"
+                  strLoyaltyTimedOut = "Y"
 
                 Else
 
@@ -902,8 +902,8 @@ Partial Public Class visWebPaymentFinish
       mobjOrder.ClientClass = _clientApplicationIdentifiers.ClientClass
 
       Dim OrderHistId As String = Nothing
-      Dim primaryDataLanguage = If(_userLanguageService.IsPrimaryLang(), _configurationService.PrimaryDataLanguage, _configurationService.AlternateDataLanguage)
-      Dim paymentCompletionLanguage = _languageRepository.GetAll().FirstOrDefault(Function(l) l.FileName = primaryDataLanguage)
+      Dim dataLanguage = If(_userLanguageService.IsPrimaryLang(), _configurationService.PrimaryDataLanguage, _configurationService.AlternateDataLanguage)
+      Dim paymentCompletionLanguage = _languageRepository.GetAll().FirstOrDefault(Function(l) l.FileName = dataLanguage)
       Dim IETFTag As String = If(paymentCompletionLanguage IsNot Nothing, paymentCompletionLanguage.IETFTag, "").ToString()
 
       Dim actionPayCompletionReq As New Vista.Connect.WebClient.Services.Requests.ActionVistaPaymentCompletionPhaseRequest With {
@@ -1021,13 +1021,13 @@ Partial Public Class visWebPaymentFinish
 
                 If mobjOrder.LoyaltyMemberData.BalanceList.Count > 0 Then
                   For loopBalances = 0 To mobjOrder.LoyaltyMemberData.BalanceList.Count - 1
-                    strXferStatus = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
+                    strBalanceName = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
                     dblPointsChange = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).PointsRemaining
 
-                    If hshBalances.ContainsKey(strXferStatus) Then
-                      hshBalances.Item(strXferStatus) = hshBalances.Item(strXferStatus) & FormatNumber(dblPointsChange, mintPointsDecimals)
+                    If hshBalances.ContainsKey(strBalanceName) Then
+                      hshBalances.Item(strBalanceName) = hshBalances.Item(strBalanceName) & FormatNumber(dblPointsChange, mintPointsDecimals)
                     Else
-                      hshBalances.Add(strXferStatus, "|0|" & FormatNumber(dblPointsChange, mintPointsDecimals))
+                      hshBalances.Add(strBalanceName, "|0|" & FormatNumber(dblPointsChange, mintPointsDecimals))
                     End If
 
                   Next
@@ -1037,7 +1037,7 @@ SkipAssignBalances:
               Else
 
                 If vLoyaltyCallResult = LTY_LOCAL_TIMEOUT Then ' Loyalty Connection Timed-Out
-                  strBalancesRemaining = "Y"
+                  strLoyaltyTimedOut = "Y"
                 End If
 
               End If
@@ -1085,13 +1085,13 @@ SkipAssignBalances:
 
                       If mobjOrder.LoyaltyMemberData.BalanceList.Count > 0 Then
                         For loopBalances = 0 To mobjOrder.LoyaltyMemberData.BalanceList.Count - 1
-                          strXferStatus = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
+                          strBalanceName = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).Name
                           dblPointsChange = CType(mobjOrder.LoyaltyMemberData.BalanceList(loopBalances), Vista.Loyalty.Interpreter.BalanceType).PointsRemaining
 
-                          If hshBalances.ContainsKey(strXferStatus) Then
-                            hshBalances.Item(strXferStatus) = hshBalances.Item(strXferStatus) & FormatNumber(dblPointsChange, mintPointsDecimals)
+                          If hshBalances.ContainsKey(strBalanceName) Then
+                            hshBalances.Item(strBalanceName) = hshBalances.Item(strBalanceName) & FormatNumber(dblPointsChange, mintPointsDecimals)
                           Else
-                            hshBalances.Add(strXferStatus, "|0|" & FormatNumber(dblPointsChange, mintPointsDecimals))
+                            hshBalances.Add(strBalanceName, "|0|" & FormatNumber(dblPointsChange, mintPointsDecimals))
                           End If
 
                         Next
@@ -1101,7 +1101,7 @@ SkipAssignBalances:
 
                   ElseIf vLoyaltyCallResult = LTY_LOCAL_TIMEOUT Then
 
-                    strBalancesRemaining = "Y"
+                    strLoyaltyTimedOut = "Y"
 
                   End If
                 End If
@@ -1124,8 +1124,8 @@ SkipAssignBalances:
             mstrLoyaltyPointsBalances = Left(mstrLoyaltyPointsBalances, mstrLoyaltyPointsBalances.Length - 1)
           End If
 
-          If strBalancesRemaining <> "" Then
-            mstrLoyaltyTimeout = strBalancesRemaining
+          If strLoyaltyTimedOut <> "" Then
+            mstrLoyaltyTimeout = strLoyaltyTimedOut
           End If
 
         End If

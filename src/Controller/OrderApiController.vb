@@ -428,15 +428,15 @@ Public Class OrderApiController
   ''' Expects a MemberTicket that has passed EnsureMemberTicketIsValid, since Quantity.Value throws
   ''' when Quantity is null.
   ''' </summary>
-  Private Shared Function MapRequestMemberTicketToDomainMemberTicket(memberTicket As MemberTicket, requestedMemberTicket As SessionTicketType) As ThirdPartyMemberTickets.MemberTicket
+  Private Shared Function MapRequestMemberTicketToDomainMemberTicket(memberTicket As MemberTicket, ticketType As SessionTicketType) As ThirdPartyMemberTickets.MemberTicket
     Dim domainMemberTicket = New ThirdPartyMemberTickets.MemberTicket
     ' Code, provider name, loyalty flag and price come from the session ticket type. Only the card
     ' number and quantity come from the request.
-    domainMemberTicket.TicketTypeCode = requestedMemberTicket.TicketTypeCode
-    domainMemberTicket.MemberProviderName = requestedMemberTicket.ThirdPartyMembershipName
+    domainMemberTicket.TicketTypeCode = ticketType.TicketTypeCode
+    domainMemberTicket.MemberProviderName = ticketType.ThirdPartyMembershipName
     domainMemberTicket.MemberCardNumber = memberTicket.MemberCardNumber
-    domainMemberTicket.IsLoyalty = requestedMemberTicket.ThirdPartyMemberTicketType = ThirdPartyMemberTicketTypes.Loyalty
-    domainMemberTicket.TicketPriceInCents = requestedMemberTicket.PriceInCents
+    domainMemberTicket.IsLoyalty = ticketType.ThirdPartyMemberTicketType = ThirdPartyMemberTicketTypes.Loyalty
+    domainMemberTicket.TicketPriceInCents = ticketType.PriceInCents
     domainMemberTicket.TicketPriceOverrideInCents = -1
     domainMemberTicket.TicketQuantity = memberTicket.Quantity.Value
     Return domainMemberTicket
