@@ -302,7 +302,7 @@ Partial Public Class visLtyPurchaseRewardConfirmationKiosk
 
     Private Sub ibtnConfirm_Click(sender As Object, e As EventArgs) Handles ibtnConfirm.Click
         Try
-            Dim cinemaIdString = Request.Form(ddlCinemas.UniqueID.ToString())
+            Dim cinemaIdString = Request.Form(ddlCinemas.UniqueID)
             Dim loyaltyCinemaId As Integer?
             If (Not String.IsNullOrWhiteSpace(cinemaIdString)) Then
                 Dim parsedCinemaId As Integer

@@ -659,10 +659,7 @@ Partial Public Class visLtyPurchaseRewardsKiosk
     Private Function GetStringFromRow(ByVal row As DataRowView, ByVal columnName As Object) As Object
         If row Is Nothing Or columnName Is Nothing Then Return Nothing
 
-        Dim tmp As DataRow = row.Row
-        Dim isNull As Boolean = tmp.IsNull(columnName)
-
-        If isNull Then
+        If row.Row.IsNull(columnName) Then
             Return Nothing
         End If
 

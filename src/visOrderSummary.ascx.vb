@@ -302,10 +302,7 @@ Partial Public Class visOrderSummary
 
 
     Private Sub LoadShowDetails()
-        Dim dtShowtimeSummary As DataTable
-
-        dtShowtimeSummary = BuildShowDetailsDatatable()
-        rptShowtimeList.DataSource = dtShowtimeSummary
+        rptShowtimeList.DataSource = BuildShowDetailsDatatable()
         rptShowtimeList.DataBind()
     End Sub
 
@@ -465,8 +462,7 @@ Partial Public Class visOrderSummary
                         ' SeatDataWithSplit is a comma-separated list of entries. Empty entries
                         ' are skipped. The text before the first "-" is the row and the rest is
                         ' the seat, so "F-12" gives row "F" and seat "12".
-                        Dim _seats As String = oTicket.SeatDataWithSplit
-                        Dim seats() As String = _seats.Split(",")
+                        Dim seats() As String = oTicket.SeatDataWithSplit.Split(",")
 
                         For i = LBound(seats) To UBound(seats)
                             If seats(i) <> "" Then
@@ -484,8 +480,7 @@ Partial Public Class visOrderSummary
                     j = j + 1
 
                     If oSession.AllocatedSeating Then
-                        Dim _seats As String = oTicket.SeatDataWithSplit
-                        Dim seats() As String = _seats.Split(",")
+                        Dim seats() As String = oTicket.SeatDataWithSplit.Split(",")
 
                         For i = LBound(seats) To UBound(seats)
                             If seats(i) <> "" Then
@@ -560,8 +555,7 @@ Partial Public Class visOrderSummary
                     If oSession.AllocatedSeating Then
                         lstSeats = New List(Of OrderedSeat)
 
-                        Dim _seats As String = oTicket.SeatDataWithSplit
-                        Dim seats() As String = _seats.Split(",")
+                        Dim seats() As String = oTicket.SeatDataWithSplit.Split(",")
 
                         For i = LBound(seats) To UBound(seats)
                             If seats(i) <> "" Then

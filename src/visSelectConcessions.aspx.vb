@@ -610,9 +610,9 @@ Partial Public Class visSelectConcessions
                         .Code = row.Field(Of String)("PromotionH_strCode"),
                         .ItemId = row.Field(Of String)("Item_strItemId"),
                         .ReportCode = row.Field(Of String)("PromotionD_strRptCode"),
-                        .Price = If(row.Field(Of Integer?)("PromotionD_intPrice"), CInt(0)),
+                        .Price = If(row.Field(Of Integer?)("PromotionD_intPrice"), 0),
                         .Discount = If(row.Field(Of Decimal?)("PromotionD_decDiscount"), CDec(0)),
-                        .PriceOff = If(row.Field(Of Integer?)("PromotionD_intPriceOff"), CInt(0)),
+                        .PriceOff = If(row.Field(Of Integer?)("PromotionD_intPriceOff"), 0),
                         .PromotionActivationCode = row.Field(Of String)("PromotionH_strPromCode")
                     }
 

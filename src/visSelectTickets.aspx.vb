@@ -1109,8 +1109,7 @@ Partial Class visSelectTickets
         Dim loyaltyMemberContext As Connect.Loyalty.ILoyaltyMemberContext = FormsAuthentication.GetLoyaltyMemberContext(userSessionId)
 
         SetCardhashOnCardPromotionTickets(selectedTickets)
-        Dim result As Vista.Web.ValidationResult(Of OrderTicketsResult) = _orderTicketDomainService.OrderTickets(_order, selectedTickets, _session, loyaltyMemberContext, _orderVersionTracker, _cinema, hasMaxOnlyOneAllocatedSeatInOrderedSeats, hasWholeAllocatedRowOrded)
-        Return result
+        Return _orderTicketDomainService.OrderTickets(_order, selectedTickets, _session, loyaltyMemberContext, _orderVersionTracker, _cinema, hasMaxOnlyOneAllocatedSeatInOrderedSeats, hasWholeAllocatedRowOrded)
     End Function
 
     ''' <summary>

@@ -56,8 +56,8 @@ Partial Public Class visShop
 
     Protected Class Item
         ''' <summary>
-        ''' Posted quantity fields are named with this prefix followed by the item Id. The POST
-        ''' parsing uses the same literal "item-".
+        ''' Posted quantity fields are named with this prefix followed by the item Id, which the
+        ''' POST parsing reads.
         ''' </summary>
         Public Const KeyPrefix As String = "item-"
         Public ReadOnly Id As String
@@ -190,7 +190,7 @@ Partial Public Class visShop
 
         ' Get the concession items from POST data and add concession
         ' items to the booking
-        Dim concessionItemsFromPost As IEnumerable(Of Vista.Connect.Concession) = GetConcessionsFromPost(FormUtility.ParsePostValue(Request.Form, "item-"))
+        Dim concessionItemsFromPost As IEnumerable(Of Vista.Connect.Concession) = GetConcessionsFromPost(FormUtility.ParsePostValue(Request.Form, Item.KeyPrefix))
         Dim orderDelivery As OrderDelivery = New OrderDelivery()
 
         ' Items bought for the customer use an empty delivery and the non-gift flag. Each gift

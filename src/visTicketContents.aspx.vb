@@ -290,7 +290,7 @@ Public Class visTicketContents
         Try
             ' A missing DualLanguageMode setting reads as Nothing and does not equal "Y", so the
             ' page stays in language 1.
-            If CType(ConfigurationManager.AppSettings("DualLanguageMode"), String) = "Y" Then
+            If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
                 ' Grab the language from the request object, but default it to 1.
                 mstrCurrentLang = Request.QueryString("visLang")
                 ' And binds tighter than Or, and VB treats a Nothing string as equal to "", so any
@@ -373,7 +373,7 @@ Public Class visTicketContents
         tblItemInfo.Rows.Add(rowItemInfo)
 
         ' Add the image for the combo
-        strCurrentImagePath = visUtilities.CheckVariableImagePath(CType("Images/Packages/", String), ComboName, mstrCurrentLang)
+        strCurrentImagePath = visUtilities.CheckVariableImagePath("Images/Packages/", ComboName, mstrCurrentLang)
 
         ' The image lookup always uses ComboName, the language-1 description, with the language
         ' passed separately. An empty result drops both the image row and the spacer after it.

@@ -153,11 +153,8 @@ Public Class visUtilities
     ''' </summary>
     Public Shared Function GetDataServices() As DataServices
 
-        Dim objData As DataServices
         ' Each call creates a new instance; callers in this class Dispose it in a Finally.
-        objData = New DataServices(GetDBAppId, GetConnectString)
-
-        Return objData
+        Return New DataServices(GetDBAppId, GetConnectString)
 
     End Function
 
@@ -645,11 +642,7 @@ Public Class visUtilities
 
         ' Format date and return formatted string to caller
 
-        Dim strFormattedDate As String
-
-        strFormattedDate = GetFormattingService(True).FormatTime(DateToFormat)
-
-        Return strFormattedDate
+        Return GetFormattingService(True).FormatTime(DateToFormat)
 
     End Function
 
@@ -866,17 +859,14 @@ Public Class visUtilities
     ''' </summary>
     Friend Shared Function GetExeVersion() As String
 
-        Dim exeVersion As String = ""
         Dim versionInfo As FileVersionInfo = FileVersionInfo.GetVersionInfo(GetExeName())
-        exeVersion = versionInfo.FileVersion
-        Return exeVersion
+        Return versionInfo.FileVersion
 
     End Function
 
 
     Friend Shared Function GetExeName() As String
-        Dim exeName As String = Reflection.Assembly.GetExecutingAssembly().Location
-        Return exeName
+        Return Reflection.Assembly.GetExecutingAssembly().Location
     End Function
 
     ''' <summary>

@@ -515,7 +515,7 @@ Public Class visWebPayment3DSecurePay
             If Not Request.Cookies("visSessionID") Is Nothing Then
                 Dim visSessionID As HttpCookie
                 visSessionID = Request.Cookies("visSessionID")
-                Return (CStr(visSessionID.Value))
+                Return visSessionID.Value
             Else
                 Return ("")
             End If

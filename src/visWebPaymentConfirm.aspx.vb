@@ -251,7 +251,7 @@ Public Class visWebPaymentConfirm
         Try
             If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
                 'Dual language mode so check session for language choice
-                mstrCurrentLang = CStr(Request("visLang"))
+                mstrCurrentLang = Request("visLang")
                 If mstrCurrentLang = "" Or mstrCurrentLang Is Nothing Or (mstrCurrentLang <> "1" And mstrCurrentLang <> "2") Then mstrCurrentLang = "1"
             Else
                 'Not dual language so default to language 1
@@ -325,12 +325,12 @@ Public Class visWebPaymentConfirm
                 lnkChangeTickets.HRef = "visSelectTickets.aspx?visLang=" & mstrCurrentLang
                 lnkChangeSeats.HRef = "visSelectSeats.aspx?visLang=" & mstrCurrentLang
                 lnkChangeConcessions.HRef = "visSelectConcessions.aspx?visLang=" & mstrCurrentLang
-                lnkCancelOrder.HRef = CStr(ConfigurationManager.AppSettings("SessionsURL")) & "?visLang=" & mstrCurrentLang
+                lnkCancelOrder.HRef = ConfigurationManager.AppSettings("SessionsURL") & "?visLang=" & mstrCurrentLang
             Else
                 lnkChangeTickets.HRef = "visSelectTickets.aspx"
                 lnkChangeSeats.HRef = "visSelectSeats.aspx"
                 lnkChangeConcessions.HRef = "visSelectConcessions.aspx"
-                lnkCancelOrder.HRef = CStr(ConfigurationManager.AppSettings("SessionsURL"))
+                lnkCancelOrder.HRef = ConfigurationManager.AppSettings("SessionsURL")
             End If
 
             If (CDbl(mstrCurrentLang) = 2) Then
@@ -698,7 +698,7 @@ Public Class visWebPaymentConfirm
                             txt1.MaxLength = 60
                         End Try
                         If Nz(Request("visEmail"), "") <> "" Then
-                            txt1.Text = CStr(Request("visEmail")) 'Retrieve from query string..
+                            txt1.Text = Request("visEmail") 'Retrieve from query string..
                         End If
                         'Auto-populate from a known location, e.g. Loyalty Data.
                         If mobjOrder.LoyaltyMemberData IsNot Nothing And Array.IndexOf(arrPopulateFields, "EMAIL") > -1 Then
@@ -768,7 +768,7 @@ Public Class visWebPaymentConfirm
 
                         If Nz(Request("visPhone"), "") <> "" Then
                             'Take from query string
-                            txt1.Text = CStr(Request("visPhone"))
+                            txt1.Text = Request("visPhone")
                         Else
                             strField = Nz(ConfigurationManager.AppSettings("PhoneFieldAutoPopulate"), "").ToString.ToUpper
                             If strField = "HOME" Then
@@ -846,7 +846,7 @@ Public Class visWebPaymentConfirm
 
                         If Nz(Request("visName"), "") <> "" Then
                             'Retrieve from query string..
-                            txt1.Text = CStr(Request("visName"))
+                            txt1.Text = Request("visName")
                         Else
                             'Auto-populate from Loyalty data.
                             If mobjOrder.LoyaltyMemberData IsNot Nothing And (Array.IndexOf(arrPopulateFields, "CARDNAME") > -1 Or Array.IndexOf(arrPopulateFields, "CUSTNAME") > -1) Then
@@ -1106,7 +1106,7 @@ Public Class visWebPaymentConfirm
                                 'for International as well as national zip codes for other locations.
                                 If Nz(Request("visZipCode"), "") <> "" AndAlso
                                    IsNumeric(Request("visZipCode")) = True Then
-                                    txt1.Text = CStr(Request("visZipCode"))
+                                    txt1.Text = Request("visZipCode")
                                 Else
                                     'Auto-populate the zip code from Loyalty data.
                                     If mobjOrder.LoyaltyMemberData IsNot Nothing And Array.IndexOf(arrPopulateFields, "ZIPCODE") > -1 Then
@@ -1727,14 +1727,14 @@ Public Class visWebPaymentConfirm
                 Exit Sub
             End If
 
-            strWorkstation = CStr(ConfigurationManager.AppSettings("WorkstationName"))
+            strWorkstation = ConfigurationManager.AppSettings("WorkstationName")
             If strWorkstation = "" Then strWorkstation = "WEBSERVER"
 
             'Get value from config to tell if there is to be a cinema ID appended to the workstation name, e.g. Web Client 12
             'This should be enough to uniquley identify who is places what bookings. If the customer ID is used as well,
             'the xml subs may fall over due to the size of the ID, so leaveing that out.
 
-            strAppendCinID = CStr(ConfigurationManager.AppSettings("AppendCinemaIDForPayments"))
+            strAppendCinID = ConfigurationManager.AppSettings("AppendCinemaIDForPayments")
             If strAppendCinID = "Y" Then strWorkstation = strWorkstation & " " & mobjOrder.CinemaID
 
 
@@ -2272,9 +2272,9 @@ Public Class visWebPaymentConfirm
         Call CancelOrder()
 
         If ConfigurationManager.AppSettings("DualLanguageMode") = "Y" Then
-            Response.Redirect(CStr(ConfigurationManager.AppSettings("SessionsURL")) & "?visLang=" & mstrCurrentLang)
+            Response.Redirect(ConfigurationManager.AppSettings("SessionsURL") & "?visLang=" & mstrCurrentLang)
         Else
-            Response.Redirect(CStr(ConfigurationManager.AppSettings("SessionsURL")))
+            Response.Redirect(ConfigurationManager.AppSettings("SessionsURL"))
         End If
 
     End Sub
@@ -2430,7 +2430,7 @@ Public Class visWebPaymentConfirm
         Dim strURL As String
         Dim DemoNoSSLwarning As String
         Try
-            DemoNoSSLwarning = CStr(ConfigurationManager.AppSettings("DemoNoSSLWarning"))
+            DemoNoSSLwarning = ConfigurationManager.AppSettings("DemoNoSSLWarning")
         Catch ex As Exception
             DemoNoSSLwarning = "N"
         End Try
@@ -2670,7 +2670,7 @@ Public Class visWebPaymentConfirm
 
         'Check if the site is configured to use cookies
         Try
-            strSesAndUsrCookies = CStr(ConfigurationManager.AppSettings("UseCookies"))
+            strSesAndUsrCookies = ConfigurationManager.AppSettings("UseCookies")
         Catch ex As Exception
             strSesAndUsrCookies = "Y"
         End Try

@@ -1187,7 +1187,6 @@ SkipAssignBalances:
   End Function
 
   Private Sub PostToConfirmationPage()
-    Dim strScript As String
 
     Dim sbJavaScript As StringBuilder = New StringBuilder
     sbJavaScript.Append("<script language='javascript'>")
@@ -1211,9 +1210,8 @@ SkipAssignBalances:
     sbJavaScript.Append("  document.getElementById('btnSubmit').click();")
 
     sbJavaScript.Append("</script>")
-    strScript = sbJavaScript.ToString()
 
-    Me.RegisterStartupScript("Post", strScript)
+    Me.RegisterStartupScript("Post", sbJavaScript.ToString())
   End Sub
 
   Private Shared Function IsOnlineShopOrder(order As Vista.Connect.WebClient.Order) As Boolean
