@@ -210,7 +210,7 @@ Partial Public Class visWebPaymentFinish
 
       ' Move call to reload the order at the connection beginning, which is where the 'transaction' really starts.
       ' This gets a new copy of the order for the next steps so that we don't have multiple copies of the order get-ing loaded.
-      ' We use the Connect Order object from step 1 for all subsequent calls as well as the Load call on the next visLoyaltySummary.aspx page.
+      ' We use the Connect Order object loaded here for all subsequent calls as well as the Load call on the next visLoyaltySummary.aspx page.
       Dim order As Order = GetEntireConnectOrder(mobjOrder.UserId)
 
       If Not CompletePayment(order) Then
