@@ -306,7 +306,7 @@ Partial Public Class visShop
     Private Sub btnShopCheckout_Click(sender As Object, e As EventArgs) Handles btnShopCheckout.ServerClick
         ' This handler runs after Page_Load, so the flag reflects the ordering attempt made in
         ' this same request.
-        If _concessionsOrdered AndAlso Not _hasValidationErrors Then
+        If _concessionsOrdered Then
             Response.Redirect(TicketingUrls.GetConfirmUrl(IsPrimaryLanguage))
         End If
     End Sub
