@@ -521,8 +521,8 @@ Public Class visWebPaymentConfirm
         Dim strLoyaltyID As String = ""
         Dim strErrMessage As String = ""
 
-        If CStr(Nz(visUserID.Value, "")) = "" Then
-            'Get the UserID from a cookie (if there is one set).
+        If CStr(Nz(visUserID.Value, "")) = "" OrElse visUserID.Value <> GetUserIDFromCookie() Then
+            'Get the UserID from a cookie (if there is one set); a UserID passed back that is not this visitor's own is not used.
             strUserID = GetUserIDFromCookie()
         Else
             'Use the UserID from the form form (passed back from iPayDirect).
