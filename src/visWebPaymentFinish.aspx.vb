@@ -206,7 +206,10 @@ Partial Public Class visWebPaymentFinish
 
       EnsureUrlReferrerIsInTrustedList()
 
-      StoreOrderInfoBeforeOrderCompleted()
+      If Not StoreOrderInfoBeforeOrderCompleted() Then
+        mblnError = True
+        Return
+      End If
 
       ' Move call to reload the order at the connection beginning, which is where the 'transaction' really starts.
       ' This gets a new copy of the order for the next steps so that we don't have multiple copies of the order get-ing loaded.
@@ -785,6 +788,7 @@ Partial Public Class visWebPaymentFinish
       Me._logger.LogMessage(ex.ToString)
       OrderCompletionError = True
     End Try
+    Return Not OrderCompletionError
   End Function
 
   Private Function CompletePayment(order As Order) As Boolean
